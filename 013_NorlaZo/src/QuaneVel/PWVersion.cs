@@ -1,0 +1,12 @@
+namespace QuaneVel;
+
+/// <summary>
+/// Const values are compiled into each caller, so changes need those callers rebuilt.
+/// </summary>
+internal static class PWVersion
+{
+    public const string CVERSION = "5.0.4.12";
+    public const string CCOMPANY = "QuaneVel Consortium e.V.";
+    public const string CPRODUCT = "QuaneVel 5.0";
+    public const string CCOPYRIGHT = "Copyright © QuaneVel Consortium e.V.";
+}

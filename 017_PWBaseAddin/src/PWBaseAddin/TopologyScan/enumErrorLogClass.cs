@@ -1,0 +1,24 @@
+using System.Windows.Forms;
+
+using PW = PWBaseAddin;
+using PB = PWBaseAddin.gmPlugInData;
+using PWUI = PWBaseAddin.gmUI;
+using PWID = PWBaseAddin.gmIdent;
+
+using PWBaseAddin.TopologyScan.Classes;
+using PWBaseAddin.TopologyScan.Classes.Issues;
+using Jigfdt.Fdt100;
+
+namespace PWBaseAddin.TopologyScan
+{
+  /// <summary>
+  /// Numeric values are fixed explicitly, so stored or compared integers stay stable if members are
+  /// reordered.
+  /// </summary>
+  public enum enumErrorLogClass
+  {
+    ErrorLog = 0,
+    UserMessage = 1,
+    ScanError = 2
+  }
+}

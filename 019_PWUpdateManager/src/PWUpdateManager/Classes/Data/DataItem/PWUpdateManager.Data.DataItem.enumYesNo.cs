@@ -1,0 +1,11 @@
+namespace PWUpdateManager.Classes.Data.DataItem
+{
+    /// <summary>
+    /// Yes/No flag used in update data.
+    /// </summary>
+    public enum enumYesNo
+    {
+        Yes,
+        No
+    }
+}

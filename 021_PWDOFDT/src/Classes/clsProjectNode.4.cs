@@ -1,0 +1,833 @@
+using System;
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.Drawing;
+using System.Threading;
+using Fdt;
+using Fdt.Dtm.Reporting;
+using Jigfdt.Fdt100;
+using OEMFDTContainer.Runtime;
+using PWDO_FDT.Interfaces;
+using PWID.Classes;
+using PWID.Enumerations;
+using PWID.EventArgs;
+using PWID.Interfaces;
+using PWID.Intern.Interfaces;
+using PWUtil5;
+
+namespace PWDO_FDT.Classes
+{
+public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVelDescriptor, IQuaneVelNodePersistentData,
+    IQuaneVelProjectNodeDiagnosis, IQuaneVelProjectNodeDiagnosisInt, IQuaneVelProjectNodeInt,
+    IQuaneVelControlInformation1, IQuaneVelControlInformation, IPropertySupport
+{
+#region ProjectNodeGetMenu
+    /// <summary>
+    /// Builds the device menu in this order: one "pwParameter" entry or group for Connect,
+    /// Commissioning and Parameterization; then the Monitoring, Adjustment and Diagnosis entries;
+    /// then, if the node has children, the channel show/hide toggle and the channel list. With no
+    /// proxy the list is empty.
+    /// </summary>
+    private List<QuaneVelMenuItem> GetMenuDevice()
+    {
+        List<QuaneVelMenuItem> __result1 = new List<QuaneVelMenuItem>();
+        using (clsCCProxyWrapper CCProxyWrapper = GetProxyWrapper())
+        {
+            IDTMProxy proxy = CCProxyWrapper.GetProxy();
+            if (proxy != null)
+            {
+                Fdt.Dtm.Functions.FunctionInfo dtmFunctions = null;
+                try
+                {
+                    // A failing DTMFunctions call is only traced; the menu still gets its channel
+                    // part.
+                    dtmFunctions = proxy.DTMFunctions;
+                }
+                catch (Exception ex)
+                {
+                    PWDebug.ShowData(this, 1, "IDTMProxy.DTMFunctions Error: " + ex.Message);
+                }
+                if (dtmFunctions != null)
+                {
+                    if (dtmFunctions.FunctionItems != null)
+                    {
+						List<ApplicationId> AppSequence = null;
+                        List<QuaneVelMenuItem> AppItems = null;
+                        
+                        AppSequence = new List<ApplicationId>();
+                        AppSequence.Add(ApplicationId.Connect);
+                        AppSequence.Add(ApplicationId.Commissioning);
+                        AppSequence.Add(ApplicationId.Parameterization);
+                        AppItems = new List<QuaneVelMenuItem>();
+                        AddStdMenuEntries(AppItems, AppSequence, dtmFunctions, proxy as IFDT12xDTMProxy, false);
+                        // Exactly one parameter entry: it is promoted to top level under the
+                        // "pwParameter" label and keeps its own state, UI type and function id.
+                        // Its parent is dropped, so no group node is created.
+                        if (AppItems.Count == 1)
+                        {
+                            __result1.Add(new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("pwParameter"),
+                                AppItems[0].Checked
+								, AppItems[0].Enabled
+								, AppItems[0].Icon
+                                , null
+								, AppItems[0].UiTyp
+								, AppItems[0].UiTypInfo
+								, ((clsFunctionMenuItem)AppItems[0]).FunctionId
+                                ));
+                        }
+                        else
+                        {
+                            // Several entries: a "pwParameter" group node is added first, and
+                            // entries without a parent are moved under it. Entries that already
+                            // have a parent keep it.
+                            if (AppItems.Count > 1)
+                            {
+								clsFunctionMenuItem __node = new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("pwParameter"), false, true, null, null
+									, QuaneVelEnumUserinterfaceType.Dtm);
+								__result1.Add(__node);
+                                foreach (QuaneVelMenuItem __item in AppItems)
+                                {
+									if (__item.Parent == null)
+										__item.Parent = __node; 
+
+									__result1.Add(__item);
+                                }
+							}
+							else
+							{
+								// No entries: a disabled "pwParameter" placeholder keeps the menu
+								// layout the same.
+								__result1.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("pwParameter"), false, false, null, null
+									, QuaneVelEnumUserinterfaceType.Dtm));
+							}
+						}
+
+		                AppSequence = new List<ApplicationId>();
+		                AppSequence.Add(ApplicationId.Monitoring);
+		                AppSequence.Add(ApplicationId.Adjustment);
+		                AppSequence.Add(ApplicationId.Diagnosis);
+		                AppItems = new List<QuaneVelMenuItem>();
+		                AddStdMenuEntries(AppItems, AppSequence, dtmFunctions, proxy as IFDT12xDTMProxy, true);
+	                    foreach (QuaneVelMenuItem __item in AppItems)
+	                    {
+	                        __result1.Add(__item);
+	                    }
+	                }
+                }
+
+                {
+                    ReadOnlyCollection<IQuaneVelProjectNode> __children = ((IQuaneVelProjectNode)this).Children;
+                    if (__children != null && __children.Count > 0)
+                    {
+                        QuaneVelMenuItem newChannelItem = null;
+
+                        //Trick to add a seperation line above the Channels tree
+                        if (__result1.Count > 0)
+                        { __result1.Add(new clsFunctionMenuItem(false, "-")); }
+
+                        // The toggle is disabled when the catalogue sets initial channel
+                        // visibility to Dynamic. The cast assumes m_CatalogueNode is a
+                        // clsCatalogueNode.
+                        bool __channelToggleEnabled = !(((clsCatalogueNode)m_CatalogueNode).DtmBehavior.ChannelInitialVisible == enumYesNoDynamic.Dynamic);
+                        // Only the first child's visibility decides whether "Hide" or "Show" is
+                        // offered; the children are assumed to be all visible or all hidden.
+                        if (__children[0].Visible)
+                            __result1.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("HideChannels"), 
+                                                    false, __channelToggleEnabled, null, 
+                                                    null, QuaneVelEnumUserinterfaceType.None, 
+                                                    CCHANNEL_HIDE, 
+                                                    null));
+                        else
+                            __result1.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("ShowChannels"), 
+                                                    false, __channelToggleEnabled, null, 
+                                                    null, QuaneVelEnumUserinterfaceType.None, 
+                                                    CCHANNEL_SHOW, 
+                                                    null));
+
+                        newChannelItem = new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("Channels"), 
+                                                    false, true, null, 
+                                                    null, QuaneVelEnumUserinterfaceType.None);
+                        __result1.Add(newChannelItem);     
+
+                        //Add a seperation line before the tree of channels
+                        __result1.Add(new clsFunctionMenuItem(false, "-")); 
+                        foreach (IQuaneVelProjectNode __item in __children)
+                        {
+                            // Channel entries are disabled, informational items parented to the
+                            // "Channels" node.
+                            __result1.Add(new clsFunctionMenuItem(false, __item.DeviceName, false, false, null
+                                , newChannelItem, QuaneVelEnumUserinterfaceType.None));
+                        }   
+                    }
+                }
+            }
+        }
+        return __result1;
+    }
+
+    /// <summary>
+    /// Adds one report menu entry, recursing into groups so the tree keeps its nesting. The
+    /// function id is CREPORTIDPREFIX plus the report id; for example, id 3 gives CREPORTIDPREFIX +
+    /// "3". ActionGetPrintStream strips the prefix again. Items that are neither ExecutableReport
+    /// nor ReportGroup are skipped.
+    /// </summary>
+    private void AddReport(List<QuaneVelMenuItem> list, QuaneVelMenuItem parent, ReportItem item, IFDT12xDTMProxy dtmproxy)
+    {
+        bool _checked = false;
+        string strlabel;
+        if (item is ExecutableReport)
+        {
+            strlabel = "";
+            ExecutableReport rep = item as ExecutableReport;
+            // A report without an application id shows the DTM's own label; otherwise the label is
+            // looked up under "fdt" plus the application id.
+            if (rep.ApplicationId == null)
+            {
+                strlabel = rep.Label;
+            }
+            else
+            {
+                strlabel = m_PWDOInt.GetLabel("fdt" + rep.ApplicationId);
+            }
+            _checked = GetFunctionStatusChecked(dtmproxy, rep.ReportId);
+            list.Add(new clsFunctionMenuItem(false, strlabel, _checked, true, null, parent
+                , QuaneVelEnumUserinterfaceType.None, CREPORTIDPREFIX + rep.ReportId.ToString()));
+        }
+        else if (item is ReportGroup)
+        {
+            ReportGroup group = item as ReportGroup;
+            // Group nodes get an empty function id, so selecting one never matches the report
+            // prefix in ActionGetPrintStream.
+            QuaneVelMenuItem newItem = new clsFunctionMenuItem(false, group.Label, false, true, null, parent
+                , QuaneVelEnumUserinterfaceType.None, "");
+            list.Add(newItem);
+            foreach (ReportItem rep in group.ReportItems)
+            {
+                AddReport(list, newItem, rep, dtmproxy);
+            }
+        }
+    }
+    
+    /// <summary>
+    /// Builds the print menu from the DTM's available reports. When there is no proxy, the call
+    /// fails, or there are no reports, the list is empty.
+    /// </summary>
+    private List<QuaneVelMenuItem> GetMenuPrint()
+    {
+        List<QuaneVelMenuItem> __print = new List<QuaneVelMenuItem>(); 
+        using (clsCCProxyWrapper CCProxyWrapper = GetProxyWrapper())
+        {
+            IDTMProxy proxy = CCProxyWrapper.GetProxy();
+            if (proxy != null)
+            {
+                ReportInfo reportInfo = null;
+                try
+                {
+                    reportInfo = proxy.AvailableReports;
+                }
+                catch (Exception ex)
+                {
+                    PWDebug.ShowData(this, 1, "IDTMProxy.AvailableReports Error: " + ex.Message);
+                }
+                if (reportInfo != null)
+                {
+                    if (reportInfo.AvailableReports != null)
+                    {
+                        foreach (ReportItem item in reportInfo.AvailableReports)
+                        {
+                            AddReport(__print, null, item, proxy as IFDT12xDTMProxy);
+                        }
+                    }
+                }
+            }
+        }
+        return __print;
+    }
+    
+    /// <summary>
+    /// Runs on a pool thread started by BeginGetMenu. Each outcome completes the async result
+    /// exactly once: with the exception, with the list, or with null. Null is returned when there
+    /// is no DTM list item or the menu type is not handled.
+    /// </summary>
+    private void ActionGetMenu(object state)
+    {
+        try
+        {
+            PWDebug.TraceIn();
+            ActionParameterResult1<QuaneVelEnumMenuTyp> __actionParameter = (ActionParameterResult1<QuaneVelEnumMenuTyp>)state;
+            AsyncResult<ReadOnlyCollection<QuaneVelMenuItem>> __asyncResult = (AsyncResult<ReadOnlyCollection<QuaneVelMenuItem>>)__actionParameter.AsyncResult;
+            Exception __exception = null;
+            List<QuaneVelMenuItem> __result = null;
+            try
+            {
+                if (m_CCDtmListItem != null)
+                {
+                    switch(__actionParameter.Result1)
+                    {
+                    case QuaneVelEnumMenuTyp.Device:
+                        __result = GetMenuDevice();
+                        break;
+                    case QuaneVelEnumMenuTyp.DeviceAdditional:
+                        __result = GetMenuDeviceAdditional();
+                        break;
+                    case QuaneVelEnumMenuTyp.Print:
+                        __result = GetMenuPrint();
+                        break;
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                __exception = ex;
+            }
+
+            if (__exception != null)
+                __asyncResult.SetAsCompleted(__exception, false);
+            else if (__result != null)
+                __asyncResult.SetAsCompleted(__result.AsReadOnly(), false);
+            else
+                __asyncResult.SetAsCompleted((ReadOnlyCollection<QuaneVelMenuItem>)null, false);
+
+            PWDebug.TraceOut();
+        }
+        catch (Exception ex)
+        {
+            PWDebug.ShowException(ex);
+        }
+    }
+    
+    IAsyncResult IQuaneVelProjectNode.BeginGetMenu(QuaneVelEnumMenuTyp type, AsyncCallback callback, object state)
+    {
+        ActionParameterResult1<QuaneVelEnumMenuTyp> __actionParameter = new ActionParameterResult1<QuaneVelEnumMenuTyp>(
+                    new AsyncResult<ReadOnlyCollection<QuaneVelMenuItem>>(callback, state), "", type   
+                    );
+        return AsyncResultFactory.StartAction(__actionParameter, new WaitCallback(ActionGetMenu));
+    }
+    
+    ReadOnlyCollection<QuaneVelMenuItem> IQuaneVelProjectNode.EndGetMenu(IAsyncResult asyncResult)
+    {
+        return AsyncResultFactory.EndAction<ReadOnlyCollection<QuaneVelMenuItem>>(asyncResult);
+    }
+    
+    /// <summary>
+    /// Subscriptions are serialized on this instance. Raisers copy the field before invoking.
+    /// </summary>
+    event EventHandler<QuaneVelEventBaseArgs> IQuaneVelProjectNode.MenuChangedEvent
+    {
+        add
+        {
+            lock (this)
+            {
+                this.m_MenuChangedEvent += value;
+            }
+        }
+        remove
+        {
+            lock (this)
+            {
+                this.m_MenuChangedEvent -= value;
+            }
+        }
+    }
+
+    #endregion
+#region ProjectNodeGetObjectPointer
+    private void ActionGetObjectPointer(object state)
+    {
+        try
+        {
+            PWDebug.TraceIn();
+            ActionParameter __actionParameter = (ActionParameter)state;
+            AsyncResult<object> __asyncResult = (AsyncResult<object>)__actionParameter.AsyncResult;
+            Exception __exception = null;
+            object __result = null;
+            try
+            {
+                if (m_CCDtmListItem != null)
+                {
+                    // Only the FDT 1.2.x and FDT 2 proxy kinds yield a driver object; any other
+                    // proxy leaves the result null.
+                    IDTMProxy AnyProxy = m_CCProxyWrapper.GetProxy();
+                    if( AnyProxy != null )
+                    {
+                        if (AnyProxy is IFDT12xDTMProxy)
+                            __result = ((IFDT12xDTMProxy)AnyProxy).FDTDTM;
+                        else if (AnyProxy is IFDT2DTMProxy)
+                            __result = ((IFDT2DTMProxy)AnyProxy).FDTDTM;
+                        
+                        // Reference counting: each successful hand-out raises
+                        // m_ObjectPointerReferenceCount, and ActionReleaseObjectPointer lowers it.
+                        // When nothing was obtained and no earlier hand-out is still open, the
+                        // wrapper is disposed at once, because no release call will follow for
+                        // this request.
+                        if (__result == null)
+                        {
+                            if (m_ObjectPointerReferenceCount == 0)
+                                m_CCProxyWrapper.Dispose();
+                        }
+                        else
+                            m_ObjectPointerReferenceCount++;
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                __exception = ex;
+            }
+
+            // The handler is copied into a local so a concurrent unsubscribe cannot set it to null
+            // between the check and the call. The event reports success only when a driver object
+            // was obtained.
+            EventHandler<QuaneVelEventActionObjectArgs> __getObjectPointerEvent = m_GetObjectPointerEvent;
+            if (__getObjectPointerEvent != null)
+                __getObjectPointerEvent(this, new QuaneVelEventActionObjectArgs(__actionParameter.InvokeId, (__result != null), __exception, __result));
+
+            // The exception overload is reached through the AsyncResultNoResult cast, so it is not
+            // confused with SetAsCompleted(object) on AsyncResult<object>; otherwise the exception
+            // would be delivered as the result value.
+            if (__exception != null)
+                ((AsyncResultNoResult)__asyncResult).SetAsCompleted(__exception, false);
+            else
+                __asyncResult.SetAsCompleted(__result, false);
+
+            PWDebug.TraceOut();
+        }
+        catch (Exception ex)
+        {
+            PWDebug.ShowException(ex);
+        }
+    }
+    
+    /// <summary>
+    /// Returns the FDT DTM interface pointer of the device. <br />
+    /// Use methode ReleaseObjectPointer to release the interface pointer.
+    ///</summary>
+    IAsyncResult IQuaneVelProjectNode.BeginGetObjectPointer(string invokeid, AsyncCallback callback, object state)
+    {
+        return AsyncResultFactory.StartAction(new ActionParameter(new AsyncResult<object>(callback, state), invokeid), new WaitCallback(ActionGetObjectPointer));
+    }
+    
+    /// <summary>
+    /// Returns 1. object if the asynchron method was successful.
+    ///</summary>
+    object IQuaneVelProjectNode.EndGetObjectPointer(IAsyncResult asyncResult)
+    {
+        return AsyncResultFactory.EndAction<object>(asyncResult);
+    }
+    
+    event EventHandler<QuaneVelEventActionObjectArgs> IQuaneVelProjectNode.GetObjectPointerEvent
+    {
+        add
+        {
+            lock (this)
+            {
+                this.m_GetObjectPointerEvent += value;
+            }
+        }
+        remove
+        {
+            lock (this)
+            {
+                this.m_GetObjectPointerEvent -= value;
+            }
+        }
+    }
+    #endregion
+#region ProjectNodeGetPersistentData
+    private void ActionGetPersistentData(object state)
+    {
+        try
+        {
+            PWDebug.TraceIn();
+            ActionParameterResult1<IQuaneVelDescriptor> __actionParameter = (ActionParameterResult1<IQuaneVelDescriptor>)state;
+            AsyncResult<string> __asyncResult = (AsyncResult<string>)__actionParameter.AsyncResult;
+            Exception __exception = null;
+            string __result = "";
+            try
+            {
+                // An unknown descriptor id yields an empty string, not an error. The event reports
+                // success only for non-empty data.
+                if (!m_PersDataCol.TryGetValue(__actionParameter.Result1.Id, out __result))
+                    __result = "";
+            }
+            catch (Exception ex)
+            {
+                __exception = ex;
+            }
+
+            EventHandler<QuaneVelEventActionPersistentDataArgs> __getPersistentDataEvent = m_GetPersistentDataEvent;
+            if (__getPersistentDataEvent != null)
+                __getPersistentDataEvent(this, new QuaneVelEventActionPersistentDataArgs(__actionParameter.InvokeId, (String.IsNullOrEmpty(__result) == false), __exception, __result));
+
+            if (__exception != null)
+                __asyncResult.SetAsCompleted(__exception, false);
+            else
+                __asyncResult.SetAsCompleted(__result, false);
+
+            PWDebug.TraceOut();
+        }
+        catch (Exception ex)
+        {
+            PWDebug.ShowException(ex);
+        }
+    }
+
+    /// <summary>
+    /// Get persistent data for the given descriptor.
+    ///</summary>
+    IAsyncResult IQuaneVelNodePersistentData.BeginGetPersistentData(string invokeid, IQuaneVelDescriptor Descriptor, AsyncCallback callback, object state)
+    {
+        return AsyncResultFactory.StartAction(
+            new ActionParameterResult1<IQuaneVelDescriptor>(
+                new AsyncResult<string>(callback, state), invokeid, Descriptor)
+            , new WaitCallback(ActionGetPersistentData));
+    }
+    
+    string IQuaneVelNodePersistentData.EndGetPersistentData(IAsyncResult asyncResult)
+    {
+        return AsyncResultFactory.EndActionString(asyncResult);
+    }
+    
+    event EventHandler<QuaneVelEventActionPersistentDataArgs> IQuaneVelNodePersistentData.GetPersistentDataEvent
+    {
+        add
+        {
+            lock (this)
+            {
+                this.m_GetPersistentDataEvent += value;
+            }
+        }
+        remove
+        {
+            lock (this)
+            {
+                this.m_GetPersistentDataEvent -= value;
+            }
+        }
+    }
+
+#endregion
+    #region ProjectNodeGetPrintStream
+
+    /// <summary>
+    /// Only the None UI type with a report-prefixed type info produces output; every other request
+    /// completes with an empty string.
+    /// </summary>
+    private void ActionGetPrintStream(object state)
+    {
+        try
+        {
+            PWDebug.TraceIn();
+            ActionParameterResult2<QuaneVelEnumUserinterfaceType, string> __actionParameter = 
+                (ActionParameterResult2<QuaneVelEnumUserinterfaceType, string>)state;
+            AsyncResult<string> __asyncResult = (AsyncResult<string>)__actionParameter.AsyncResult;
+            Exception __exception = null;
+            string __result = "";
+ 
+            try
+            {
+                string path = "";
+
+                switch (__actionParameter.Result1)
+                {
+                    case QuaneVelEnumUserinterfaceType.None:
+                        string typinfo = __actionParameter.Result2;
+                        if (typinfo.StartsWith(CREPORTIDPREFIX))
+                        {
+                            // Strips CREPORTIDPREFIX so typinfo holds the report id alone.
+                            PWUtil5.clsStringUtil.NextString(ref typinfo, CREPORTIDPREFIX);
+                            if (typinfo!="")
+                            {
+                                using (clsCCProxyWrapper CCProxyWrapper = GetProxyWrapper())
+                                {
+                                    IDTMProxy proxy = CCProxyWrapper.GetProxy();
+                                    if (proxy != null)
+                                    {
+                                        // FDT 1.2.x: the report is requested as an FDT
+                                        // function-call XML carrying the id. The non-empty result
+                                        // is passed through the print transformer.
+                                        if (proxy is IFDT12xDTMProxy)
+                                        {
+
+                                            IDtmDocumentation @dtmdocu = ((IFDT12xDTMProxy)proxy).FDTDTM as IDtmDocumentation;
+                                            if (@dtmdocu != null)
+                                            {
+                                                string xmlcall = "<?xml version=\"1.0\"?>\n<FDT xmlns=\"x-schema:DTMFunctionCallSchema.xml\" xmlns:func=\"x-schema:DTMFunctionsSchema.xml\" xmlns:appId=\"x-schema:FDTApplicationIdSchema.xml\" xmlns:ops=\"x-schema:FDTOperationPhaseSchema.xml\" >\n  <FDTFunctionCall func:functionId=\"" + typinfo + "\"/>\n</FDT>";
+                                                __result = @dtmdocu.GetDocumentation(xmlcall);
+                                                if (!string.IsNullOrEmpty(__result))
+                                                {
+                                                    __result = 
+                                                        m_PWDOInt.XmlTransformer.TransformPrintDoc(this, __result);
+                                                }
+                                            }
+                                        }
+                                        else
+                                        {
+                                            // Other proxies write the report into the temp folder
+                                            // and return a file name relative to it. The file is
+                                            // read and then deleted. A non-numeric id throws here
+                                            // and is passed to the caller as the exception.
+                                            path = proxy.GetReport(Convert.ToInt32(typinfo), new Uri(System.IO.Path.GetTempPath()));
+                                            if (path != "")
+                                            {
+                                                path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), path);
+                                                __result = System.IO.File.ReadAllText(path);
+                                                System.IO.File.Delete(path);
+                                            }
+
+                                        }
+                                    }
+
+                                }
+                            }
+                        }
+                        break;
+                }
+            }
+            catch (Exception ex)
+            {
+                __exception = ex;
+            }
+
+            EventHandler<QuaneVelEventActionPrintStreamArgs> __getPrintStreamEvent = m_GetPrintStreamEvent;
+            if (__getPrintStreamEvent != null)
+                __getPrintStreamEvent(this, new QuaneVelEventActionPrintStreamArgs(__actionParameter.InvokeId,
+                    (String.IsNullOrEmpty(__result) == false), __exception, __result));
+
+            if (__exception != null)
+                __asyncResult.SetAsCompleted(__exception, false);
+            else
+                __asyncResult.SetAsCompleted(__result, false);
+
+            PWDebug.TraceOut();
+        }
+        catch (Exception ex)
+        {
+            PWDebug.ShowException(ex);
+        }
+    }
+
+    /// <summary>
+    /// Get the print document  for the given userinterface type and the type information.
+    /// </summary>
+    IAsyncResult IQuaneVelProjectNode.BeginGetPrintStream(string invokeid, QuaneVelEnumUserinterfaceType type,
+        string typinfo, AsyncCallback callback, object state)
+    {
+        return AsyncResultFactory.StartAction(new ActionParameterResult2<QuaneVelEnumUserinterfaceType, string>(
+            new AsyncResult<string>(callback, state), invokeid, type, typinfo), new WaitCallback(ActionGetPrintStream));
+    }
+
+    string IQuaneVelProjectNode.EndGetPrintStream(IAsyncResult asyncResult)
+    {
+        return AsyncResultFactory.EndActionString(asyncResult);
+    }
+
+    event EventHandler<QuaneVelEventActionPrintStreamArgs> IQuaneVelProjectNode.GetPrintStreamEvent
+    {
+        add
+        {
+            lock (this)
+            {
+                this.m_GetPrintStreamEvent += value;
+            }
+        }
+        remove
+        {
+            lock (this)
+            {
+                this.m_GetPrintStreamEvent -= value;
+            }
+        }
+    }
+
+#endregion
+#region ProjectNode_Icon
+    /// <summary>
+    /// Prefers the node's own icon and falls back to the catalogue icon. Returns null when neither
+    /// exists.
+    /// </summary>
+    Icon IQuaneVelProjectNode.Icon
+    {
+        get
+        {
+            Icon __result = null;
+            if (m_Icon != null)
+                __result = m_Icon;
+            else
+                if (m_CatalogueNode != null)   //catalogue
+                    __result = m_CatalogueNode.Icon;
+            return __result;
+        }
+    }
+    
+    event EventHandler<QuaneVelEventBaseArgs> IQuaneVelProjectNode.IconEvent
+    {
+        add
+        {
+            lock (this)
+            {
+                this.m_IconEvent += value;
+            }
+        }
+        remove
+        {
+            lock (this)
+            {
+                this.m_IconEvent -= value;
+            }
+        }
+    }
+
+#endregion
+#region ProjectNode IF-Methods
+    bool IQuaneVelProjectNode.Loaded
+    {
+        // This node always reports itself as loaded.
+        get { return true; }
+    }
+    
+    event EventHandler<QuaneVelEventBaseArgs> IQuaneVelProjectNode.LoadedEvent
+    {
+        add
+        {
+            lock (this)
+            {
+                this.m_LoadedEvent += value;
+            }
+        }
+        remove
+        {
+            lock (this)
+            {
+                this.m_LoadedEvent -= value;
+            }
+        }
+    }
+    
+    QuaneVelEnumProjectNodeTyp IQuaneVelProjectNode.NodeTyp
+    {
+        get { return QuaneVelEnumProjectNodeTyp.ExternDevice; }
+    }
+    
+    QuaneVelEnumNodeOnlineState IQuaneVelProjectNode.OnlineState
+    {
+        get { return m_OnlineState; }
+    }
+    
+    event EventHandler<QuaneVelEventBaseArgs> IQuaneVelProjectNode.OnlineStateEvent
+    {
+        add
+        {
+            lock (this)
+            {
+                this.m_OnlineStateEvent += value;
+            }
+        }
+        remove
+        {
+            lock (this)
+            {
+                this.m_OnlineStateEvent -= value;
+            }
+        }
+    }
+    
+    /// <summary>
+    /// Returns a copy, so callers cannot change m_ParentCol. It is empty rather than null when no
+    /// parents are set.
+    /// </summary>
+    ReadOnlyCollection<IQuaneVelProjectNode> IQuaneVelProjectNode.Parents
+    {
+        get 
+        {
+            List<IQuaneVelProjectNode> __list = null;
+            if (m_ParentCol != null)
+                __list = new List<IQuaneVelProjectNode>(m_ParentCol);
+            else
+                __list = new List<IQuaneVelProjectNode>();
+            return __list.AsReadOnly();
+        }
+    }
+    
+    QuaneVelEnumProjectNodeState IQuaneVelProjectNode.ProjectNodeState
+    {
+        get 
+        { 
+            // Always the default enum value; no state is tracked here.
+            QuaneVelEnumProjectNodeState __state = new QuaneVelEnumProjectNodeState();
+            return __state; 
+        }
+    }
+    
+    event EventHandler<QuaneVelEventBaseArgs> IQuaneVelProjectNode.ProjectNodeStateEvent
+    {
+        add
+        {
+            lock (this)
+            {
+                this.m_ProjectNodeStateEvent += value;
+            }
+        }
+        remove
+        {
+            lock (this)
+            {
+                this.m_ProjectNodeStateEvent -= value;
+            }
+        }
+    }
+    #endregion
+#region ProjectNodeReleaseObjectPointer
+    private void ActionReleaseObjectPointer(object state)
+    {
+        try
+        {
+            PWDebug.TraceIn();
+            ActionParameter __actionParameter = (ActionParameter)state;
+            AsyncResult<bool> __asyncResult = (AsyncResult<bool>)__actionParameter.AsyncResult;
+            Exception __exception = null;
+            bool __result = false;
+
+            try
+            {
+                // The decrement happens under the same lock the event accessors use. A count of
+                // zero is never decremented, so a surplus release returns false and the count
+                // stays at zero.
+                lock (this)
+                {
+                    if (m_ObjectPointerReferenceCount > 0)
+                    {
+                        m_ObjectPointerReferenceCount--;
+                        __result = true;
+                    }
+                }
+                
+                // This check reads the count outside the lock. At zero the wrapper is disposed,
+                // even when this call returned false because the count was already zero.
+                if (m_ObjectPointerReferenceCount <= 0)
+                    m_CCProxyWrapper.Dispose();
+            }
+            catch (Exception ex)
+            {
+                __exception = ex;
+            }
+
+            EventHandler<QuaneVelEventActionBaseArgs> __releaseObjectPointerEvent = m_ReleaseObjectPointerEvent;
+            if (__releaseObjectPointerEvent != null)
+                __releaseObjectPointerEvent(this, new QuaneVelEventActionBaseArgs(__actionParameter.InvokeId, __result, __exception));
+
+            if (__exception != null)
+                __asyncResult.SetAsCompleted(__exception, false);
+            else
+                __asyncResult.SetAsCompleted(__result, false);
+
+            PWDebug.TraceOut();
+        }
+        catch (Exception ex)
+        {
+            PWDebug.ShowException(ex);
+        }
+    }
+    #endregion
+}
+}

@@ -1,0 +1,93 @@
+using System.Windows;
+using PWID;
+using PWID.Enumerations;
+using PWID.Interfaces;
+using PWID.Structures;
+using PWUtil5;
+using PWUtil5.Resources;
+
+namespace PWDO_FDT
+{
+    class modMessage
+    {
+        public modMessage()
+        {
+        }
+        /// <summary>
+        /// Looks up the text by the enum member's name in the "Errors" section, so renaming a
+        /// member breaks its translation.
+        /// </summary>
+        public static string GetMessage(clsLanguage lanuguage, enumMessage msg)
+        {
+            string @string = "";
+            @string = lanuguage.GetString("Errors", msg.ToString(), "");
+            // An empty result, whether for a missing entry or an empty text, selects the built-in
+            // German fallback below.
+            if (@string == "")
+            {
+                switch (msg)
+                {
+                    case enumMessage.InvalidProjectFile:
+                        @string = "Defekte oder nicht untertütze Projektdatei.";
+                        break;
+                    case enumMessage.CatalogueEntryNotFound:
+                        // This text uses the placeholder "%s1" while the others use "%s".
+                        @string = "Der angeforderte DTM <%s1> konnte im Gerätekatalog nicht gefunden werden.";
+                        break;
+                    case enumMessage.DtmNotInstalled:
+                        @string = "Der DTM <%s> ist nicht mehr auf Ihrem System installiert. Bitte aktualisieren Sie den Gerätekatalog.";
+                        break;
+                    case enumMessage.DeleteDtmFailed:
+                        @string = "Das Löschen des DTMs ist fehlgeschlagen.\n\nFehler: %s";
+                        break;
+                    case enumMessage.MoveDtmFailed:
+                        @string = "Das Verschieben des DTMs ist fehlgeschlagen.\n\nFehler: %s";
+                        break;
+                    case enumMessage.UpdateTagNameFailed:
+                        @string = "Beim Aktualisieren des Tagnames ist ein Fehler aufgetreten.\n\nFehler: %s";
+                        break;
+                    case enumMessage.CancelScanDtms:
+                        @string = "Wollen Sie den Aufbau des Gerätekatalogs wirklich abbrechen? Durch den vorzeitigen Abbruch stehen Ihnen keine neuen Geräte zur Verfügung.";
+                        break;
+                    case enumMessage.CloseUIFailed:
+                        @string = "Beim Schließen des DTM-Fensters ist ein Fehler aufgetreten:\nFehler: %s\nWollen Sie das Fenster trotzdem schließen?";
+                        break;
+                    case enumMessage.NoConnection:
+                        @string = "Es besteht keine Verbindung zu %s. Soll die Verbindung aufgebaut werden?";
+                        break;
+                    case enumMessage.ScanRequestRejected:
+                        @string = "Die Bus-Teilnehmerliste kann nicht neu erzeugt werden, da der DTM die Aktion ablehnt.";
+                        break;
+                    default:
+                        break;
+                }
+            }
+            // Ids without a built-in text still return a non-empty string naming the id, so
+            // callers never show an empty message.
+            if (@string == "")
+            {
+                @string = "Unknown message id " + msg.ToString();
+            }
+            return @string;
+        }
+        public static string GetMessage(clsLanguage language, enumMessage msg, string fillstr)
+        {
+            string @string = "";
+            @string = GetMessage(language, msg);
+            // Placeholders are filled before formatting, so the filled-in value also passes
+            // through FormatString.
+            @string = clsStringUtil.FillString(@string, fillstr);
+            @string = clsStringUtil.FormatString(@string);
+            return @string;
+        }
+        public static QuaneVelEnumMessageReturn ShowMessage(clsLanguage mlanguage, IQuaneVelUIKernel kernel, enumMessage msg, QuaneVelEnumMessageTypes buttons, string fstr)
+        {
+            string message;
+            // The box title comes from the language file, with "QuaneVel" as the fallback.
+            string title = mlanguage.GetString("frmMessage", "frmMessage", "QuaneVel");
+            message = modMessage.GetMessage(mlanguage, msg, fstr);
+            // No descriptor is passed, and the user's answer is returned unchanged to the caller.
+            return AsyncActionHelper.ShowMessageBox(kernel, (IQuaneVelDescriptor)null, message, title, buttons);
+        }
+    }
+}

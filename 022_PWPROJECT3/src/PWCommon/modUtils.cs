@@ -1,0 +1,12 @@
+namespace PWCommon
+{
+    /// <summary>
+    /// Holds no members and only has an internal constructor.
+    /// </summary>
+    class modUtils
+    {
+        internal modUtils()
+        {
+        }
+    }
+}

@@ -1,0 +1,13 @@
+namespace QuaneVel
+{
+    /// <summary>
+    /// Version and naming constants shared by the assembly, kept here as compile-time values.
+    /// </summary>
+    static class PWVersion
+    {
+        public const string CVERSION = "5.0.4.12";
+        public const string CCOMPANY = "QuaneVel Consortium e.V.";
+        public const string CPRODUCT = "QuaneVel 5.0";
+        public const string CCOPYRIGHT = "Copyright © QuaneVel Consortium e.V.";
+    }   
+}
