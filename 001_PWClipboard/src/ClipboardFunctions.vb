@@ -22,7 +22,7 @@ Module modMessage
         GetMessage = mstr
     End Function
 
-    Public Function ShowMessage(ByVal mlanguage As PWUtil5.clsLanguage, ByVal kernel As PWID.Interfaces.IQuaneVelUIKernel, ByRef id As Short, Optional ByRef buttons As PWID.Enumerations.QuaneVelEnumMessageTypes = PWID.Enumerations.QuaneVelEnumMessageTypes.INFO, Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PWID.Enumerations.QuaneVelEnumMessageReturn
+    Public Function ShowMessage(ByVal mlanguage As PWUtil5.clsLanguage, ByVal kernel As PWID.Interfaces.IQuaneVelUIKernel, ByRef id As Short, Optional ByRef buttons As PWID.Enumerations.QuaneVelEnumMessageTypes = PWID.Enumerations.QuaneVelEnumMessageTypes.Information, Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PWID.Enumerations.QuaneVelEnumMessageReturn
         Dim mName As String
         Dim mstr As String
 

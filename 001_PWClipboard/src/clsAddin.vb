@@ -109,7 +109,7 @@ Public Class clsAddin
                         ret = New QuaneVelUserInterfaceInformation("ctrlClipboard")
                     End Select
                 ' The info view is the about control regardless of typinfo.
-                Case QuaneVelEnumUserinterfaceType.info
+                Case QuaneVelEnumUserinterfaceType.Information
                     ret = New QuaneVelUserInterfaceInformation("ctrlAbout")
                 End Select
             Catch e As Exception

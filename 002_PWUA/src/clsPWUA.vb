@@ -155,7 +155,7 @@ Public Class clsPWUA
                 ' EndInitialise then gets False rather than an exception.
                 If cntm = 0 Then
                     '//Meldung ausgeben 
-                    ShowMessage(1000, QuaneVelEnumMessageTypes.errorfinal, 0, "")
+                    ShowMessage(1000, QuaneVelEnumMessageTypes.vbCritical, 0, "")
                     Exit Try
                 End If
 
@@ -354,13 +354,13 @@ Public Class clsPWUA
                 Case QuaneVelEnumUserRole.Administrator
                     '//sprachabhõngiger Name, wenn keine Aktion
                     ret = MainLanguage.GetString(newstr, "Administrator", "Administrator")
-                Case QuaneVelEnumUserRole.Wartung
+                Case QuaneVelEnumUserRole.Maintenance
                     ret = MainLanguage.GetString(newstr, "Maintenance", "Wartungs-Personal")
-                Case QuaneVelEnumUserRole.beobachter
+                Case QuaneVelEnumUserRole.Observer
                     ret = MainLanguage.GetString(newstr, "Observer", "Beobachter")
-                Case QuaneVelEnumUserRole.Bediener
+                Case QuaneVelEnumUserRole.Operator
                     ret = MainLanguage.GetString(newstr, "Operator", "Bediener")
-                Case QuaneVelEnumUserRole.Ingenieur
+                Case QuaneVelEnumUserRole.Engineer
                     ret = MainLanguage.GetString(newstr, "Planning", "Planungs Ingenieur")
             End Select
             Return ret

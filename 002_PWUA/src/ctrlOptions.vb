@@ -175,7 +175,7 @@ Partial Class ctrlOptions
                    QuaneVel.LocalMachineRegistryPath & "\Users", 1) _
              Then
 
-                Call modMessage.ShowMessage(CType(1003, Short), PWID.Enumerations.QuaneVelEnumMessageTypes.Fault, 0, "")
+                Call modMessage.ShowMessage(CType(1003, Short), PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, "")
                 bEnabled = False
             End If
 
@@ -286,6 +286,41 @@ Partial Class ctrlOptions
             m_PasswordChanged(wUser) = True
             m_Passwords(wUser) = sPassword
         End If
+
+    End Sub
+
+    ''' <summary>
+    ''' OK Click event handler: writes the enabled roles (UserAvail, one "1"/"0" per role 0 to 3)
+    ''' and every changed password, encrypted, back to the Users key and closes the page.
+    ''' </summary>
+    Private Sub btOk_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+
+        Dim wUser As Short
+        Dim sAvail As String = ""
+        Dim sPath As String = QuaneVel.LocalMachineRegistryPath
+
+        Try
+            PWDebug.TraceIn()
+
+            For wUser = 0 To 3
+                m_Source(wUser) = CBool(clsCheckbox.GetCheckbox(clsCheckbox.GetCheckboxObj(Me.Controls, "chkUser", wUser), True, False))
+                sAvail &= IIf(m_Source(wUser), "1", "0").ToString
+            Next wUser
+            clsRegistry.SetRegValue(Registry.LocalMachine, sPath, "Users", "UserAvail", sAvail)
+
+            For wUser = 0 To 4
+                If m_PasswordChanged(wUser) Then
+                    clsRegistry.SetRegValue(Registry.LocalMachine, sPath, "Users", "Password" & Trim(Str(wUser)), Encrypt(m_Passwords(wUser)))
+                    m_PasswordChanged(wUser) = False
+                End If
+            Next wUser
+
+            PWDebug.TraceOut(Nothing)
+        Catch ex As Exception
+            PWDebug.ShowException(ex)
+        End Try
+
+        Call Wnd.BeginUnload(clsGuid.GetGuid(False), Nothing, Nothing)
 
     End Sub
 

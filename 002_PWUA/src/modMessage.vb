@@ -42,7 +42,7 @@ Friend Module modMessage
         GetMessage = errorstr
     End Function
 
-    Public Function ShowMessage(ByRef id As Short, Optional ByRef buttons As PWID.Enumerations.QuaneVelEnumMessageTypes = PWID.Enumerations.QuaneVelEnumMessageTypes.QuaneVel_MT_Ok, Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PWID.Enumerations.QuaneVelEnumMessageReturn
+    Public Function ShowMessage(ByRef id As Short, Optional ByRef buttons As PWID.Enumerations.QuaneVelEnumMessageTypes = PWID.Enumerations.QuaneVelEnumMessageTypes.Ok, Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PWID.Enumerations.QuaneVelEnumMessageReturn
         Dim newtitle As String
         Dim newmessage As String
 

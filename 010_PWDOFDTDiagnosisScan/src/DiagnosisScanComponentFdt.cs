@@ -470,12 +470,12 @@ namespace PWDO_FDT.DiagnosisScan
         // 2 or 5.
         switch (value)
         {
-          case 7: state = QuaneVelEnumProjectNodeDiagnosisState.Good; break;
+          case 7: state = QuaneVelEnumProjectNodeDiagnosisState.OK; break;
           case 0: state = QuaneVelEnumProjectNodeDiagnosisState.NotSupported; break;
           case 254: state = QuaneVelEnumProjectNodeDiagnosisState.Wait; break;
-          case 3: state = QuaneVelEnumProjectNodeDiagnosisState.Warning; break;
-          case 1: state = QuaneVelEnumProjectNodeDiagnosisState.SimulationModeActive; break;
-          case 4: state = QuaneVelEnumProjectNodeDiagnosisState.Bad; break;
+          case 3: state = QuaneVelEnumProjectNodeDiagnosisState.OutOfService; break;
+          case 1: state = QuaneVelEnumProjectNodeDiagnosisState.FunctionCheck; break;
+          case 4: state = QuaneVelEnumProjectNodeDiagnosisState.Failure; break;
           case 255: state = QuaneVelEnumProjectNodeDiagnosisState.Unknown; break;
           default:
             {

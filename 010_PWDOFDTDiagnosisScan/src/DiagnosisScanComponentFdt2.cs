@@ -140,8 +140,8 @@ namespace PWDO_FDT.DiagnosisScan
                         eState = QuaneVelEnumProjectNodeDiagnosisState.Failure;
                         break;
 
-                    case (int)QuaneVelEnumProjectNodeDiagnosisState.Ok:
-                        eState = QuaneVelEnumProjectNodeDiagnosisState.Ok;
+                    case (int)QuaneVelEnumProjectNodeDiagnosisState.OK:
+                        eState = QuaneVelEnumProjectNodeDiagnosisState.OK;
                         break;
 
                     case (int)QuaneVelEnumProjectNodeDiagnosisState.Unknown:
@@ -399,7 +399,7 @@ namespace PWDO_FDT.DiagnosisScan
                                                     state = QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired;
                                                     break;
                                                 case StatusFlag.Ok:
-                                                    state = QuaneVelEnumProjectNodeDiagnosisState.Ok;
+                                                    state = QuaneVelEnumProjectNodeDiagnosisState.OK;
                                                     break;
                                                 case StatusFlag.OutOfService:
                                                     state = QuaneVelEnumProjectNodeDiagnosisState.OutOfService;

@@ -228,7 +228,7 @@ namespace PWDO_FDT.DiagnosisScan
         /// <returns>DIAGNOSIS_STATE enumerator</returns>
         private QuaneVelEnumProjectNodeDiagnosisState GetDiagnosisState(int statusValue)
         {
-            QuaneVelEnumProjectNodeDiagnosisState retValue = QuaneVelEnumProjectNodeDiagnosisState.INVALID;
+            QuaneVelEnumProjectNodeDiagnosisState retValue = QuaneVelEnumProjectNodeDiagnosisState.Unknown;
 
             //Check for the "maintanance", "failure" or "out of specification"
             if (
@@ -240,15 +240,15 @@ namespace PWDO_FDT.DiagnosisScan
             }
             else if ((statusValue & (Int32)HartStatusBits.OutOfSpecification) != 0)
             {
-                return QuaneVelEnumProjectNodeDiagnosisState.NOK;
+                return QuaneVelEnumProjectNodeDiagnosisState.OutOfService;
             }
             else if ((statusValue & (Int32)HartStatusBits.CheckFunction) != 0)
             {
-                return QuaneVelEnumProjectNodeDiagnosisState.MAINTRQUIRED;
+                return QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired;
             }
             else if ((statusValue & (Int32)HartStatusBits.Failure) != 0)
             {
-                return QuaneVelEnumProjectNodeDiagnosisState.FAILURE;
+                return QuaneVelEnumProjectNodeDiagnosisState.Failure;
             }
 
             // Never reached, since any value that is not OK has at least one of the three bits

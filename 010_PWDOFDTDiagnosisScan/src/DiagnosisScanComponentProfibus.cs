@@ -837,7 +837,7 @@ namespace PWDO_FDT.DiagnosisScan
         private QuaneVelEnumProjectNodeDiagnosisState GetDiagnosisState(string binHexData)
         {
             // Default assumption. This is not an error!
-            QuaneVelEnumProjectNodeDiagnosisState returnValue = QuaneVelEnumProjectNodeDiagnosisState.NOT_AVAILABLE;
+            QuaneVelEnumProjectNodeDiagnosisState returnValue = QuaneVelEnumProjectNodeDiagnosisState.NotSupported;
             
             // Convert the bin hex data into a byte array
             byte[] binValues = BitConverter.GetBytes(int.Parse(binHexData, System.Globalization.NumberStyles.HexNumber));
@@ -876,7 +876,7 @@ namespace PWDO_FDT.DiagnosisScan
                     || (bits3 & (1 << 0)) != 0
                 )
                 {
-                    returnValue = QuaneVelEnumProjectNodeDiagnosisState.BUS_CRITICAL;
+                    returnValue = QuaneVelEnumProjectNodeDiagnosisState.Failure;
                 }
                 // WARNING
                 else if ((bits1 & (1 << 2)) != 0
@@ -887,7 +887,7 @@ namespace PWDO_FDT.DiagnosisScan
                     || (bits3 & (1 << 1)) != 0
                 )
                 {
-                    returnValue = QuaneVelEnumProjectNodeDiagnosisState.NON_CRITICAL;
+                    returnValue = QuaneVelEnumProjectNodeDiagnosisState.OutOfService;
                 }
                 // MAINTENACE
                 else if ((bits2 & (1 << 3)) != 0
@@ -895,12 +895,12 @@ namespace PWDO_FDT.DiagnosisScan
                     || (bits3 & (1 << 2)) != 0
                 )
                 {
-                    returnValue = QuaneVelEnumProjectNodeDiagnosisState.MAINTENANCE;
+                    returnValue = QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired;
                 }
                 // FUNCTIONCHECK
                 else if( (bits3 & ( 1<<3 )) != 0 )
                 {
-                    returnValue = QuaneVelEnumProjectNodeDiagnosisState.FUNCTIONCHECK;
+                    returnValue = QuaneVelEnumProjectNodeDiagnosisState.FunctionCheck;
                 }
             }
             else

@@ -460,7 +460,7 @@ Public Class clsPWBO
     Private Function PrepareUnloadProject(ByVal mode As QuaneVelEnumSaveMode, ByVal verbose As Boolean) As Boolean
         Dim result As Boolean = False
 
-        If PWUA.UserRole >= QuaneVelEnumUserRole.Programming Then
+        If PWUA.UserRole >= QuaneVelEnumUserRole.Engineer Then
             Dim nodeWindows As ReadOnlyCollection(Of IQuaneVelWindow) = PWPOUiKernel.WindowCollection
             Dim invokeresult As IAsyncResult = Nothing
 
@@ -1560,7 +1560,7 @@ Public Class clsPWBO
                                     disconnectNode = Nothing
                                     If nodeRef.Parents.Count > 0 Then
                                         disconnectNode = nodeRef.Parents.Item(0)
-                                        If disconnectNode.NodeTyp = QuaneVelEnumProjectNodeTyp.multi_device Then
+                                        If disconnectNode.NodeTyp = QuaneVelEnumProjectNodeTyp.Module Then
                                             disconnectNode = disconnectNode.Parents(0)
                                         End If
                                     End If
@@ -1587,11 +1587,11 @@ Public Class clsPWBO
                                 ' Only nodes in BusList or Error online state are connected
                                 ' here. Other nodes are read as they are, with connectOk left
                                 ' True.
-                                If (nodeRef.OnlineState = QuaneVelEnumNodeOnlineState.BusList) Or (nodeRef.OnlineState = QuaneVelEnumNodeOnlineState.[Error]) Then
+                                If (nodeRef.OnlineState = QuaneVelEnumNodeOnlineState.Offline) Or (nodeRef.OnlineState = QuaneVelEnumNodeOnlineState.Partial) Then
                                     disconnectNode = nodeRef
                                     newParentNodes = New List(Of IQuaneVelProjectNode)
                                     Do While Not (disconnectNode Is Nothing)
-                                        If (disconnectNode.OnlineState = QuaneVelEnumNodeOnlineState.BusList) Or (disconnectNode.OnlineState = QuaneVelEnumNodeOnlineState.[Error]) Then
+                                        If (disconnectNode.OnlineState = QuaneVelEnumNodeOnlineState.Offline) Or (disconnectNode.OnlineState = QuaneVelEnumNodeOnlineState.Partial) Then
                                             If Not (projectNodesConnected.Contains(disconnectNode)) Then
                                                 ' Ancestors in those states that are not yet
                                                 ' connected are collected top first, so
@@ -1605,7 +1605,7 @@ Public Class clsPWBO
                                             ' A multi_device parent is stepped over to its own
                                             ' parent, here and in the pruning above, so it is
                                             ' not itself collected.
-                                            If disconnectNode.NodeTyp = QuaneVelEnumProjectNodeTyp.multi_device Then
+                                            If disconnectNode.NodeTyp = QuaneVelEnumProjectNodeTyp.Module Then
                                                 disconnectNode = disconnectNode.Parents(0)
                                             End If
                                         Else
@@ -1633,7 +1633,7 @@ Public Class clsPWBO
                                     Else
                                         invObj2 = diag.BeginUpdateDiagnosisData(Nothing, Nothing)
                                         If invObj2 Is Nothing Then
-                                            diagnosisDataItem = New QuaneVelDiagnosisDataItem(nodeRef, QuaneVelEnumProjectNodeDiagnosisState.errorComponent, Date.Now)
+                                            diagnosisDataItem = New QuaneVelDiagnosisDataItem(nodeRef, QuaneVelEnumProjectNodeDiagnosisState.Failure, Date.Now)
                                         Else
                                             ' Polls with Sleep(0) on this action's thread. The
                                             ' cancel flag is checked on every turn, so a cancel

@@ -296,7 +296,7 @@ Public Class clsPlant
             Else
                 'should never happen in old actions (since checked by SignaleBO)
                 ShowMessage(220, _
-                            QuaneVelEnumMessageTypes.Critical, _
+                            QuaneVelEnumMessageTypes.vbCritical, _
                             0, _
                             node.Caption)
             End If

@@ -7,7 +7,7 @@ Imports PWID
 ''' </summary>
 Public Class clsProgressAction
     Inherits PWUtil5.clsPWBase
-    Implements PWID.Interfaces.IQuaneVelControlInformation
+    Implements PWID.Interfaces.IQuaneVelControlInformation, PWID.Interfaces.IQuaneVelProcessInformation
 
     ''' <summary>
     ''' For STOPVALID, returning False keeps the window open. The return from START is ignored.
@@ -59,7 +59,7 @@ Public Class clsProgressAction
         Dispose = bReturn
     End Function
 
-    Public ReadOnly Property WindowTitle As String Implements PWID.Interfaces.IQuaneVelDescriptor.WindowTitle
+    Public ReadOnly Property WindowTitle As String Implements PWID.Interfaces.IQuaneVelProcessInformation.WindowTitle
         Get
             Return Me.m_Title
         End Get

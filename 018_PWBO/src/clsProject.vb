@@ -556,7 +556,7 @@ Public Class clsProject
               Else
                 DeviceTypeName = CatalogueNode.Name
               End If
-              ShowMessage(201, PWID.Enumerations.QuaneVelEnumMessageTypes.pactwMT_Error_Message, 0, DeviceTypeName)
+              ShowMessage(201, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, DeviceTypeName)
             ElseIf (TypeOf (exc) Is QuaneVelExceptionUserMessage) Then
               PWDebug.ShowError(CatalogueNode, exc.Message)
               exc = Nothing
@@ -787,7 +787,7 @@ Public Class clsProject
         ' node stays silent. There is no verbose switch on this path.
         If Not fres AndAlso _devicetypename <> "" Then
           'error create node
-          ShowMessage(201, PWID.Enumerations.QuaneVelEnumMessageTypes.pactwMT_Error_Message, 0, _devicetypename)
+          ShowMessage(201, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, _devicetypename)
         End If
 
         Exit Do
@@ -1262,8 +1262,8 @@ Public Class clsProject
           End If
         End If
         If res AndAlso _
-           (ProjectNode.OnlineState = QuaneVelEnumNodeOnlineState.online_Connected _
-            Or ProjectNode.OnlineState = QuaneVelEnumNodeOnlineState.online_PartiallyConnected) Then
+           (ProjectNode.OnlineState = QuaneVelEnumNodeOnlineState.Online _
+            Or ProjectNode.OnlineState = QuaneVelEnumNodeOnlineState.Partial) Then
           res = False
         End If
 
@@ -1380,7 +1380,7 @@ Public Class clsProject
         End SyncLock
         If asyncres IsNot Nothing Then
           If Not success Then
-            ShowMessage(203, PWID.Enumerations.QuaneVelEnumMessageTypes.pactwMT_Error_Message, 0, "")
+            ShowMessage(203, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, "")
           Else
             SetChangeFlag(True)
             m_ProjectChanged = True
@@ -1664,7 +1664,7 @@ Public Class clsProject
 
       Dim node As IQuaneVelProjectNode = TryCast(sender, IQuaneVelProjectNode)
       If node IsNot Nothing Then
-        If node.ChangeState = QuaneVelEnumNodeChangeState.change_Changed Then
+        If node.ChangeState = QuaneVelEnumNodeChangeState.CHANGED Then
           Me.SetChangeFlag(True)
         End If
       End If
@@ -1695,7 +1695,7 @@ Public Class clsProject
       Else
         anychanged = False
         For Each node As IQuaneVelProjectNode In prjnodecoll
-          anychanged = (node.ChangeState = QuaneVelEnumNodeChangeState.change_Changed)
+          anychanged = (node.ChangeState = QuaneVelEnumNodeChangeState.CHANGED)
           If anychanged Then
             Exit For
           End If

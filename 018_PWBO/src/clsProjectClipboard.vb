@@ -15,8 +15,8 @@ Public Class clsProjectClipboard
 	Inherits clsPWBase
        Implements IQuaneVelClipboard
        Private m_ProjectCollection As List(Of IQuaneVelClipboardNode) = Nothing
-       Public Event AddClipboardNodeEvent As EventHandler(Of PWID.EventArGs.QuaneVelEventActionClipboardNodeArgs)
-       Public Event ClearEvent As EventHandler(Of PWID.EventArGs.QuaneVelEventActionBaseArgs)
+       Public Event AddClipboardNodeEvent As EventHandler(Of PWID.EventArGs.QuaneVelEventActionClipboardNodeArgs) Implements IQuaneVelClipboard.AddClipboardNodeEvent
+       Public Event ClearEvent As EventHandler(Of PWID.EventArGs.QuaneVelEventActionBaseArgs) Implements IQuaneVelClipboard.ClearEvent
        ''' <summary>
        ''' Recursive. Only the top node's add event carries the caller's invoke id; descendants are
        ''' announced with an empty id. Returns the wrapper of the node passed in.

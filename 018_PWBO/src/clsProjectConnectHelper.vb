@@ -164,14 +164,14 @@ Friend Class clsProjectConnectHelper
         m_Col = New List(Of IQuaneVelProjectNode)
         If m_NodeId = "" Then
             For Each CurrentNode As IQuaneVelProjectNode In col
-                If CurrentNode.OnlineState <> QuaneVelEnumNodeOnlineState.Closing And CurrentNode.OnlineState <> QuaneVelEnumNodeOnlineState.ClosingAll _
+                If CurrentNode.OnlineState <> QuaneVelEnumNodeOnlineState.Closing And CurrentNode.OnlineState <> QuaneVelEnumNodeOnlineState.Closing _
                     And CurrentNode.CatalogueObject.UseCaseSupported(QuaneVelEnumDeviceUseCase.Connect) = True Then
                     m_Col.Add(CurrentNode)
                 End If
             Next
         Else
             NewNode = PWBO.Project.GetProjectNode(m_NodeId)
-            If NewNode.OnlineState <> QuaneVelEnumNodeOnlineState.Closing And NewNode.OnlineState <> QuaneVelEnumNodeOnlineState.ClosingAll _
+            If NewNode.OnlineState <> QuaneVelEnumNodeOnlineState.Closing And NewNode.OnlineState <> QuaneVelEnumNodeOnlineState.Closing _
                 And NewNode.CatalogueObject.UseCaseSupported(QuaneVelEnumDeviceUseCase.Connect) = True Then
                 m_Col.Add(NewNode)
                 ' Walks up through the first parent only, inserting at the front so parents
@@ -179,7 +179,7 @@ Friend Class clsProjectConnectHelper
                 ' A, B, C. A parent that is skipped does not stop the walk.
                 While NewNode.Parents.Count <> 0
                     NewNode = NewNode.Parents(0)
-                    If NewNode.OnlineState <> QuaneVelEnumNodeOnlineState.Closing And NewNode.OnlineState <> QuaneVelEnumNodeOnlineState.ClosingAll _
+                    If NewNode.OnlineState <> QuaneVelEnumNodeOnlineState.Closing And NewNode.OnlineState <> QuaneVelEnumNodeOnlineState.Closing _
                         And NewNode.CatalogueObject.UseCaseSupported(QuaneVelEnumDeviceUseCase.Connect) = True Then
                         m_Col.Insert(0, NewNode)
                     End If
@@ -238,7 +238,7 @@ Friend Class clsProjectConnectHelper
     ''' </summary>
     Private Function ConnectCallbackStopValid() As Boolean
         Dim ToRet As Boolean = False
-        If ShowMessage(204, QuaneVelEnumMessageTypes.Question Or QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.DefaultButton2, 0, "") = QuaneVelEnumMessageReturn.Yes Then
+        If ShowMessage(204, QuaneVelEnumMessageTypes.Question Or QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Default2, 0, "") = QuaneVelEnumMessageReturn.Yes Then
             ToRet = True
         End If
         If ToRet = True Then
@@ -293,7 +293,7 @@ Friend Class clsProjectConnectHelper
                     NewNode = m_Col(0)
                     m_Col.RemoveAt(0)
                     CurrentCount += 1
-                    If NewNode.OnlineState = QuaneVelEnumNodeOnlineState.Disconnected Or NewNode.OnlineState = QuaneVelEnumNodeOnlineState.Offline Then
+                    If NewNode.OnlineState = QuaneVelEnumNodeOnlineState.Offline Or NewNode.OnlineState = QuaneVelEnumNodeOnlineState.Offline Then
                         Exit While
                     End If
                     m_Project.OnConnectNode(m_Invokeid, NewNode, True, Nothing)

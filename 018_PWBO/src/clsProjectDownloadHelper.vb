@@ -315,7 +315,7 @@ Friend Class clsProjectDownloadHelper
     ' cleared.
     Dim ret As Boolean = False
 
-    If ShowMessage(206, QuaneVelEnumMessageTypes.YESNO Or QuaneVelEnumMessageTypes.QUESTION Or QuaneVelEnumMessageTypes.DEFAULTBUTTON2, 0, "") = QuaneVelEnumMessageReturn.Yes Then
+    If ShowMessage(206, QuaneVelEnumMessageTypes.YESNO Or QuaneVelEnumMessageTypes.QUESTION Or QuaneVelEnumMessageTypes.Default2, 0, "") = QuaneVelEnumMessageReturn.Yes Then
       ret = True
     End If
 
@@ -404,8 +404,8 @@ Friend Class clsProjectDownloadHelper
         ' A node that is neither Open nor OpenError is connected first. The connect runs
         ' synchronously through Begin/EndConnectNode. If the user answers No, the run ends as
         ' failed.
-        If node.OnlineState <> QuaneVelEnumNodeOnlineState.Open _
-          And node.OnlineState <> QuaneVelEnumNodeOnlineState.OpenError Then
+        If node.OnlineState <> QuaneVelEnumNodeOnlineState.Online _
+          And node.OnlineState <> QuaneVelEnumNodeOnlineState.Partial Then
           'We must open the object
           If ShowMessage(205, QuaneVelEnumMessageTypes.YESNO Or QuaneVelEnumMessageTypes.QUESTION, 0, node.Caption) = QuaneVelEnumMessageReturn.Yes Then
             'Open the node

@@ -85,7 +85,7 @@ Friend Class clsProjectRemoveNodeHelper
         ' Only physical children are queued. A non-physical child is not deleted itself, but its
         ' children are still walked. Children no longer in the project are skipped with their
         ' subtrees, and a child whose Add fails is not descended into.
-        If childnode.NodeTyp = QuaneVelEnumProjectNodeTyp.Physical Then
+        If childnode.NodeTyp = QuaneVelEnumProjectNodeTyp.Device Then
           retadd = m_Col.Add(childnode, childnode.Id, 1, Nothing)
         Else
           retadd = True
@@ -104,7 +104,7 @@ Friend Class clsProjectRemoveNodeHelper
       If verbose And Not success Then
         ' After a failed device deletion the user may treat it as done. YES continues as on
         ' success.
-        If ShowMessage(200, QuaneVelEnumMessageTypes.ErrorsNone + QuaneVelEnumMessageTypes.Question, 0, m_CurrentNode.Caption) = QuaneVelEnumMessageReturn.YES Then
+        If ShowMessage(200, QuaneVelEnumMessageTypes.YesNo + QuaneVelEnumMessageTypes.Question, 0, m_CurrentNode.Caption) = QuaneVelEnumMessageReturn.YES Then
           success = True
         End If
       End If
@@ -146,7 +146,7 @@ Friend Class clsProjectRemoveNodeHelper
       If state = clsProgressAction.CALLBACK_TYPE.STOPVALID Then
 
         If m_Active Then
-          Select Case ShowMessage(207, QuaneVelEnumMessageTypes.DoItNot + QuaneVelEnumMessageTypes.DoQuestion + QuaneVelEnumMessageTypes.Question, 0, "")
+          Select Case ShowMessage(207, QuaneVelEnumMessageTypes.YesNoCancel + QuaneVelEnumMessageTypes.Default2 + QuaneVelEnumMessageTypes.Question, 0, "")
             ' NO accepts the stop. The current deletion still finishes, then m_Cancel ends the
             ' chain in NodeDestroyed.
             Case QuaneVelEnumMessageReturn.NO

@@ -271,7 +271,7 @@ Friend Class clsProjectUploadHelper
 
     Dim ret As Boolean = Nothing
 
-    If ShowMessage(214, QuaneVelEnumMessageTypes.Abort, 0, "") = QuaneVelEnumMessageReturn.YES Then
+    If ShowMessage(214, QuaneVelEnumMessageTypes.YesNo, 0, "") = QuaneVelEnumMessageReturn.YES Then
       ret = True
     End If
     If ret Then
@@ -355,7 +355,7 @@ Friend Class clsProjectUploadHelper
           ' these as failed.
           m_Col.Remove(node)
           m_Progress.SetState(m_Progress.CurrentValue + 1, node.Caption)
-          If Not node.OnlineState = QuaneVelEnumNodeOnlineState.Online And Not node.OnlineState = QuaneVelEnumNodeOnlineState.IdentError Then
+          If Not node.OnlineState = QuaneVelEnumNodeOnlineState.Online And Not node.OnlineState = QuaneVelEnumNodeOnlineState.Partial Then
             ' Declining to connect sets success to False, which ends the whole run. The remaining
             ' nodes are reported as failed and the result completes with False.
             If ShowMessage(205, QuaneVelEnumMessageTypes.Question, 0, node.Caption) = QuaneVelEnumMessageReturn.YES Then

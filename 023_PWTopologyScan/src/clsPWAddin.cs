@@ -162,7 +162,7 @@ namespace PWTopologyScan
           case QuaneVelEnumUserinterfaceType.AdvancedTopologyScan:
             rtn = new QuaneVelUserInterfaceInformation("PWTopologyScan.ctrlTopologyScan", QuaneVelEnumWindowDisplayTyp.UserWindow);
            break;
-          case QuaneVelEnumUserinterfaceType.ShowOptions:
+          case QuaneVelEnumUserinterfaceType.Options:
            rtn = new QuaneVelUserInterfaceInformation("PWTopologyScan.ctrlOptions", QuaneVelEnumWindowDisplayTyp.Document);
            break;
           default:

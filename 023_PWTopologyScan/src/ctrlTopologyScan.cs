@@ -697,7 +697,7 @@ namespace PWTopologyScan
             //
             // Optionsdialog zeigen (Blockiert bis das Fenster wieder geschlossen wird
             //
-            PWUtil5.AsyncActionHelper.ShowModalWindow(this.SourceObject.UIKernel, this.SourceObject, QuaneVelEnumUserinterfaceType.OptionsDialog, "");
+            PWUtil5.AsyncActionHelper.ShowModalWindow(this.SourceObject.UIKernel, this.SourceObject, QuaneVelEnumUserinterfaceType.Options, "");
 
             //
             // Inbetriebnahmemodus aktualisieren

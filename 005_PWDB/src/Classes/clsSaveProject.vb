@@ -65,7 +65,7 @@ Namespace Classes
           m_PWDB.OnBeforeSaveEvent()
           result = CreateProjectDatabase(wnd)
         Catch ex As Exception
-          Call ShowMessage(706, QuaneVelEnumMessageTypes.Errors, 0, ex.Message)
+          Call ShowMessage(706, QuaneVelEnumMessageTypes.vbCritical, 0, ex.Message)
           result = False
         End Try
 

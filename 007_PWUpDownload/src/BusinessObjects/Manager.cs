@@ -90,7 +90,7 @@ namespace PWUpDownload.BusinessObjects
                 {
                     IQuaneVelProjectNode pn = proj.Collection[ii];
 
-                    if (pn.NodeTyp == QuaneVelEnumProjectNodeTyp.CATALOGUEOBJECT)
+                    if (pn.NodeTyp == QuaneVelEnumProjectNodeTyp.Device)
                     {
                         if (pn.Parents == null || pn.Parents.Count < 1)
                         {
@@ -240,7 +240,7 @@ namespace PWUpDownload.BusinessObjects
             QuaneVelProtocol tp = null;
             ArrayList uired = null;
 
-                if (n != null && n.Type == QuaneVelEnumProjectNodeTyp.CATALOGUEOBJECT)
+                if (n != null && n.Type == QuaneVelEnumProjectNodeTyp.Device)
                 {
                     uired = n.GetUsedProtocols();
                     // Cleared first so a node from an earlier selection is dropped if it no longer
@@ -283,7 +283,7 @@ namespace PWUpDownload.BusinessObjects
         {
             UpDownNode n = t as UpDownNode;
 
-            if (n != null && n.Type == QuaneVelEnumProjectNodeTyp.CATALOGUEOBJECT)
+            if (n != null && n.Type == QuaneVelEnumProjectNodeTyp.Device)
             {
                 n.NodeState = NodeState.INACTIVE;
             }
@@ -302,7 +302,7 @@ namespace PWUpDownload.BusinessObjects
 
             // Only catalogue objects report changes to this manager, matching the nodes that
             // SelectByProtocol and NodeEntries act on.
-            if (n != null && n.Type == QuaneVelEnumProjectNodeTyp.CATALOGUEOBJECT)
+            if (n != null && n.Type == QuaneVelEnumProjectNodeTyp.Device)
             {
                 n.NodeChanged += this.Node_NodeChanged;
             }
@@ -524,7 +524,7 @@ namespace PWUpDownload.BusinessObjects
         {
             UpDownNode n = t as UpDownNode;
 
-            if (n != null && n.Type == QuaneVelEnumProjectNodeTyp.CATALOGUEOBJECT)
+            if (n != null && n.Type == QuaneVelEnumProjectNodeTyp.Device)
             {
                 if (n.Selected == true)
                 {

@@ -119,7 +119,7 @@ namespace PWUpDownload.BusinessObjects
             set
             {
                 // Modular devices cannot be selected; the setter does nothing for them.
-                if (this.Type != QuaneVelEnumProjectNodeTyp.MODULARDEVICE)
+                if (this.Type != QuaneVelEnumProjectNodeTyp.Module)
                 {
                     if (value == false)
                     {
@@ -204,7 +204,7 @@ namespace PWUpDownload.BusinessObjects
 
                     pn = this.m_ProjectNode.Parents[0]; // catalogobj || modular device
                     
-                    if (pn.NodeTyp == QuaneVelEnumProjectNodeTyp.MODULARDEVICE)
+                    if (pn.NodeTyp == QuaneVelEnumProjectNodeTyp.Module)
                     {
                         // A modular device is assumed to have a parent; without one this index
                         // throws.

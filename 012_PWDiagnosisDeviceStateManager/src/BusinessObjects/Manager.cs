@@ -128,7 +128,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
                 List<IQuaneVelProjectNode> rootNodes = new List<IQuaneVelProjectNode>();
                 foreach (IQuaneVelProjectNode curProjNode in m_PWBO.Project.Collection)
                 {
-                    if (curProjNode.NodeTyp == QuaneVelEnumProjectNodeTyp.QuaneVelProjectNodeTyp_Diagnosis)
+                    if (curProjNode.NodeTyp == QuaneVelEnumProjectNodeTyp.Device)
                     {
                         if (curProjNode is IQuaneVelProjectNodeDiagnosis)
                         {
@@ -295,7 +295,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
                 return;
             }
 
-            if( node.Type == QuaneVelEnumProjectNodeTyp.QuaneVelProjectNodeTyp_Diagnosis ) {
+            if( node.Type == QuaneVelEnumProjectNodeTyp.Device ) {
                 ArrayList nodeProts = node.GetUsedProtocols();
                 // Every diagnosis node is cleared first. It is set again only if at least one of
                 // its used protocols shares an Id with the requested list, so passing an empty
@@ -327,7 +327,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
         public void ResetNodeStates( PWNode t )
         {
             // Non-diagnosis nodes keep their state. Their children are still visited.
-            if( t != null && t.Type == QuaneVelEnumProjectNodeTyp.QuaneVelProjectNodeTyp_Diagnosis ) {
+            if( t != null && t.Type == QuaneVelEnumProjectNodeTyp.Device ) {
                 t.NodeState = NodeState.INACTIVE;
             }
 
@@ -347,31 +347,31 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
             DiagnosisStatePriority state = DiagnosisStatePriority.NotSupported;
 
             switch( diagnosisState ) {
-                case ( QuaneVelEnumProjectNodeDiagnosisState.QuaneVelProjectNodeDiagnosisState_DiagnosisNotSupported ):
+                case ( QuaneVelEnumProjectNodeDiagnosisState.NotSupported ):
                     state = DiagnosisStatePriority.NotSupported;
                     break;
 
-                case ( QuaneVelEnumProjectNodeDiagnosisState.QuaneVelProjectNodeDiagnosisState_DiagnosisPassive ):
+                case ( QuaneVelEnumProjectNodeDiagnosisState.Unknown ):
                     state = DiagnosisStatePriority.DiagnosisPassive;
                     break;
 
-                case ( QuaneVelEnumProjectNodeDiagnosisState.QuaneVelProjectNodeDiagnosisState_DiagnosisActive ):
+                case ( QuaneVelEnumProjectNodeDiagnosisState.OK ):
                     state = DiagnosisStatePriority.DiagnosisActive;
                     break;
 
-                case ( QuaneVelEnumProjectNodeDiagnosisState.QuaneVelProjectNodeDiagnosisState_MaintenanceRequired ):
+                case ( QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired ):
                     state = DiagnosisStatePriority.MaintenanceRequired;
                     break;
 
-                case ( QuaneVelEnumProjectNodeDiagnosisState.QuaneVelProjectNodeDiagnosisState_OutOfSpecification ):
+                case ( QuaneVelEnumProjectNodeDiagnosisState.OutOfService ):
                     state = DiagnosisStatePriority.OutOfSpecification;
                     break;
 
-                case ( QuaneVelEnumProjectNodeDiagnosisState.QuaneVelProjectNodeDiagnosisState_CheckFunction ):
+                case ( QuaneVelEnumProjectNodeDiagnosisState.FunctionCheck ):
                     state = DiagnosisStatePriority.CheckFunction;
                     break;
 
-                case ( QuaneVelEnumProjectNodeDiagnosisState.QuaneVelProjectNodeDiagnosisState_Failure ):
+                case ( QuaneVelEnumProjectNodeDiagnosisState.Failure ):
                     state = DiagnosisStatePriority.Failure;
                     break;
 
@@ -388,7 +388,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
         {
             PWNode curNode = t;
             if( curNode != null ) {
-                if( curNode.Type == QuaneVelEnumProjectNodeTyp.QuaneVelProjectNodeTyp_Diagnosis ) {
+                if( curNode.Type == QuaneVelEnumProjectNodeTyp.Device ) {
                     // Only diagnosis nodes are subscribed, while unregistering removes the handler
                     // from every node. Removing a handler that was never added has no effect.
                     curNode.NodeStateChanged += new EventHandler( PWNode_NodeStateChanged );
@@ -446,7 +446,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
         /// </summary>
         private void RefreshGUI( PWNode n, bool isCalledByDiagnosisUpdateEvent )
         {
-            if( n != null && n.Type == QuaneVelEnumProjectNodeTyp.QuaneVelProjectNodeTyp_Diagnosis ) {
+            if( n != null && n.Type == QuaneVelEnumProjectNodeTyp.Device ) {
                 if( DoRefreshEvent != null ) {
                     DoRefreshEvent( n, isCalledByDiagnosisUpdateEvent );
                 }
@@ -624,7 +624,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
                 // A node is written only if the project still returns a project node for its ID.
                 // Nodes that have left the project are not saved.
                 if( IsProjectNodeAlive( node ) == true ) {
-                    if( node.Type == QuaneVelEnumProjectNodeTyp.QuaneVelProjectNodeTyp_Diagnosis ) {
+                    if( node.Type == QuaneVelEnumProjectNodeTyp.Device ) {
                         if( node.Selected ) {
                             list.Add( String.Format( "<Node id=\"{0}\"/>", node.ID ) );
                         }

@@ -101,7 +101,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 			{
 				// a node will get children if it is diagnosis capable or a 
 				// device dtm. otherwise it will contain no further info
-				if (node is IQuaneVelProjectNodeDiagnosis || node.NodeTyp == QuaneVelEnumProjectNodeTyp.Device_Main)
+				if (node is IQuaneVelProjectNodeDiagnosis || node.NodeTyp == QuaneVelEnumProjectNodeTyp.Device)
 					m_Children.Add(new PWNode(node));
 			}
 			// List.Sort uses IComparable<PWNode>, so children are ordered by SortIndex rather than
@@ -280,7 +280,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 			{
 				// Device_Main nodes ignore selection. The root node has no project node, so Type
 				// reports Device_Main and the root cannot be selected either.
-				if (this.Type != QuaneVelEnumProjectNodeTyp.Device_Main)
+				if (this.Type != QuaneVelEnumProjectNodeTyp.Device)
 					if (m_Selected != value)
 					{
 						m_Selected = value;
@@ -414,7 +414,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 			get
 			{
 				// With no project node, Device_Main is returned rather than HOST_PC.
-				QuaneVelEnumProjectNodeTyp Result = QuaneVelEnumProjectNodeTyp.Device_Main;
+				QuaneVelEnumProjectNodeTyp Result = QuaneVelEnumProjectNodeTyp.Device;
 
 				if (m_ProjectNode != null)
 					Result = m_ProjectNode.NodeTyp;
@@ -530,7 +530,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 						// Only the first parent is considered. If it is a device, its own first
 						// parent is used as the host whose supported protocols decide.
 						ParentProject = this.ProjectNode.Parents[0];
-						if (ParentProject.NodeTyp == QuaneVelEnumProjectNodeTyp.Device_Main)
+						if (ParentProject.NodeTyp == QuaneVelEnumProjectNodeTyp.Device)
 							ParentProject = ParentProject.Parents[0];
 						SuppProtocols = ParentProject.CatalogueObject.SupportedProtocols;
 						

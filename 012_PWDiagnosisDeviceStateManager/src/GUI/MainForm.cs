@@ -1872,7 +1872,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
         {
             bool ret = false;
 
-            if (node.DiagnosisState == QuaneVelEnumProjectNodeDiagnosisState.DiagFailure)
+            if (node.DiagnosisState == QuaneVelEnumProjectNodeDiagnosisState.Failure)
             {
                 ret = true;
             }
@@ -1948,19 +1948,19 @@ namespace PWDiagnosisDeviceStateManager.GUI
         {
             switch (onlineState)
             {
-                case QuaneVelEnumNodeOnlineState.ConnectedOffline:
+                case QuaneVelEnumNodeOnlineState.Connected:
                     gridTree.SetCellImage(r.Index,
                     gridTree.Cols[Columns.ONLINESTATE.ToString()].Index, mImageList.Images[mStateConnectedOffline]);
                     break;
-                case QuaneVelEnumNodeOnlineState.ConnectedOnline:
+                case QuaneVelEnumNodeOnlineState.Online:
                     gridTree.SetCellImage(r.Index, gridTree.Cols[Columns.ONLINESTATE.ToString()].Index,
                         mImageList.Images[mStateConnectedOnline]);
                     break;
-                case QuaneVelEnumNodeOnlineState.NoConnection:
+                case QuaneVelEnumNodeOnlineState.Offline:
                     gridTree.SetCellImage(r.Index, gridTree.Cols[Columns.ONLINESTATE.ToString()].Index,
                         mImageList.Images[mStateNoConnection]);
                     break;
-                case QuaneVelEnumNodeOnlineState.Unknown:
+                case QuaneVelEnumNodeOnlineState.Undefined:
                     gridTree.SetCellImage(r.Index, gridTree.Cols[Columns.ONLINESTATE.ToString()].Index,
                         mImageList.Images[mStateUnknown]);
                     break;
@@ -2458,7 +2458,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
                     {
                         switch (projnode.OnlineState)
                         {
-                            case QuaneVelEnumNodeOnlineState.ConnectedOnline:
+                            case QuaneVelEnumNodeOnlineState.Online:
                                 // A node being scanned keeps the scan highlight while it is
                                 // connected; a node with no connection falls back to the normal
                                 // style even during a scan.
@@ -2478,7 +2478,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
                                 gridTree[index, Columns.ONLINESTATE_SORT.ToString()] = mStateConnectedOnline;
                                 break;
 
-                            case QuaneVelEnumNodeOnlineState.ConnectedOffline:
+                            case QuaneVelEnumNodeOnlineState.Connected:
                                 if (node.IsCurrentlyScanned)
                                 {
                                     row.Style = gridTree.Styles[CSTYLE_SCAN_HIGHLIGHT];
@@ -2495,7 +2495,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
                                 gridTree[index, Columns.ONLINESTATE_SORT.ToString()] = 2;
                                 break;
 
-                            case QuaneVelEnumNodeOnlineState.NoConnection:
+                            case QuaneVelEnumNodeOnlineState.Offline:
                                 row.Style = gridTree.Styles[CSTYLE_NORMAL];
                                 range.Style = gridTree.Styles[CSTYLE_NORMAL];
                                 gridTree.SetCellImage(index, onlineCol, mImageList.Images[mStateNoConnection]);

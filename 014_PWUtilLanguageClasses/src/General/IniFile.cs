@@ -11,11 +11,10 @@ namespace PWUtil.Language.Classes.General
     {
         #region API
 
-        [DllImport("kernel32", CharSet = CharSet.Unicode)]
-        private static extern long WritePrivateProfileString(string section, string key, string val, string filePath);
+        // kernel32's profile-string functions come from the stand-in in stubs/Kernel32.
+        private static long WritePrivateProfileString(string section, string key, string val, string filePath) => Kernel32.ProfileString.WritePrivateProfileString(section, key, val, filePath);
 
-        [DllImport("kernel32", CharSet = CharSet.Unicode)]
-        private static extern int GetPrivateProfileString(string section, string key, string def, System.Text.StringBuilder retVal, int size, string filePath);
+        private static int GetPrivateProfileString(string section, string key, string def, System.Text.StringBuilder retVal, int size, string filePath) => Kernel32.ProfileString.GetPrivateProfileString(section, key, def, retVal, size, filePath);
         #endregion
 
 

@@ -944,7 +944,7 @@ namespace PWPLANT
         {
             QuaneVelEnumNodeChangeState state = projnode.ChangeState;
 
-            if (state == QuaneVelEnumNodeChangeState.Changed)
+            if (state == QuaneVelEnumNodeChangeState.CHANGED)
             {
                 gridData.SetCellImage(row, gridData.Cols[CCOL_DATACHANGED].Index, imglstData.Images[CIMG_CHANGED]);
                 // Sort values: 0 = unchanged, 1 = changed. The visible column holds only an image,
@@ -1007,7 +1007,7 @@ namespace PWPLANT
 
             switch( projnode.OnlineState )
             {
-                case QuaneVelEnumNodeOnlineState.OnlineConnected:
+                case QuaneVelEnumNodeOnlineState.Online:
                     cell.Style = gridData.Styles[CSTYLE_ONLINEHIGHLIGHT];
 
                     cell2.Style = gridData.Styles[CSTYLE_ONLINE];
@@ -1025,7 +1025,7 @@ namespace PWPLANT
                     gridData[row, CCOL_CONNECTEDSORT] = 2;
                     break;
 
-                case QuaneVelEnumNodeOnlineState.NotConnected:
+                case QuaneVelEnumNodeOnlineState.Offline:
                     cell.Style = gridData.Styles[CSTYLE_NORMAL];
 
                     cell2.Style = gridData.Styles[CSTYLE_NORMAL];
@@ -3432,10 +3432,10 @@ namespace PWPLANT
 
                 // User role
                 m_UserFlags[0] = (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Observer);
-                m_UserFlags[1] = (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.User);
-                m_UserFlags[2] = (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Operator);
+                m_UserFlags[1] = (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Operator);
+                m_UserFlags[2] = (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Maintenance);
                 m_UserFlags[3] = (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Engineer);
-                m_UserFlags[4] = (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Expert);
+                m_UserFlags[4] = (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Administrator);
 
                 // Fill Grid
                 SetLanguage();

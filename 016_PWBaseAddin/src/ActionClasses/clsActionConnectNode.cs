@@ -74,7 +74,7 @@ namespace PWBaseAddin.ActionClasses {
       }
       if (bres) {
         //check preconditions
-        if (m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Connected || m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.ConnectPending) {
+        if (m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Connected || m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Connecting) {
           //connect not nessesary
           SetState(enumActionState.DONESUCCESS);
           bres = false;

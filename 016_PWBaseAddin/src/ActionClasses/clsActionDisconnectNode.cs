@@ -71,7 +71,7 @@ namespace PWBaseAddin.ActionClasses {
       }
       if (bres) {
         //check preconditions
-        if (m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Disconnected || m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.NotConnectable) {
+        if (m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Offline || m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.NotConnectable) {
           //disconnect not nessesary
           SetState(enumActionState.DONESUCCESS);
           bres = false;

@@ -71,7 +71,7 @@ namespace PWBaseAddin.ActionClasses {
       }
       if (bres) {
         //check preconditions
-        if (m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Disconnected || m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.NotConnectable) {
+        if (m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Offline || m_Node.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.NotConnectable) {
           //download not possible as nodes object is disconnected
           SetException(new QuaneVelExceptionUserMessage("Download not possible: No Connection"));
           SetState(enumActionState.DONEERROR);

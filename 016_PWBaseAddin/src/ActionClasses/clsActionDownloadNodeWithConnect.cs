@@ -36,7 +36,7 @@ namespace PWBaseAddin.ActionClasses {
     protected override void DoStartAction() {
       // Already connected or pending skips the connect step and also suppresses the final
       // disconnect.
-      if (this.m_ProjectNode.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Connected || this.m_ProjectNode.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.ConnectPending) {
+      if (this.m_ProjectNode.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Connected || this.m_ProjectNode.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Connecting) {
         m_State = enumState.Download;
         m_InitialConnected = true;
       }

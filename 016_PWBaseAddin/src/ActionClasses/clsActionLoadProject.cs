@@ -20,7 +20,7 @@ namespace PWBaseAddin.ActionClasses
         /// Defaults to asking the user how to handle the currently open project. Other constructors
         /// can override this.
         /// </summary>
-        private QuaneVelEnumSaveMode m_SaveMode = QuaneVelEnumSaveMode.queryUser;
+        private QuaneVelEnumSaveMode m_SaveMode = QuaneVelEnumSaveMode.AskForSave;
         private QuaneVelEnumErrorMode m_ErrorMode;
         private IQuaneVelAction m_PWAction = null;
 

@@ -85,8 +85,8 @@ namespace PWBaseAddin.ActionClasses
             {
                 // The upload needs an existing connection. Disconnected or unknown nodes fail at
                 // once; use the connect-and-upload action for those.
-                if ((m_Node.OnlineState == QuaneVelEnumNodeOnlineState.disconnected) ||
-                    (m_Node.OnlineState == QuaneVelEnumNodeOnlineState.unknown))
+                if ((m_Node.OnlineState == QuaneVelEnumNodeOnlineState.Offline) ||
+                    (m_Node.OnlineState == QuaneVelEnumNodeOnlineState.Undefined))
                 {
                     SetException(new QuaneVelExceptionInternalError("Upload not possible: No Connection"));
                     SetState(enumActionState.DONEERROR);

@@ -62,8 +62,8 @@ namespace PWBaseAddin.ActionClasses
         {
             // A node that is already connected, including one connected with an alternative DTM,
             // skips the connect step and goes straight to upload.
-            if ((m_ProjectNode.OnlineState == QuaneVelEnumNodeOnlineState.connected) ||
-                (m_ProjectNode.OnlineState == QuaneVelEnumNodeOnlineState.connectedWithAlternativeDTM))
+            if ((m_ProjectNode.OnlineState == QuaneVelEnumNodeOnlineState.Connected) ||
+                (m_ProjectNode.OnlineState == QuaneVelEnumNodeOnlineState.Online))
             {
                 m_State = enumState.Upload;
                 m_InitialConnected = true;

@@ -694,7 +694,7 @@ namespace PWBaseAddin.BaseClasses
       // overrides this method.
       switch (typ)
       {
-        case QuaneVelEnumUserinterfaceType.AboutBox:
+        case QuaneVelEnumUserinterfaceType.About:
           ass =System.Reflection.Assembly.GetAssembly(typeof(PWBaseAddin.Controls.ctrlPWAddinAboutBox));
           // The information string is the assembly file path, a '|', and the full type name of the
           // control.
@@ -757,50 +757,50 @@ namespace PWBaseAddin.BaseClasses
         {
           options |= MessageBoxOptions.ServiceNotification;
         }
-        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_DEFBUTTON3) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_DEFBUTTON3)
+        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.Default3) == PWID.Enumerations.QuaneVelEnumMessageTypes.Default3)
         {
           defaultButton = MessageBoxDefaultButton.Button3;
         }
         // If both default-button flags match, this later check wins and Button2 is used.
-        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_DEFBUTTON2) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_DEFBUTTON2)
+        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.Default2) == PWID.Enumerations.QuaneVelEnumMessageTypes.Default2)
         {
           defaultButton = MessageBoxDefaultButton.Button2;
         }
         // Only one icon is used. The checks run in the order Information, Warning, Question,
         // Error, and the first match wins.
-        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ICONINFORMATION) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ICONINFORMATION)
+        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.Information) == PWID.Enumerations.QuaneVelEnumMessageTypes.Information)
         {
           icon = MessageBoxIcon.Asterisk;
         }
-        else if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ICONWARNING) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ICONWARNING)
+        else if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.Warning) == PWID.Enumerations.QuaneVelEnumMessageTypes.Warning)
         {
           icon = MessageBoxIcon.Exclamation;
         }
-        else if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ICONQUESTION) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ICONQUESTION)
+        else if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.Question) == PWID.Enumerations.QuaneVelEnumMessageTypes.Question)
         {
           icon = MessageBoxIcon.Question;
         }
-        else if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ICONERROR) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ICONERROR)
+        else if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical) == PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical)
         {
           icon = MessageBoxIcon.Hand;
         }
-        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_RETRYCANCEL) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_RETRYCANCEL)
+        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.RetryCancel) == PWID.Enumerations.QuaneVelEnumMessageTypes.RetryCancel)
         {
           buttons |= MessageBoxButtons.RetryCancel;
         }
-        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_YESNO) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_YESNO)
+        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo) == PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo)
         {
           buttons |= MessageBoxButtons.YesNo;
         }
-        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_YESNOCANCEL) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_YESNOCANCEL)
+        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.YesNoCancel) == PWID.Enumerations.QuaneVelEnumMessageTypes.YesNoCancel)
         {
           buttons |= MessageBoxButtons.YesNoCancel;
         }
-        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ABORTRETRYIGNORE) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_ABORTRETRYIGNORE)
+        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.AbortRetryIgnore) == PWID.Enumerations.QuaneVelEnumMessageTypes.AbortRetryIgnore)
         {
           buttons |= MessageBoxButtons.AbortRetryIgnore;
         }
-        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.MB_OKCANCEL) == PWID.Enumerations.QuaneVelEnumMessageTypes.MB_OKCANCEL)
+        if ((typ & PWID.Enumerations.QuaneVelEnumMessageTypes.OkCancel) == PWID.Enumerations.QuaneVelEnumMessageTypes.OkCancel)
         {
           buttons |= MessageBoxButtons.OKCancel;
         }
@@ -822,7 +822,7 @@ namespace PWBaseAddin.BaseClasses
             ret = PWID.Enumerations.QuaneVelEnumMessageReturn.No;
             break;
           case DialogResult.OK:
-            ret = PWID.Enumerations.QuaneVelEnumMessageReturn.OK;
+            ret = PWID.Enumerations.QuaneVelEnumMessageReturn.Ok;
             break;
           case DialogResult.Retry:
             ret = PWID.Enumerations.QuaneVelEnumMessageReturn.Retry;

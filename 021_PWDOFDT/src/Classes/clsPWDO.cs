@@ -510,7 +510,7 @@ namespace PWDO_FDT.Classes {
                         case QuaneVelEnumUserRole.Operator:
                             ui.UserRole = UserRoleEnum.Worker;
                             break;
-                        case QuaneVelEnumUserRole.Projectmanager:
+                        case QuaneVelEnumUserRole.Engineer:
                             ui.UserRole = UserRoleEnum.Project;
                             break;
                         case QuaneVelEnumUserRole.ProjectmanagerExtend:
@@ -2985,7 +2985,7 @@ namespace PWDO_FDT.Classes {
                             mssgtyp = QuaneVelEnumMessageTypes.Question;
                             break;
                         case DTMDialog.MessageTypeEnum.Critical:
-                            mssgtyp = QuaneVelEnumMessageTypes.Critical;
+                            mssgtyp = QuaneVelEnumMessageTypes.vbCritical;
                             break;
                     }
                     switch (buttons) {

@@ -878,7 +878,7 @@ namespace PWDO_FDT.Classes
                 }
                 else
                 {
-                    m_DiagnosisState = PWID.Enumerations.QuaneVelEnumProjectNodeDiagnosisState.Error;
+                    m_DiagnosisState = PWID.Enumerations.QuaneVelEnumProjectNodeDiagnosisState.Failure;
                     m_DiagnosisTimeStamp = DateTime.Now;
                 }
 

@@ -66,7 +66,7 @@ namespace PWDO_FDT.Classes
                         if (scancomp==null)
                         {
                             res = new QuaneVelDiagnosisDataItem(
-                                this, QuaneVelEnumProjectNodeDiagnosisState.NotAvailable, DateTime.Now);
+                                this, QuaneVelEnumProjectNodeDiagnosisState.NotSupported, DateTime.Now);
                         }
                         else
                         {
@@ -76,8 +76,8 @@ namespace PWDO_FDT.Classes
                                 // Only an offline node triggers the connect. When the node is
                                 // already online, upnode stays null, so a failed scan start never
                                 // disconnects anything.
-                                if (m_OnlineState != QuaneVelEnumNodeOnlineState.ON &&
-                                    m_OnlineState != QuaneVelEnumNodeOnlineState.ON_WITH_ERROR) // Node is offline, connect it
+                                if (m_OnlineState != QuaneVelEnumNodeOnlineState.Online &&
+                                    m_OnlineState != QuaneVelEnumNodeOnlineState.Partial) // Node is offline, connect it
                                 {
                                     // Get upmost connectable node
                                     IQuaneVelProjectNode tmpnode = this;
@@ -104,8 +104,8 @@ namespace PWDO_FDT.Classes
                                         // An online ancestor ends the walk without becoming
                                         // upnode, so only nodes that were offline are later
                                         // disconnected on failure.
-                                        if (tmpnode.OnlineState == QuaneVelEnumNodeOnlineState.ON ||
-                                            tmpnode.OnlineState == QuaneVelEnumNodeOnlineState.ON_WITH_ERROR)
+                                        if (tmpnode.OnlineState == QuaneVelEnumNodeOnlineState.Online ||
+                                            tmpnode.OnlineState == QuaneVelEnumNodeOnlineState.Partial)
                                             break;
                                         upnode = tmpnode;
                                     }
@@ -205,7 +205,7 @@ namespace PWDO_FDT.Classes
                         // Any error is reported in the cached state as InternalError with the
                         // current time, while the exception itself goes to the caller through
                         // SetAsCompleted.
-                        m_DiagnosisState = QuaneVelEnumProjectNodeDiagnosisState.InternalError;
+                        m_DiagnosisState = QuaneVelEnumProjectNodeDiagnosisState.Failure;
                         m_DiagnosisTimeStamp = DateTime.Now;
                     }
 

@@ -706,7 +706,7 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
     
     QuaneVelEnumProjectNodeTyp IQuaneVelProjectNode.NodeTyp
     {
-        get { return QuaneVelEnumProjectNodeTyp.ExternDevice; }
+        get { return QuaneVelEnumProjectNodeTyp.Device; }
     }
     
     QuaneVelEnumNodeOnlineState IQuaneVelProjectNode.OnlineState

@@ -102,8 +102,8 @@ namespace PWDO_FDT.Classes
                            // DISCONNECTED_WAIT or DISCONNECTED_UNKNOWN once the offline callback
                            // updates m_OnlineState. This loop busy-waits on that field for at most
                            // 5000 ms and then gives up without an error.
-                           while ((m_OnlineState == QuaneVelEnumNodeOnlineState.DISCONNECTED_WAIT) ||
-                                  (m_OnlineState == QuaneVelEnumNodeOnlineState.DISCONNECTED_UNKNOWN))
+                           while ((m_OnlineState == QuaneVelEnumNodeOnlineState.Closing) ||
+                                  (m_OnlineState == QuaneVelEnumNodeOnlineState.Undefined))
                            {
                               if (pt.TimeElapstMS > 5000)
                               {
@@ -403,7 +403,7 @@ namespace PWDO_FDT.Classes
                {
                   m_CommentChanged = false;
                   m_PersistentDataChanged = false;
-                  m_ChangeState = QuaneVelEnumNodeChangeState.NODATACHANGED;
+                  m_ChangeState = QuaneVelEnumNodeChangeState.NOCHANGE;
                }
 
                // The frame project is saved first so the DTM table read below reflects the current
@@ -613,7 +613,7 @@ namespace PWDO_FDT.Classes
 
                // The scan list is served locally for the CUSTOM type with the CSCANLIST id and
                // needs no DTM.
-               if (uitype == QuaneVelEnumUserinterfaceType.CUSTOM &&
+               if (uitype == QuaneVelEnumUserinterfaceType.Custom &&
                    typinfo == CSCANLIST)
                {
                   control = new ctrlScanList();
@@ -677,7 +677,7 @@ namespace PWDO_FDT.Classes
                               }
                            }
                         }
-                        else if (uitype == QuaneVelEnumUserinterfaceType.CUSTOM)
+                        else if (uitype == QuaneVelEnumUserinterfaceType.Custom)
                         {
                            functionToStart = GetFunctionItem(typinfo);
                         }

@@ -6,7 +6,7 @@ using System.Windows.Forms;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 
-using PWID = QuaneVel.Interface.Descriptor;
+using PWID;
 using PWUtil5;
 using Fdt.Dtm.Functions;
 
@@ -73,8 +73,8 @@ namespace PWDO_FDT.Classes
                 List<Fdt.ApplicationId> appids = null;
                 appids = new List<Fdt.ApplicationId>();
                 //RFC#2947 Use defaultFunction for order
-                if (m_OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.QuaneVelEnumNodeOnlineState_Online ||
-                    m_OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.QuaneVelEnumNodeOnlineState_OnlineClosed)
+                if (m_OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Online ||
+                    m_OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Partial)
                 {
                     appids.Add(Fdt.ApplicationId.Online);
                     appids.Add(Fdt.ApplicationId.Edit);
@@ -556,7 +556,7 @@ namespace PWDO_FDT.Classes
         /// The work runs on a callback of AsyncResultFactory.StartAction. The result is one of: an
         /// empty string when nothing was opened, a window id, a new id, or the exception.
         /// </summary>
-        System.IAsyncResult QuaneVel.Interface.Descriptor.Intern.Interfaces.IQuaneVelProjectNodeInt.BeginStartApplication(PWID.Enumerations.QuaneVelEnumUserinterfaceType typ, string typinfo, System.AsyncCallback callback, object state)
+        System.IAsyncResult PWID.Intern.Interfaces.IQuaneVelProjectNodeInt.BeginStartApplication(PWID.Enumerations.QuaneVelEnumUserinterfaceType typ, string typinfo, System.AsyncCallback callback, object state)
         {
             AsyncResult<string> result = new AsyncResult<string>(callback, state);
             
@@ -566,7 +566,7 @@ namespace PWDO_FDT.Classes
 
         }
 
-        string QuaneVel.Interface.Descriptor.Intern.Interfaces.IQuaneVelProjectNodeInt.EndStartApplication(System.IAsyncResult asyncResult)
+        string PWID.Intern.Interfaces.IQuaneVelProjectNodeInt.EndStartApplication(System.IAsyncResult asyncResult)
         {
             return AsyncResultFactory.EndActionString(asyncResult);
         }
@@ -612,14 +612,14 @@ namespace PWDO_FDT.Classes
             }
         }
 
-        System.IAsyncResult QuaneVel.Interface.Descriptor.Intern.Interfaces.IQuaneVelProjectNodeInt.BeginTerminateApplication(string refid, System.AsyncCallback callback, object state)
+        System.IAsyncResult PWID.Intern.Interfaces.IQuaneVelProjectNodeInt.BeginTerminateApplication(string refid, System.AsyncCallback callback, object state)
         {
             AsyncResult<bool> result = new AsyncResult<bool>(callback, state);
             ActionParameterResult1<string> param = new ActionParameterResult1<string>(result, "", refid);
             return AsyncResultFactory.StartAction(param, new System.Threading.WaitCallback(ActionTerminateApplication));
         }
 
-        bool QuaneVel.Interface.Descriptor.Intern.Interfaces.IQuaneVelProjectNodeInt.EndTerminateApplication(System.IAsyncResult asyncResult)
+        bool PWID.Intern.Interfaces.IQuaneVelProjectNodeInt.EndTerminateApplication(System.IAsyncResult asyncResult)
         {
             return AsyncResultFactory.EndActionBool(asyncResult);
         }
@@ -726,13 +726,13 @@ namespace PWDO_FDT.Classes
             }
         }
 
-        System.IAsyncResult QuaneVel.Interface.Descriptor.Intern.Interfaces.IQuaneVelProjectNodeInt.BeginUpload(System.AsyncCallback callback, object state)
+        System.IAsyncResult PWID.Intern.Interfaces.IQuaneVelProjectNodeInt.BeginUpload(System.AsyncCallback callback, object state)
         {
             AsyncResult<bool> result = new AsyncResult<bool>(callback, state);
             return AsyncResultFactory.StartAction(new ActionParameter(result, ""), new System.Threading.WaitCallback(ActionUpload));
         }
 
-        bool QuaneVel.Interface.Descriptor.Intern.Interfaces.IQuaneVelProjectNodeInt.EndUpload(System.IAsyncResult asyncResult)
+        bool PWID.Intern.Interfaces.IQuaneVelProjectNodeInt.EndUpload(System.IAsyncResult asyncResult)
         {
             return AsyncResultFactory.EndActionBool(asyncResult);
         }
@@ -868,7 +868,7 @@ namespace PWDO_FDT.Classes
 				// raises a change again.
 				m_CommentChanged = false;
 				m_PersistentDataChanged = false;
-				SetChangeState(PWID.Enumerations.QuaneVelEnumNodeChangeState.Saved);
+				SetChangeState(PWID.Enumerations.QuaneVelEnumNodeChangeState.NOCHANGE);
 				PWDebug.TraceOut();
 			}
 			catch(System.Exception ex)

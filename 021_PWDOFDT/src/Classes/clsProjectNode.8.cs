@@ -184,7 +184,7 @@ namespace PWDO_FDT.Classes {
                         }
                     }
                     if (change) {
-                        SetChangeState(QuaneVelEnumNodeChangeState.Modified);
+                        SetChangeState(QuaneVelEnumNodeChangeState.CHANGED);
                     }
                 } catch (Exception e) {
                     throw e;
@@ -198,7 +198,7 @@ namespace PWDO_FDT.Classes {
             }
             // This runs after every notification, including dropped ones, so the Modified state
             // set above is cleared straight after its change is reported.
-            SetChangeState(QuaneVelEnumNodeChangeState.Nochange);
+            SetChangeState(QuaneVelEnumNodeChangeState.NOCHANGE);
             PWDebug.TraceFdtOut("DtmProxy_Events_DTMParameterChanged", this);
         }
 

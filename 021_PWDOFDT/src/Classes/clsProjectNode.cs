@@ -138,7 +138,7 @@ namespace PWDO_FDT.Classes
         private DiagnosisScanComponentBase m_DiagnosisScanComponent;
         private AsyncResult<QuaneVelDiagnosisDataItem> m_DiagnosisScanResult;
         private AsyncResult<QuaneVelDiagnosisDataItem> m_DiagnosisUpdateResult;
-        private PWID.Enumerations.QuaneVelEnumProjectNodeDiagnosisState m_DiagnosisState = QuaneVelEnumProjectNodeDiagnosisState.Unsupported;
+        private PWID.Enumerations.QuaneVelEnumProjectNodeDiagnosisState m_DiagnosisState = QuaneVelEnumProjectNodeDiagnosisState.NotSupported;
         private DateTime m_DiagnosisTimeStamp = DateTime.MinValue;
         private QuaneVelEnumProjectNodeDiagnosisSource m_DiagnosisSource;
         private clsCCProxyWrapper m_CCProxyWrapper;
@@ -193,7 +193,7 @@ namespace PWDO_FDT.Classes
 
                         // A node loaded from saved data starts clean. Only a node created without
                         // saved data is marked Added and changed, below.
-                        m_ChangeState = QuaneVelEnumNodeChangeState.Clean;
+                        m_ChangeState = QuaneVelEnumNodeChangeState.NOCHANGE;
                         m_PersistentDataChanged = false;
 
                         pwdata.GetValue("Comment", out m_Comment, "");
@@ -228,7 +228,7 @@ namespace PWDO_FDT.Classes
             }
             else
             {
-                m_ChangeState = QuaneVelEnumNodeChangeState.Added;
+                m_ChangeState = QuaneVelEnumNodeChangeState.ADDED;
                 m_PersistentDataChanged = true;
                 m_ChangeDate = DateTime.Now;
             }

@@ -201,7 +201,7 @@ namespace PWDO_FDT.Classes
 		/// <summary>
 		/// project node online state
 		/// </summary>
-		private PWID.Enumerations.QuaneVelEnumNodeOnlineState m_OnlineState = PWID.Enumerations.QuaneVelEnumNodeOnlineState.DISCONNECTED;
+		private PWID.Enumerations.QuaneVelEnumNodeOnlineState m_OnlineState = PWID.Enumerations.QuaneVelEnumNodeOnlineState.Offline;
 
 		/// <summary>
 		/// project node visible flag

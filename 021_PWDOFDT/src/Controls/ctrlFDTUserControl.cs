@@ -317,7 +317,7 @@ namespace PWDO_FDT.Controls {
                                     // If the driver refuses to close, the user may force it with
                                     // CloseRequest(true); if not, the unload completes with false
                                     // and the window stays.
-                                    if (modMessage.ShowMessage(m_Language, tempPWDO.PWPOUiKernel, enumMessage.CloseUIFailed, QuaneVelEnumMessageTypes.PWID_BUTTONS_YESNO | QuaneVelEnumMessageTypes.PWID_ICON_QUESTION, e.Message) == QuaneVelEnumMessageReturn.PWID_RETURN_YES) {
+                                    if (modMessage.ShowMessage(m_Language, tempPWDO.PWPOUiKernel, enumMessage.CloseUIFailed, QuaneVelEnumMessageTypes.YesNo | QuaneVelEnumMessageTypes.Question, e.Message) == QuaneVelEnumMessageReturn.Yes) {
                                         m_EnvironmentWindowCallback.CloseRequest(true);
                                     } else {
                                         flag = false;
@@ -364,7 +364,7 @@ namespace PWDO_FDT.Controls {
             clsPWDO tempPWDO = m_PWDO;
             if (unexpectederror) {
                 if (tempPWDO != null) {
-                    closewindow = modMessage.ShowMessage(m_Language, tempPWDO.PWPOUiKernel, enumMessage.CloseUIFailed, QuaneVelEnumMessageTypes.PWID_BUTTONS_YESNO | QuaneVelEnumMessageTypes.PWID_ICON_QUESTION, "Unexpected error") == QuaneVelEnumMessageReturn.PWID_RETURN_YES;
+                    closewindow = modMessage.ShowMessage(m_Language, tempPWDO.PWPOUiKernel, enumMessage.CloseUIFailed, QuaneVelEnumMessageTypes.YesNo | QuaneVelEnumMessageTypes.Question, "Unexpected error") == QuaneVelEnumMessageReturn.Yes;
                 } else {
                     closewindow = true;
                 }

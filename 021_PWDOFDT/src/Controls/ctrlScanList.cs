@@ -308,8 +308,8 @@ namespace PWDO_FDT.Controls
 				if (!success)
 				{
 					modMessage.ShowMessage(m_MainLanguage, m_PWPO, enumMessage.ScanRequestRejected,
-						PWID.Enumerations.QuaneVelEnumMessageTypes.OkOnly |
-						PWID.Enumerations.QuaneVelEnumMessageTypes.InformationIcon, "");
+						PWID.Enumerations.QuaneVelEnumMessageTypes.Ok |
+						PWID.Enumerations.QuaneVelEnumMessageTypes.Information, "");
 
 					StopScan();
 				}

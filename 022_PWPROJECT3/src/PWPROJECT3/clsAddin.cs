@@ -442,7 +442,7 @@ namespace PWPROJECT3
 			{
 				// Only ABOUT and PROJECTVIEW are mapped; any other type completes with a null
 				// result.
-				if (args.Result1 == QuaneVelEnumUserinterfaceType.ABOUT)
+				if (args.Result1 == QuaneVelEnumUserinterfaceType.About)
 				{
 					uiinfo = new QuaneVelUserInterfaceInformation("ctrlAbout");
 				}

@@ -449,23 +449,23 @@ namespace PWPROJECT3
 
         private void DeleteSelectedProjectNode(bool verbose)
         {
-            if (m_Source.PWBO.UserRole >= QuaneVelEnumAccessGroup.AccessGroupEngineer)
+            if (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Maintenance)
             {
                 // remove project device
                 IQuaneVelProjectNode node = GetSelectedProjectNode();
                 if ((node != null) && node.CatalogueObject.UseCaseSupported(QuaneVelEnumDeviceUseCase.DeviceUseCaseConfiguration))
                 {
-                    QuaneVelEnumMessageReturn enumAnswer = QuaneVelEnumMessageReturn.MessageYes;
+                    QuaneVelEnumMessageReturn enumAnswer = QuaneVelEnumMessageReturn.Yes;
 
                     if (verbose)
                     {
-                        enumAnswer = modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 501, QuaneVelEnumMessageTypes.MessageYesNo | QuaneVelEnumMessageTypes.MessageIconQuestion, node.Caption);
+                        enumAnswer = modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 501, QuaneVelEnumMessageTypes.YesNo | QuaneVelEnumMessageTypes.Question, node.Caption);
                     }
-                    if (enumAnswer == QuaneVelEnumMessageReturn.MessageYes)
+                    if (enumAnswer == QuaneVelEnumMessageReturn.Yes)
                     {
-                        if ((node.OnlineState == QuaneVelEnumNodeOnlineState.NodeOnlineStateConnected) || (node.OnlineState == QuaneVelEnumNodeOnlineState.NodeOnlineStateConnectedCommunicate))
+                        if ((node.OnlineState == QuaneVelEnumNodeOnlineState.Connected) || (node.OnlineState == QuaneVelEnumNodeOnlineState.Online))
                         {
-                            modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 502, QuaneVelEnumMessageTypes.MessageOkOnly | QuaneVelEnumMessageTypes.MessageIconInformation, "");
+                            modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 502, QuaneVelEnumMessageTypes.Ok | QuaneVelEnumMessageTypes.Information, "");
                         }
                         else
                         {
@@ -481,10 +481,10 @@ namespace PWPROJECT3
             bool success = false;
             PWDebug.TraceIn();
 
-            if (m_Source.PWBO.UserRole >= QuaneVelEnumAccessGroup.AccessGroupEngineer)
+            if (m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Maintenance)
             {
                 IQuaneVelProjectNode node = GetSelectedProjectNode();
-                if ((node != null) && (node.NodeTyp != QuaneVelEnumProjectNodeTyp.ProjectNodeTypChannel))
+                if ((node != null) && (node.NodeTyp != QuaneVelEnumProjectNodeTyp.Channel))
                 {
                     success = m_Source.PWPOUiKernel.Action.ClipboardAddProjectNode(clsGuid.GetGuid(), node) != "";
                 }
@@ -731,7 +731,7 @@ namespace PWPROJECT3
                     if (gridData.Rows[cnt].Node.Children > 1)
                     {
                         IQuaneVelProjectNode node = m_Source.PWBO.Project.GetProjectNode((string)gridData[cnt + 1, CCOL_NODEID]);
-                        if ((node != null) && (node.NodeTyp == QuaneVelEnumProjectNodeTyp.ProjectNodeTypModule))
+                        if ((node != null) && (node.NodeTyp == QuaneVelEnumProjectNodeTyp.Module))
                         {
                             gridData.Rows[cnt].Node.Sort(m_SortOrder, iSortCol, iSortCol);
                         }
@@ -801,7 +801,7 @@ namespace PWPROJECT3
             QuaneVelEnumNodeChangeState curstate = projnode.ChangeState;
             switch (curstate)
             {
-                case QuaneVelEnumNodeChangeState.ChangeStateModifieded:
+                case QuaneVelEnumNodeChangeState.CHANGED:
                     gridData.SetCellImage(row, gridData.Cols[CCOL_DATACHANGED].Index, (Image)imglstData.Images[CIMG_CHANGED]);
                     gridData[row, CCOL_DATACHANGEDSORT] = (int)1;
                     break;
@@ -843,11 +843,11 @@ namespace PWPROJECT3
             QuaneVelEnumDeviceChangeState curstate = projnode.DeviceChangeState;
             switch (curstate)
             {
-                case QuaneVelEnumDeviceChangeState.DeviceChangeStateDifferent:
+                case QuaneVelEnumDeviceChangeState.Changed:
                     gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICECHANGED].Index, (Image)imglstData.Images[CIMG_CHANGED]);
                     gridData[row, CCOL_DEVICECHANGEDSORT] = (int)1;
                     break;
-                case QuaneVelEnumDeviceChangeState.DeviceChangeStateUnknown:
+                case QuaneVelEnumDeviceChangeState.Unknown:
                     gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICECHANGED].Index, (Image)imglstData.Images[CIMG_UNKNOWN]);
                     gridData[row, CCOL_DEVICECHANGEDSORT] = (int)2;
                     break;
@@ -866,19 +866,19 @@ namespace PWPROJECT3
             QuaneVelEnumNodeOnlineState curstate = projnode.OnlineState;
             switch (curstate)
             {
-                case QuaneVelEnumNodeOnlineState.NodeOnlineStateConnectedCommunicate:
+                case QuaneVelEnumNodeOnlineState.Online:
                     grdrow.Style = gridData.Styles[CSTYLE_ONLINE];
                     range.Style = gridData.Styles[CSTYLE_ONLINEHIGHLIGHT];
                     gridData.SetCellImage(row, column, (Image)imglstData.Images[CIMG_CONNECTEDONLINE]);
                     gridData[row, CCOL_CONNECTEDSORT] = (int)3;
                     break;
-                case QuaneVelEnumNodeOnlineState.NodeOnlineStateConnected:
+                case QuaneVelEnumNodeOnlineState.Connected:
                     grdrow.Style = gridData.Styles[CSTYLE_ONLINE];
                     range.Style = gridData.Styles[CSTYLE_NORMAL];
                     gridData.SetCellImage(row, column, (Image)imglstData.Images[CIMG_CONNECTED]);
                     gridData[row, CCOL_CONNECTEDSORT] = (int)2;
                     break;
-                case QuaneVelEnumNodeOnlineState.NodeOnlineStateNotConnected:
+                case QuaneVelEnumNodeOnlineState.Offline:
                     grdrow.Style = gridData.Styles[CSTYLE_NORMAL];
                     range.Style = gridData.Styles[CSTYLE_NORMAL];
                     gridData.SetCellImage(row, column, (Image)imglstData.Images[CIMG_NOTCONNECTED]);
@@ -965,7 +965,7 @@ namespace PWPROJECT3
                         }
                     }
                     curNode.Sort(m_SortOrder, sortCol, sortCol);
-                    if (node.NodeTyp != QuaneVelEnumProjectNodeTyp.ProjectNodeTypChannel)
+                    if (node.NodeTyp != QuaneVelEnumProjectNodeTyp.Channel)
                     {
                         pnode.Sort(m_SortOrder, sortCol, sortCol);
                     }
@@ -1096,7 +1096,7 @@ namespace PWPROJECT3
                     id = node.Id;
                     gridData[hitrow, CCOL_NODEID] = (object)id;
                     string parentName = "";
-                    if (node.NodeTyp == QuaneVelEnumProjectNodeTyp.ProjectNodeTypModule && node.Parents != null && node.Parents.Count > 0)
+                    if (node.NodeTyp == QuaneVelEnumProjectNodeTyp.Module && node.Parents != null && node.Parents.Count > 0)
                     {
                         parentName = node.Parents[0].Caption;
                     }

@@ -445,11 +445,11 @@ namespace PWPROJECT3
                 // Access flags are taken once from the role at initialization. A role change later
                 // is not reflected here, although the delete, copy and drag paths also check the
                 // role again when they act.
-                m_UserFlags[0] = m_Source.PWBO.UserRole >= QuaneVelEnumAccessGroup.AccessGroupSpecialist;
-                m_UserFlags[1] = m_Source.PWBO.UserRole >= QuaneVelEnumAccessGroup.AccessGroupLifecycle;
-                m_UserFlags[2] = m_Source.PWBO.UserRole >= QuaneVelEnumAccessGroup.AccessGroupEngineer;
-                m_UserFlags[3] = m_Source.PWBO.UserRole >= QuaneVelEnumAccessGroup.AccessGroupMaintenance;
-                m_UserFlags[4] = m_Source.PWBO.UserRole >= QuaneVelEnumAccessGroup.AccessGroupSupervisor;
+                m_UserFlags[0] = m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Observer;
+                m_UserFlags[1] = m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Operator;
+                m_UserFlags[2] = m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Maintenance;
+                m_UserFlags[3] = m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Engineer;
+                m_UserFlags[4] = m_Source.PWBO.UserRole >= QuaneVelEnumUserRole.Administrator;
                 // Registers this view as the profile source before the first refresh, because
                 // TransactionRefresh reads m_Source.ProfileInfoDataStream.
                 m_Source.SetProfileInfoInterface(this);
@@ -897,7 +897,7 @@ namespace PWPROJECT3
             if (e.Button == MouseButtons.Left && hitRow.Row > 0 && hitRow.Column == 0 && m_LastClickedRow == hitRow.Row) // clicked on relevant cell only
             {
                 projectnode = m_Source.PWBO.Project.GetProjectNode((string)gridData[hitRow.Row, CCOL_NODEID]);
-                if (projectnode != null && projectnode == m_Source.PWBO.SelectedProjectNode && projectnode.NodeTyp == QuaneVelEnumProjectNodeTyp.ProjectNodeTypModule) // fieldbus device (no channels)
+                if (projectnode != null && projectnode == m_Source.PWBO.SelectedProjectNode && projectnode.NodeTyp == QuaneVelEnumProjectNodeTyp.Module) // fieldbus device (no channels)
                 {
                     m_StartRowEditor = true;
                     m_EditTimer.Start();
@@ -940,7 +940,7 @@ namespace PWPROJECT3
                     if (gridData.Rows[sortrow].Node.Children > 0)
                     {
                         IQuaneVelProjectNode projnode = m_Source.PWBO.Project.GetProjectNode((string)gridData[sortrow + 1, CCOL_NODEID]);
-                        if ((projnode != null) && (projnode.NodeTyp == QuaneVelEnumProjectNodeTyp.ProjectNodeTypModule))
+                        if ((projnode != null) && (projnode.NodeTyp == QuaneVelEnumProjectNodeTyp.Module))
                         {
                             gridData.Rows[sortrow].Node.Sort(e.Order, col, col);
                         }

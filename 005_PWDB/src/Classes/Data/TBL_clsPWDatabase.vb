@@ -381,7 +381,7 @@ Namespace Classes.Data
                 End Try
                 ' Only FILE children are returned, keyed by Name; two such children with the same
                 ' name raise ArgumentException.
-                If obt = QuaneVelEnumObjectTyp.PWIDTYP_FILE Then
+                If obt = QuaneVelEnumObjectTyp.Setting Then
                     pdo = CreateDataItem(Nothing, dr, True)
                     result.Add(pdo.Name, pdo)
                 End If

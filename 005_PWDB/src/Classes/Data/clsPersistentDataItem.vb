@@ -146,34 +146,34 @@ Namespace Classes.Data
                 Select Case m_Value.GetType
                     Case GetType(String)
                         text = m_Value.ToString
-                        RetVal = enumPWDatatype.Str
+                        RetVal = enumPWDatatype.PWString
                     Case GetType(DateTime)
                         text = TypeDescriptor.GetConverter(m_Value.GetType).ConvertToInvariantString(Value)
-                        RetVal = enumPWDatatype.Dat
+                        RetVal = enumPWDatatype.PWDate
                     Case GetType(Byte())
                         text = System.Convert.ToBase64String(CType(m_Value, [Byte]()))
-                        RetVal = enumPWDatatype.BinBlo
+                        RetVal = enumPWDatatype.PWByteArray
                     Case GetType(Int32)
                         text = m_Value.ToString
-                        RetVal = enumPWDatatype.Int32
+                        RetVal = enumPWDatatype.PWInt32
                     Case GetType(Int64)
                         text = m_Value.ToString
-                        RetVal = enumPWDatatype.Int64
+                        RetVal = enumPWDatatype.PWInt64
                     Case GetType(Boolean)
                         text = TypeDescriptor.GetConverter(m_Value.GetType).ConvertToInvariantString(Value)
-                        RetVal = enumPWDatatype.Bool
+                        RetVal = enumPWDatatype.PWBoolean
                     Case GetType(Drawing.Icon)
                         Dim serStr As New System.IO.MemoryStream()
                         Dim serFormat As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
                         serFormat.Serialize(serStr, m_Value)
                         text = System.Convert.ToBase64String(serStr.ToArray)
-                        RetVal = enumPWDatatype.Icon
+                        RetVal = enumPWDatatype.PWIcon
                     Case GetType(Drawing.Bitmap)
                         Dim serStr As New System.IO.MemoryStream()
                         Dim serFormat As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
                         serFormat.Serialize(serStr, m_Value)
                         text = System.Convert.ToBase64String(serStr.ToArray)
-                        RetVal = enumPWDatatype.Bmp
+                        RetVal = enumPWDatatype.PWBitmap
                     Case Else
                         Throw New Exceptions.QuaneVelException("Serialize: Unsupported datatype " & m_Value.GetType.ToString)
                 End Select
@@ -191,23 +191,23 @@ Namespace Classes.Data
                 m_Value = Nothing
             Else
                 Select Case datatype
-                    Case enumPWDatatype.Str
+                    Case enumPWDatatype.PWString
                         m_Value = text
-                    Case enumPWDatatype.Dat
+                    Case enumPWDatatype.PWDate
                         m_Value = TypeDescriptor.GetConverter(GetType(DateTime)).ConvertFromInvariantString(text)
-                    Case enumPWDatatype.BinBlo
+                    Case enumPWDatatype.PWByteArray
                         m_Value = System.Convert.FromBase64String(text)
-                    Case enumPWDatatype.Int32
+                    Case enumPWDatatype.PWInt32
                         m_Value = System.Convert.ToInt32(text)
-                    Case enumPWDatatype.Int64
+                    Case enumPWDatatype.PWInt64
                         m_Value = System.Convert.ToInt64(text)
-                    Case enumPWDatatype.Bool
+                    Case enumPWDatatype.PWBoolean
                         m_Value = TypeDescriptor.GetConverter(GetType(Boolean)).ConvertFromInvariantString(text)
-                    Case enumPWDatatype.Icon
+                    Case enumPWDatatype.PWIcon
                         Dim serStr As New System.IO.MemoryStream(System.Convert.FromBase64String(text))
                         Dim serFormat As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
                         m_Value = CType(serFormat.Deserialize(serStr), Drawing.Icon)
-                    Case enumPWDatatype.Bmp
+                    Case enumPWDatatype.PWBitmap
                         Dim serStr As New System.IO.MemoryStream(System.Convert.FromBase64String(text))
                         Dim serFormat As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
                         m_Value = CType(serFormat.Deserialize(serStr), Drawing.Bitmap)

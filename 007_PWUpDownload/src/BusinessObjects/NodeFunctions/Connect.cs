@@ -16,9 +16,9 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions {
         protected override ArrayList ForbiddenOnlineStates {
             get {
                 ArrayList list = new ArrayList();
-                list.Add(QuaneVelEnumNodeOnlineState.NotAvailable);
-                list.Add(QuaneVelEnumNodeOnlineState.ConnectionEstablished);
-                list.Add(QuaneVelEnumNodeOnlineState.ProjectionMessageReceived);
+                list.Add(QuaneVelEnumNodeOnlineState.NotConnectable);
+                list.Add(QuaneVelEnumNodeOnlineState.Online);
+                list.Add(QuaneVelEnumNodeOnlineState.Connected);
                 return list;
             }
         }
@@ -33,7 +33,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions {
 
         protected override void Execute(UpDownNode node) {
             // Nodes that are already connected count as success and are not connected again.
-            if (node.OnlineState == QuaneVelEnumNodeOnlineState.ConnectionEstablished || node.OnlineState == QuaneVelEnumNodeOnlineState.ProjectionMessageReceived) {
+            if (node.OnlineState == QuaneVelEnumNodeOnlineState.Online || node.OnlineState == QuaneVelEnumNodeOnlineState.Connected) {
                 ProcessNextNode(node, true);
                 return;
             }

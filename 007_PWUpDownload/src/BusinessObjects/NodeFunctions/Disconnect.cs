@@ -12,8 +12,8 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions {
         protected override ArrayList ForbiddenOnlineStates {
             get {
                 ArrayList list = new ArrayList();
-                list.Add(QuaneVelEnumNodeOnlineState.NotAvailable);
-                list.Add(QuaneVelEnumNodeOnlineState.ConnectionPossible);
+                list.Add(QuaneVelEnumNodeOnlineState.NotConnectable);
+                list.Add(QuaneVelEnumNodeOnlineState.Offline);
                 return list;
             }
         }
@@ -55,7 +55,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions {
         /// <param name="node"></param>
         protected override void Execute(UpDownNode node) {
             // Nodes that are already offline count as success.
-            if (node.OnlineState == QuaneVelEnumNodeOnlineState.ConnectionPossible) {
+            if (node.OnlineState == QuaneVelEnumNodeOnlineState.Offline) {
                 ProcessNextNode(node, true);
                 return;
             }

@@ -19,7 +19,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions {
         protected override ArrayList ForbiddenOnlineStates {
             get {
                 ArrayList list = new ArrayList();
-                list.Add(QuaneVelEnumNodeOnlineState.NotAvailable);
+                list.Add(QuaneVelEnumNodeOnlineState.NotConnectable);
                 return list;
             }
         }
@@ -32,7 +32,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions {
             bool returnValue = false;
             switch (ActionState) {
                 case ACTIONSTATE.START:
-                    if (node.OnlineState == QuaneVelEnumNodeOnlineState.ConnectionPossible) {
+                    if (node.OnlineState == QuaneVelEnumNodeOnlineState.Offline) {
                         m_NeedsConnect = true;
                         returnValue = ConnectNode(node.ID, childs);
                     } else {

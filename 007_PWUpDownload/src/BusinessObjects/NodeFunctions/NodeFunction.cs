@@ -302,7 +302,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions {
             HandleImplicitlyConnectedParent(n.Parent);
 
             //Don't disconnect a node that was:
-            if (n.OnlineState != QuaneVelEnumNodeOnlineState.ConnectionEstablished && n.OnlineState != QuaneVelEnumNodeOnlineState.ProjectionMessageReceived) {
+            if (n.OnlineState != QuaneVelEnumNodeOnlineState.Online && n.OnlineState != QuaneVelEnumNodeOnlineState.Connected) {
                 if (!mNodesToDisconnect.Contains(n)) {
                     mNodesToDisconnect.Add(n);
                 }
@@ -345,7 +345,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions {
         private bool IsImplicitConnectRequired(UpDownNode node) {
             // Only an unselected device that is currently offline but connectable counts as
             // implicitly connected; selected nodes are handled through NodeList.
-            return  node != null && node.Type == QuaneVelEnumProjectNodeTyp.Device && !node.Selected && node.OnlineState == QuaneVelEnumNodeOnlineState.ConnectionPossible;
+            return  node != null && node.Type == QuaneVelEnumProjectNodeTyp.Device && !node.Selected && node.OnlineState == QuaneVelEnumNodeOnlineState.Offline;
         }
 
         /// <summary>
@@ -551,7 +551,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions {
                 mNodesToDisconnect.Remove(n);
 
                 // Nodes that are already offline are skipped but still taken off the list.
-                if(n.OnlineState == QuaneVelEnumNodeOnlineState.ConnectionEstablished || n.OnlineState == QuaneVelEnumNodeOnlineState.ProjectionMessageReceived) { //only disconnect if actually connected before
+                if(n.OnlineState == QuaneVelEnumNodeOnlineState.Online || n.OnlineState == QuaneVelEnumNodeOnlineState.Connected) { //only disconnect if actually connected before
                     PWDebug.ShowData(null, 2, String.Format("UpDownloadManager: Start DISCONNECTING implicitly connected node id={0}.", n.ID));
                     started = (null != m_PWProject.BeginDisconnectNode(clsGuid.GetGuid(false), n.ID, false, new AsyncCallback(ProjectNode_DisconnectImplicitConnectedNodeCallback), n.ID));//disconnect all temporarily connected nodes
                 }

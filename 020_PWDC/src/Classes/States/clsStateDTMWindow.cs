@@ -43,7 +43,7 @@ namespace PWDC.Classes.States
 
       if (m_Source != null)
       {
-        ShortInfoText = Language.FillString(ShortInfoText, new String[] { m_Source.Caption });
+        ShortInfoText = Language.FillString(ShortInfoText, new String[] { ((IQuaneVelProjectNode)m_Source).Caption });
       }
     }
 

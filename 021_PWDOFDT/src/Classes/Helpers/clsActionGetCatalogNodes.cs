@@ -97,8 +97,8 @@ namespace PWDO_FDT.Classes.Helpers
                         this.m_PWDO.PWMainLanguage,
                         this.m_PWDO.PWPOUiKernel,
                         enumMessage.CancelScanDtms,
-                        QuaneVelEnumMessageTypes.CUSTOM4,
-                        "") == QuaneVelEnumMessageReturn.NO)
+                        QuaneVelEnumMessageTypes.YesNo,
+                        "") == QuaneVelEnumMessageReturn.No)
                     {
                         ret = false;
                     }

@@ -92,25 +92,25 @@ namespace PWTopologyScan.Controls.Issues
                 // no case leaves every button unchecked.
                 switch (m_MsgBoxData.MessageReturn)
                 {
-                    case QuaneVelEnumMessageReturn.PWM_ABORT:
+                    case QuaneVelEnumMessageReturn.Abort:
                         rdButtonAbort.Checked = true;
                         break;
-                    case QuaneVelEnumMessageReturn.PWM_CANCEL:
+                    case QuaneVelEnumMessageReturn.Cancel:
                         rdButtonCancel.Checked = true;
                         break;
-                    case QuaneVelEnumMessageReturn.PWM_IGNORE:
+                    case QuaneVelEnumMessageReturn.Ignore:
                         rdButtonIgnore.Checked = true;
                         break;
-                    case QuaneVelEnumMessageReturn.PWM_NO:
+                    case QuaneVelEnumMessageReturn.No:
                         rdButtonNo.Checked = true;
                         break;
-                    case QuaneVelEnumMessageReturn.PWM_OK:
+                    case QuaneVelEnumMessageReturn.Ok:
                         rdButtonOK.Checked = true;
                         break;
-                    case QuaneVelEnumMessageReturn.PWM_RETRY:
+                    case QuaneVelEnumMessageReturn.Retry:
                         rdButtonRetry.Checked = true;
                         break;
-                    case QuaneVelEnumMessageReturn.PWM_YES:
+                    case QuaneVelEnumMessageReturn.Yes:
                         rdButtonYes.Checked = true;
                         break;
                 }
@@ -126,23 +126,23 @@ namespace PWTopologyScan.Controls.Issues
                     // Show Retry and Cancel
 
                     rdButtonRetry.Visible = true;
-                    rdButtonRetry.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_RETRY);
+                    rdButtonRetry.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Retry);
 
                     rdButtonCancel.Visible = true;
-                    rdButtonCancel.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_CANCEL);
+                    rdButtonCancel.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Cancel);
                 }
                 else if (((int)m_MsgBoxData.Typ & PWMB_YESNO) == PWMB_YESNO)
                 {
                     // Show Yes and No
 
                     rdButtonYes.Visible = true;
-                    rdButtonYes.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_YES);
+                    rdButtonYes.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Yes);
                     // The pair shifts one slot right, Yes from 98 to No's 177 and No to Cancel's
                     // 256, so it ends at the right edge like the other sets.
                     rdButtonYes.Left = rdButtonNo.Left;
 
                     rdButtonNo.Visible = true;
-                    rdButtonNo.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_NO);
+                    rdButtonNo.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.No);
                     rdButtonNo.Left = rdButtonCancel.Left;
                 }
                 else if (((int)m_MsgBoxData.Typ & PWMB_YESNOCANCEL) == PWMB_YESNOCANCEL)
@@ -150,36 +150,36 @@ namespace PWTopologyScan.Controls.Issues
                     // Show Yes, No and Cancel
 
                     rdButtonYes.Visible = true;
-                    rdButtonYes.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_YES);
+                    rdButtonYes.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Yes);
 
                     rdButtonNo.Visible = true;
-                    rdButtonNo.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_NO);
+                    rdButtonNo.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.No);
 
                     rdButtonCancel.Visible = true;
-                    rdButtonCancel.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_CANCEL);
+                    rdButtonCancel.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Cancel);
                 }
                 else if (((int)m_MsgBoxData.Typ & PWMB_ABORTRETRYIGNORE) == PWMB_ABORTRETRYIGNORE)
                 {
                     // Show Abort, Retry and Ignore
 
                     rdButtonAbort.Visible = true;
-                    rdButtonAbort.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_ABORT);
+                    rdButtonAbort.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Abort);
 
                     rdButtonRetry.Visible = true;
-                    rdButtonRetry.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_RETRY);
+                    rdButtonRetry.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Retry);
 
                     rdButtonIgnore.Visible = true;
-                    rdButtonIgnore.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_IGNORE);
+                    rdButtonIgnore.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Ignore);
                 }
                 else if (((int)m_MsgBoxData.Typ & PWMB_OKCANCEL) == PWMB_OKCANCEL)
                 {
                     // Show OK and Cancel
 
                     rdButtonOK.Visible = true;
-                    rdButtonOK.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_OK);
+                    rdButtonOK.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Ok);
 
                     rdButtonCancel.Visible = true;
-                    rdButtonCancel.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_CANCEL);
+                    rdButtonCancel.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Cancel);
                 }
                 else
                 {
@@ -189,7 +189,7 @@ namespace PWTopologyScan.Controls.Issues
                     // Reached for 0 or any code without the low bits, e.g. a pure icon value such
                     // as 64. The lone OK moves from 177 to Cancel's slot at 256.
                     rdButtonOK.Left = rdButtonCancel.Left;
-                    rdButtonOK.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.PWM_OK);
+                    rdButtonOK.Checked = (m_MsgBoxData.MessageReturn == QuaneVelEnumMessageReturn.Ok);
                 }
                 #endregion
             }
@@ -216,31 +216,31 @@ namespace PWTopologyScan.Controls.Issues
             {  
                 if (rd == rdButtonAbort)
                 {
-                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.PWM_ABORT;
+                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.Abort;
                 }
                 else if (rd == rdButtonCancel)
                 {
-                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.PWM_CANCEL;
+                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.Cancel;
                 }
                 else if (rd == rdButtonIgnore)
                 {
-                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.PWM_IGNORE;
+                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.Ignore;
                 }
                 else if (rd == rdButtonNo)
                 {
-                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.PWM_NO;
+                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.No;
                 }
                 else if (rd == rdButtonOK)
                 {
-                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.PWM_OK;
+                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.Ok;
                 }
                 else if (rd == rdButtonRetry)
                 {
-                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.PWM_RETRY;
+                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.Retry;
                 }
                 else if (rd == rdButtonYes)
                 {
-                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.PWM_YES;
+                    m_MsgBoxData.MessageReturn = QuaneVelEnumMessageReturn.Yes;
                 }
             }
         }

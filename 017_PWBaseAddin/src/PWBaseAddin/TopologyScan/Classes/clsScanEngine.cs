@@ -47,7 +47,7 @@ namespace PWBaseAddin.TopologyScan.Classes
 
           if  (projectgateway.NodeTyp == QuaneVelEnumProjectNodeTyp.Gateway)
           {
-            if (projectgateway.OnlineState == QuaneVelEnumNodeOnlineState.Connected ||  projectgateway.OnlineState == QuaneVelEnumNodeOnlineState.ConnectedOffline)
+            if (projectgateway.OnlineState == QuaneVelEnumNodeOnlineState.Connected ||  projectgateway.OnlineState == QuaneVelEnumNodeOnlineState.Online)
             {
               // Speichere die Gateways, die verbunden  waren.
               string id = projectgateway.Id;
@@ -808,7 +808,7 @@ namespace PWBaseAddin.TopologyScan.Classes
             m_DisconnectProjectNodeList = null;
 
             if (node.OnlineState == QuaneVelEnumNodeOnlineState.Connected ||
-                node.OnlineState == QuaneVelEnumNodeOnlineState.ConnectedOffline)
+                node.OnlineState == QuaneVelEnumNodeOnlineState.Online)
             {
               clsBaseAction action  = null;
               
@@ -968,7 +968,7 @@ namespace PWBaseAddin.TopologyScan.Classes
                 if (itsgw.NodeTyp == QuaneVelEnumProjectNodeTyp.Gateway)
                 {
                   if (itsgw.OnlineState == QuaneVelEnumNodeOnlineState.Connected ||
-                      itsgw.OnlineState == QuaneVelEnumNodeOnlineState.ConnectedOffline)
+                      itsgw.OnlineState == QuaneVelEnumNodeOnlineState.Online)
                   {
                     // Previous connected setzen, wenn gateway während Scan aused verbunden
                     id = itsgw.Id;

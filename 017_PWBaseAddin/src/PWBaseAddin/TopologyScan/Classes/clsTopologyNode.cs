@@ -707,7 +707,7 @@ namespace PWBaseAddin.TopologyScan.Classes
 				uploaddownloadsupported = enabled;
 
 				if (uploaddownloadsupported)
-					uploaddownloadsupported = m_ProjectNode.CatalogueObject.UseCaseSupported (PWID.Enumerations.QuaneVelEnumDeviceUseCase.UPLOAD_DOWNLOAD);
+					uploaddownloadsupported = m_ProjectNode.CatalogueObject.UseCaseSupported (PWID.Enumerations.QuaneVelEnumDeviceUseCase.UploadDownload);
 
 				if (m_ProjectNode !=  null &&
 					m_ProjectNode .NodeTyp == PWID.Enumerations.QuaneVelEnumProjectNodeTyp.Device)

@@ -174,7 +174,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         // and its first parent is the bus device. Otherwise the parent is the bus
                         // device and its first child names the channel. This assumes Parents or
                         // Children holds at least one entry.
-                        if (this.m_ParentProjectNode.NodeTyp == QuaneVelEnumProjectNodeTyp.pntNetwork)
+                        if (this.m_ParentProjectNode.NodeTyp == QuaneVelEnumProjectNodeTyp.Gateway)
                         {
                             masterName = this.m_ParentProjectNode.Caption;
                             busNode = this.m_ParentProjectNode.Parents[0];
@@ -221,7 +221,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         object objptr = null;
                         string masterName = "";
 
-                        if (this.m_ParentProjectNode.NodeTyp == QuaneVelEnumProjectNodeTyp.pntNetwork)
+                        if (this.m_ParentProjectNode.NodeTyp == QuaneVelEnumProjectNodeTyp.Gateway)
                         {
                             masterName = this.m_ParentProjectNode.Caption;
                             busNode = this.m_ParentProjectNode.Parents[0];

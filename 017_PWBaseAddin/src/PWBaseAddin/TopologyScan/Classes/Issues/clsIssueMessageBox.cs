@@ -89,7 +89,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Issues
                         // its parent's catalogue entry; with neither, nothing spreads.
                         PWID.Interfaces.IQuaneVelDescriptor CatDesc = null;
 
-                        if (Node.ProjectNode != null && Node.ProjectNode.NodeTyp == PWID.Enumerations.QuaneVelEnumProjectNodeTyp.pacTypeDevice)
+                        if (Node.ProjectNode != null && Node.ProjectNode.NodeTyp == PWID.Enumerations.QuaneVelEnumProjectNodeTyp.Device)
                         {
                             // Fall 1
                             CatDesc = Node.ProjectNode.CatalogueObject;
@@ -117,7 +117,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Issues
                                     // as a match.
                                     CatDesc = null;
 
-                                    if (node.ProjectNode != null && node.ProjectNode.NodeTyp == PWID.Enumerations.QuaneVelEnumProjectNodeTyp.pacTypeDevice)
+                                    if (node.ProjectNode != null && node.ProjectNode.NodeTyp == PWID.Enumerations.QuaneVelEnumProjectNodeTyp.Device)
                                     {
                                         // Fall 1
                                         CatDesc = node.ProjectNode.CatalogueObject;

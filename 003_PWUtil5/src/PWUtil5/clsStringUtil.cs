@@ -1,0 +1,112 @@
+using System;
+
+namespace PWUtil5
+{
+   /// <summary>
+   /// String-Hilfsfunktionen.
+   /// </summary>
+   public static class clsStringUtil
+   {
+      /// <summary>
+      /// Liefert den Teil vor dem ersten Trennzeichen; text behält den Rest ("" wenn kein Trennzeichen).
+      /// </summary>
+      public static string NextString(ref string text, string sep)
+      {
+         string part = "";
+         return NextString(ref text, sep, ref part, false);
+      }
+
+      public static string NextString(ref string text, string sep, bool trim)
+      {
+         string part = "";
+         return NextString(ref text, sep, ref part, trim);
+      }
+
+      /// <summary>
+      /// Wie oben; part erhält zusätzlich den abgetrennten Teil, trim entfernt Leerzeichen.
+      /// </summary>
+      public static string NextString(ref string text, string sep, ref string part, bool trim)
+      {
+         if (text == null) text = "";
+         int pos = text.IndexOf(sep, StringComparison.Ordinal);
+         if (pos < 0)
+         {
+            part = text;
+            text = "";
+         }
+         else
+         {
+            part = text.Substring(0, pos);
+            text = text.Substring(pos + sep.Length);
+         }
+         if (trim)
+         {
+            part = part.Trim();
+            text = text.Trim();
+         }
+         return part;
+      }
+
+      /// <summary>Ersetzt %s1, %s2, ... durch die Füllstrings.</summary>
+      public static string FillString(string text, params string[] filllist)
+      {
+         return PWUtil.Language.Classes.Language.FillString(text, filllist);
+      }
+
+      /// <summary>Wandelt Steuerzeichenfolgen (\n, \t) in die Zeichen um.</summary>
+      public static string FormatString(string text)
+      {
+         return text.Replace("\\n", "\n").Replace("\\t", "\t");
+      }
+
+      public static string RemoveBraces(string text)
+      {
+         return text.Trim('{', '}');
+      }
+
+      public static string AnsiToHtml(string text)
+      {
+         return System.Net.WebUtility.HtmlEncode(text);
+      }
+   }
+
+   public static class clsGuid
+   {
+      /// <summary>Neue GUID in geschweiften Klammern, groß oder klein geschrieben.</summary>
+      public static string GetGuid(bool upper = true)
+      {
+         string guid = "{" + Guid.NewGuid().ToString() + "}";
+         return upper ? guid.ToUpper() : guid;
+      }
+
+      public static string RemoveBraces(string guid)
+      {
+         return clsStringUtil.RemoveBraces(guid);
+      }
+   }
+
+   public static class clsXml
+   {
+      public static string GetAttributeValue(System.Xml.XmlNode node, string name, string defvalue)
+      {
+         System.Xml.XmlAttribute attr = node == null || node.Attributes == null ? null : node.Attributes[name];
+         return attr == null ? defvalue : attr.Value;
+      }
+   }
+
+   /// <summary>Stoppuhr für Laufzeitmessungen.</summary>
+   public class clsPerformanceTime
+   {
+      private System.Diagnostics.Stopwatch m_Watch = new System.Diagnostics.Stopwatch();
+
+      public void SetStart() { m_Watch.Restart(); }
+
+      public long TimeElapstMS { get { return m_Watch.ElapsedMilliseconds; } }
+   }
+
+   public enum enumMessageLevel
+   {
+      Error = 1,
+      Details = 2
+   }
+}

@@ -1,0 +1,10 @@
+namespace PWID.Enumerations
+{
+    public enum QuaneVelEnumAddinTyp
+    {
+        NoGUI,
+        CLIENT,
+        Pro,
+        Eclipse3x
+    }
+}

@@ -1,0 +1,8 @@
+namespace PWID.Enumerations
+{
+    public enum QuaneVelEnumErrorMode
+    {
+        @continue = 0,
+        stop = 1
+    }
+}

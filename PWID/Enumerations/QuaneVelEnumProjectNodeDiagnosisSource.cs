@@ -1,0 +1,10 @@
+namespace PWID.Enumerations
+{
+    public enum QuaneVelEnumProjectNodeDiagnosisSource
+    {
+        Undefined,
+        FDT,
+        Protocol,
+        DeviceUpdate
+    }
+}

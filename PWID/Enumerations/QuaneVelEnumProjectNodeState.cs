@@ -1,0 +1,7 @@
+namespace PWID.Enumerations
+{
+    public enum QuaneVelEnumProjectNodeState
+    {
+        HasNone
+    }
+}

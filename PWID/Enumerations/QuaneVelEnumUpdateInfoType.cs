@@ -1,0 +1,8 @@
+namespace PWID.Enumerations
+{
+    public enum QuaneVelEnumUpdateInfoType
+    {
+        None,
+        Download
+    }
+}

@@ -1,0 +1,11 @@
+namespace PWID.Enumerations
+{
+    public enum QuaneVelEnumWindowDisplayTyp
+    {
+        Docked,
+        Document,
+        Normal,
+        UserWindow,
+        AlwaysShowOnTop
+    }
+}

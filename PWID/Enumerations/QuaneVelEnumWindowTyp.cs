@@ -1,0 +1,8 @@
+namespace PWID.Enumerations
+{
+    public enum QuaneVelEnumWindowTyp
+    {
+        Workspace,
+        Progress
+    }
+}

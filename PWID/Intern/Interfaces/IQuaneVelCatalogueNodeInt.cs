@@ -1,0 +1,21 @@
+using System;
+using System.Collections.ObjectModel;
+using System.Drawing;
+using System.Threading;
+using PWID;
+using PWID.Classes;
+using PWID.Enumerations;
+using PWID.EventArgs;
+using PWID.Exceptions;
+using PWID.Interfaces;
+using PWID.Intern.Enumerations;
+using PWID.Intern.Interfaces;
+
+namespace PWID.Intern.Interfaces
+{
+    public interface IQuaneVelCatalogueNodeInt
+    {
+        IAsyncResult BeginGetPersistentData(AsyncCallback callback, object state);
+        string EndGetPersistentData(IAsyncResult asyncResult);
+    }
+}

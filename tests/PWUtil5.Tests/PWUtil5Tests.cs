@@ -1,0 +1,34 @@
+using System;
+using System.IO;
+using System.Threading;
+using Xunit;
+
+namespace PWUtil5.Tests
+{
+    public class PWUtil5Tests
+    {
+        [Fact]
+        public void LanguageReturnsFileTextAndDefaultForMissingKey()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
+            Directory.CreateDirectory(dir);
+            File.WriteAllText(Path.Combine(dir, "TESTLNG.ENG"),
+                "[Main]\r\nLanguage=English\r\nFile=TESTLNG.ENG\r\nLCID=409\r\n[frmTest]\r\nCaption=Hello\r\n");
+            var lang = new clsLanguage(dir, "TESTLNG", "TESTENG.CHM", "ENG", "English", 1033);
+
+            Assert.Equal("Hello", lang.GetString("frmTest", "Caption", "Hallo"));
+            Assert.Equal("Vorgabe", lang.GetString("frmTest", "Missing", "Vorgabe"));
+        }
+
+        [Fact]
+        public void FactoryHandsWorkerExceptionToEndAction()
+        {
+            var par = new ActionParameter(new AsyncResult<bool>(null, null), "");
+            IAsyncResult ar = AsyncResultFactory.StartAction(par, state =>
+                ((AsyncResult<bool>)((ActionParameter)state).AsyncResult).SetAsCompleted(new InvalidOperationException("worker"), false));
+
+            var ex = Assert.Throws<InvalidOperationException>(() => AsyncResultFactory.EndActionBool(ar));
+            Assert.Equal("worker", ex.Message);
+        }
+    }
+}
