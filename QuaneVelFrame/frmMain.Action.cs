@@ -1,0 +1,72 @@
+using System;
+using PWID.Enumerations;
+using PWID.Interfaces;
+using PWID.Intern.Interfaces;
+using PWUtil5;
+
+namespace QuaneVelFrame
+{
+    /// <summary>
+    /// IQuaneVelUIKernelAction: user actions on project, catalogue and clipboard nodes. The short forms
+    /// start the kernel's action and give its invoke id ("" when nothing started); they do not wait, as
+    /// the add-ins call them on the GUI thread.
+    /// </summary>
+    public partial class frmMain
+    {
+        public IQuaneVelUIKernelAction Action => this;
+
+        public string ProjectAddCatalogueNode(string invokeid, IQuaneVelProjectNode parent, IQuaneVelCatalogueNode node)
+        {
+            if (parent == null || node == null) return "";
+            m_PWBO.Project.BeginAddProjectNodeFromCatalogue(invokeid, parent.Id, node.Id, ProjectDone, null);
+            return invokeid;
+        }
+
+        public string ProjectAddClipboardNode(string invokeid, IQuaneVelProjectNode parent, IQuaneVelClipboardNode node)
+        {
+            if (parent == null || node == null) return "";
+            m_PWBO.Project.BeginAddProjectNodeFromClipboard(invokeid, parent.Id, node.Id, ProjectDone, null);
+            return invokeid;
+        }
+
+        public string ClipboardAddProjectNode(string invokeid, IQuaneVelProjectNode node)
+        {
+            if (node == null) return "";
+            m_PWBO.Clipboard.BeginAddProjectNode(invokeid, node, ProjectDone, null);
+            return invokeid;
+        }
+
+        public string ProjectExchangeProjectNode(string invokeid, IQuaneVelProjectNode node, IQuaneVelCatalogueNode catnode)
+        {
+            if (node == null || catnode == null) return "";
+            BeginExchangeProjectNode(invokeid, node, catnode, ProjectDone, null);
+            return invokeid;
+        }
+
+        public IAsyncResult BeginExchangeProjectNode(string invokeid, IQuaneVelProjectNode node, IQuaneVelCatalogueNode catnode, AsyncCallback callback, object state)
+            => m_PWBO.Project.BeginExchangeProjectNode(invokeid, node.Id, catnode.Id, callback, state);
+        public string EndExchangeProjectNode(IAsyncResult asyncResult) => m_PWBO.Project.EndExchangeProjectNode(asyncResult);
+
+        public string DoProjectNodeAction(string invokeid, IQuaneVelProjectNode node, QuaneVelEnumUserinterfaceType typ, string typinfo)
+        {
+            if (node == null) return "";
+            BeginDoProjectNodeAction(invokeid, node, typ, typinfo, true, null, null);
+            return invokeid;
+        }
+
+        /// <summary>
+        /// Shows the node's window for the type; a node without one starts the function itself. The
+        /// result is the window id (or the node's reference id).
+        /// </summary>
+        public IAsyncResult BeginDoProjectNodeAction(string invokeid, IQuaneVelProjectNode node, QuaneVelEnumUserinterfaceType typ, string typinfo, bool verbose, AsyncCallback callback, object state)
+        {
+            return Run(callback, state, () =>
+            {
+                string id = ShowWindow(invokeid, node, typ, typinfo, null, null, false, false);
+                if (id == "" && node is IQuaneVelProjectNodeInt n) id = n.EndStartApplication(n.BeginStartApplication(typ, typinfo, null, null));
+                return id;
+            });
+        }
+        public string EndDoProjectNodeAction(IAsyncResult asyncResult) => AsyncResultFactory.EndActionString(asyncResult);
+    }
+}
