@@ -17,7 +17,6 @@ namespace Crownwood.DotNetMagic.Controls
         public SlidingTitleBar()
         {
             SetStyle(ControlStyles.AllPaintingInWmPaint | ControlStyles.OptimizedDoubleBuffer | ControlStyles.ResizeRedraw | ControlStyles.UserPaint, true);
-            m_Panel.Dock = DockStyle.Fill;
             Controls.Add(m_Panel);
         }
 
@@ -41,7 +40,14 @@ namespace Crownwood.DotNetMagic.Controls
         {
             if (m_Panel.Height > 0) m_PanelHeight = m_Panel.Height;
             if (!m_Panel.Visible) m_TitleHeight = Height;
-            Padding = new Padding(0, m_TitleHeight, 0, 0);
+            PerformLayout();
+        }
+
+        // The panel fills the space below the title strip.
+        protected override void OnLayout(LayoutEventArgs e)
+        {
+            base.OnLayout(e);
+            m_Panel.SetBounds(0, m_TitleHeight, Width, Math.Max(0, Height - m_TitleHeight));
         }
 
         void Toggle()

@@ -91,8 +91,15 @@ namespace Crownwood.DotNetMagic.Controls
             using (var brush = new SolidBrush(ForeColor))
             {
                 fmt.FormatFlags = StringFormatFlags.NoWrap;
-                if (m_Direction == LayoutDirection.Vertical) fmt.FormatFlags |= StringFormatFlags.DirectionVertical;
+                if (m_Direction == LayoutDirection.Vertical)
+                {
+                    // Vertical text: drawn turned by 90 degrees, reading from top to bottom.
+                    e.Graphics.TranslateTransform(txt.Right, txt.Top);
+                    e.Graphics.RotateTransform(90);
+                    txt = new Rectangle(0, 0, txt.Height, txt.Width);
+                }
                 e.Graphics.DrawString(Text, Font, brush, txt, fmt);
+                e.Graphics.ResetTransform();
             }
         }
 

@@ -103,7 +103,7 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         const int InvalidRowHandle = int.MinValue;
         GridControl m_Grid;
-        bool m_Initializing, m_Built;
+        bool m_Initializing, m_Built, m_Refreshing;
         int m_LastFocused = InvalidRowHandle;
         List<int> m_Order = new List<int>();
 
@@ -160,7 +160,7 @@ namespace DevExpress.XtraGrid.Views.Grid
             set
             {
                 var dgv = m_Grid.Grid;
-                var col = dgv.Columns.GetFirstColumn(DataGridViewElementStates.Visible);
+                var col = dgv.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex).FirstOrDefault();
                 if (col != null && value >= 0 && value < dgv.RowCount) dgv.CurrentCell = dgv[col.Index, value];
             }
         }
@@ -261,12 +261,7 @@ namespace DevExpress.XtraGrid.Views.Grid
                 var edit = dgv.CurrentCell == null ? null : Columns[dgv.CurrentCell.ColumnIndex].ColumnEdit as RepositoryItemCheckEdit;
                 if (dgv.IsCurrentCellDirty && edit != null) edit.OnEditValueChanged();
             };
-            dgv.CurrentCellChanged += (s, e) =>
-            {
-                if (FocusedRowHandle == m_LastFocused) return;
-                m_LastFocused = FocusedRowHandle;
-                FocusedRowChanged?.Invoke(this, new FocusedRowChangedEventArgs());
-            };
+            dgv.CurrentCellChanged += (s, e) => { if (!m_Refreshing) OnFocusChanged(); };
             dgv.ColumnHeaderMouseClick += (s, e) =>
             {
                 var c = Columns[e.ColumnIndex];
@@ -284,6 +279,13 @@ namespace DevExpress.XtraGrid.Views.Grid
             dgv.DoubleClick += (s, e) => DoubleClick?.Invoke(this, e);
             m_Grid.FindBox.TextChanged += (s, e) => DataChanged();
             DataChanged();
+        }
+
+        void OnFocusChanged()
+        {
+            if (FocusedRowHandle == m_LastFocused) return;
+            m_LastFocused = FocusedRowHandle;
+            FocusedRowChanged?.Invoke(this, new FocusedRowChangedEventArgs());
         }
 
         // Fixed-left columns first, then by VisibleIndex (hidden ones last).
@@ -317,14 +319,13 @@ namespace DevExpress.XtraGrid.Views.Grid
                     sort.Column.Column.HeaderCell.SortGlyphDirection = sort.SortOrder == ColumnSortOrder.Ascending ? SortOrder.Ascending : SortOrder.Descending;
             }
             m_Order = rows.ToList();
-            if (dgv.Columns.Count > 0)
-            {
-                dgv.RowCount = 0;
-                dgv.RowCount = m_Order.Count;
-            }
+            m_Refreshing = true;
+            if (dgv.Columns.Count > 0) dgv.RowCount = m_Order.Count;
             int handle = focused == null || list == null ? -1 : m_Order.IndexOf(list.IndexOf(focused));
             if (handle >= 0) FocusedRowHandle = handle;
+            m_Refreshing = false;
             dgv.Invalidate();
+            OnFocusChanged();
         }
 
         class ObjectComparer : IComparer<object>
@@ -341,7 +342,6 @@ namespace DevExpress.XtraGrid.Views.Grid
             if (e.RowIndex < 0 || e.ColumnIndex < 0 || CustomDrawCell == null) return;
             var column = Columns[e.ColumnIndex];
             bool selected = (e.State & DataGridViewElementStates.Selected) != 0;
-            e.PaintBackground(e.ClipBounds, selected);
             var appearance = new AppearanceObject
             {
                 Font = column.AppearanceCell.Font ?? e.CellStyle.Font,
@@ -350,6 +350,8 @@ namespace DevExpress.XtraGrid.Views.Grid
             };
             using (var cache = new GraphicsCache())
             {
+                e.Graphics.FillRectangle(cache.GetSolidBrush(appearance.BackColor), e.CellBounds);
+                e.Paint(e.ClipBounds, DataGridViewPaintParts.Border);
                 var args = new RowCellCustomDrawEventArgs(column, e.RowIndex, e.CellBounds, e.Graphics, appearance, cache);
                 CustomDrawCell(this, args);
                 e.Handled = args.Handled;
