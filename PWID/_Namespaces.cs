@@ -16,3 +16,5 @@ namespace PWID.Intern { internal static class NamespaceAnchor { } }
 namespace PWID.GUI.Common { internal static class NamespaceAnchor { } }
 namespace PWID.GUI.Interfaces { internal static class NamespaceAnchor { } }
 namespace PWID.GUI.Wnd.GUI2 { internal static class NamespaceAnchor { } }
+namespace PWID.Interfaces.BaseInterfaces { internal static class NamespaceAnchor { } }
+namespace PWID.Interfaces.NodeItemInformationCapabilities { internal static class NamespaceAnchor { } }

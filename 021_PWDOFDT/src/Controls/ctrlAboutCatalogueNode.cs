@@ -100,7 +100,7 @@ namespace PWDO_FDT.Controls
                     m_Language = new clsControlLanguageHelper(m_MainLanguage, this);
 
                     //Jetzt diese an das aktuelle Window anhängen
-                    Wnd.BeginSetCaption(clsGuid.GetGuid(false), sourceBase.Name + " Info");
+                    Wnd.BeginSetCaption(clsGuid.GetGuid(false), sourceBase.Name + " Info", null, null);
 
                     // DE: Erstellen des Textes für DTM - Information
                     // EN: creation of the DTM - information text

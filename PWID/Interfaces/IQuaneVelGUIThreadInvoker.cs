@@ -1,0 +1,22 @@
+using System;
+using System.Collections.ObjectModel;
+using System.Drawing;
+using System.Threading;
+using PWID;
+using PWID.Classes;
+using PWID.Enumerations;
+using PWID.EventArgs;
+using PWID.Exceptions;
+using PWID.Interfaces;
+using PWID.Intern.Enumerations;
+using PWID.Intern.Interfaces;
+
+namespace PWID.Interfaces
+{
+    public interface IQuaneVelGUIThreadInvoker
+    {
+        bool InvokeRequired { get; }
+        object Invoke(Delegate method, params object[] args);
+        IAsyncResult BeginInvoke(Delegate method, params object[] args);
+    }
+}

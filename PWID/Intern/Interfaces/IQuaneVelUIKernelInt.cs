@@ -1,0 +1,20 @@
+using System;
+using System.Collections.ObjectModel;
+using System.Drawing;
+using System.Threading;
+using PWID;
+using PWID.Classes;
+using PWID.Enumerations;
+using PWID.EventArgs;
+using PWID.Exceptions;
+using PWID.Interfaces;
+using PWID.Intern.Enumerations;
+using PWID.Intern.Interfaces;
+
+namespace PWID.Intern.Interfaces
+{
+    public interface IQuaneVelUIKernelInt
+    {
+        bool SetExternalControl(IQuaneVelProjectNode node, IQuaneVelControl control);
+    }
+}
