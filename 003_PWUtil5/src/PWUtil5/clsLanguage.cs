@@ -15,7 +15,22 @@ namespace PWUtil5
       {
       }
 
+      /// <summary>Sprachdateien im Programmpfad des QuaneVel (quanevel.Path).</summary>
+      public clsLanguage(PWID.Interfaces.IQuaneVelSystemInformation quanevel, string langdesfile, string helpfile, string defext = "GER", string defname = "Deutsch", int lcid = 1031)
+         : this(quanevel.Path, langdesfile, helpfile, defext, defname, lcid)
+      {
+      }
+
       public bool SetLanguageLcid(int lcid) { return SetLanguageLCID(lcid); }
+
+      /// <summary>raiseevent false: LanguageChanged bleibt aus, die Auswahl wechselt trotzdem.</summary>
+      public bool SetLanguageLcid(int lcid, bool raiseevent)
+      {
+         bool suppress = SuppressLanguageChangeEvent;
+         SuppressLanguageChangeEvent = suppress || !raiseevent;
+         try { return SetLanguageLCID(lcid); }
+         finally { SuppressLanguageChangeEvent = suppress; }
+      }
 
       public int SelectedLCID { get { return SelectedLanguage.LCID; } }
 

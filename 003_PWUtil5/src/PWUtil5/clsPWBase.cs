@@ -1,13 +1,15 @@
 using System;
 using System.Drawing;
+using PWID.Enumerations;
+using PWID.Interfaces;
 
 namespace PWUtil5
 {
    /// <summary>
-   /// Basisklasse der QuaneVel-Objekte: Id und Informationen, von Unterklassen überschreibbar.
-   /// (ObjectTyp und die PWID-Schnittstellen IQuaneVelDescriptor/IQuaneVelInfomation fehlen noch, PWID baut nicht.)
+   /// Basisklasse der QuaneVel-Objekte: IQuaneVelDescriptor und IQuaneVelInfomation, von Unterklassen
+   /// über die IQuaneVelDescriptor_*/IQuaneVelInfomation_*-Eigenschaften überschreibbar.
    /// </summary>
-   public abstract class clsPWBase : clsBase
+   public abstract class clsPWBase : clsBase, IQuaneVelDescriptor, IQuaneVelInfomation
    {
       private string m_Id = "";
 
@@ -21,10 +23,22 @@ namespace PWUtil5
          }
       }
 
+      protected virtual QuaneVelEnumObjectTyp IQuaneVelDescriptor_ObjectTyp { get { return default(QuaneVelEnumObjectTyp); } }
+
       protected virtual string IQuaneVelInfomation_Name { get { return GetType().Name; } }
 
       protected virtual string IQuaneVelInfomation_Description { get { return ""; } }
 
       protected virtual Icon IQuaneVelInfomation_Icon { get { return null; } }
+
+      string IQuaneVelDescriptor.Id { get { return IQuaneVelDescriptor_id; } }
+      QuaneVelEnumObjectTyp IQuaneVelDescriptor.ObjectTyp { get { return IQuaneVelDescriptor_ObjectTyp; } }
+      /// <summary>Version der Assembly der Unterklasse.</summary>
+      string IQuaneVelDescriptor.Version { get { return GetType().Assembly.GetName().Version.ToString(); } }
+      string IQuaneVelInfomation.Name { get { return IQuaneVelInfomation_Name; } }
+      string IQuaneVelInfomation.Description { get { return IQuaneVelInfomation_Description; } }
+      Icon IQuaneVelInfomation.Icon { get { return IQuaneVelInfomation_Icon; } }
+      string IQuaneVelInfomation.Company { get { return ""; } }
+      Icon IQuaneVelInfomation.CompanyIcon { get { return null; } }
    }
 }
