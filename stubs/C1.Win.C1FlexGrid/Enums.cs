@@ -14,7 +14,7 @@ namespace C1.Win.C1FlexGrid
     public enum BorderStyleEnum { None, Flat }
     public enum CheckEnum { None, Checked, Unchecked }
     public enum GlyphEnum { Ascending, Descending }
-    public enum NodeMoveEnum { ChildOf }
+    public enum NodeMoveEnum { Out, Up, ChildOf }
 
     [Flags]
     public enum SortFlags { None = 0, Ascending = 1, Descending = 2 }
