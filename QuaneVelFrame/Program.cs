@@ -11,6 +11,9 @@ namespace QuaneVelFrame
         {
             string path = AppDomain.CurrentDomain.BaseDirectory;
             clsRegistryData.Apply(Path.Combine(path, "QuaneVelFrame.reg"), path);
+            // The installer also creates the common application data folder (and gives everyone full
+            // control there, which only Windows can set); the kernel then does not set that rule itself.
+            Directory.CreateDirectory(new clsSystemInformation().CommonAppSettingsPath);
             Application.EnableVisualStyles();
             Application.Run(new frmMain(args));
         }

@@ -25,7 +25,6 @@ namespace QuaneVelFrame
         public RegistryKey KeySettings => Registry.CurrentUser.CreateSubKey(CREGPATH + "Settings");
         public RegistryKey KeyAddins => Registry.LocalMachine.CreateSubKey(CREGPATH + "PWADDIN");
         public string CommonAppSettingsPath => Value("CommonAppSettingsPath", Path);
-        public string LanguagePath => Value("LanguagePath", Path);
         public string XMLSchemaPath => Value("XMLSchemaPath", Path);
         public string XSLTemplatePath => Value("XSLTemplatePath", Path);
         public string TemplatePath => Value("TemplatePath", Path);

@@ -36,16 +36,20 @@ namespace QuaneVelFrame
             return invokeid;
         }
 
-        public string ProjectExchangeProjectNode(string invokeid, IQuaneVelProjectNode node, IQuaneVelCatalogueNode catnode)
+        /// <summary>
+        /// Exchanges the node for the catalogue node selected in the kernel; the result is the new node.
+        /// </summary>
+        public IAsyncResult BeginExchangeProjectNode(string invokeid, IQuaneVelProjectNode node, AsyncCallback callback, object state)
         {
-            if (node == null || catnode == null) return "";
-            BeginExchangeProjectNode(invokeid, node, catnode, ProjectDone, null);
-            return invokeid;
+            return Run<IQuaneVelProjectNode>(callback, state, () =>
+            {
+                IQuaneVelCatalogueNode cat = m_PWBO.SelectedCatalogueNode;
+                if (node == null || cat == null) return null;
+                string id = m_PWBO.Project.EndExchangeProjectNode(m_PWBO.Project.BeginExchangeProjectNode(invokeid, node.Id, cat.Id, null, null));
+                return m_PWBO.Project.GetProjectNode(id);
+            });
         }
-
-        public IAsyncResult BeginExchangeProjectNode(string invokeid, IQuaneVelProjectNode node, IQuaneVelCatalogueNode catnode, AsyncCallback callback, object state)
-            => m_PWBO.Project.BeginExchangeProjectNode(invokeid, node.Id, catnode.Id, callback, state);
-        public string EndExchangeProjectNode(IAsyncResult asyncResult) => m_PWBO.Project.EndExchangeProjectNode(asyncResult);
+        public IQuaneVelProjectNode EndExchangeProjectNode(IAsyncResult asyncResult) => AsyncResultFactory.EndAction<IQuaneVelProjectNode>(asyncResult);
 
         public string DoProjectNodeAction(string invokeid, IQuaneVelProjectNode node, QuaneVelEnumUserinterfaceType typ, string typinfo)
         {
@@ -67,6 +71,5 @@ namespace QuaneVelFrame
                 return id;
             });
         }
-        public string EndDoProjectNodeAction(IAsyncResult asyncResult) => AsyncResultFactory.EndActionString(asyncResult);
     }
 }

@@ -51,7 +51,7 @@ namespace QuaneVelFrame
         {
             lock (m_Windows) m_Windows.Remove(w);
             if (w.Page != null) { m_Tabs.TabPages.Remove(w.Page); w.Page.Dispose(); }
-            w.Close();
+            if (w.Dialog != null) w.Dialog.Close();
             if (!w.Modal) w.Dispose();
         }
 
@@ -81,22 +81,18 @@ namespace QuaneVelFrame
         }
 
         /// <summary>
-        /// Creates the window for the source's control (asked from the source, or given) and shows it as
-        /// a tab, or as a dialog when modal; the result is the window id, "" when nothing was shown. A
-        /// modal window's result comes when it is closed.
+        /// Creates the window for the source's control (asked from the source, or given) and initialises
+        /// the control; null when there is none or it refuses.
         /// </summary>
-        private string ShowWindow(string invokeid, IQuaneVelDescriptor source, QuaneVelEnumUserinterfaceType typ, string typinfo,
+        private frmWindow CreateWindow(string invokeid, IQuaneVelDescriptor source, QuaneVelEnumUserinterfaceType typ, string typinfo,
             EventHandler<QuaneVelEventWindowArgs> loaded, IQuaneVelControl control, bool modal, bool progress)
         {
-            QuaneVelEventShowWindowValidArgs valid = new QuaneVelEventShowWindowValidArgs(invokeid, source, typ, typinfo);
-            (modal ? ShowModalWindowValidEvent : ShowWindowValidEvent)?.Invoke(this, valid);
-            if (valid.Cancel) return "";
             if (control == null && !progress)
             {
                 if (source is IQuaneVelControlInformation ci)
                 {
                     QuaneVelUserInterfaceInformation info = ci.EndGetUserInterfaceInfo(ci.BeginGetUserInterfaceInfo(typ, typinfo, null, null));
-                    if (info == null) return "";
+                    if (info == null) return null;
                     Type t = ControlType(source, info.Control);
                     control = (IQuaneVelControl)Invoke(new Func<object>(() => Activator.CreateInstance(t)));
                 }
@@ -104,14 +100,14 @@ namespace QuaneVelFrame
                 {
                     control = pn.EndGetWindowControl(pn.BeginGetWindowControl(typ, typinfo, null, null));
                 }
-                if (control == null) return "";
+                if (control == null) return null;
             }
             frmWindow w = (frmWindow)Invoke(new Func<frmWindow>(() => new frmWindow(this, source, typ, typinfo, (Control)control) { Modal = modal, Text = (source as IQuaneVelProcessInformation)?.WindowTitle ?? "" }));
             lock (m_Windows) m_Windows.Add(w);
             if (control != null && !control.EndInitialise((IAsyncResult)Invoke(new Func<IAsyncResult>(() => control.BeginInitialise(w, source, typ, typinfo, null, null)))))
             {
                 Invoke((MethodInvoker)(() => RemoveWindow(w)));
-                return "";
+                return null;
             }
             QuaneVelEventWindowArgs args = new QuaneVelEventWindowArgs(invokeid, w);
             w.LoadedEvent += (s, e) =>
@@ -119,16 +115,39 @@ namespace QuaneVelFrame
                 if (loaded != null) ThreadPool.QueueUserWorkItem(delegate { loaded(this, args); });
                 WindowLoadEvent?.Invoke(this, args);
             };
+            return w;
+        }
+
+        /// <summary>
+        /// Shows the window as a tab, or as a dialog when modal (fixed border when dialog); the result is
+        /// the window id, "" when nothing was shown. A modal window's result comes when it is closed.
+        /// </summary>
+        private string ShowWindow(string invokeid, IQuaneVelDescriptor source, QuaneVelEnumUserinterfaceType typ, string typinfo,
+            EventHandler<QuaneVelEventWindowArgs> loaded, IQuaneVelControl control, bool modal, bool progress, bool dialog = false)
+        {
+            QuaneVelEventShowWindowValidArgs valid = new QuaneVelEventShowWindowValidArgs(invokeid, source, typ, typinfo);
+            (modal ? ShowModalWindowValidEvent : ShowWindowValidEvent)?.Invoke(this, valid);
+            if (valid.Cancel) return "";
+            frmWindow w = CreateWindow(invokeid, source, typ, typinfo, loaded, control, modal, progress);
+            if (w == null) return "";
+            w.Dock = DockStyle.Fill;
             if (modal)
             {
-                Invoke((MethodInvoker)(() => w.ShowDialog(this)));
+                Invoke((MethodInvoker)delegate
+                {
+                    w.Dialog = new Form { Text = w.Text, ClientSize = w.Size, StartPosition = FormStartPosition.CenterParent,
+                        FormBorderStyle = dialog ? FormBorderStyle.FixedDialog : FormBorderStyle.Sizable };
+                    w.Dialog.Controls.Add(w);
+                    w.Dialog.FormClosing += w.Dialog_FormClosing;
+                    w.Dialog.ShowDialog(this);
+                    w.Dialog.Dispose();
+                });
                 w.Dispose();
             }
             else
             {
                 Invoke((MethodInvoker)delegate
                 {
-                    w.TopLevel = false; w.FormBorderStyle = FormBorderStyle.None; w.Dock = DockStyle.Fill;
                     w.Page = new TabPage(w.Text);
                     w.Page.Controls.Add(w);
                     m_Tabs.TabPages.Add(w.Page);
@@ -141,11 +160,22 @@ namespace QuaneVelFrame
 
         public IAsyncResult BeginShowWindow(string invokeid, IQuaneVelDescriptor source, QuaneVelEnumUserinterfaceType typ, string typinfo, AsyncCallback callback, object state)
             => Run(callback, state, () => ShowWindow(invokeid, source, typ, typinfo, null, null, false, false));
+        public IAsyncResult BeginShowWindow(string invokeid, IQuaneVelDescriptor source, QuaneVelEnumUserinterfaceType typ, string typinfo, IQuaneVelControl control, AsyncCallback callback, object state)
+            => Run(callback, state, () => ShowWindow(invokeid, source, typ, typinfo, null, control, false, false));
         public string EndShowWindow(IAsyncResult asyncResult) => AsyncResultFactory.EndActionString(asyncResult);
 
         public IAsyncResult BeginShowModalWindow(string invokeid, IQuaneVelDescriptor source, QuaneVelEnumUserinterfaceType typ, string typinfo, EventHandler<QuaneVelEventWindowArgs> loaded, AsyncCallback callback, object state)
             => Run(callback, state, () => ShowWindow(invokeid, source, typ, typinfo, loaded, null, true, false));
+        public IAsyncResult BeginShowModalWindow(string invokeid, IQuaneVelDescriptor source, QuaneVelEnumUserinterfaceType typ, string typinfo, EventHandler<QuaneVelEventWindowArgs> loaded, IQuaneVelControl control, bool dialog, AsyncCallback callback, object state)
+            => Run(callback, state, () => ShowWindow(invokeid, source, typ, typinfo, loaded, control, true, false, dialog));
         public string EndShowModalWindow(IAsyncResult asyncResult) => AsyncResultFactory.EndActionString(asyncResult);
+
+        /// <summary>
+        /// The window around the source's control, not hosted: the caller places the control itself.
+        /// </summary>
+        public IAsyncResult BeginGetWindowControl(IQuaneVelDescriptor source, QuaneVelEnumUserinterfaceType typ, string typinfo, AsyncCallback callback, object state)
+            => Run<IQuaneVelWindow>(callback, state, () => CreateWindow(clsGuid.GetGuid(false), source, typ, typinfo, null, null, false, false));
+        public IQuaneVelWindow EndGetWindowControl(IAsyncResult asyncResult) => AsyncResultFactory.EndAction<IQuaneVelWindow>(asyncResult);
 
         /// <summary>
         /// The modal progress window; an add-in may supply its own through SetExternalProgressWindow.
@@ -226,7 +256,6 @@ namespace QuaneVelFrame
                 return true;
             });
         }
-        public bool EndShowDeviceMenu(IAsyncResult asyncResult) => AsyncResultFactory.EndActionBool(asyncResult);
 
         /// <summary>
         /// The plant node's menu is the menu of the project node it stands for.
@@ -236,7 +265,6 @@ namespace QuaneVelFrame
             if (node.ProjectNode != null) return BeginShowDeviceMenu(invokeid, node.ProjectNode, callback, state);
             return Run(callback, state, () => false);
         }
-        public bool EndShowPlantNodeMenu(IAsyncResult asyncResult) => AsyncResultFactory.EndActionBool(asyncResult);
 
         /// <summary>
         /// Runs the load actions one after the other under a progress window.

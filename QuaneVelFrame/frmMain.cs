@@ -78,11 +78,15 @@ namespace QuaneVelFrame
         private void KernelInitialised(IAsyncResult ar)
         {
             bool ok;
+            string error = "The kernel did not start (see its messages).";
             try { ok = m_PWBO.EndInitialise(ar); }
-            catch (Exception ex) { MessageBox.Show(ex.Message, Text); ok = false; }
+            catch (Exception ex) { error = ex.Message; ok = false; }
             if (!ok)
             {
-                BeginInvoke((MethodInvoker)delegate { m_Terminated = true; Close(); });
+                // The main window stays, without the kernel's functions, and says why.
+                m_PWBO = null;
+                BeginInvoke((MethodInvoker)delegate { m_StatusText.Text = error; });
+                BeginShowMessageBox(clsGuid.GetGuid(false), null, error, Text, QuaneVelEnumMessageTypes.vbCritical, null, null);
                 return;
             }
             LoadAddins();

@@ -9,10 +9,10 @@ using PWUtil5;
 namespace QuaneVelFrame
 {
     /// <summary>
-    /// The frame's IQuaneVelWindow: a form around an add-in's control (or a progress bar), shown as a tab of
-    /// the main window or as a modal dialog.
+    /// The frame's IQuaneVelWindow: a user control around an add-in's control (or a progress bar), shown as a
+    /// tab of the main window, in a modal dialog, or handed to the caller (GetWindowControl).
     /// </summary>
-    internal class frmWindow : Form, IQuaneVelWindow
+    internal class frmWindow : UserControl, IQuaneVelWindow
     {
         private readonly frmMain m_Main;
         private readonly string m_Id = clsGuid.GetGuid(false);
@@ -22,6 +22,7 @@ namespace QuaneVelFrame
         internal IQuaneVelControl QControl;
         internal TabPage Page;
         internal bool Modal;
+        internal Form Dialog;
         private bool m_Unloaded;
         private ProgressBar m_Progress;
         private Label m_State;
@@ -43,11 +44,10 @@ namespace QuaneVelFrame
                 ctrl.Dock = DockStyle.Fill;
                 Controls.Add(ctrl);
             }
-            StartPosition = FormStartPosition.CenterParent;
-            Shown += (s, e) => LoadedEvent?.Invoke(this, new QuaneVelEventBaseArgs());
+            Load += (s, e) => LoadedEvent?.Invoke(this, new QuaneVelEventBaseArgs());
         }
 
-        protected override void OnFormClosing(FormClosingEventArgs e)
+        internal void Dialog_FormClosing(object sender, FormClosingEventArgs e)
         {
             // Closing by the user goes through BeginUnload, so the control may refuse.
             if (!m_Unloaded && e.CloseReason == CloseReason.UserClosing)
@@ -55,15 +55,16 @@ namespace QuaneVelFrame
                 e.Cancel = true;
                 ((IQuaneVelWindow)this).BeginUnload(clsGuid.GetGuid(false), null, null);
             }
-            base.OnFormClosing(e);
         }
 
         public string Id => m_Id;
+        public QuaneVelEnumObjectTyp ObjectTyp => Modal ? QuaneVelEnumObjectTyp.ModalWindow : QuaneVelEnumObjectTyp.UI;
+        public string Version => QuaneVel.PWVersion.CVERSION;
         public string Caption => Text;
         public IQuaneVelDescriptor Source => m_Source;
         public QuaneVelEnumUserinterfaceType UiTyp => m_UiTyp;
         public string UiTypInfo => m_UiTypInfo;
-        public QuaneVelEnumWindowTyp WindowTyp => Modal ? QuaneVelEnumWindowTyp.Workspace : QuaneVelEnumWindowTyp.Workspace;
+        public QuaneVelEnumWindowTyp WindowTyp => m_Progress != null ? QuaneVelEnumWindowTyp.Progress : QuaneVelEnumWindowTyp.Workspace;
 
         public IAsyncResult BeginSetCaption(string invokeid, string caption, AsyncCallback callback, object state)
         {
@@ -72,6 +73,7 @@ namespace QuaneVelFrame
             {
                 Text = caption;
                 if (Page != null) Page.Text = caption;
+                if (Dialog != null) Dialog.Text = caption;
                 SetCaptionEvent?.Invoke(this, new QuaneVelEventActionBaseArgs(invokeid, true, null));
                 ar.SetAsCompleted(true, false);
             });
@@ -98,7 +100,7 @@ namespace QuaneVelFrame
             AsyncResult<bool> ar = new AsyncResult<bool>(callback, state);
             m_Main.BeginInvoke((MethodInvoker)delegate
             {
-                if (Page != null) ((TabControl)Page.Parent).SelectedTab = Page; else Activate();
+                if (Page != null) ((TabControl)Page.Parent).SelectedTab = Page; else Dialog?.Activate();
                 ShowEvent?.Invoke(this, new QuaneVelEventActionBaseArgs(invokeid, true, null));
                 ar.SetAsCompleted(true, false);
             });

@@ -109,7 +109,7 @@ Public Class clsAddin
                         ret = New QuaneVelUserInterfaceInformation("ctrlClipboard")
                     End Select
                 ' The info view is the about control regardless of typinfo.
-                Case QuaneVelEnumUserinterfaceType.Information
+                Case QuaneVelEnumUserinterfaceType.Information, QuaneVelEnumUserinterfaceType.About
                     ret = New QuaneVelUserInterfaceInformation("ctrlAbout")
                 End Select
             Catch e As Exception
@@ -213,7 +213,7 @@ Public Class clsAddin
                 ' rather than an empty list.
                 AsyncResult.SetAsCompleted(ret.AsReadOnly(), False)
             Else
-                AsyncResult.SetAsCompleted(Nothing, False)
+                AsyncResult.SetAsCompleted(CType(Nothing, Exception), False)
             End If
 
             PWDebug.TraceOut(Nothing)

@@ -590,6 +590,13 @@ Partial Public Class ctrlClipboard
         End If
     End Sub
 
+    Private Sub treeProject_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        m_LastMouseButton = e.Button
+        ' A drag starts once the pointer leaves the system drag box around this point.
+        Dim dragSize As Size = System.Windows.Forms.SystemInformation.DragSize
+        m_DragBox = New Rectangle(New Point(e.X - dragSize.Width \ 2, e.Y - dragSize.Height \ 2), dragSize)
+    End Sub
+
     Private Sub treeProject_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles treeProject.MouseUp
         m_DragBox = Rectangle.Empty
     End Sub

@@ -141,6 +141,32 @@ Public Class ctrlTreeView
 
 #End Region
 
+#Region "Public Methods"
+    ''' <summary>
+    ''' Sorts the direct children of node by their text with CompareNodes, as TVM_SORTCHILDRENCB would.
+    ''' </summary>
+    Public Sub SortChildNodes(ByVal node As TreeNode)
+        Dim items As New List(Of TreeNode)
+        Dim order As New List(Of Integer)
+        Dim keys As String = ""
+        For Each n As TreeNode In node.Nodes
+            items.Add(n)
+            order.Add(items.Count)
+            keys = keys & n.Text & CSEP
+        Next
+        Dim sortKeys As IntPtr = Marshal.StringToBSTR(keys)
+        Try
+            order.Sort(Function(a, b) CompareNodes(New IntPtr(a), New IntPtr(b), sortKeys))
+        Finally
+            Marshal.FreeBSTR(sortKeys)
+        End Try
+        node.Nodes.Clear()
+        For Each i As Integer In order
+            node.Nodes.Add(items(i - 1))
+        Next
+    End Sub
+#End Region
+
 #Region "Suppress double click"
     Protected Overrides Sub WndProc(ByRef m As Message)
         Dim hdr, nmhdr2 As NMHDR

@@ -147,7 +147,7 @@ Public Class clsCatalogueStateRestore
                 catstate = m_CatalogueNotVisibleCol.Item(hash)
                 ' Stored states are always hidden, so this call only ever hides nodes.
                 If catstate IsNot Nothing AndAlso nod.Visible <> catstate.Visible Then
-                    Call nod.BeginSetVisible(clsGuid.GetGuid, catstate.Visible)
+                    Call nod.BeginSetVisible(clsGuid.GetGuid, catstate.Visible, Nothing, Nothing)
                 End If
             Next
 

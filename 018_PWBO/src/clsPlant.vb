@@ -264,7 +264,7 @@ Public Class clsPlant
             Dim id As String
             Dim cancelargs As QuaneVelEventRemovePlantNodeValidArgs
 
-            id = node.Id
+            id = CType(node, IQuaneVelDescriptor).Id
 
             result = True
 
@@ -508,7 +508,7 @@ Public Class clsPlant
                     result.SetAsCompleted(node, False)
                 Else
                     ' Input that is rejected without an exception ends as a Nothing result.
-                    result.SetAsCompleted(Nothing, False)
+                    result.SetAsCompleted(CType(Nothing, IQuaneVelPlantNode), False)
                 End If
             End If
 

@@ -595,7 +595,7 @@ Public Class clsProject
                                                    ByVal triggersetdeviceaddress As Boolean, _
                                                    ByVal verbose As Boolean, _
                                                    ByVal callback As AsyncCallback, _
-                                                   ByVal state As Object) As IAsyncResult
+                                                   ByVal state As Object) As IAsyncResult Implements IQuaneVelProject.BeginAddProjectNodeFromCatalogue
     Return AsyncResultFactory.StartAction(New ActionParameterResult4(Of String, String, Boolean, Boolean)( _
                                           New AsyncResult(Of String)(callback, state), invokeid, parentid, _
                                           catalogueid, triggersetdeviceaddress, verbose), _

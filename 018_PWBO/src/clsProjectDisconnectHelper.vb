@@ -200,7 +200,7 @@ Friend Class clsProjectDisconnectHelper
         Next
 
         If m_Col.Count > 0 Then
-            m_Progress = New clsProgressAction(AddressOf DisconnectCallback, Me, PWBO.MainLanguage.GetString(TypeName(Me), "Disconnect", "Verbindung trennen"), True, m_Verbose)
+            m_Progress = New clsProgressAction(AddressOf DisconnectCallback, Me, MainLanguage.GetString(TypeName(Me), "Disconnect", "Verbindung trennen"), True, m_Verbose)
             ' If the progress action does not start, the caller's result completes with False and
             ' the helper is released.
             If (Not m_Progress.Start()) Then

@@ -35,6 +35,7 @@ namespace PWID.Interfaces
         event EventHandler<QuaneVelEventBaseArgs> ChangedEvent;
         IAsyncResult BeginAddProjectNodeFromCatalogue(string invokeid, string parentid, string catalogueid, AsyncCallback callback, object state);
         IAsyncResult BeginAddProjectNodeFromCatalogue(string invokeid, string parentid, string catalogueid, bool triggersetdeviceaddress, AsyncCallback callback, object state);
+        IAsyncResult BeginAddProjectNodeFromCatalogue(string invokeid, string parentid, string catalogueid, bool triggersetdeviceaddress, bool verbose, AsyncCallback callback, object state);
         string EndAddProjectNodeFromCatalogue(IAsyncResult asyncres);
         IAsyncResult BeginAddProjectNodeFromClipboard(string invokeid, string parentid, string clipboardnodeid, AsyncCallback callback, object state);
         string EndAddProjectNodeFromClipboard(IAsyncResult asyncres);

@@ -71,6 +71,12 @@ namespace PWUtil5
          if (m_Active) Write("DATA", "[" + level + "] " + (sender == null ? "" : sender + ": ") + text);
       }
 
+      /// <summary>Wie ShowData(sender, level, text), mit dem betroffenen Objekt data.</summary>
+      public static void ShowData(object sender, object data, object level, string text)
+      {
+         ShowData(sender, level, text + (data == null ? "" : " (" + data + ")"));
+      }
+
       public static void ShowError(object sender, string text)
       {
          Write("ERROR", (sender == null ? "" : sender + ": ") + text);

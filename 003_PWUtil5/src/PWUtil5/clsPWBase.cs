@@ -31,6 +31,9 @@ namespace PWUtil5
 
       protected virtual Icon IQuaneVelInfomation_Icon { get { return null; } }
 
+      public string Id { get { return IQuaneVelDescriptor_id; } }
+      public string Name { get { return IQuaneVelInfomation_Name; } }
+      public string Version { get { return ((IQuaneVelDescriptor)this).Version; } }
       string IQuaneVelDescriptor.Id { get { return IQuaneVelDescriptor_id; } }
       QuaneVelEnumObjectTyp IQuaneVelDescriptor.ObjectTyp { get { return IQuaneVelDescriptor_ObjectTyp; } }
       /// <summary>Version der Assembly der Unterklasse.</summary>

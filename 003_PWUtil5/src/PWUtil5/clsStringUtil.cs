@@ -85,12 +85,39 @@ namespace PWUtil5
       }
    }
 
-   public static class clsXml
+   public class clsXml : System.Xml.XmlDocument
    {
       public static string GetAttributeValue(System.Xml.XmlNode node, string name, string defvalue)
       {
          System.Xml.XmlAttribute attr = node == null || node.Attributes == null ? null : node.Attributes[name];
          return attr == null ? defvalue : attr.Value;
+      }
+
+      /// <summary>Erstes Element zum Pfad, relativ zu element oder zum Dokument; sonst null.</summary>
+      public System.Xml.XmlElement GetFirstElement(string path, System.Xml.XmlElement element = null)
+      {
+         return ((System.Xml.XmlNode)element ?? this).SelectSingleNode(path) as System.Xml.XmlElement;
+      }
+
+      /// <summary>Text des Elements zum Pfad, defvalue wenn es fehlt.</summary>
+      public string GetInformation(string path, System.Xml.XmlElement element = null, string defvalue = "")
+      {
+         System.Xml.XmlElement e = GetFirstElement(path, element);
+         return e == null ? defvalue : e.InnerText;
+      }
+
+      public System.Xml.XmlElement GetFirstChildElement(System.Xml.XmlElement element)
+      {
+         System.Xml.XmlNode n = element == null ? null : element.FirstChild;
+         while (n != null && !(n is System.Xml.XmlElement)) n = n.NextSibling;
+         return (System.Xml.XmlElement)n;
+      }
+
+      public System.Xml.XmlElement GetNextElement(System.Xml.XmlElement element)
+      {
+         System.Xml.XmlNode n = element.NextSibling;
+         while (n != null && !(n is System.Xml.XmlElement)) n = n.NextSibling;
+         return (System.Xml.XmlElement)n;
       }
    }
 

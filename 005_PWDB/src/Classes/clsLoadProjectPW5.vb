@@ -321,7 +321,7 @@ Namespace Classes
         If Not usedevice Is Nothing Then
           Dim asyncRes As IAsyncResult
           Dim errormessage As String = ""
-          Dim node As IQuaneVelPersistentDataItem = Nothing
+          Dim node As IQuaneVelProjectNode = Nothing
 
           asyncRes = usedevice.BeginCreateNodeFromBlob(pnode, dbnode, Nothing, Nothing)
           If Not asyncRes Is Nothing Then

@@ -63,7 +63,7 @@ namespace PWBaseAddin.BaseClasses {
       bool bres = false;
       // Only an action still in INIT can start, so a second call returns false. StartAction never
       // sets the state itself; DoStartAction must move it on.
-      if (m_State == enumActionState.INIT) {
+      if (m_State == enumActionState.INITIALIZED) {
         PWID.Interfaces.IQuaneVelGUIThreadInvoker gt = this.m_Addin.UIKernel as PWID.Interfaces.IQuaneVelGUIThreadInvoker;
         if (gt != null) {
           bres = true;

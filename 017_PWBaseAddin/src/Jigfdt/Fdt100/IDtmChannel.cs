@@ -8,7 +8,6 @@ namespace Jigfdt.Fdt100
     /// cast fails.
     /// </summary>
     [ComImport]
-    [TypeIdentifier]
     [Guid("036D1489-387B-11D4-86E1-00E0987270B9")]
     public interface IDtmChannel
     {

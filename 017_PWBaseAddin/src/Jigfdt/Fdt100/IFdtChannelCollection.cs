@@ -10,7 +10,6 @@ namespace Jigfdt.Fdt100
     /// </summary>
     [ComImport]
     [Guid("E4F31A10-45BF-11d4-BBB3-0060080993FF")]
-    [TypeIdentifier]
     public interface IFdtChannelCollection : IEnumerable
     {
         /// <summary>

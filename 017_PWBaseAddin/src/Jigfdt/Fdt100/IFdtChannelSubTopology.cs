@@ -4,7 +4,6 @@ namespace Jigfdt.Fdt100
 {
     [ComImport]
     [Guid("036D1484-387B-11D4-86E1-00E0987270B9")]
-    [TypeIdentifier]
     public interface IFdtChannelSubTopology
     {
         /// <summary>

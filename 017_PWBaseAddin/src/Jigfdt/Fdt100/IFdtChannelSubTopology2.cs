@@ -4,7 +4,6 @@ namespace Jigfdt.Fdt100
 {
     [ComImport]
     [Guid("6359FBF1-D373-4202-90E8-E696C37739D4")]
-    [TypeIdentifier]
     public interface IFdtChannelSubTopology2
     {
         /// <summary>

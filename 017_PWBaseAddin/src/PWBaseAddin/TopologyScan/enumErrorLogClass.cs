@@ -1,9 +1,6 @@
 using System.Windows.Forms;
 
 using PW = PWBaseAddin;
-using PB = PWBaseAddin.gmPlugInData;
-using PWUI = PWBaseAddin.gmUI;
-using PWID = PWBaseAddin.gmIdent;
 
 using PWBaseAddin.TopologyScan.Classes;
 using PWBaseAddin.TopologyScan.Classes.Issues;

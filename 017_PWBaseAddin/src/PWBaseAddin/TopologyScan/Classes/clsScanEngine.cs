@@ -772,9 +772,9 @@ namespace PWBaseAddin.TopologyScan.Classes
       {
         switch (newstate)
         {
-          case enumActionState.Canceled:
-          case enumActionState.ErrorOccured:
-          case enumActionState.Finished:
+          case enumActionState.DONECANCEL:
+          case enumActionState.DONEERROR:
+          case enumActionState.DONESUCCESS:
             DisconnectNextProjectNode();
             break;
         }
@@ -784,9 +784,9 @@ namespace PWBaseAddin.TopologyScan.Classes
       {
         switch (newstate)
         {
-          case enumActionState.Canceled:
-          case enumActionState.ErrorOccured:
-          case enumActionState.Finished:
+          case enumActionState.DONECANCEL:
+          case enumActionState.DONEERROR:
+          case enumActionState.DONESUCCESS:
             if (m_ScanList != null)
               ScanNextNode(false);
             break;
@@ -1013,9 +1013,9 @@ namespace PWBaseAddin.TopologyScan.Classes
       {        
         switch (newstate)
         {
-          case enumActionState.Canceled:
-          case enumActionState.ErrorOccured:
-          case enumActionState.Finished:
+          case enumActionState.DONECANCEL:
+          case enumActionState.DONEERROR:
+          case enumActionState.DONESUCCESS:
           // The action is disposed and released on any end state, so StartAction can accept a new
           // one.
           m_ActiveAction.StateChanged -= new clsBaseAction.DelgateStateChangedEvent(ActionStateChanged);

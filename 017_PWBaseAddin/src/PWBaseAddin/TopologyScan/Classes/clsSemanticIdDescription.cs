@@ -1,4 +1,3 @@
-using PW.Base;
 
 namespace PWBaseAddin.TopologyScan.Classes
 {

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using PW.Base;
 
 namespace PWBaseAddin.TopologyScan.Classes
 {
@@ -97,7 +96,7 @@ namespace PWBaseAddin.TopologyScan.Classes
         /// A null flag returns every entry; otherwise only entries whose IdValuesFlag equals it. A
         /// new list is returned each call.
         /// </summary>
-        public List<clsSemanticIdDescription> GetFDT2ImplicitSemanticIdList(bool? idvaluesflag)
+        public List<clsSemanticIdDescription> GetFDT2ImplicitSemanticIdList(bool? idvaluesflag = null)
         {
             List<clsSemanticIdDescription> list = new List<clsSemanticIdDescription>();
 
@@ -114,7 +113,7 @@ namespace PWBaseAddin.TopologyScan.Classes
             return list;
         }
 
-        public List<clsSemanticIdDescription> GetFDT12ImplicitSemanticIdList(bool? idvaluesflag)
+        public List<clsSemanticIdDescription> GetFDT12ImplicitSemanticIdList(bool? idvaluesflag = null)
         {
             List<clsSemanticIdDescription> list = new List<clsSemanticIdDescription>();
 

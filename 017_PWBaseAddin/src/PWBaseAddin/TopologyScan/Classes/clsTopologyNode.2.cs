@@ -1,9 +1,5 @@
 using PW = PWBaseAddin;
-using PWUI = PWBaseAddin.gmUI;
 using FT = Fdt.Datatypes;
-using PWID = PWBaseAddin.gmIdent;
-using PWBaseAddin.PlugInItemLib;
-using PB = PWBaseAddin.gmPlugInData;
 
 using PWBaseAddin.TopologyScan.Classes.Issues;
 

@@ -135,13 +135,11 @@ namespace PWBaseAddin.TopologyScan.Classes
 
 		#endregion
 		#region events and delegates
-		public delegate void DelegateOnTopologyNodePropertyChange (clsTopologyNode source);
 
 		public event DelegateOnTopologyNodePropertyChange OnScanState;
 		public event DelegateOnTopologyNodePropertyChange OnDeviceAddressChange;
 		public event DelegateOnTopologyNodePropertyChange OnDeviceTagChange;
 
-		public delegate void DelegateOnScanFinished (clsTopologyNode source);
 
 		public event DelegateOnScanFinished OnScanFinished;
 
@@ -1069,9 +1067,9 @@ namespace PWBaseAddin.TopologyScan.Classes
 		{
 			switch (newstate)
 			{
-				case enumActionState.Finished:
-				case enumActionState.Stopped:
-				case enumActionState.Aborted:
+				case enumActionState.DONESUCCESS:
+				case enumActionState.DONECANCEL:
+				case enumActionState.DONEERROR:
 					clsBaseAction action = sender as clsBaseAction;
 
 					if (action != null)
@@ -1090,7 +1088,7 @@ namespace PWBaseAddin.TopologyScan.Classes
 		{
 			// Only a finished removal resets the node; on stop or abort the handler stays attached
 			// and the node keeps its state.
-			if (newstate == enumActionState.Finished)
+			if (newstate == enumActionState.DONESUCCESS)
 			{
                 ((clsActionRemoveDevices) sender).StateChanged -= new clsBaseAction.DelgateStateChangedEvent (ActionRemoveDevices_StateChanged);
 
@@ -1109,9 +1107,9 @@ namespace PWBaseAddin.TopologyScan.Classes
 		{
 			switch (newstate)
 			{
-				case enumActionState.Finished:
-				case enumActionState.Stopped:
-				case enumActionState.Aborted:
+				case enumActionState.DONESUCCESS:
+				case enumActionState.DONECANCEL:
+				case enumActionState.DONEERROR:
 					clsActionScanBase source = sender as clsActionScanBase;
 
 					if (source != null)
@@ -1176,7 +1174,7 @@ namespace PWBaseAddin.TopologyScan.Classes
 
 				switch (newstate)
 				{
-					case enumActionState.Finished:
+					case enumActionState.DONESUCCESS:
 						pos = "1";
                         SetProjectNodeInfo(action.NewDevice, true);
 
@@ -1219,8 +1217,8 @@ namespace PWBaseAddin.TopologyScan.Classes
                         pos = "7";
                         break;
 
-					case enumActionState.Stopped:
-					case enumActionState.Aborted:
+					case enumActionState.DONECANCEL:
+					case enumActionState.DONEERROR:
                         action.StateChanged -= new clsBaseAction.DelgateStateChangedEvent(AddDeviceWithParameter_StateChanged_SetNewDevice);
                         action.Dispose();
 
@@ -1263,9 +1261,9 @@ namespace PWBaseAddin.TopologyScan.Classes
 
 			switch (newstate)
 			{
-				case enumActionState.Finished:
-				case enumActionState.Stopped:
-				case enumActionState.Aborted:
+				case enumActionState.DONESUCCESS:
+				case enumActionState.DONECANCEL:
+				case enumActionState.DONEERROR:
 
 					action.StateChanged -= new clsBaseAction.DelgateStateChangedEvent (ActionExchangeNode_StateChanged);
 

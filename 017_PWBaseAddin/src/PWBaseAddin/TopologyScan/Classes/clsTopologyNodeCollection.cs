@@ -1,8 +1,5 @@
 using PWBaseAddin.TopologyScan.Interfaces;
-using PWID = PWBaseAddin.gmIdent;
-using PB = PWBaseAddin.gmPlugInData;
 using FT = Fdt.Datatypes;
-using PWBaseAddin.PlugInItemLib;
 using Jigfdt.Fdt100;
 namespace PWBaseAddin.TopologyScan.Classes
 {

@@ -148,6 +148,28 @@ namespace PWBaseAddin.TopologyScan.Classes
             return rtn;
         }
 
+        /// <summary>
+        /// Channel at index (from 1) of the collection; null on failure.
+        /// </summary>
+        public static IFdtChannel get_Item(PWID.Interfaces.IQuaneVelProjectNode node, IFdtChannelCollection coll, int index)
+        {
+            IFdtChannel rtn = null;
+            PWDebug.TraceFdtIn("IFdtChannelCollection->get_Item", node);
+            try
+            {
+                rtn = coll[index];
+                m_LastError = "";
+            }
+            catch (Exception e)
+            {
+                m_LastError = "Error in IFdtChannelCollection->get_Item(" + e.Message + ")";
+                PWDebug.ShowData(null, node, 1, m_LastError);
+                rtn = null;
+            }
+            PWDebug.TraceFdtOut("IFdtChannelCollection->get_Item RETURN: " + (rtn != null ? rtn.ToString() : "NULL"), node);
+            return rtn;
+        }
+
         #endregion
 
         #region IFdtChannel

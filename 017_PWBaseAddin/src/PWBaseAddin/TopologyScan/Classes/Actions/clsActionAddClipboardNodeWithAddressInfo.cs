@@ -90,7 +90,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             // Any terminal state (DoneSuccessfully or later in the enum) unhooks the UI events, so
             // suppression never outlives the action. This relies on the terminal states being
             // ordered after DoneSuccessfully.
-            if (state >= enumActionState.DoneSuccessfully && this.m_UIEventsSet)
+            if (state >= enumActionState.DONESUCCESS && this.m_UIEventsSet)
             {
                 ResetUIEvents();
             }
@@ -210,7 +210,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                 SetException(e);
                                 // An exception ends in ErrorFinished. Execution still falls
                                 // through to the DoneSuccessfully calls at the end of the method.
-                                SetState(enumActionState.ErrorFinished);
+                                SetState(enumActionState.DONEERROR);
                             }
                         }
                     }
@@ -407,10 +407,10 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 // problem is reported through NewNodeIssue, and the state is still
                 // DoneSuccessfully.
                 this.m_NewNodeIssue = new clsIssueSetAddress(this.m_Node);
-                SetState(enumActionState.DoneSuccessfully);
+                SetState(enumActionState.DONESUCCESS);
                 return;
             }
-            SetState(enumActionState.DoneSuccessfully);
+            SetState(enumActionState.DONESUCCESS);
         }
         private void AddDevice_StateChanged(object sender, enumActionState newstate)
         {
@@ -419,7 +419,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             action = sender as ActionClasses.clsActionAddDevice;
             switch (newstate)
             {
-                case enumActionState.DoneSuccessfully:
+                case enumActionState.DONESUCCESS:
                     // NewDevice must be read before the nested action is disposed.
                     this.m_NewProjectNode = action.NewDevice;
                     action.StateChanged -= AddDevice_StateChanged;
@@ -427,8 +427,8 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                     this.m_State = enumAddState.SetData;
                     this.StateMachine();
                     break;
-                case enumActionState.ErrorFinished:
-                case enumActionState.Cancelled:
+                case enumActionState.DONEERROR:
+                case enumActionState.DONECANCEL:
                     // Cancel of the nested action is also reported as ErrorFinished. If the action
                     // gave no exception, a generic internal error is set so the caller always has
                     // an exception.
@@ -442,7 +442,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                     }
                     action.StateChanged -= AddDevice_StateChanged;
                     action.Dispose();
-                    SetState(enumActionState.ErrorFinished);
+                    SetState(enumActionState.DONEERROR);
                     break;
             }
         }

@@ -76,7 +76,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 action.StateChanged += AddDevice_StateChanged;
                 action.StartAction ();
             } else {
-                SetState (enumActionState.Done);       
+                SetState (enumActionState.DONESUCCESS);       
             }
         }
       
@@ -87,9 +87,9 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             action = sender as clsActionAddDeviceWithParameter;
 
             switch (newstate) {
-                case enumActionState.Done: 
-                case enumActionState.Cancelled:
-                case enumActionState.Failed:
+                case enumActionState.DONESUCCESS: 
+                case enumActionState.DONECANCEL:
+                case enumActionState.DONEERROR:
                     // Unhooking first keeps a later state change from this child from advancing
                     // the list twice.
                     action.StateChanged -= AddDevice_StateChanged;

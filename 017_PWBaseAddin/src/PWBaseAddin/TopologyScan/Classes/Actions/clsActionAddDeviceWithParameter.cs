@@ -124,7 +124,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
         {
             // Relies on Done, Cancelled and Failed ordering at or after Done in enumActionState,
             // so any final state unhooks the window filter.
-            if (state >= enumActionState.Done
+            if (state >= enumActionState.DONESUCCESS
                 && m_UIEventsSet)
             {
                 ResetUIEvents();
@@ -179,7 +179,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         action.StateChanged += UploadNodeWithConnect_StateChanged;
                         action.StartAction();
                     } else {
-                        SetState (enumActionState.Done);
+                        SetState (enumActionState.DONESUCCESS);
                     }
 
                     break;
@@ -257,7 +257,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                     SetException (ex);
                                     // Failed is set here, yet processing below still continues to
                                     // the parameter step and the final state decision.
-                                    SetState (enumActionState.Failed);
+                                    SetState (enumActionState.DONEERROR);
                                 }
                             }
                         } else {
@@ -441,7 +441,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             if (m_HardwareIdent) {
                 if (!ret) {
                     SetException(new QuaneVelExceptionUserMessage(clsHelper.GetString(Addin, enumLanguageId.ScanHardwareIdentDeviceAddressError).Replace("%s", str)));
-                    SetState (enumActionState.Failed);
+                    SetState (enumActionState.DONEERROR);
                 } else {
                     m_State = enumAddState.Upload;
                     StateMachine();
@@ -449,7 +449,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             } else {
                 if (!ret) {
                     m_NewNodeIssue = new clsIssueSetAddress(m_Node);
-                    SetState (enumActionState.Done);
+                    SetState (enumActionState.DONESUCCESS);
                 } else {
                     m_State = enumAddState.Upload;
                     StateMachine ();
@@ -466,7 +466,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             action = sender as clsActionAddDevice;
 
             switch (newstate) {
-                case enumActionState.Done:
+                case enumActionState.DONESUCCESS:
                     // The new device must be read before Dispose clears the child action.
                     m_NewProjectNode = action.NewDevice;
                     action.StateChanged -= AddDevice_StateChanged;
@@ -476,8 +476,8 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                     StateMachine ();
                     break;
 
-                case enumActionState.Cancelled:
-                case enumActionState.Failed:
+                case enumActionState.DONECANCEL:
+                case enumActionState.DONEERROR:
                     if (action.Exception == null) {
                         // Any cancel or failure while adding the device ends this action as
                         // Failed, with a generic exception when the child gave none.
@@ -488,7 +488,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                     action.StateChanged -= AddDevice_StateChanged;
                     action.Dispose ();
 
-                    SetState (enumActionState.Failed);
+                    SetState (enumActionState.DONEERROR);
                     break;
 
             }
@@ -501,15 +501,15 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             action = sender as clsActionUploadNodeWithConnect;
 
             switch (newstate) {
-                case enumActionState.Done:
+                case enumActionState.DONESUCCESS:
                     action.StateChanged -= UploadNodeWithConnect_StateChanged;
                     action.Dispose ();
 
-                    SetState (enumActionState.Done);
+                    SetState (enumActionState.DONESUCCESS);
                     break;
 
-                case enumActionState.Cancelled:
-                case enumActionState.Failed:
+                case enumActionState.DONECANCEL:
+                case enumActionState.DONEERROR:
                     action.StateChanged -= UploadNodeWithConnect_StateChanged;
                     if (action.Exception == null) {
                         SetException(new QuaneVelExceptionInternalError("Error uploading device data"));
@@ -520,7 +520,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
 
                     // An upload failure keeps its exception but still ends as Done, since the
                     // device already exists in the project.
-                    SetState (enumActionState.Done);
+                    SetState (enumActionState.DONESUCCESS);
                     break;
             }
         }

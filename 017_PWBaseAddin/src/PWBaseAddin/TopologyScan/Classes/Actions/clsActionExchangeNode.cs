@@ -67,7 +67,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
 
             if (m_ProjectNode == null) {
                 SetException(new QuaneVelExceptionInternalError("No project node defined"));
-                SetState (enumActionState.Failed);
+                SetState (enumActionState.DONEERROR);
                 doexchange = false;
             }
 
@@ -84,7 +84,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 if (ikernel.BeginExchangeProjectNode (clsGuid.GetGuid (false), m_ProjectNode,
                                                       UIKernelAction_ExchangeProjectNode, null) == null) {
                     SetException (new QuaneVelExceptionInternalError ("Error starting exchange: Begin function returned null"));
-                    SetState (enumActionState.Failed);
+                    SetState (enumActionState.DONEERROR);
                 }
             }
         }
@@ -93,9 +93,9 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             // Any final state lifts the add-node block, including failure before the exchange
             // started.
             switch (state) {
-                case enumActionState.Done:
-                case enumActionState.Cancelled:
-                case enumActionState.Failed:
+                case enumActionState.DONESUCCESS:
+                case enumActionState.DONECANCEL:
+                case enumActionState.DONEERROR:
                     if (m_ScanEngine != null) {
                         m_ScanEngine.BlockUpdateOnAddNode = false;
                     }
@@ -125,9 +125,9 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             }
 
             if (ret) {
-                SetState (enumActionState.Done);
+                SetState (enumActionState.DONESUCCESS);
             } else {
-                SetState (enumActionState.Failed);
+                SetState (enumActionState.DONEERROR);
             }
 
         }

@@ -138,7 +138,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
       // state.
       if (m_Node == null)
       {
-        SetState(enumActionState.ActionStateCanceled);
+        SetState(enumActionState.DONECANCEL);
       }
       else
       {
@@ -152,7 +152,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
       // ends the chain would report.
       if (m_Cancel)
       {
-        state                     = enumActionState.ActionStateCanceled;
+        state                     = enumActionState.DONECANCEL;
       }
       base.SetState(state);
     }
@@ -230,7 +230,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
       }
       else
       {
-        SetState(enumActionState.ActionStateCanceled);
+        SetState(enumActionState.DONECANCEL);
       }
     }
 
@@ -384,7 +384,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
 
       switch (newstate)
       {
-        case enumActionState.ActionStateFinished:
+        case enumActionState.DONESUCCESS:
           // The handler is detached before disposing so the finished action cannot call back
           // again.
           connectNode.StateChanged                              -= new clsBaseAction.DelgateStateChangedEvent(Connect_StateChanged);
@@ -401,8 +401,8 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
           break;
         // A canceled connect is treated as an error as well; the device still has to be
         // disconnected and removed.
-        case enumActionState.ActionStateCanceled:
-        case enumActionState.ActionStateException:
+        case enumActionState.DONECANCEL:
+        case enumActionState.DONEERROR:
           m_ErrorOccured                                        = true;
           SetException(connectNode.Exception);
           connectNode.StateChanged                               -= new clsBaseAction.DelgateStateChangedEvent(Connect_StateChanged);
@@ -419,13 +419,13 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
 
       switch (newstate)
       {
-        case enumActionState.ActionStateFinished:
+        case enumActionState.DONESUCCESS:
           disconnectnode.StateChanged                           -= new clsBaseAction.DelgateStateChangedEvent(Disconnect_StateChanged);
           disconnectnode.Dispose();
           RemoveDevice();
           break;
-        case enumActionState.ActionStateCanceled:
-        case enumActionState.ActionStateException:
+        case enumActionState.DONECANCEL:
+        case enumActionState.DONEERROR:
           // Only the first error is kept, so an earlier, more specific exception is not replaced
           // by the disconnect error.
           if (!m_ErrorOccured)
@@ -456,7 +456,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
 
       switch (newstate)
       {
-        case enumActionState.ActionStateFinished:
+        case enumActionState.DONESUCCESS:
           // The new node is stored before checking cancel so the device can still be removed when
           // a cancel arrived during the add.
           m_Node                                                        = addDeviceWithParameter.NewDevice;
@@ -473,15 +473,15 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             RemoveDevice();
           }
           break;
-        case enumActionState.ActionStateCanceled:
-        case enumActionState.ActionStateException:
+        case enumActionState.DONECANCEL:
+        case enumActionState.DONEERROR:
           SetException(addDeviceWithParameter.Exception);
 
           addDeviceWithParameter.StateChanged                           -= new clsBaseAction.DelgateStateChangedEvent(AddDeviceWithParameter_StateChanged);
           addDeviceWithParameter.Dispose();
 
           // Nothing was added, so there is nothing to remove and the action ends directly.
-          SetState(cancel ? enumActionState.ActionStateCanceled : newstate);
+          SetState(cancel ? enumActionState.DONECANCEL : newstate);
           break;
         default:
           break;
@@ -499,7 +499,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
 
       switch (newstate)
       {
-        case enumActionState.ActionStateFinished:
+        case enumActionState.DONESUCCESS:
           int LeaveLoop                                             = 0;
           baseAction.StateChanged                                   -= new clsBaseAction.DelgateStateChangedEvent(RemoveDevice_StateChanged);
           baseAction.Dispose();
@@ -537,24 +537,24 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             }
             else
             {
-              SetState(cancel ? enumActionState.ActionStateCanceled : enumActionState.ActionStateFinished);
+              SetState(cancel ? enumActionState.DONECANCEL : enumActionState.DONESUCCESS);
             }
           }
           else
           {
-            SetState(cancel ? enumActionState.ActionStateCanceled : enumActionState.ActionStateException);
+            SetState(cancel ? enumActionState.DONECANCEL : enumActionState.DONEERROR);
           }
           break;
 
-        case enumActionState.ActionStateCanceled:
-        case enumActionState.ActionStateException:
+        case enumActionState.DONECANCEL:
+        case enumActionState.DONEERROR:
           if (!m_ErrorOccured)
           {
             SetException(baseAction.Exception);
           }
           baseAction.StateChanged                                   -= new clsBaseAction.DelgateStateChangedEvent(RemoveDevice_StateChanged);
           baseAction.Dispose();
-          SetState(cancel ? enumActionState.ActionStateCanceled : newstate);
+          SetState(cancel ? enumActionState.DONECANCEL : newstate);
           break;
         default:
           break;

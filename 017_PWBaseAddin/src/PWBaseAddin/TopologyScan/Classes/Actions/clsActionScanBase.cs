@@ -443,7 +443,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                                                     null, null);
             }
 
-            SetState(enumActionState.Canceled);
+            SetState(enumActionState.DONECANCEL);
             ret = true;
 
             return ret;
@@ -517,7 +517,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             {
                 switch (newstate)
                 {
-                    case enumActionState.Complete:
+                    case enumActionState.DONESUCCESS:
                         int nodepos;
                         bool bcont = true;
 
@@ -545,14 +545,14 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         else
                         {
                             SetScanState(enumScanState.Done);
-                            SetState(enumActionState.Done);
+                            SetState(enumActionState.DONESUCCESS);
                         }
 
                         
                         break;
 
-                    case enumActionState.Canceled:
-                    case enumActionState.Exception:
+                    case enumActionState.DONECANCEL:
+                    case enumActionState.DONEERROR:
                         // Copies are taken before StateDone and Dispose so the issue can still be
                         // reported through local references.
                         clsTopologyNode node = m_Node;
@@ -572,7 +572,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         }
 
                         SetScanState(enumScanState.Done);
-                        SetState(enumActionState.Exception);
+                        SetState(enumActionState.DONEERROR);
                         break;
 
                 }
@@ -624,9 +624,9 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
 
                 switch (newstate)
                 {
-                    case enumActionState.Complete:
-                    case enumActionState.Canceled:
-                    case enumActionState.Exception:
+                    case enumActionState.DONESUCCESS:
+                    case enumActionState.DONECANCEL:
+                    case enumActionState.DONEERROR:
 
                         clsBaseAction action = sender as clsBaseAction;
                         bool identsuccess = false;
@@ -638,7 +638,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         // 100% adding enabled. On cancel or exception the node goes straight to a
                         // placeholder with an issue.
                         if (m_Add100PercentMatch && 
-                            newstate == enumActionState.Complete)
+                            newstate == enumActionState.DONESUCCESS)
                         {
                             clsDeviceAssignment devassign = null;
                             int count = 0;
@@ -729,7 +729,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                 // The error text is set only for a failed or canceled
                                 // identification. A completed identification without a unique
                                 // match gives an issue with no reason text.
-                                if (newstate != enumActionState.Complete)
+                                if (newstate != enumActionState.DONESUCCESS)
                                 {
                                     ex = clsHelper.GetString(m_Addin, enumLanguageId.ScanHardwareIdentError);
                                     if (action.Exception != null)
@@ -781,7 +781,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             if (m_DeviceList == null)
             {
                 StateDone();
-                SetState(enumActionState.Complete);
+                SetState(enumActionState.DONESUCCESS);
             }
             else
             {
@@ -842,7 +842,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             {
                 switch (newstate)
                 {
-                    case enumActionState.Complete:
+                    case enumActionState.DONESUCCESS:
                         StateDone();
 
                         action.StateChanged -= new clsBaseAction.DelgateStateChangedEvent(AddDeviceList_StateChanged);
@@ -851,11 +851,11 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         action.Dispose();
                         m_AddDeviceListAction = null;
 
-                        SetState(enumActionState.Complete);
+                        SetState(enumActionState.DONESUCCESS);
                         break;
 
-                    case enumActionState.Canceled:
-                    case enumActionState.Exception:
+                    case enumActionState.DONECANCEL:
+                    case enumActionState.DONEERROR:
                         StateDone();
 
                         if (action.Exception != null)
@@ -869,7 +869,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         action.Dispose();
                         m_AddDeviceListAction = null;
 
-                        SetState(enumActionState.Complete);
+                        SetState(enumActionState.DONESUCCESS);
                         break;
 
                 }
@@ -1046,7 +1046,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         //  "generic", propose this device
                         // m_UseGenericDTM may be set to ignore, show or use.  
                         //============================================================================
-                        if (m_UseGenericDTM != enumUseGenericDtm.Ignore)
+                        if (m_UseGenericDTM != enumUseGenericDtm.DoNotShow)
                         {
                             add = true;
                         }

@@ -129,7 +129,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             {
                 m_Node.AddIssue(new Issues.clsIssueScanNotSupported(m_Node));
                 m_Node.AddErrorLogEntry(enumErrorLogClass.ScanError, clsHelper.GetString(m_Addin, Interfaces.enumLanguageId.ScanStartNotSupportedDeviceType));
-                SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
             }
         }
 
@@ -393,7 +393,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
 
             if (!bScanRequestStarted)
             {
-                if (this.State != PWBaseAddin.BaseClasses.enumActionState.Error && !bFail)
+                if (this.State != PWBaseAddin.BaseClasses.enumActionState.DONEERROR && !bFail)
                 {
                     m_Node.AddIssue(new Issues.clsIssueScanNotSupported(m_Node));
                     if (trace == "")
@@ -415,9 +415,9 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         m_ScanProjectNode = null;
                     }
 
-                    if (this.State != PWBaseAddin.BaseClasses.enumActionState.Error)
+                    if (this.State != PWBaseAddin.BaseClasses.enumActionState.DONEERROR)
                     {
-                        SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                        SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
                     }
                 }
             }
@@ -457,11 +457,11 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 m_ScanProjectNode.BeginRemoveObjectCallbackObserver(clsGuid.GetGuid(false), this, null, null);
                 m_ScanProjectNode = null;
 
-                if (this.State != PWBaseAddin.BaseClasses.enumActionState.Error)
+                if (this.State != PWBaseAddin.BaseClasses.enumActionState.DONEERROR)
                 {
                     m_Node.AddIssue(new Issues.clsIssueScanNotSupported(m_Node));
                     m_Node.AddErrorLogEntry(enumErrorLogClass.ScanError, trace);
-                    SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                    SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
                 }
             }
         }
@@ -568,7 +568,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                 {
                                     m_Node.AddErrorLogEntry(enumErrorLogClass.ScanError, clsHelper.GetString(m_Addin, Interfaces.enumLanguageId.ScanResponseInvalid) + " (" + resultresponse + ")");
                                     m_Node.AddIssue(new Issues.clsIssueDTMConfiguration(m_Node, clsHelper.GetString(m_Addin, Interfaces.enumLanguageId.ScanResponseInvalid)));
-                                    SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                                    SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
                                     return;
                                 }
                             }
@@ -584,7 +584,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 {
                     m_Node.AddErrorLogEntry(enumErrorLogClass.ScanError, clsHelper.GetString(m_Addin, Interfaces.enumLanguageId.ScanResponseInvalid));
                     m_Node.AddIssue(new Issues.clsIssueDTMConfiguration(m_Node, clsHelper.GetString(m_Addin, Interfaces.enumLanguageId.ScanResponseInvalid)));
-                    SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                    SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
                 }
             }
         }
@@ -617,7 +617,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 {
                     m_Node.AddIssue(new Issues.clsIssueScanNotSupported(m_Node));
                     m_Node.AddErrorLogEntry(enumErrorLogClass.ScanError, clsHelper.GetString(m_Addin, Interfaces.enumLanguageId.ScanNoTransformationAvailable));
-                    SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                    SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
                     return;
                 }
                 else
@@ -659,7 +659,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                     }
                     if (bError)
                     {
-                        SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                        SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
                         return;
                     }
                 }

@@ -173,7 +173,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
 
             if (!bOk)
             {
-                if (this.State != PWBaseAddin.BaseClasses.enumActionState.Error && !bFail)
+                if (this.State != PWBaseAddin.BaseClasses.enumActionState.DONEERROR && !bFail)
                 {
                     m_Node.AddIssue(new Issues.clsIssueScanNotSupported(m_Node));
                     m_Node.AddErrorLogEntry(enumErrorLogClass.ScanError, clsHelper.GetString(m_Addin, Interfaces.enumLanguageId.ScanStartNotSupportedDeviceType));
@@ -184,9 +184,9 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 }
                 else
                 {
-                    if (this.State != PWBaseAddin.BaseClasses.enumActionState.Error)
+                    if (this.State != PWBaseAddin.BaseClasses.enumActionState.DONEERROR)
                     {
-                        SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                        SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
                     }
                 }
             }
@@ -307,14 +307,14 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 {
                     m_Node.AddErrorLogEntry(enumErrorLogClass.ScanError, "ScanRequest Exception: " + ex.Message);
                     m_Node.AddIssue(new Issues.clsIssueDTMConfiguration(m_Node, "ScanRequest Exception: " + ex.Message));
-                    SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                    SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
                 }
             }
             else
             {
                 m_Node.AddErrorLogEntry(enumErrorLogClass.ScanError, clsHelper.GetString(m_Addin, Interfaces.enumLanguageId.ScanResponseInvalid));
                 m_Node.AddIssue(new Issues.clsIssueDTMConfiguration(m_Node, clsHelper.GetString(m_Addin, Interfaces.enumLanguageId.ScanResponseInvalid)));
-                SetState(PWBaseAddin.BaseClasses.enumActionState.Error);
+                SetState(PWBaseAddin.BaseClasses.enumActionState.DONEERROR);
             }
         }
 

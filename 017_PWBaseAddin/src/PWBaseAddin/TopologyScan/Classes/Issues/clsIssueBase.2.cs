@@ -2,10 +2,7 @@ using PWBaseAddin.TopologyScan.Interfaces;
 using System.Collections.Generic;
 
 using PW = PWBaseAddin;
-using PWUI = PWBaseAddin.gmUI;
 using FT = Fdt.Datatypes;
-using PWID = PWBaseAddin.gmIdent;
-using PB = PWBaseAddin.gmPlugInData;
 
 using PWBaseAddin.TopologyScan.Classes;
 
