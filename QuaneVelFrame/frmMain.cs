@@ -234,7 +234,7 @@ namespace QuaneVelFrame
             if (args.Cancel) return;
             ThreadPool.QueueUserWorkItem(delegate
             {
-                if (!m_PWBO.EndNewProject(m_PWBO.BeginNewProject(clsGuid.GetGuid(false), "", QuaneVelEnumSaveMode.AskForSave, null, null))) return;
+                if (m_PWBO.Project != null && !m_PWBO.EndNewProject(m_PWBO.BeginNewProject(clsGuid.GetGuid(false), "", QuaneVelEnumSaveMode.AskForSave, null, null))) return;
                 foreach (frmWindow w in WindowList()) if (!w.EndUnload(((IQuaneVelWindow)w).BeginUnload(clsGuid.GetGuid(false), null, null))) return;
                 foreach (IQuaneVelAddinKernel a in AddinList())
                 {

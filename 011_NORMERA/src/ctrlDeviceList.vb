@@ -252,6 +252,21 @@ Public Class ctrlDeviceList
         End If
     End Sub
 
+    ''' <summary>
+    ''' Remembers the press point for the hit tests, opens the drag box for a left press and focuses
+    ''' the row under a right press before the context menu is asked for.
+    ''' </summary>
+    Private Sub gridDataView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        m_CurrentMouseDownLocation = e.Location
+        Dim hitInfo As GridHitInfo = gridDataView.CalcHitInfo(e.Location)
+        If e.Button = MouseButtons.Left AndAlso m_DragAllowed AndAlso hitInfo.InDataRow Then
+            m_DragBox = New Drawing.Rectangle(e.X - SystemInformation.DragSize.Width \ 2, e.Y - SystemInformation.DragSize.Height \ 2, SystemInformation.DragSize.Width, SystemInformation.DragSize.Height)
+        ElseIf e.Button = MouseButtons.Right Then
+            If hitInfo.InDataRow Then gridDataView.FocusedRowHandle = hitInfo.RowHandle
+            RaiseEvent ItemShowContextMenu(Me, e)
+        End If
+    End Sub
+
     Private Sub gridDataView_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles gridDataView.MouseUp
         If m_DragAllowed Then
             m_DragBox = Rectangle.Empty
@@ -262,7 +277,7 @@ Public Class ctrlDeviceList
     ''' Without posting, the new check state reaches CustomUnboundColumnData only when the editor
     ''' closes, so ItemCheckedChanged would be delayed until then.
     ''' </summary>
-    Private Sub RepositoryItemCheckEdit_EditValueChanged(sender As Object, e As EventArgs) Handles RepositoryItemCheckEdit.EditValueChanged
+    Private Sub RepositoryItemCheckEdit_EditValueChanged(sender As Object, e As System.EventArgs) Handles RepositoryItemCheckEdit.EditValueChanged
         'We need to post Editor value to "CustomUnboundColumnData"
         gridDataView.PostEditor()
     End Sub

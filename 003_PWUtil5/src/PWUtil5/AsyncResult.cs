@@ -162,6 +162,12 @@ namespace PWUtil5
          return StartAction(par, threadcallback, null);
       }
 
+      /// <summary>Startet eine Aktion ohne Parameter und Ergebnis im ThreadPool.</summary>
+      public static void StartAction(WaitCallback threadcallback)
+      {
+         ThreadPool.QueueUserWorkItem(threadcallback);
+      }
+
       /// <summary>
       /// Ohne Invoker läuft die Aktion im ThreadPool, sonst im GUI-Thread des Invokers.
       /// </summary>
