@@ -135,7 +135,7 @@ Public Class ctrlDeviceList
         End SyncLock
         ' ItemSelected is raised for any non-Nothing list, including an empty one.
         If list IsNot Nothing Then
-            RaiseEvent ItemSelected(Me, New EventArgs)
+            RaiseEvent ItemSelected(Me, New System.EventArgs)
         End If
     End Sub
 

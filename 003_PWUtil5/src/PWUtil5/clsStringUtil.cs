@@ -87,6 +87,33 @@ namespace PWUtil5
 
    public class clsXml : System.Xml.XmlDocument
    {
+      private System.Xml.XmlNamespaceManager m_NsMgr;
+
+      public clsXml() { m_NsMgr = new System.Xml.XmlNamespaceManager(NameTable); }
+
+      /// <summary>prefix steht in Pfaden für den Namespace uri.</summary>
+      public clsXml(string prefix, string uri) : this() { m_NsMgr.AddNamespace(prefix, uri); }
+
+      /// <summary>XML als Text; beim Setzen gelten die Präfixe des Dokuments, der Default-Namespace als "x".</summary>
+      public string XmlStream
+      {
+         get { return OuterXml; }
+         set
+         {
+            LoadXml(value);
+            foreach (System.Xml.XmlElement e in SelectNodes("//*"))
+               foreach (System.Xml.XmlAttribute a in e.Attributes)
+                  if (a.Prefix == "xmlns" && !m_NsMgr.HasNamespace(a.LocalName)) m_NsMgr.AddNamespace(a.LocalName, a.Value);
+                  else if (a.Name == "xmlns" && !m_NsMgr.HasNamespace("x")) m_NsMgr.AddNamespace("x", a.Value);
+         }
+      }
+
+      /// <summary>Wert des Attributs name am Element, defvalue wenn es fehlt.</summary>
+      public string GetInformationByElement(System.Xml.XmlElement element, string name, string defvalue)
+      {
+         return GetAttributeValue(element, name, defvalue);
+      }
+
       public static string GetAttributeValue(System.Xml.XmlNode node, string name, string defvalue)
       {
          System.Xml.XmlAttribute attr = node == null || node.Attributes == null ? null : node.Attributes[name];
@@ -96,7 +123,7 @@ namespace PWUtil5
       /// <summary>Erstes Element zum Pfad, relativ zu element oder zum Dokument; sonst null.</summary>
       public System.Xml.XmlElement GetFirstElement(string path, System.Xml.XmlElement element = null)
       {
-         return ((System.Xml.XmlNode)element ?? this).SelectSingleNode(path) as System.Xml.XmlElement;
+         return ((System.Xml.XmlNode)element ?? this).SelectSingleNode(path, m_NsMgr) as System.Xml.XmlElement;
       }
 
       /// <summary>Text des Elements zum Pfad, defvalue wenn es fehlt.</summary>

@@ -1,5 +1,4 @@
 using PW = PWBaseAddin;
-using FT = Fdt.Datatypes;
 
 using PWBaseAddin.TopologyScan.Classes.Issues;
 

@@ -1,5 +1,4 @@
 using PWBaseAddin.TopologyScan.Interfaces;
-using FT = Fdt.Datatypes;
 using Jigfdt.Fdt100;
 namespace PWBaseAddin.TopologyScan.Classes
 {

@@ -1,5 +1,4 @@
 using PWBaseAddin.TopologyScan.Classes;
-using FT = Fdt.Datatypes;
 
 namespace PWBaseAddin.TopologyScan.Interfaces
 {

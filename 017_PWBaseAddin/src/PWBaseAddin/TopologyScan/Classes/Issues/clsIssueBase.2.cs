@@ -2,7 +2,6 @@ using PWBaseAddin.TopologyScan.Interfaces;
 using System.Collections.Generic;
 
 using PW = PWBaseAddin;
-using FT = Fdt.Datatypes;
 
 using PWBaseAddin.TopologyScan.Classes;
 
