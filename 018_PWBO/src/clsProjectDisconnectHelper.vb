@@ -264,7 +264,7 @@ Friend Class clsProjectDisconnectHelper
 
         ' Answering yes cancels the whole action through CancelAction. On no, stopping is still
         ' allowed once m_Result is Nothing, meaning the action has already completed.
-        If (ShowMessage(215, PWID.Enumerations.QuaneVelEnumMessageTypes.Question, 0, "") = PWID.Enumerations.QuaneVelEnumMessageReturn.Yes) Then
+        If (ShowMessage(215, PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo Or PWID.Enumerations.QuaneVelEnumMessageTypes.Question, 0, "") = PWID.Enumerations.QuaneVelEnumMessageReturn.Yes) Then
             ret = True
         End If
         If ret = True Then
@@ -450,7 +450,7 @@ CompleteAction:
                         ' Answering yes keeps the same node and marks success, so
                         ' DisconnectNextNode takes its retry path. The project is told about the
                         ' node only once it finally succeeds or the operator gives up.
-                        If (ShowMessage(221, PWID.Enumerations.QuaneVelEnumMessageTypes.Question, 0, message) = PWID.Enumerations.QuaneVelEnumMessageReturn.Yes) Then
+                        If (ShowMessage(221, PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo Or PWID.Enumerations.QuaneVelEnumMessageTypes.Question, 0, message) = PWID.Enumerations.QuaneVelEnumMessageReturn.Yes) Then
                             retry = True
                             success = True
 

@@ -358,7 +358,7 @@ Friend Class clsProjectUploadHelper
           If Not node.OnlineState = QuaneVelEnumNodeOnlineState.Online And Not node.OnlineState = QuaneVelEnumNodeOnlineState.Partial Then
             ' Declining to connect sets success to False, which ends the whole run. The remaining
             ' nodes are reported as failed and the result completes with False.
-            If ShowMessage(205, QuaneVelEnumMessageTypes.Question, 0, node.Caption) = QuaneVelEnumMessageReturn.YES Then
+            If ShowMessage(205, QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Question, 0, node.Caption) = QuaneVelEnumMessageReturn.YES Then
               res = PWBO.Project.BeginConnectNode(clsGuid.GetGuid(False), node.Id, m_ChildFlag, True, Nothing, Nothing)
               If Not res Is Nothing Then
                 Try

@@ -22,6 +22,11 @@ namespace PWUtil5
          return NextString(ref text, sep, ref part, trim);
       }
 
+      public static string NextString(ref string text, string sep, ref string part)
+      {
+         return NextString(ref text, sep, ref part, false);
+      }
+
       /// <summary>
       /// Wie oben; part erhält zusätzlich den abgetrennten Teil, trim entfernt Leerzeichen.
       /// </summary>
@@ -47,10 +52,16 @@ namespace PWUtil5
          return part;
       }
 
-      /// <summary>Ersetzt %s1, %s2, ... durch die Füllstrings.</summary>
-      public static string FillString(string text, params string[] filllist)
+      /// <summary>Setzt die durch '|' getrennten Werte von fstr der Reihe nach für die Platzhalter %s ein.</summary>
+      public static string FillString(string text, string fstr)
       {
-         return PWUtil.Language.Classes.Language.FillString(text, filllist);
+         foreach (string value in (fstr ?? "").Split('|'))
+         {
+            int pos = text.IndexOf("%s");
+            if (pos < 0) break;
+            text = text.Substring(0, pos) + value + text.Substring(pos + 2);
+         }
+         return text;
       }
 
       /// <summary>Wandelt Steuerzeichenfolgen (\n, \t) in die Zeichen um.</summary>
