@@ -118,8 +118,8 @@ namespace PWDO_FDT.DiagnosisScan
       try
       {
         PWDebug.TraceIn();
-        PWDebug.ShowData(Category.OBJECT_COMMUNICATION, "INVOKEID=" + invokeId);
-        PWDebug.ShowData(Category.OBJECT_COMMUNICATION, "RESPONSE=" + response);
+        PWDebug.ShowData(PWEnumDebugFlags.NORMAL, "INVOKEID=" + invokeId);
+        PWDebug.ShowData(PWEnumDebugFlags.NORMAL, "RESPONSE=" + response);
         // Check for correct invoke Id
         lock (m_LockObj)
         {
@@ -137,12 +137,12 @@ namespace PWDO_FDT.DiagnosisScan
         {
           // m_InvokeId is read here outside the lock, so the logged id may already have changed on
           // another thread.
-          PWDebug.ShowData(Importance.ERROR, string.Format("Error in {0}.{1} of DTM '{2}'. Response invoke id does not equal to current request id({3})!",
+          PWDebug.ShowData(PWEnumDebugFlags.ERROR, string.Format("Error in {0}.{1} of DTM '{2}'. Response invoke id does not equal to current request id({3})!",
             "IDtmSingleDeviceDataAccessEvents", "OnItemListResponse", ProjectNode.Caption, m_InvokeId));
         }
         else if (Cancel)
         {
-          PWDebug.ShowData(Importance.ERROR, string.Format("Error in {0}.{1} of DTM '{2}'. Action already cancelled)!",
+          PWDebug.ShowData(PWEnumDebugFlags.ERROR, string.Format("Error in {0}.{1} of DTM '{2}'. Action already cancelled)!",
             "IDtmSingleDeviceDataAccessEvents", "OnItemListResponse", ProjectNode.Caption));
         }
         else
@@ -227,7 +227,7 @@ namespace PWDO_FDT.DiagnosisScan
             }//if
             else
             {
-              PWDebug.ShowData(Importance.ERROR, string.Format("Error in {0}.{1}. Could not create {2} for DTM '{3}'!",
+              PWDebug.ShowData(PWEnumDebugFlags.ERROR, string.Format("Error in {0}.{1}. Could not create {2} for DTM '{3}'!",
                 "IDtmSingleDeviceDataAccessEvents", "OnItemListResponse", "ItemSelectionListXml", ProjectNode.Caption));
             }
           }
@@ -289,8 +289,8 @@ namespace PWDO_FDT.DiagnosisScan
       try
       {
         PWDebug.TraceIn();
-        PWDebug.ShowData(Category.OBJECT_COMMUNICATION, "INVOKEID=" + invokeId);
-        PWDebug.ShowData(Category.OBJECT_COMMUNICATION, "RESPONSE=" + response);
+        PWDebug.ShowData(PWEnumDebugFlags.NORMAL, "INVOKEID=" + invokeId);
+        PWDebug.ShowData(PWEnumDebugFlags.NORMAL, "RESPONSE=" + response);
         // Check for correct invoke Id
         lock (m_LockObj)
         {
@@ -302,12 +302,12 @@ namespace PWDO_FDT.DiagnosisScan
         }
         if (!invokeIdIsValid)
         {
-          PWDebug.ShowData(Importance.ERROR, string.Format("Error in {0}.{1} of DTM '{2}'. Response invoke id does not equal to current request id({3})!",
+          PWDebug.ShowData(PWEnumDebugFlags.ERROR, string.Format("Error in {0}.{1} of DTM '{2}'. Response invoke id does not equal to current request id({3})!",
             "IDtmSingleDeviceDataAccessEvents", "OnReadResponse", ProjectNode.Caption, m_InvokeId));
         }
         else if (Cancel)
         {
-          PWDebug.ShowData(Importance.ERROR, string.Format("Error in {0}.{1} of DTM '{2}'. Action already cancelled)!",
+          PWDebug.ShowData(PWEnumDebugFlags.ERROR, string.Format("Error in {0}.{1} of DTM '{2}'. Action already cancelled)!",
             "IDtmSingleDeviceDataAccessEvents", "OnReadResponse", ProjectNode.Caption));
         }
         else

@@ -344,7 +344,7 @@ namespace PWDC
             return PWUtil.Language.Classes.Language.FillString(FillString, filllist);
         }
         //------------------------------------------------------------------
-        public string GetText(Classes.Language.enumTextItem item, params string[] filllist)
+        public string GetText(enumTextItem item, params string[] filllist)
         {
             // The key is "TextItem_" plus the enum name, and the default is the item's
             // description. For example, an item named Foo is looked up as "TextItem_Foo".

@@ -51,10 +51,10 @@ namespace PWTopologyScan
       private Hashtable m_LanguageStrings = null;
 
       private PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm m_UseGenericDTM = 
-                                                PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.Auto;
+                                                PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.Show;
 
       private PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration m_MasterConfiguration =
-                                                PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.Automatic;
+                                                PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.Plugged;
 
     private bool m_DoSafeCopy = true;
       private PWBaseAddin.TopologyScan.Classes.clsDeviceAssignmentList m_DeviceAssignmentList = null;
@@ -194,16 +194,16 @@ namespace PWTopologyScan
          switch (s)
          {
            case "0":
-             m_UseGenericDTM = PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.No;
+             m_UseGenericDTM = PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.DoNotShow;
              break;
            case "1":
-             m_UseGenericDTM = PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.Auto;
+             m_UseGenericDTM = PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.Show;
              break;
            case "2":
-             m_UseGenericDTM = PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.Yes;
+             m_UseGenericDTM = PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.ShowAndUse;
              break;
            default:
-             m_UseGenericDTM = PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.Auto;
+             m_UseGenericDTM = PWBaseAddin.TopologyScan.Interfaces.enumUseGenericDtm.Show;
              break;
          }
 
@@ -213,19 +213,19 @@ namespace PWTopologyScan
         switch (s)
         {
           case "1":
-            m_MasterConfiguration = PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.No;
+            m_MasterConfiguration = PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.Configured;
             break;
           case "2":
-            m_MasterConfiguration = PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.Yes;
+            m_MasterConfiguration = PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.Issue;
             break;
           default:
-            m_MasterConfiguration = PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.Automatic;
+            m_MasterConfiguration = PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.Plugged;
             break;
         }
         
        // Machine-wide switch, read under this add-in's Id. Any value other than "YES"
        // (case-insensitive) turns safe copy off.
-       m_DoSafeCopy  = clsRegistry.GetRegValue(Registry.LocalMachine, m_QuaneVel.LocalMachineRegistryPath + "PWADDIN", this.Id, "DoSafeCopy", "YES").ToString().ToUpper() == "YES";
+       m_DoSafeCopy  = clsRegistry.GetRegValue(Registry.LocalMachine, m_QuaneVel.LocalMachineRegistryPath + "PWADDIN", Consts.CCLASSID_ADDIN, "DoSafeCopy", "YES").ToString().ToUpper() == "YES";
 
         m_DeviceAssignmentList = new  clsDeviceAssignmentList(m_QuaneVel.CommonAppSettingsPath, this.UIKernel.QuaneVelKernel.Catalogue.Collection);
 
@@ -335,100 +335,100 @@ namespace PWTopologyScan
               // cache, so whichever runs first for an id fixes its text.
               switch (id)
               {
-                  case enumLanguageId.Issue:
+                  case enumLanguageId.IssuePrefix:
                       rtn = "Issue:";
                       break;
-                  case enumLanguageId.StartScan4Channel:
+                  case enumLanguageId.MenuScanChannel:
                       rtn = "Start scan for this channel";
                       break;
-                  case enumLanguageId.StartScan4Device:
+                  case enumLanguageId.MenuScanDevice:
                       rtn = "Start scan for this device";
                       break;
-                  case enumLanguageId.MarkAsNoScan:
+                  case enumLanguageId.MenuMarkAsNotScanned:
                       rtn = "Mark as not scanned";
                       break;
-                  case enumLanguageId.DtmFunctions:
+                  case enumLanguageId.MenuDTMFunctions:
                       rtn = "DTM functions";
                       break;
-                  case enumLanguageId.LoadFromDevice:
+                  case enumLanguageId.MenuUploadDevice:
                       rtn = "Load from device";
                       break;
-                  case enumLanguageId.StoreDeviceData:
+                  case enumLanguageId.MenuExchangeDevice:
                       rtn = "Exchange device";
                       break;
-                  case enumLanguageId.StoreToDevice:
+                  case enumLanguageId.MenuDownloadDevice:
                       rtn = "Store to device";
                       break;
-                  case enumLanguageId.UnknownDevice:
+                  case enumLanguageId.UnkownDevice:
                       rtn = "Unknown Device";
                       break;
-                  case enumLanguageId.NoScanSupport:
+                  case enumLanguageId.IssueTypeScanNotSupported:
                       rtn = "Channel does not support Scan";
                       break;
-                  case enumLanguageId.ConfigureDtm:
+                  case enumLanguageId.IssueTypeDTMConfiguration:
                       rtn = "Configure DTM";
                       break;
-                  case enumLanguageId.IssueList:
+                  case enumLanguageId.IssueTypeList:
                       rtn = "Issue List";
                       break;
-                  case enumLanguageId.IssueMatching:
+                  case enumLanguageId.IssueTypeDeviceMatch:
                       rtn = "Matching issue";
                       break;
-                  case enumLanguageId.SetDeviceIdent:
+                  case enumLanguageId.IssueTypeSetAddress:
                       rtn = "Set dtm address";
                       break;
-                  case enumLanguageId.DtmInformation:
+                  case enumLanguageId.IssueTypeMessageBox:
                       rtn = "User dialog";
                       break;
-                  case enumLanguageId.SetIndentFailed:
+                  case enumLanguageId.IssueTypeReasonSetAddress:
                       rtn = "Automatic setting of dtm address was not possible";
                       break;
-                  case enumLanguageId.FdtStatusInformation:
+                  case enumLanguageId.IssueTypeReasonMessageBox:
                       rtn = "Message provided by DTM during scan process.";
                       break;
-                  case enumLanguageId.ConnectDevice:
+                  case enumLanguageId.ScanConnect:
                       rtn = "Connect device";
                       break;
-                  case enumLanguageId.ScanRequested:
+                  case enumLanguageId.ScanScan:
                       rtn = "Scan requested";
                       break;
-                  case enumLanguageId.HardwareIdentStarted:
+                  case enumLanguageId.ScanHardwareIdent:
                       rtn = "Hardware identification started";
                       break;
-                  case enumLanguageId.AddingFoundDevices:
+                  case enumLanguageId.ScanAddDevices:
                       rtn = "Adding of found devices started";
                       break;
-                  case enumLanguageId.Done:
+                  case enumLanguageId.ScanDone:
                       rtn = "Done.";
                       break;
-                  case enumLanguageId.OnlineError:
+                  case enumLanguageId.ScanConnectError:
                       rtn = "Online error";
                       break;
-                  case enumLanguageId.CommunicationDtmNotSupported:
+                  case enumLanguageId.ScanStartNotSupportedDeviceType:
                       rtn = "Not supported communication dtm. Scan request not startet.";
                       break;
-                  case enumLanguageId.ScanRequestNotAccepted:
+                  case enumLanguageId.ScanStartFailed:
                       rtn = "Scan request not accepted.";
                       break;
-                  case enumLanguageId.NoXmlTransform:
+                  case enumLanguageId.ScanNoTransformationAvailable:
                       rtn = "No xml transformation available.";
                       break;
-                  case enumLanguageId.ScanTransfomationError:
+                  case enumLanguageId.ScanTransformationError:
                       rtn = "Scan transformation error.";
                       break;
-                  case enumLanguageId.NoScanResponseData:
+                  case enumLanguageId.ScanResponseInvalid:
                       rtn = "Invalid or empty scan response.";
                       break;
-                  case enumLanguageId.DeviceTransformationError:
+                  case enumLanguageId.ScanDeviceTransformationError:
                       rtn = "Device transformation error.";
                       break;
-                  case enumLanguageId.AddingToProjectTreeError:
+                  case enumLanguageId.ScanAddDeviceError:
                       rtn = "Error adding valid device to project.";
                       break;
-                  case enumLanguageId.HardwareIdentError:
+                  case enumLanguageId.ScanHardwareIdentError:
                       rtn = "Error occured during hardware ident.";
                       break;
-                  case enumLanguageId.SetDeviceAdressError:
+                  case enumLanguageId.ScanHardwareIdentDeviceAddressError:
                       // "%s" is left in the text for the caller to fill.
                       rtn = "Error setting device address %s.";
                       break;
@@ -542,103 +542,103 @@ namespace PWTopologyScan
           {
               switch (langid)
               {
-                  case enumLanguageId.AskBeforeRemovingScanned:
+                  case enumLanguageId.MsgMarkNodeAsNotScanned:
                       rtn = "Mark node as not scanned? Already added sub devices will be removed.";
                       break;
-                  case enumLanguageId.Issue:
+                  case enumLanguageId.IssuePrefix:
                       rtn = "Issue:";
                       break;
-                  case enumLanguageId.StartScan4Channel:
+                  case enumLanguageId.MenuScanChannel:
                       rtn = "Start scan for this channel";
                       break;
-                  case enumLanguageId.StartScan4Device:
+                  case enumLanguageId.MenuScanDevice:
                       rtn = "Start scan for this device";
                       break;
-                  case enumLanguageId.MarkAsNoScan:
+                  case enumLanguageId.MenuMarkAsNotScanned:
                       rtn = "Mark as not scanned";
                       break;
-                  case enumLanguageId.DtmFunctions:
+                  case enumLanguageId.MenuDTMFunctions:
                       rtn = "DTM functions";
                       break;
-                  case enumLanguageId.LoadFromDevice:
+                  case enumLanguageId.MenuUploadDevice:
                       rtn = "Load from device";
                       break;
-                  case enumLanguageId.StoreDeviceData:
+                  case enumLanguageId.MenuExchangeDevice:
                       rtn = "Exchange device";
                       break;
-                  case enumLanguageId.StoreToDevice:
+                  case enumLanguageId.MenuDownloadDevice:
                       rtn = "Store to device";
                       break;
-                  case enumLanguageId.UnknownDevice:
+                  case enumLanguageId.UnkownDevice:
                       rtn = "Unknown Device";
                       break;
-                  case enumLanguageId.NoScanSupport:
+                  case enumLanguageId.IssueTypeScanNotSupported:
                       rtn = "Channel does not support Scan";
                       break;
-                  case enumLanguageId.ConfigureDtm:
+                  case enumLanguageId.IssueTypeDTMConfiguration:
                       rtn = "Configure DTM";
                       break;
-                  case enumLanguageId.IssueList:
+                  case enumLanguageId.IssueTypeList:
                       rtn = "Issue List";
                       break;
-                  case enumLanguageId.IssueMatching:
+                  case enumLanguageId.IssueTypeDeviceMatch:
                       rtn = "Matching issue";
                       break;
-                  case enumLanguageId.SetDeviceIdent:
+                  case enumLanguageId.IssueTypeSetAddress:
                       rtn = "Set dtm address";
                       break;
-                  case enumLanguageId.DtmInformation:
+                  case enumLanguageId.IssueTypeMessageBox:
                       rtn = "User dialog";
                       break;
-                  case enumLanguageId.SetIndentFailed:
+                  case enumLanguageId.IssueTypeReasonSetAddress:
                       rtn = "Automatic setting of dtm address was not possible";
                       break;
-                  case enumLanguageId.FdtStatusInformation:
+                  case enumLanguageId.IssueTypeReasonMessageBox:
                       rtn = "Message provided by DTM during scan process.";
                       break;
-                  case enumLanguageId.ConnectDevice:
+                  case enumLanguageId.ScanConnect:
                       rtn = "Connect device";
                       break;
-                  case enumLanguageId.ScanRequested:
+                  case enumLanguageId.ScanScan:
                       rtn = "Scan requested";
                       break;
-                  case enumLanguageId.HardwareIdentStarted:
+                  case enumLanguageId.ScanHardwareIdent:
                       rtn = "Hardware identification started";
                       break;
-                  case enumLanguageId.AddingFoundDevices:
+                  case enumLanguageId.ScanAddDevices:
                       rtn = "Adding of found devices started";
                       break;
-                  case enumLanguageId.Done:
+                  case enumLanguageId.ScanDone:
                       rtn = "Done.";
                       break;
-                  case enumLanguageId.OnlineError:
+                  case enumLanguageId.ScanConnectError:
                       rtn = "Online error";
                       break;
-                  case enumLanguageId.CommunicationDtmNotSupported:
+                  case enumLanguageId.ScanStartNotSupportedDeviceType:
                       rtn = "Not supported communication dtm. Scan request not startet.";
                       break;
-                  case enumLanguageId.ScanRequestNotAccepted:
+                  case enumLanguageId.ScanStartFailed:
                       rtn = "Scan request not accepted.";
                       break;
-                  case enumLanguageId.NoXmlTransform:
+                  case enumLanguageId.ScanNoTransformationAvailable:
                       rtn = "No xml transformation available.";
                       break;
-                  case enumLanguageId.ScanTransfomationError:
+                  case enumLanguageId.ScanTransformationError:
                       rtn = "Scan transformation error.";
                       break;
-                  case enumLanguageId.NoScanResponseData:
+                  case enumLanguageId.ScanResponseInvalid:
                       rtn = "Invalid or empty scan response.";
                       break;
-                  case enumLanguageId.DeviceTransformationError:
+                  case enumLanguageId.ScanDeviceTransformationError:
                       rtn = "Device transformation error.";
                       break;
-                  case enumLanguageId.AddingToProjectTreeError:
+                  case enumLanguageId.ScanAddDeviceError:
                       rtn = "Error adding valid device to project.";
                       break;
-                  case enumLanguageId.HardwareIdentError:
+                  case enumLanguageId.ScanHardwareIdentError:
                       rtn = "Error occured during hardware ident.";
                       break;
-                  case enumLanguageId.SetDeviceAdressError:
+                  case enumLanguageId.ScanHardwareIdentDeviceAddressError:
                       rtn = "Error setting device address %s.";
                       break;
               }

@@ -513,7 +513,7 @@ namespace PWTopologyScan
                     ctrlIssue = new Controls.Issues.ctrlIssueSetAddress(this, issue, this.SourceObject as clsPWAddin);
                     break;
 
-                case enumIssueType.IssueList:
+                case enumIssueType.List:
                     ctrlIssue = new ctrlIssueList(issue, this.SourceObject as clsPWAddin);
                     break;
 
@@ -536,7 +536,7 @@ namespace PWTopologyScan
                     ctrlIssue = new ctrlIssueDeviceMatch(issue, this.SourceObject as clsPWAddin);
                     break;
 
-                case enumIssueType.ShowDTMUI:
+                case enumIssueType.ShowDtmUi:
                     ctrlIssue = new ctrlIssueShowDTMUi(issue, this.SourceObject as clsPWAddin);
                     break;
 
@@ -686,7 +686,7 @@ namespace PWTopologyScan
 
         private void btSettings_Click(object sender, EventArgs e)
         {
-            PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration OldMasterConfiguration = PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.iniOnScan;
+            PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration OldMasterConfiguration = PWBaseAddin.TopologyScan.Interfaces.enumMasterConfiguration.Issue;
             clsPWAddin Addin = this.SourceObject as clsPWAddin;
 
             if (Addin != null)

@@ -12,7 +12,7 @@ namespace PWID.Classes
         public bool Checked { get; }
         public bool Enabled { get; }
         public Icon Icon { get; }
-        public QuaneVelMenuItem Parent { get; }
+        public QuaneVelMenuItem Parent { get; set; }
         public QuaneVelEnumUserinterfaceType UiTyp { get; }
         public string UiTypInfo { get; }
 

@@ -7,9 +7,9 @@ namespace PWID.EventArgs
 {
     public class QuaneVelEventActionIdentificationInformationArgs : QuaneVelEventActionBaseArgs
     {
-        public string Data { get; private set; }
+        public object Data { get; private set; }
 
-        public QuaneVelEventActionIdentificationInformationArgs(string invokeId, bool success, Exception exception, string data) : base(invokeId, success, exception)
+        public QuaneVelEventActionIdentificationInformationArgs(string invokeId, bool success, Exception exception, object data) : base(invokeId, success, exception)
         {
             Data = data;
         }

@@ -40,8 +40,8 @@ namespace OEMFDTContainer.Runtime.Callbacks
     public static class DTMDialog
     {
         public enum ResultMessageEnum { None, Ok, Cancel, Abort, Retry, Ignore, Yes, No }
-        public enum MessageButtonsEnum { Ok, OkCancel, AbortRetryIgnore, YesNoCancel, YesNo, RetryCancel }
-        public enum MessageTypeEnum { None, Error, Question, Warning, Information }
+        public enum MessageButtonsEnum { Ok, OkCancel, Abort, YesNoCancel, YesNo, RetryCancel, Help }
+        public enum MessageTypeEnum { None, Critical, Question, Exclamation, Information }
         public enum DefaultMessageButtonsEnum { Ok, Cancel, Abort, Retry, Ignore, Yes, No }
     }
 

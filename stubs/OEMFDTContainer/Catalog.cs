@@ -21,7 +21,7 @@ namespace OEMFDTContainer.Runtime.DTMCatalogData
         public string ProgId { get; set; }
         public string DtmRootPath { get; set; }
         public string Version { get; set; }
-        public DateTime Date { get; set; }
+        public string Date { get; set; }
         public string FdtXml { get; set; }
         internal string AssemblyPath; internal string TypeName;
     }
@@ -30,7 +30,8 @@ namespace OEMFDTContainer.Runtime.DTMCatalogData
     public class DataSetFormatEntry { public Guid Id { get; set; } public string Description { get; set; } }
     public class SupportedDataSetFormatEntry { public Guid ID { get; set; } public string Description { get; set; } public string SupportLevel { get; set; } }
     public class HelpInfo { public string Label, Help, LCID, FileUrl, Parameters; }
-    public class DeviceIdentificationEntry { public Guid? ProtocolID; public string FDTXmlType, FdtXml; }
+    public class ProtocolIdEntry { public string Value; }
+    public class DeviceIdentificationEntry { public ProtocolIdEntry ProtocolID; public string FDTXmlType, FdtXml; }
     public class DeviceClassificationEntry { public string Classification { get; set; } public string Domain { get; set; } public DeviceTypeInfoEntry[] DeviceTypes { get; set; } }
 
     public class CustomAttributeCollection
@@ -45,12 +46,12 @@ namespace OEMFDTContainer.Runtime.DTMCatalogData
         public Guid Id { get; set; }
         public string Name { get; set; }
         public string Version { get; set; }
-        public DateTime Date { get; set; }
+        public string Date { get; set; }
         public string FDTXml { get; set; }
         public Version FdtVersion { get; set; }
         public VendorEntry Vendor { get; set; }
         public DTMEntry DTM { get; set; }
-        public Bitmap DeviceIcon { get; set; }
+        public Icon DeviceIcon { get; set; }
         public ProtocolEntry[] SupportedProtocols { get; set; }
         public ProtocolEntry[] RequiredProtocols { get; set; }
         public DataSetFormatEntry CurrentDataSetFormatInfo { get; set; }
@@ -99,6 +100,12 @@ namespace OEMFDTContainer.Runtime
         private volatile bool m_Stop;
         public DTMCatalogEvents Events { get; } = new DTMCatalogEvents();
 
+        static DTMCatalog()
+        {
+            // a DTM loaded from its folder binds to the runtime and FDT assemblies already loaded
+            AppDomain.CurrentDomain.AssemblyResolve += (s, e) => AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.FullName == e.Name);
+        }
+
         internal DTMCatalog(IEnvironment env)
         {
             m_Env = env;
@@ -133,7 +140,7 @@ namespace OEMFDTContainer.Runtime
 
         private static DTMTypeEntry CreateEntry(string file, string typename)
         {
-            var dtm = new DTMEntry { AssemblyPath = file, TypeName = typename, Date = File.GetLastWriteTime(file) };
+            var dtm = new DTMEntry { AssemblyPath = file, TypeName = typename, Date = File.GetLastWriteTime(file).ToString("yyyy-MM-dd") };
             Type t = GetDtmClass(dtm);
             bool fdt2 = typeof(Fdt.Dtm.IDtm).IsAssignableFrom(t);
             dtm.ProgId = fdt2 ? "" : t.FullName;
@@ -153,7 +160,7 @@ namespace OEMFDTContainer.Runtime
                     FdtVersion = fdt2 ? new Version(2, 0, 0, 0) : new Version(1, 2, 1, 0), Vendor = new VendorEntry { Name = dt.Vendor }, DTM = dtm,
                     SupportedProtocols = dt.IsCommunication ? prot : new ProtocolEntry[0], RequiredProtocols = dt.IsCommunication ? new ProtocolEntry[0] : prot,
                     SupportedDataSetFormatInfos = new SupportedDataSetFormatEntry[0], Classifications = new DeviceClassificationEntry[0], HelpInfos = new HelpInfo[0],
-                    DeviceIdentifications = new[] { new DeviceIdentificationEntry { ProtocolID = dt.Protocol, FDTXmlType = "", FdtXml = "" } },
+                    DeviceIdentifications = new[] { new DeviceIdentificationEntry { ProtocolID = new ProtocolIdEntry { Value = dt.Protocol.ToString() }, FDTXmlType = "", FdtXml = "" } },
                 });
             }
             dtm.FdtXml = string.Concat(entries.Select(e => e.FDTXml));
@@ -196,6 +203,11 @@ namespace OEMFDTContainer.Runtime
         public DTMTypeEntry[] DTMTypeQuery(string progId, string deviceType)
         {
             return m_Entries.Where(e => (progId == "" || e.DTM.ProgId == progId) && (deviceType == "" || e.DeviceTypes.Any(d => d.Name == deviceType))).ToArray();
+        }
+
+        internal static DeviceTypeInfoEntry LoadEntry(string file, string typename, Guid deviceTypeId)
+        {
+            return File.Exists(file) ? CreateEntry(file, typename).DeviceTypes.FirstOrDefault(d => d.Id == deviceTypeId) : null;
         }
 
         internal DeviceTypeInfoEntry Find(Guid deviceTypeId) { return m_Entries.SelectMany(e => e.DeviceTypes).FirstOrDefault(d => d.Id == deviceTypeId); }

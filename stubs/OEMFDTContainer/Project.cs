@@ -81,7 +81,7 @@ namespace OEMFDTContainer.Runtime
     {
         string DTMID { get; }
         TypeInfoProvider DTMTypeInfo { get; }
-        System.Drawing.Bitmap DeviceIcon { get; }
+        System.Drawing.Icon DeviceIcon { get; }
         IDTMProxy OpenDTM();
     }
 

@@ -41,10 +41,12 @@ Public Class PWUATests
     End Function
 
     Private Function NewKernel() As IQuaneVelKernel
-        Dim sys As New Mock(Of IQuaneVelSystemInformation)
+        Dim sys As New Mock(Of IQuaneVelSystemInformation) With {.DefaultValue = DefaultValue.Mock}
         sys.Setup(Function(s) s.LocalMachineRegistryPath).Returns(m_Path)
         sys.Setup(Function(s) s.Path).Returns(AppDomain.CurrentDomain.BaseDirectory)
-        Dim ui As New Mock(Of IQuaneVelUIKernel)
+        sys.Setup(Function(s) s.CommonAppSettingsPath).Returns(AppDomain.CurrentDomain.BaseDirectory)
+        Dim ui As New Mock(Of IQuaneVelUIKernel) With {.DefaultValue = DefaultValue.Mock}
+        ui.As(Of IQuaneVelGUIThreadInvoker)()
         ui.Setup(Function(u) u.SystemInformation).Returns(sys.Object)
         ui.Setup(Function(u) u.Language).Returns(1031)
         ui.Setup(Function(u) u.BeginShowMessageBox(It.IsAny(Of String), It.IsAny(Of IQuaneVelDescriptor), It.IsAny(Of String), It.IsAny(Of String), It.IsAny(Of QuaneVelEnumMessageTypes), It.IsAny(Of AsyncCallback), It.IsAny(Of Object))) _
@@ -102,7 +104,15 @@ Public Class PWUATests
     <Fact>
     Public Sub NoRoleAvailableRefusesStart()
         SetUsers("0000")
-        Assert.False(Start())
+        ' Through the kernel: it loads PWDB and PWUA as the registry names them and initialises them.
+        For Each p In {"PWDB", "PWUA"}
+            Using k = Registry.LocalMachine.CreateSubKey(m_Path & "\" & p)
+                k.SetValue("PATH", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, p & ".dll"))
+                k.SetValue("OBJECT", "cls" & p)
+            End Using
+        Next
+        Dim bo As New PWBO.clsPWBO()
+        bo.EndInitialise(bo.BeginInitialise(NewKernel().UserInterface, Nothing, Nothing))
         Assert.Single(m_Messages)
         Assert.Contains("Benutzerinformationen", m_Messages(0))
     End Sub

@@ -171,7 +171,7 @@ namespace PWUtil5
       /// <summary>
       /// Ohne Invoker läuft die Aktion im ThreadPool, sonst im GUI-Thread des Invokers.
       /// </summary>
-      public static IAsyncResult StartAction(ActionParameter par, WaitCallback threadcallback, ISynchronizeInvoke guithreadinvoker)
+      public static IAsyncResult StartAction(ActionParameter par, WaitCallback threadcallback, PWID.Interfaces.IQuaneVelGUIThreadInvoker guithreadinvoker)
       {
          if (guithreadinvoker == null) ThreadPool.QueueUserWorkItem(threadcallback, par);
          else guithreadinvoker.BeginInvoke(threadcallback, new object[] { par });

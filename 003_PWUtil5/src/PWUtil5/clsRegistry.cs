@@ -30,6 +30,14 @@ namespace PWUtil5
          }
       }
 
+      /// <summary>found: true when the key holds the value.</summary>
+      public static object GetRegValue(RegistryKey hKey, string mainsection, string subsection, string key, object defval, ref bool found)
+      {
+         object value = GetRegValue(hKey, mainsection, subsection, key, null);
+         found = value != null;
+         return value ?? defval;
+      }
+
       public static string GetRegValueString(RegistryKey hKey, string mainsection, string subsection, string key, string defval)
       {
          return Convert.ToString(GetRegValue(hKey, mainsection, subsection, key, defval));

@@ -131,6 +131,16 @@ namespace PWUtil5
          return attr == null ? defvalue : attr.Value;
       }
 
+      /// <summary>Zahlwert des Attributs name, defvalue wenn es fehlt.</summary>
+      public static int GetAttributeValue(System.Xml.XmlNode node, string name, int defvalue)
+      {
+         string v = GetAttributeValue(node, name, (string)null);
+         return v == null ? defvalue : int.Parse(v, System.Globalization.CultureInfo.InvariantCulture);
+      }
+
+      /// <summary>Präfixe für XPath-Abfragen (die des Dokuments, der Default-Namespace als "x").</summary>
+      public System.Xml.XmlNamespaceManager NamespaceManager { get { return m_NsMgr; } }
+
       /// <summary>Erstes Element zum Pfad, relativ zu element oder zum Dokument; sonst null.</summary>
       public System.Xml.XmlElement GetFirstElement(string path, System.Xml.XmlElement element = null)
       {

@@ -3,7 +3,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Documents;
 
-using PWDC.Classes.Language;
 
 using PWUtil.Language.Classes;
 

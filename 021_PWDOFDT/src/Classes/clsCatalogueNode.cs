@@ -15,18 +15,16 @@ using PWID.Intern;
 using PWID.Interfaces;
 using PWID.Intern.Interfaces;
 using PWUtil5;
-using PWUtil5.PWNumeric;
 using PWUtil5.Resources;
 
 using OEMFDTContainer.Runtime;
 using OEMFDTContainer.Runtime.DTMCatalogData;
-using PWUtil5.Exceptions;
 using PWDO_FDT.Classes.Helpers;
 
 
 namespace PWDO_FDT.Classes
 {
-    public class clsCatalogueNode : clsPWBase, IQuaneVelCatalogueNode,IQuaneVelCatalogueNodeInfo, IQuaneVelCatalogueNodeInt
+    public class clsCatalogueNode : clsPWBase, IQuaneVelCatalogueNode,IQuaneVelCatalogueNodeInfo, IQuaneVelCatalogueNodeInt, IQuaneVelControlInformation
     {
         #region Constructor
 

@@ -4,11 +4,9 @@ using System.Collections.Generic;
 using PWID.Datatypes;
 using PWID.Base;
 
-using PWClassCollection2;
 
 using Jigfdt.Fdt100;
 
-using Jigfdt.Error;
 using PWDO_FDT.Classes.Helpers;
 
 using PWUtil5;

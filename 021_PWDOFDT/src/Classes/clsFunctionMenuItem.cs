@@ -17,5 +17,17 @@ namespace PWDO_FDT.Classes
 		{
 			FunctionId = functionid;
 		}
+		internal clsFunctionMenuItem(bool hasui, string caption, bool check, bool enabled, Icon icon, QuaneVelMenuItem parent, QuaneVelEnumUserinterfaceType uityp, string uitypinfo)
+			: this(hasui, caption, check, enabled, icon, parent, uityp, uitypinfo, null)
+		{
+		}
+		internal clsFunctionMenuItem(bool hasui, string caption, bool check, bool enabled, Icon icon, QuaneVelMenuItem parent, QuaneVelEnumUserinterfaceType uityp)
+			: this(hasui, caption, check, enabled, icon, parent, uityp, "", null)
+		{
+		}
+		internal clsFunctionMenuItem(bool hasui, string caption)
+			: this(hasui, caption, false, true, null, null, QuaneVelEnumUserinterfaceType.None, "", null)
+		{
+		}
 	}
 }

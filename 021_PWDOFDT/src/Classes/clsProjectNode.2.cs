@@ -11,10 +11,8 @@ using PWID.Interfaces;
 using PWID.Intern;
 using PWID.Intern.Interfaces;
 using PWDO_FDT.Classes.Helpers;
-using PWUtil5.Classes;
 using PWUtil5;
 using PWDO_FDT.Interfaces;
-using PWDO_FDT.Events;
 using System.Windows.Forms;
 
 namespace PWDO_FDT.Classes
@@ -699,7 +697,7 @@ namespace PWDO_FDT.Classes
 
         IAsyncResult IQuaneVelControlInformation1.BeginGetEditUIInterfaceInfo(AsyncCallback callback, object state)
         {
-            return AsyncResultFactory.StartAction(new ActionParameter(new AsyncResult<PWID.Classes.QuaneVelUserInterfaceInformation>(callback, state)), ActionGetEditUIInterfaceInfo);
+            return AsyncResultFactory.StartAction(new ActionParameter(new AsyncResult<PWID.Classes.QuaneVelUserInterfaceInformation>(callback, state), ""), ActionGetEditUIInterfaceInfo);
         }
 
         PWID.Classes.QuaneVelUserInterfaceInformation IQuaneVelControlInformation1.EndGetGetEditUIInterfaceInfo(IAsyncResult asyncResult)

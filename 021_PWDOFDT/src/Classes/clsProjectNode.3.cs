@@ -3,14 +3,9 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using Fdt;
 using Jigfdt;
-using Fdt.Dtm.Device;
 using Fdt.Dtm;
 using Fdt.Dtm.Functions;
-using Fdt.Dtm.Schema.Metadata;
-using Fdt.Dtm.ConfigurationDatasets;
-using Fdt.Dtm.StandardConfigurationDatasets;
 using OEMFDTContainer.Runtime;
-using Jigfdt.StandardConfigurationDatasets;
 using PWID;
 using PWID.Interfaces;
 using PWID.Intern;
@@ -394,6 +389,11 @@ namespace PWDO_FDT.Classes
         IQuaneVelCatalogueNode IQuaneVelProjectNode.CatalogueObject
         {
             get { return m_CatalogueNode; }
+        }
+
+        internal ReadOnlyCollection<IQuaneVelProjectNode> Children
+        {
+            get { return ((IQuaneVelProjectNode)this).Children; }
         }
 
         ReadOnlyCollection<IQuaneVelProjectNode> IQuaneVelProjectNode.Children

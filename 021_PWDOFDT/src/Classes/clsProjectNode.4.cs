@@ -243,6 +243,46 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
         }
         return __print;
     }
+
+    /// <summary>
+    /// Builds the additional device menu: the DTM's own functions and groups that carry no standard
+    /// application id. With no proxy the list is empty.
+    /// </summary>
+    private List<QuaneVelMenuItem> GetMenuDeviceAdditional()
+    {
+        List<QuaneVelMenuItem> __result = new List<QuaneVelMenuItem>();
+        using (clsCCProxyWrapper CCProxyWrapper = GetProxyWrapper())
+        {
+            IDTMProxy proxy = CCProxyWrapper.GetProxy();
+            Fdt.Dtm.Functions.FunctionInfo dtmFunctions = null;
+            try
+            {
+                if (proxy != null)
+                    dtmFunctions = proxy.DTMFunctions;
+            }
+            catch (Exception ex)
+            {
+                PWDebug.ShowData(this, 1, "IDTMProxy.DTMFunctions Error: " + ex.Message);
+            }
+            if (dtmFunctions != null && dtmFunctions.FunctionItems != null)
+            {
+                foreach (Fdt.Dtm.Functions.FunctionItem item in dtmFunctions.FunctionItems)
+                {
+                    if (!item.Hidden && GetApplicationId(item) == null)
+                        AddMenu(__result, null, item, proxy as IFDT12xDTMProxy);
+                }
+            }
+        }
+        return __result;
+    }
+
+    private static ApplicationId? GetApplicationId(Fdt.Dtm.Functions.FunctionItem item)
+    {
+        if (item is Fdt.Dtm.Functions.CommandFunction) return ((Fdt.Dtm.Functions.CommandFunction)item).ApplicationId;
+        if (item is Fdt.Dtm.Functions.UiFunction) return ((Fdt.Dtm.Functions.UiFunction)item).ApplicationId;
+        if (item is Fdt.Dtm.Functions.FunctionGroup) return ((Fdt.Dtm.Functions.FunctionGroup)item).ApplicationId;
+        return null;
+    }
     
     /// <summary>
     /// Runs on a pool thread started by BeginGetMenu. Each outcome completes the async result

@@ -5,7 +5,6 @@ using OEMFDTContainer.Runtime;
 using OEMFDTContainer.Runtime.Exceptions;
 using Fdt;
 using Fdt.Dtm;
-using Fdt.Datatypes;
 using Fdt.Communication;
 
 using PWDO_FDT;
@@ -20,12 +19,9 @@ using PWID.Intern.Interfaces;
 
 
 using PWUtil5;
-using PWUtil5.Settings;
 using PWUtil5.ButtonLibrary;
-using PWUtil5.Interfaces;
 
 using PWDO_FDT.Classes;
-using PWDO_FDT.Dialogs;
 using PWDO_FDT.Interfaces;
 
 namespace PWDO_FDT.Classes

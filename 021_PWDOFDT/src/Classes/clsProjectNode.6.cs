@@ -6,21 +6,16 @@ namespace PWDO_FDT.Classes
    using System.Xml;
 
    using Fdt;
+   using ApplicationId = Fdt.ApplicationId;
    using Fdt.Dtm.Functions;
-   using Fdt.Interfaces;
 
    using OEMFDTContainer.Runtime;
-   using OEMFDTContainer.Runtime.Configuration;
-   using OEMFDTContainer.Runtime.Diagnosis;
    using OEMFDTContainer.Runtime.Exceptions;
-   using OEMFDTContainer.WinProxy;
-   using OEMFDTContainer.WinProxy.Caching;
 
    using QuaneVel.Print;
 
    using PWDO_FDT.Classes.Helpers;
    using PWDO_FDT.Controls;
-   using PWDO_FDT.Controls.FDT;
    using PWDO_FDT.DbAdapter;
    using PWDO_FDT.DiagnosisScan;
    using PWDO_FDT.Interfaces;
@@ -34,7 +29,6 @@ namespace PWDO_FDT.Classes
    using PWID.Intern.Enumerations;
    using PWID.Intern.Interfaces;
 
-   using PWUI.Graphics.ButtonLibrary;
 
    using PWUtil5;
    using PWUtil5.Resources;

@@ -1,10 +1,5 @@
 namespace PWDO_FDT.Classes {
     using Fdt.Dtm;
-    using Fdt.Dtm.Information;
-    using Fdt.Interfaces;
-    using Fdt.Messaging;
-    using Fdt.Messaging.Attributes;
-    using Jig.FDT.BusCategories.BC100;
     using QuaneVel;
     using QuaneVel.Print;
     using PWDO_FDT;
@@ -17,8 +12,6 @@ namespace PWDO_FDT.Classes {
     using PWID.Interfaces;
     using PWID.Intern.Interfaces;
     using PWUtil5;
-    using PWUtil5.ButtonLibrary.Interfaces;
-    using PWUtil5.Exceptions;
     using PWUtil5.Resources;
     using System;
     using System.Collections.Generic;

@@ -8,7 +8,6 @@ namespace PWDO_FDT.Controls {
     using PWID.Interfaces;
     using PWID;
     using System.Drawing;
-    using PWUtil5.ButtonLibrary.Interfaces;
     using PWID.Attributes;
     using PWID.Enumerations;
     using PWUtil5.Resources;
@@ -18,11 +17,7 @@ namespace PWDO_FDT.Controls {
     using Fdt;
     using PWID.EventArgs;
     using System.ComponentModel;
-    using PWDO.FDT;
-    using Fdt.ClrExtension.Interfaces.ExtendedOperationDataTypes;
     using OEMFDTContainer.Runtime;
-    using Fdt.Interfaces;
-    using Fdt.ClrExtension.Interfaces;
 
     /// <summary>
     /// Hosts a driver's user interface (WinForms, WPF via ElementHost) in a QuaneVel window and

@@ -242,7 +242,7 @@ namespace PWTopologyScan.Controls
             }
             nRow = row.Index;
 
-            if (node.NodeType == enumTopologyNodeType.TopologyPlaceholder)
+            if (node.NodeType == enumTopologyNodeType.ScanPlaceholder)
             {
                 row.Style = gridData.Styles[CSTYLE_PLACEHOLDER];
             }
@@ -277,11 +277,11 @@ namespace PWTopologyScan.Controls
             row[CCOL_ISSUE] = DeviceName;
 
             // set icon
-            if (node.NodeType == enumTopologyNodeType.TopologyChannel)
+            if (node.NodeType == enumTopologyNodeType.ProjectChannel)
             {
                 Icon = imglstData.Images[CIMG_CHANNEL];
             }
-            else if (node.NodeType == enumTopologyNodeType.TopologyPlaceholder)
+            else if (node.NodeType == enumTopologyNodeType.ScanPlaceholder)
             {
                 Icon = imglstData.Images[CIMG_DEVICE];
             }
@@ -838,11 +838,11 @@ namespace PWTopologyScan.Controls
                         Row row = gridData.Rows[nRow];
 
                         // set icon
-                        if (node.NodeType == enumTopologyNodeType.TopologyChannel)
+                        if (node.NodeType == enumTopologyNodeType.ProjectChannel)
                         {
                             Icon = imglstData.Images[CIMG_CHANNEL];
                         }
-                        else if (node.NodeType == enumTopologyNodeType.TopologyPlaceholder)
+                        else if (node.NodeType == enumTopologyNodeType.ScanPlaceholder)
                         {
                             Icon = imglstData.Images[CIMG_DEVICE];
                         }
@@ -857,7 +857,7 @@ namespace PWTopologyScan.Controls
                         gridData.SetCellImage(nRow, gridData.Cols[CCOL_TAG].Index, Icon);
 
                         // set status icon
-                        if (node.ScanState == enumTopologyNodeScanState.Scanning)
+                        if (node.ScanState == enumTopologyNodeScanState.ScanActive)
                         {
                             // The Scanning state animates through four consecutive images starting
                             // at the Scanning index: the counter runs 1, 2, 3, 0, so the offset is
@@ -898,7 +898,7 @@ namespace PWTopologyScan.Controls
                                     sValue = sValue + (sValue != "" ? "/" : "") + node.IssueList[nIssue].Title;
                                 }
                                 break;
-                            case enumTopologyNodeScanState.Scanning:
+                            case enumTopologyNodeScanState.ScanActive:
                                 // next node automatically selected?
                                 SetSelectedNode(node);
                                 break;
@@ -906,7 +906,7 @@ namespace PWTopologyScan.Controls
                         gridData[nRow, CCOL_ISSUE] = sValue;
 
                         // update device texts
-                        if (node.NodeType == enumTopologyNodeType.TopologyPlaceholder)
+                        if (node.NodeType == enumTopologyNodeType.ScanPlaceholder)
                         {
                             row.Style = gridData.Styles[CSTYLE_PLACEHOLDER];
                         }

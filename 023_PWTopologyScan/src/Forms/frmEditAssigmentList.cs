@@ -154,7 +154,7 @@ namespace PWTopologyScan.Forms
                             {
                                 if (item.NotAppliccable == false)
                                 {
-                                    if (item.SemanticId == enumSemanticId.DEVICEINFO)
+                                    if (item.SemanticId == enumSemanticId.Undefined)
                                     {
                                         check = gridSemantic.Rows.Add();
                                         iRowCount = check.Index;
@@ -171,7 +171,7 @@ namespace PWTopologyScan.Forms
                                 // A second pass adds the remaining applicable ids; the four
                                 // excluded kinds never appear in the grid.
                                 if (item.NotAppliccable == false
-                                    && item.SemanticId != enumSemanticId.DEVICEINFO
+                                    && item.SemanticId != enumSemanticId.Undefined
                                     && item.SemanticId != enumSemanticId.IDENTIFICATION
                                     && item.SemanticId != enumSemanticId.PERSISTENT
                                     && item.SemanticId != enumSemanticId.ADDITIONALINFO
@@ -201,7 +201,7 @@ namespace PWTopologyScan.Forms
                                     // For an unsupported catalogue match every row gets the info
                                     // icon instead of a compare result, but the catalogue value is
                                     // still shown.
-                                    if (match.SupportLevel == enumSupportLevel.NOTSUPPORTED)
+                                    if (match.SupportLevel == enumSupportLevel.UserAdded)
                                     {
                                         gridSemantic.SetCellImage(i + 1, gridSemantic.Cols[CCOL_SEMANTICID].Index, imgLstSemantic.Images[(int)enumICONTYPE.INFO]);
                                         cmpItem = slist.GetItem(scanItem);

@@ -3,20 +3,16 @@ namespace PWDC.Classes.States
 	using System;
 	using PWDC.Classes.Actions;
 	using PWDC.Classes.Data;
-	using PWDC.Classes.Disclaimer;
 	using PWDC.Classes.Extensions;
 	using PWDC.Classes.Functions;
-	using PWDC.Classes.Settings;
 	using PWDC.Classes.ViewModel;
 	using PWDC.Controls.States;
-	using PWDC.Controls.Wizard;
 	using PWID.Classes;
 	using PWID.Enumerations;
 	using PWID.Interfaces;
 	using PWUtil.Language.Classes;
 	using PWBaseAddin.TopologyScan.Classes;
 	using PWDC.Classes.General;
-	using PWDC.Classes.Communication;
 	using PWDC.Forms;
 
 	/// <summary>state when showing the parameters of the device</summary>

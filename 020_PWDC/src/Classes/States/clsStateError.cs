@@ -3,9 +3,7 @@ namespace PWDC.Classes.States
 	using System;
 	using System.ComponentModel;
 	using PWDC.Classes.Data;
-	using PWDC.Classes.Wizard;
 	using PWDC.Controls.States;
-	using PWDC.Controls.Wizard;
 
 	/// <summary>State representation for showing errors</summary>
 	internal class clsStateError : clsState

@@ -4,13 +4,10 @@ namespace PWDC.Classes.States
 	using System.Collections.Generic;
 	using PWDC.Classes.Actions;
 	using PWDC.Classes.Data;
-	using PWDC.Classes.Disclaimer;
 	using PWDC.Classes.Extensions;
 	using PWDC.Classes.Functions;
-	using PWDC.Classes.Settings;
 	using PWDC.Classes.ViewModel;
 	using PWDC.Controls.States;
-	using PWDC.Controls.Wizard;
 	using PWID.Classes;
 	using PWID.Enumerations;
 	using PWID.Interfaces;

@@ -6,9 +6,7 @@ namespace PWDC.Classes.States
 	using PWDC.Classes.Data;
 	using PWDC.Classes.Extensions;
 	using PWDC.Classes.Functions;
-	using PWDC.Classes.Settings;
 	using PWDC.Controls.States;
-	using PWDC.Controls.Wizard;
 	using PWID.Classes;
 	using PWID.Enumerations;
 	using PWID.Interfaces;

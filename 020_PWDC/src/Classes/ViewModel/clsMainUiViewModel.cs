@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Windows;
 using System.Windows.Input;
-using PWDC4.Windows.UserControl;
 using PWDC.Classes.Actions;
 using PWDC.Classes.States;
 using PWDC.Interfaces;

@@ -8,7 +8,6 @@ using PWBaseAddin.ActionClasses;
 using System.Windows.Threading;
 using PWUtil5;
 using PWID;
-using PWUtil5.Language;
 using PWDC.Classes.Data;
 using PWDC.Classes;
 using PWDC.Classes.Actions;
@@ -16,7 +15,6 @@ using PWDC.Classes.States;
 using PWDC.Interfaces;
 using PWID.EventArgs;
 using PWID.Interfaces;
-using PWDC.Classes.Data.DevicePackageGenerator;
 using System.Windows.Forms.Integration;
 using System.Windows.Forms;
 

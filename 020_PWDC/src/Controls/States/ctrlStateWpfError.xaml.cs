@@ -4,7 +4,6 @@ using System.Windows.Controls;
 using System.Windows.Documents;
 using System.Windows.Input;
 using System.Windows.Media;
-using PWUtil5.Language;
 using PWDC.Classes.Data;
 using PWDC.Classes.States;
 

@@ -1,7 +1,6 @@
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
-using PWUtil5.Language;
 using PWDC.Classes.States;
 using PWDC.Classes.Actions;
 using PWDC.Classes.Data;

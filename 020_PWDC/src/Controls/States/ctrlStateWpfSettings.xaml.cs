@@ -4,7 +4,6 @@ using System.Windows.Controls;
 using PWDC.Classes.Data;
 using PWDC.Classes.ViewModel;
 using PWDC.Classes.States;
-using PWDC.Classes.Topology;
 using PWID.Interfaces;
 using PWDC.Classes;
 using PWID.Enumerations;

@@ -2,6 +2,7 @@ using PWID.Classes;
 using PWID.EventArgs;
 using PWID.Exceptions;
 using PWID.Interfaces;
+using PWID.Enumerations;
 using PWUtil5;
 using System;
 using System.Collections.ObjectModel;

@@ -11,15 +11,7 @@ using System.IO;
 using System.Globalization;
 using System.Dynamic;
 using Fdt;
-using Jig;
-using Jig.Fdt100;
-using Jig.Fdt100.Factory;
-using Jig.Fdt100.Factory.Create;
-using Jig.Fdt100.Factory.Duplicate;
-using Jig.Fdt100.Factory.Query;
 using OEMFDTContainer.Runtime;
-using OEMFDTContainer.Runtime.Xsl;
-using OEMFDTContainer.Runtime.Xml;
 
 
 namespace PWDO_FDT.Classes.Helpers

@@ -1,4 +1,3 @@
-using Fdt.ClrExtension.Interfaces;
 using PWID.Enumerations;
 using PWID.Interfaces;
 using PWUtil5;

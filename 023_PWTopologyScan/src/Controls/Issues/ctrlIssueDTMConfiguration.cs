@@ -5,7 +5,6 @@ using System.Windows.Forms;
 
 using PWBaseAddin.TopologyScan.Interfaces;
 using PWBaseAddin.TopologyScan.Classes;
-using PWBaseAddin.TopologyScan.Classes.Project;
 using PWID.Interfaces;
 using PWID.Enumerations;
 using PWID.EventArgs;
@@ -115,7 +114,7 @@ namespace PWTopologyScan.Controls.Issues
                     panelUI.Controls.Remove(m_PWCtrl as Control);
                     m_PWCtrl = null;
 
-                    this.Issue.State = enumIssueState.eChanged;
+                    this.Issue.State = enumIssueState.Changed;
                     this.IssueUIClosed();
                 }
             }
@@ -230,7 +229,7 @@ namespace PWTopologyScan.Controls.Issues
                                                true, null, null);
                     // Marked changed as soon as the action is started, without waiting for its
                     // outcome.
-                    this.Issue.State = enumIssueState.eChanged;
+                    this.Issue.State = enumIssueState.Changed;
                 }
             }
         }

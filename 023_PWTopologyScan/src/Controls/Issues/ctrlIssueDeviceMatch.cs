@@ -78,7 +78,7 @@ namespace PWTopologyScan.Controls.Issues
 				int rowidx;
 				foreach (clsSemanticId item in semanticidlist)
 				{
-					if ((item.SemanticId == enumSemanticId.NONE) && (!item.NotAppliccable))
+					if ((item.SemanticId == enumSemanticId.Undefined) && (!item.NotAppliccable))
 					{
 						row = gridSemantic.Rows.Add();
 						rowidx = row.Index;
@@ -103,7 +103,7 @@ namespace PWTopologyScan.Controls.Issues
 				// items marked not applicable never get a row.
 				foreach (clsSemanticId item in semanticidlist)
 				{
-					if ((item.SemanticId != enumSemanticId.NONE) && (!item.NotAppliccable))
+					if ((item.SemanticId != enumSemanticId.Undefined) && (!item.NotAppliccable))
 					{
 						row = gridSemantic.Rows.Add();
 						rowidx = row.Index;
@@ -192,7 +192,7 @@ namespace PWTopologyScan.Controls.Issues
 
 							// A driver with support level NONE gets image 0 for every value,
 							// because its identification values are not compared at all.
-							if (cmatch.SupportLevel == enumSupportLevel.NONE)
+							if (cmatch.SupportLevel == enumSupportLevel.UserAdded)
 							{
 								gridSemantic.SetCellImage(idx + 1, gridSemantic.Cols[CCOL_SEMANTICID].Index, imgLstSemantic.Images[0]);
 							}
@@ -406,7 +406,7 @@ namespace PWTopologyScan.Controls.Issues
 								idxml.XmlStream = info;
 								devident = idxml.GetFirstElement("DevId:FDT/DevId:DeviceIdentifications/DevId:DeviceIdentification");
 							}
-							cmatch = new clsCatalogueMatch(node, Issue.Protocol, devident, ident, enumSupportLevel.NONE);
+							cmatch = new clsCatalogueMatch(node, Issue.Protocol, devident, ident, enumSupportLevel.UserAdded);
 							Issue.CatalogueList.Add(cmatch);
 
 						}

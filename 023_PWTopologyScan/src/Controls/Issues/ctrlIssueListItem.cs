@@ -3,7 +3,6 @@ using System.Text;
 using System.Windows.Forms;
 
 using PWBaseAddin.TopologyScan.Classes;
-using PWBase;
 using PWBaseAddin.TopologyScan.Interfaces;
 using PWBaseAddin.TopologyScan.Classes.Issues;
 
@@ -27,7 +26,7 @@ namespace PWTopologyScan.Controls.Issues
         public ctrlIssueListItem(clsIssueBase issue)
         {
             InitializeComponent();
-            if (issue.Addin is IAddinTopologyExtension) m_TitlePrefix = ((IAddinTopologyExtension)issue.Addin).GetString(enumLanguageId.TypTopologyIssue) + " ";
+            if (issue.Addin is IAddinTopologyExtension) m_TitlePrefix = ((IAddinTopologyExtension)issue.Addin).GetString(enumLanguageId.IssuePrefix) + " ";
             m_Issue = issue;
             lblReason.Text = issue.Reason;
             btAction.Text = issue.Title;

@@ -265,7 +265,7 @@ namespace PWTopologyScan.Controls.Issues
         private void btApply_Click(object sender, EventArgs e)
         {
             // The state is set first, so it is already finished when IssueUIClosed runs.
-            Issue.State = enumIssueState.finished;
+            Issue.State = enumIssueState.Changed;
             IssueUIClosed();
         }
         #endregion // Eventhandler UI-Buttons

@@ -2,7 +2,6 @@ using System.Windows.Forms;
 
 using PWBaseAddin.TopologyScan.Classes;
 using PWBaseAddin.TopologyScan.Classes.Issues;
-using PWBase;
 
 namespace PWTopologyScan.Controls.Issues
 {

@@ -1,6 +1,5 @@
 using System.Windows.Forms;
 
-using PWBase;
 using PWUtil5;
 using PWBaseAddin.TopologyScan.Classes;
 using PWBaseAddin.TopologyScan.Classes.Issues;

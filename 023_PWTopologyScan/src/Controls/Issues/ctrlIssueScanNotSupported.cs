@@ -1,6 +1,5 @@
 using System;
 using System.Windows.Forms;
-using PWIDFDT;
 using Fdt;
 using PWBaseAddin;
 using PWBaseAddin.TopologyScan.Classes.Issues;
@@ -43,7 +42,7 @@ namespace PWTopologyScan.Controls.Issues {
 		private void btApply_Click(object sender, EventArgs e) {
             // Mark the issue resolved before closing, so it already reads as resolved when the
             // panel reports it is closed.
-            Issue.State = enumIssueState.Resolved;
+            Issue.State = enumIssueState.Changed;
             IssueUIClosed();
 		}
 	}

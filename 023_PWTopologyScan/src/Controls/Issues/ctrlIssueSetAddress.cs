@@ -17,6 +17,31 @@ namespace PWTopologyScan.Controls.Issues
         {
         }
 
+        /// <summary>
+        /// basectrl is the scan window; its UI requests are watched while the parent's menu is open.
+        /// </summary>
+        public ctrlIssueSetAddress(ctrlTopologyScan basectrl, clsIssueBase issue, clsPWAddin addin)
+            : base(issue, addin, true)
+        {
+            InitializeComponent();
+            m_BaseCtrl = basectrl;
+            lblExplain.Text = issue.Reason;
+
+            // The address is set by the nearest device above the node's channel (the parent DTM).
+            for (clsTopologyNode cnode = issue.Node.Parent; cnode != null; cnode = cnode.Parent)
+            {
+                if (cnode.ProjectNode == null) continue;
+                if (cnode.NodeType == enumTopologyNodeType.ProjectChannel)
+                {
+                    m_ChannelName = cnode.ProjectNode.Caption;
+                    continue;
+                }
+                m_ParentProjectNode = cnode.ProjectNode;
+                break;
+            }
+            btSetDeviceAddress.Enabled = (m_ParentProjectNode != null);
+        }
+
         protected override void Dispose(bool disposing)
         {
             if (disposing && (components != null))
@@ -38,6 +63,20 @@ namespace PWTopologyScan.Controls.Issues
 
         #region Eventhandler UI-Buttons
 
+        /// <summary>
+        /// Opens the parent DTM's menu; the window it asks for comes back through OnUIRequest and is
+        /// shown in the scan window.
+        /// </summary>
+        private void btSetDeviceAddress_Click(object sender, EventArgs e)
+        {
+            if (!m_OpenUiActive)
+            {
+                m_OpenUiActive = true;
+                m_BaseCtrl.OnUIRequest += BaseCtrl_OnUIRequest;
+            }
+            Addin.UIKernel.BeginShowDeviceMenu(PWUtil5.clsGuid.GetGuid(false), m_ParentProjectNode, null, null);
+        }
+
         private void btCancel_Click(object sender, EventArgs e)
         {
             IssueUIClosed();
@@ -45,7 +84,7 @@ namespace PWTopologyScan.Controls.Issues
 
         private void btApply_Click(object sender, EventArgs e)
         {
-            Issue.State = enumIssueState.finished;
+            Issue.State = enumIssueState.Changed;
             IssueUIClosed();
         }
         #endregion // Eventhandler UI-Buttons
@@ -59,7 +98,7 @@ namespace PWTopologyScan.Controls.Issues
                 // the follow-up issue that shows the requested UI is started.
                 m_OpenUiActive = false;
                 m_BaseCtrl.OnUIRequest -= BaseCtrl_OnUIRequest;
-                Issue.State = enumIssueState.finished;
+                Issue.State = enumIssueState.Changed;
                 ScanEngine.StartIssue(new PWBaseAddin.TopologyScan.Classes.Issues.clsIssueShowDtmUi(Issue.Node, m_ParentProjectNode, typ, typinfo));
             }
         }

@@ -165,7 +165,7 @@ namespace PWBaseAddin.TopologyScan.Classes
         /// Compares this object's value (the one found) against comp (the expected one); the
         /// patterns and flags of comp are used, and only the not-applicable flag of this object.
         /// </summary>
-        public enumSemanticMatch Compare(clsSemanticId comp)
+        public enumSemanticMatch Compare(clsSemanticId comp = null)
         {
             enumSemanticMatch retval = enumSemanticMatch.Info;
 

@@ -37,7 +37,10 @@ namespace PWBaseAddin.TopologyScan.Classes
     DTMName,
     DTMVendor,
     DTMDescription,
-    DTMVersion
+    DTMVersion,
+    IDENTIFICATION,
+    PERSISTENT,
+    ADDITIONALINFO
   }
 
   /// <summary>

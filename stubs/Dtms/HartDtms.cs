@@ -1,0 +1,152 @@
+// Stand-in DTMs (devices) for the stand-in OEMFDTContainer runtime: a HART gateway with one channel that scans
+// its bus and carries commands, and a HART device with a few parameters and a parameter window; each as an
+// FDT 1.2 DTM (Jigfdt.Fdt100.IDtm) and as an FDT 2 DTM (Fdt.Dtm.IDtm).
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Text;
+using System.Windows.Forms;
+using Fdt;
+using Fdt.Communication;
+using Fdt.Dtm;
+using Fdt.Dtm.Channels;
+using Fdt.Dtm.Network;
+using OEMFDTContainer.Runtime.Hosting;
+
+namespace StandInDtms
+{
+    public abstract class HartDtmBase : IHostedDtm
+    {
+        public static readonly Guid HartProtocol = new Guid("036D1498-387B-11D4-86E1-00E0987270B9");
+        protected IDtmSite Site;
+        public Dictionary<string, string> Values = new Dictionary<string, string>();
+        public abstract DtmDeviceType[] DeviceTypes { get; }
+        public virtual void Init(IDtmSite site, int deviceType) { Site = site; }
+        public string Tag { get { string t; Values.TryGetValue("Tag", out t); return t ?? ""; } set { Values["Tag"] = value; } }
+        public string Address { get; set; }
+        public byte[] Save() { return Encoding.UTF8.GetBytes(HartBus.Format(Values)); }
+        public void Load(byte[] data) { Values = HartBus.Parse(Encoding.UTF8.GetString(data)); }
+        public virtual bool Upload() { return false; }
+        public virtual bool Download() { return false; }
+        public virtual DeviceScanInfo[] Scan(string channelId) { return new DeviceScanInfo[0]; }
+        public virtual string Transaction(string channelId, string address, string request) { throw new InvalidOperationException("no channel"); }
+        public Control CreateUi(string functionId) { return new ParameterControl(this); }
+        internal void Changed() { Site?.ParameterChanged(); }
+        public void Dispose() { Site = null; }
+
+        protected static DtmDeviceType Type(string id, string name, bool comm, string description)
+        {
+            return new DtmDeviceType { Id = new Guid(id), Name = name, Vendor = "Stand-in Devices", Version = "1.0", Description = description, Protocol = HartProtocol, ProtocolName = "HART", IsCommunication = comm, Channels = comm ? new[] { "HART Channel 1" } : new string[0] };
+        }
+    }
+
+    /// <summary>HART gateway: one channel; scans the bus and carries the devices' commands.</summary>
+    public abstract class HartGatewayBase : HartDtmBase
+    {
+        public override void Init(IDtmSite site, int deviceType) { base.Init(site, deviceType); if (!Values.ContainsKey("Tag")) Tag = ""; }
+
+        public override DeviceScanInfo[] Scan(string channelId)
+        {
+            return HartBus.Addresses.Select(a => HartBus.Parse(HartBus.Execute(a, "READ"))).Zip(HartBus.Addresses, (v, a) => new DeviceScanInfo
+            {
+                ProtocolId = HartProtocol, Address = new DeviceAddress { Address = a },
+                Tag = new DeviceScanValue { ProtocolSpecificName = "Tag", Value = v["Tag"] },
+                DeviceTypeId = new DeviceScanValue { ProtocolSpecificName = "DeviceType", Value = "HART Device" },
+                ManufacturerId = new DeviceScanValue { ProtocolSpecificName = "Manufacturer", Value = "Stand-in Devices" },
+            }).ToArray();
+        }
+
+        public override string Transaction(string channelId, string address, string request) { return HartBus.Execute(address, request); }
+    }
+
+    /// <summary>HART device: Tag, Unit, LowerRange, UpperRange, Damping; upload reads them from the device, download writes them.</summary>
+    public abstract class HartDeviceBase : HartDtmBase
+    {
+        public override void Init(IDtmSite site, int deviceType)
+        {
+            base.Init(site, deviceType);
+            Values = HartBus.Values("", "bar", "0", "100", "0");
+        }
+
+        public override bool Upload()
+        {
+            string answer = Site.Transaction("READ");
+            if (answer.StartsWith("ERROR")) throw new InvalidOperationException(answer);
+            Values = HartBus.Parse(answer);
+            return true;
+        }
+
+        public override bool Download()
+        {
+            string answer = Site.Transaction("WRITE " + HartBus.Format(Values));
+            if (answer != "OK") throw new InvalidOperationException(answer);
+            return true;
+        }
+    }
+
+    public class HartGatewayFdt12 : HartGatewayBase, Jigfdt.Fdt100.IDtm
+    {
+        public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0001-4D4E-9A51-3C0A7E1B2001", "HART Gateway", true, "HART gateway with one channel (FDT 1.2)") }; } }
+    }
+
+    public class HartDeviceFdt12 : HartDeviceBase, Jigfdt.Fdt100.IDtm
+    {
+        public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0002-4D4E-9A51-3C0A7E1B2001", "HART Device", false, "HART pressure/temperature device (FDT 1.2)") }; } }
+    }
+
+    public class HartGatewayFdt2 : HartGatewayBase, IDtm, IChannels
+    {
+        public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0003-4D4E-9A51-3C0A7E1B2001", "HART Gateway 2", true, "HART gateway with one channel (FDT 2)") }; } }
+        public IChannels Channels { get { return this; } }
+        public IHardwareInformation HardwareInformation { get { return null; } }
+        public IOnlineOperation OnlineOperations { get { return null; } }
+        public IDictionary<string, ICommunicationChannel> CommunicationChannels { get { return new Dictionary<string, ICommunicationChannel> { { "HART Channel 1", new HartChannel(this) } }; } }
+    }
+
+    public class HartDeviceFdt2 : HartDeviceBase, IDtm
+    {
+        public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0004-4D4E-9A51-3C0A7E1B2001", "HART Device 2", false, "HART pressure/temperature device (FDT 2)") }; } }
+        public IChannels Channels { get { return null; } }
+        public IHardwareInformation HardwareInformation { get { return null; } }
+        public IOnlineOperation OnlineOperations { get { return null; } }
+    }
+
+    /// <summary>The FDT 2 gateway's channel: a bus scan as an FDT 2 asynchronous call.</summary>
+    internal class HartChannel : ICommunicationChannel, IScanning
+    {
+        private readonly HartGatewayBase m_Gateway;
+        internal HartChannel(HartGatewayBase gateway) { m_Gateway = gateway; }
+        public IScanning Scanning { get { return this; } }
+
+        public IAsyncResult BeginScanRequest(ScanRequest request, ProgressCallback<FdtList<DeviceScanInfo>> progressCallback, AsyncCallback callback, object asyncState)
+        {
+            Func<FdtList<DeviceScanInfo>> scan = () => new FdtList<DeviceScanInfo>(m_Gateway.Scan("HART Channel 1"));
+            return scan.BeginInvoke(callback, asyncState);
+        }
+
+        public FdtList<DeviceScanInfo> EndScanRequest(IAsyncResult result)
+        {
+            return ((Func<FdtList<DeviceScanInfo>>)((System.Runtime.Remoting.Messaging.AsyncResult)result).AsyncDelegate).EndInvoke(result);
+        }
+
+        public void CancelScanRequest(IAsyncResult result) { }
+    }
+
+    /// <summary>Parameter window: one text box per parameter; edits go to the DTM's data set.</summary>
+    public class ParameterControl : UserControl
+    {
+        public ParameterControl(HartDtmBase dtm)
+        {
+            var table = new TableLayoutPanel { Dock = DockStyle.Fill, ColumnCount = 2, AutoScroll = true };
+            foreach (string name in dtm.Values.Keys.ToList())
+            {
+                var box = new TextBox { Text = dtm.Values[name], Width = 160, Name = name };
+                box.TextChanged += (s, e) => { dtm.Values[name] = box.Text; dtm.Changed(); };
+                table.Controls.Add(new Label { Text = name, AutoSize = true });
+                table.Controls.Add(box);
+            }
+            Controls.Add(table);
+            Size = new System.Drawing.Size(300, 30 * dtm.Values.Count + 20);
+        }
+    }
+}

@@ -1,0 +1,262 @@
+// Stands in for the OEMFDTContainer runtime: a DTM instance of the frame project (IDTMListItem) and the proxy
+// through which the frame calls it (IDTMProxy, IFDT12xDTMProxy, IFDT2DTMProxy); each call is routed to the DTM.
+using System;
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.IO;
+using System.Linq;
+using Fdt;
+using Fdt.Communication;
+using Fdt.Dtm;
+using Fdt.Dtm.Functions;
+using Fdt.Dtm.Network;
+using Fdt.Dtm.Reporting;
+using Fdt.Dtm.Ui;
+using Fdt.ClrExtension;
+using ApplicationId = Fdt.ApplicationId;
+using OEMFDTContainer.Runtime.Callbacks;
+using OEMFDTContainer.Runtime.Data;
+using OEMFDTContainer.Runtime.Exceptions;
+using OEMFDTContainer.Runtime.Hosting;
+
+namespace OEMFDTContainer.Runtime
+{
+    public class CommChannelInfo
+    {
+        public CommChannelInfo(string id, ReadOnlyCollection<BusCategory> protocols) { Id = id; SupportedProtocols = protocols; }
+        public string Id { get; private set; }
+        public ReadOnlyCollection<BusCategory> SupportedProtocols { get; private set; }
+    }
+
+    public class AddressInfo
+    {
+        public FdtList<DeviceAddress> DeviceAddresses { get; set; }
+    }
+
+    public interface IProxyBaseOnline
+    {
+        void GoOnline(ConnectMode mode);
+        void GoOffline(bool force);
+        void UploadParameters();
+        void DownloadParameters();
+        bool CancelOperation();
+    }
+
+    public interface IProxyBaseFunctions
+    {
+        FunctionInfo DTMFunctions { get; }
+        string DefaultFunctionId { get; }
+        bool ExecuteDefaultFunction();
+        bool ExecuteFunction(FunctionItem functionItem);
+    }
+
+    public interface IDTMProxy : IProxyBaseOnline, IProxyBaseFunctions, IDisposable
+    {
+        string TAG { get; set; }
+        ReadOnlyCollection<CommChannelInfo> CommChannelInfos { get; }
+        ReportInfo AvailableReports { get; }
+        string GetReport(int reportId, Uri folder);
+        void SetChildBusAddresses(string[] childDtmIds);
+    }
+
+    public interface IFDT12xDTMProxy : IDTMProxy
+    {
+        object FDTDTM { get; }
+        string FDTXmlFunctions { get; }
+        BusAddress[] BusAddress { get; }
+        bool GetFunctionStatusChecked(int functionId);
+    }
+
+    public interface IFDT2DTMProxy : IDTMProxy
+    {
+        IDtm FDTDTM { get; }
+        AddressInfo GetAddressInfo(Guid protocolId);
+        void SetChildBusAddresses(FdtList<DeviceAddressInfo> addresses, SetDeviceAddressMethod method);
+    }
+
+    internal class DTMListItem : IFdt2DTMListItem, IDtmSite
+    {
+        internal const string Fdt12Subset = "51CEA9DB-B5F5-4BE0-9B38-87E728EF7D88";
+        private readonly FrameProject m_Project;
+        private readonly TypeInfoProvider m_Type;
+        private IHostedDtm m_Dtm;
+        private byte[] m_Data;
+        private string m_Tag, m_Address;
+        internal DTMStateEnum State = DTMStateEnum.Offline;
+
+        internal DTMListItem(FrameProject project, string id, TypeInfoProvider type, byte[] data, string tag, string address)
+        {
+            m_Project = project; DTMID = id; m_Type = type; m_Data = data; m_Tag = tag; m_Address = address;
+        }
+        public string DTMID { get; private set; }
+        public TypeInfoProvider DTMTypeInfo { get { return m_Type; } }
+        public System.Drawing.Icon DeviceIcon { get { return m_Type.Entry.DeviceIcon; } }
+        internal DtmDeviceType Type { get { return m_Type.Entry.Source; } }
+        internal bool Is2 { get { return m_Type.SupportedFDTVersion >= FDTVersion.FdtVersion2; } }
+        internal FrameProject Project { get { return m_Project; } }
+
+        /// <summary>The DTM object, created and given its data on first use.</summary>
+        internal IHostedDtm Dtm
+        {
+            get
+            {
+                if (m_Dtm == null)
+                {
+                    var dtm = (IHostedDtm)Activator.CreateInstance(DTMCatalog.GetDtmClass(m_Type.Entry.DTM));
+                    if (!Is2 && m_Project.Env?.CallbackInterceptor != null)
+                        m_Project.Env.CallbackInterceptor.GetEnvironment(DTMID, new FdtContainer(this));
+                    dtm.Init(this, m_Type.Entry.Index);
+                    if (m_Data != null && m_Data.Length > 0) dtm.Load(m_Data);
+                    if (m_Tag != null) dtm.Tag = m_Tag;
+                    if (m_Address != null) dtm.Address = m_Address;
+                    m_Dtm = dtm;
+                }
+                return m_Dtm;
+            }
+        }
+
+        internal void Release()
+        {
+            if (m_Dtm == null) return;
+            m_Data = m_Dtm.Save(); m_Tag = m_Dtm.Tag; m_Address = m_Dtm.Address;
+            m_Dtm.Dispose(); m_Dtm = null;
+        }
+
+        public IDTMProxy OpenDTM() { return new DTMProxy(this); }
+
+        // IDtmSite
+        string IDtmSite.DtmId { get { return DTMID; } }
+        string IDtmSite.Transaction(string request)
+        {
+            DTMListItem parent = m_Project.Topo.ParentOf(DTMID);
+            if (parent == null) throw new DTMOnlineRequestException("DTM " + DTMID + " has no communication channel");
+            return parent.Dtm.Transaction(m_Project.Topo.ChannelOf(DTMID), Dtm.Address, request);
+        }
+        void IDtmSite.ParameterChanged() { m_Project.List.Events.ParameterChanged(DTMID); }
+    }
+
+    /// <summary>The FDT 1.2 container the runtime offers a DTM before the frame's interceptor wraps it.</summary>
+    internal class FdtContainer : Jigfdt.Fdt100.IFdtContainer
+    {
+        private readonly DTMListItem m_Item;
+        internal FdtContainer(DTMListItem item) { m_Item = item; }
+        public string GetXmlSchemaPath() { string p; m_Item.Project.Frame.Directories.TryGetValue("FDTXMLSchemas", out p); return p; }
+        public bool LockDataSet(string systemTag) { return true; }
+        public bool SaveRequest(string systemTag) { return true; }
+        public bool UnlockDataSet(string systemTag) { return true; }
+    }
+
+    internal class DTMProxy : IFDT12xDTMProxy, IFDT2DTMProxy, IEnvironmentWindowCallback
+    {
+        private const int ParameterFunction = 1;
+        private readonly DTMListItem m_Item;
+        private IEnvironmentWindow m_Window;
+        internal DTMProxy(DTMListItem item) { m_Item = item; }
+        private DTMEvents Events { get { return m_Item.Project.List.Events; } }
+
+        public string TAG { get { return m_Item.Dtm.Tag ?? ""; } set { m_Item.Dtm.Tag = value; } }
+
+        public ReadOnlyCollection<CommChannelInfo> CommChannelInfos
+        {
+            get
+            {
+                DtmDeviceType t = m_Item.Type;
+                return t.Channels.Select(c => new CommChannelInfo(c, new List<BusCategory> { new BusCategory(t.Protocol, t.ProtocolName, BusCategory.CategoryType.WellKnown) }.AsReadOnly())).ToList().AsReadOnly();
+            }
+        }
+
+        public FunctionInfo DTMFunctions
+        {
+            get { return new FunctionInfo { FunctionItems = new FdtList<FunctionItem> { new UiFunction { FunctionId = ParameterFunction, Label = "&Parameter", Enabled = true, ApplicationId = ApplicationId.OfflineParameterize } } }; }
+        }
+        public string DefaultFunctionId { get { return ParameterFunction.ToString(); } }
+        public string FDTXmlFunctions { get { return "<FDT xmlns=\"x-schema:DTMFunctionsSchema.xml\" defaultFunctionId=\"" + ParameterFunction + "\"/>"; } }
+        public bool GetFunctionStatusChecked(int functionId) { return false; }
+        public bool ExecuteDefaultFunction() { return ExecuteFunction(null); }
+
+        /// <summary>Opens the DTM's parameter window in a window the frame provides.</summary>
+        public bool ExecuteFunction(FunctionItem functionItem)
+        {
+            string fid = ((functionItem as ExecutableFunction)?.FunctionId ?? ParameterFunction).ToString();
+            IEnvironmentGui gui = m_Item.Project.Env?.EnvironmentGui;
+            if (gui == null) return false;
+            m_Window = gui.OpenWindow(m_Item.DTMID, ApplicationId.OfflineParameterize.ToString(), fid, true, false, true, true, this);
+            if (m_Window == null) return false;
+            m_Window.AddWinFormsControl(m_Item.Dtm.CreateUi(fid));
+            Events.UiOpened(m_Item.DTMID, fid);
+            return true;
+        }
+
+        public ReportInfo AvailableReports { get { return new ReportInfo { AvailableReports = new FdtList<ReportItem>() }; } }
+
+        public string GetReport(int reportId, Uri folder)
+        {
+            string path = Path.Combine(folder.LocalPath, m_Item.DTMID.Trim('{', '}') + ".txt");
+            File.WriteAllText(path, m_Item.DTMTypeInfo.Name + " " + TAG);
+            return path;
+        }
+
+        public void GoOnline(ConnectMode mode) { SetState(DTMStateEnum.Online); }
+        public void GoOffline(bool force) { SetState(DTMStateEnum.Offline); }
+        private void SetState(DTMStateEnum s) { m_Item.State = s; Events.State(m_Item.DTMID, s); }
+        public bool CancelOperation() { return true; }
+
+        public void UploadParameters()
+        {
+            bool ok = Run(() => m_Item.Dtm.Upload());
+            Events.Upload(m_Item.DTMID, ok);
+            if (ok) Events.ParameterChanged(m_Item.DTMID);
+        }
+        public void DownloadParameters() { Events.Download(m_Item.DTMID, Run(() => m_Item.Dtm.Download())); }
+        private bool Run(Func<bool> f)
+        {
+            try { return f(); } catch (Exception e) { Events.Error(m_Item.DTMID, e.Message); return false; }
+        }
+
+        /// <summary>Gives each child under this DTM's channels the next free address.</summary>
+        public void SetChildBusAddresses(string[] childDtmIds)
+        {
+            var topo = m_Item.Project.Topo;
+            var used = new HashSet<string>(topo.Nodes.Values.Where(n => n.Parent == m_Item.DTMID && !childDtmIds.Contains(n.Id)).Select(n => ((DTMListItem)m_Item.Project.DTMs[n.Id]).Dtm.Address));
+            int a = 0;
+            foreach (string id in childDtmIds)
+            {
+                while (used.Contains(a.ToString())) a++;
+                ((DTMListItem)m_Item.Project.DTMs[id]).Dtm.Address = a.ToString();
+                used.Add(a.ToString());
+            }
+        }
+
+        public void SetChildBusAddresses(FdtList<DeviceAddressInfo> addresses, SetDeviceAddressMethod method)
+        {
+            foreach (DeviceAddressInfo ai in addresses)
+            {
+                string id = "{" + ai.DtmSystemTag.ToString().ToUpper() + "}";
+                if (m_Item.Project.DTMs.Contains(id)) ((DTMListItem)m_Item.Project.DTMs[id]).Dtm.Address = ai.Address?.Address;
+            }
+        }
+
+        public AddressInfo GetAddressInfo(Guid protocolId)
+        {
+            return new AddressInfo { DeviceAddresses = new FdtList<DeviceAddress> { new DeviceAddress { Address = m_Item.Dtm.Address } } };
+        }
+
+        public BusAddress[] BusAddress { get { return new[] { new BusAddress(m_Item.Dtm.Address ?? "", "") }; } }
+        object IFDT12xDTMProxy.FDTDTM { get { return m_Item.Dtm; } }
+        IDtm IFDT2DTMProxy.FDTDTM { get { return m_Item.Dtm as IDtm; } }
+
+        // IEnvironmentWindowCallback: the window has no FDT 2 status/action areas.
+        IUiStatusFacade IEnvironmentWindowCallback.UiStatus { get { return null; } }
+        IStandardActions IEnvironmentWindowCallback.StandardActions { get { return null; } }
+        IApplicationSpecificActions IEnvironmentWindowCallback.CustomActions { get { return null; } }
+        void IEnvironmentWindowCallback.CloseRequest(bool force)
+        {
+            IEnvironmentWindow w = m_Window;
+            m_Window = null;
+            w?.CloseWindow();
+            Events.UiClosed(m_Item.DTMID, DefaultFunctionId);
+        }
+
+        public void Dispose() { }
+    }
+}
