@@ -8,6 +8,7 @@ using PWBaseAddin;
 using PWBaseAddin.BaseClasses;
 
 using PWDC.Classes.CommandLine;
+using PWDC.Classes.Extensions;
 
 using PWID.Interfaces;
 using PWID.Enumerations;
@@ -187,100 +188,100 @@ namespace PWDC
 
             switch (langid)
             {
-                case enumLanguageId.issue:
+                case enumLanguageId.IssuePrefix:
                     retval = "Issue:";
                     break;
-                case enumLanguageId.startscanchannel:
+                case enumLanguageId.MenuScanChannel:
                     retval = "Start scan for this channel";
                     break;
-                case enumLanguageId.startscandevice:
+                case enumLanguageId.MenuScanDevice:
                     retval = "Start scan for this device";
                     break;
-                case enumLanguageId.nocommscan:
+                case enumLanguageId.MenuMarkAsNotScanned:
                     retval = "Mark as not scanned";
                     break;
-                case enumLanguageId.dtmfunctions:
+                case enumLanguageId.MenuDTMFunctions:
                     retval = "DTM functions";
                     break;
-                case enumLanguageId.loadfromdevice:
+                case enumLanguageId.MenuUploadDevice:
                     retval = "Load from device";
                     break;
-                case enumLanguageId.exchangedevice:
+                case enumLanguageId.MenuExchangeDevice:
                     retval = "Exchange device";
                     break;
-                case enumLanguageId.storetodevice:
+                case enumLanguageId.MenuDownloadDevice:
                     retval = "Store to device";
                     break;
-                case enumLanguageId.unknowndevice:
+                case enumLanguageId.UnkownDevice:
                     retval = "Unknown Device";
                     break;
-                case enumLanguageId.ComDTMScanNotSupported:
+                case enumLanguageId.IssueTypeScanNotSupported:
                     retval = "Channel does not support Scan";
                     break;
-                case enumLanguageId.ConfigureDTM:
+                case enumLanguageId.IssueTypeDTMConfiguration:
                     retval = "Configure DTM";
                     break;
-                case enumLanguageId.issuelist:
+                case enumLanguageId.IssueTypeList:
                     retval = "Issue List";
                     break;
-                case enumLanguageId.matchingissue:
+                case enumLanguageId.IssueTypeDeviceMatch:
                     retval = "Matching issue";
                     break;
-                case enumLanguageId.setdtmaddress:
+                case enumLanguageId.IssueTypeSetAddress:
                     retval = "Set dtm address";
                     break;
-                case enumLanguageId.userdialog:
+                case enumLanguageId.IssueTypeMessageBox:
                     retval = "User dialog";
                     break;
-                case enumLanguageId.setaddressnotdone:
+                case enumLanguageId.IssueTypeReasonSetAddress:
                     retval = "Automatic setting of dtm address was not possible";
                     break;
-                case enumLanguageId.DTMMessageText:
+                case enumLanguageId.IssueTypeReasonMessageBox:
                     retval = "Message provided by DTM during scan process.";
                     break;
-                case enumLanguageId.connectdevice:
+                case enumLanguageId.ScanConnect:
                     retval = "Connect device";
                     break;
-                case enumLanguageId.dtmscanrequested:
+                case enumLanguageId.ScanScan:
                     retval = "Scan requested";
                     break;
-                case enumLanguageId.dtmhardwareidentstarted:
+                case enumLanguageId.ScanHardwareIdent:
                     retval = "Hardware identification started";
                     break;
-                case enumLanguageId.dtmaddfounddevices:
+                case enumLanguageId.ScanAddDevices:
                     retval = "Adding of found devices started";
                     break;
-                case enumLanguageId.dtmscanresponsedone:
+                case enumLanguageId.ScanDone:
                     retval = "Done.";
                     break;
-                case enumLanguageId.dtmscanresponseerror:
+                case enumLanguageId.ScanConnectError:
                     retval = "Online error";
                     break;
-                case enumLanguageId.dtmscanresponsenotsupported:
+                case enumLanguageId.ScanStartNotSupportedDeviceType:
                     retval = "Not supported communication dtm. Scan request not startet.";
                     break;
-                case enumLanguageId.dtmscannotaccepted:
+                case enumLanguageId.ScanStartFailed:
                     retval = "Scan request not accepted.";
                     break;
-                case enumLanguageId.dtmnoxmltransformation:
+                case enumLanguageId.ScanNoTransformationAvailable:
                     retval = "No xml transformation available.";
                     break;
-                case enumLanguageId.dtmscantransformationerror:
+                case enumLanguageId.ScanTransformationError:
                     retval = "Scan transformation error.";
                     break;
-                case enumLanguageId.dtmscanempty:
+                case enumLanguageId.ScanResponseInvalid:
                     retval = "Invalid or empty scan response.";
                     break;
-                case enumLanguageId.dtmdevtransformationerror:
+                case enumLanguageId.ScanDeviceTransformationError:
                     retval = "Device transformation error.";
                     break;
-                case enumLanguageId.dtmadddeviceerror:
+                case enumLanguageId.ScanAddDeviceError:
                     retval = "Error adding valid device to project.";
                     break;
-                case enumLanguageId.dtmdevicehardwareidenterror:
+                case enumLanguageId.ScanHardwareIdentError:
                     retval = "Error occured during hardware ident.";
                     break;
-                case enumLanguageId.dtmsetaddress:
+                case enumLanguageId.ScanHardwareIdentDeviceAddressError:
                     // "%s" is returned unchanged; this method does no substitution of fill values.
                     retval = "Error setting device address %s.";
                     break;
@@ -298,12 +299,12 @@ namespace PWDC
         //------------------------------------------------------------------
         enumMasterConfiguration IAddinTopologyExtension.MasterConfiguration
         {
-            get { return enumMasterConfiguration.none; }
+            get { return enumMasterConfiguration.Plugged; }
         }
         //------------------------------------------------------------------
         enumUseGenericDtm IAddinTopologyExtension.UseGenericDTM
         {
-            get { return enumUseGenericDtm.UseGenericDtmKeepingOriginalDtm; }
+            get { return enumUseGenericDtm.ShowAndUse; }
         }
         //------------------------------------------------------------------
         bool IAddinTopologyExtension.ShowAllDevices

@@ -133,3 +133,19 @@ public class PlantViewTests : IClassFixture<PlantFixture>
         Assert.True(PlantFixture.Wait(() => m_F.Row("Gone") < 0));
     }
 }
+
+public class TmpProbe : IClassFixture<PlantFixture>
+{
+    private readonly PlantFixture m_F;
+    public TmpProbe(PlantFixture f) { m_F = f; }
+    [Fact]
+    public void Probe()
+    {
+        var cat = m_F.Main.QuaneVelKernel.Catalogue.Collection;
+        string s = cat.Count + ": " + string.Join(";", cat.Select(c => c.Id + "/" + c.RequiredProtocols.Count));
+        var root = cat.FirstOrDefault(c => c.RequiredProtocols.Count == 0);
+        string id = "";
+        try { id = m_F.Main.QuaneVelKernel.Project.EndAddProjectNodeFromCatalogue(m_F.Main.QuaneVelKernel.Project.BeginAddProjectNodeFromCatalogue("", "", root?.Id, false, false, null, null)); } catch (Exception e) { id = e.ToString(); }
+        Assert.True(false, s + " => " + id + " | " + string.Join(";", m_F.Messages));
+    }
+}

@@ -7,6 +7,7 @@ using System.Collections;
 // QuaneVel specific document parameters
 using PWID;
 using PWID.Enumerations;
+using PWID.Classes;
 using PWID.Interfaces;
 using PWUtil5;
 

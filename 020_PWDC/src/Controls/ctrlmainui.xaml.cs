@@ -561,7 +561,7 @@ namespace PWDC.Controls
                     // StateChanged; the others only swap the page.
                     if (state.RestartOnSelect)
                     {
-                        m_StateMachine.SetState(state);
+                        m_StateMachine.SetState(state, false);
                     }
                     else
                     {                        

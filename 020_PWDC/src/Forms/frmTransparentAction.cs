@@ -214,7 +214,7 @@ namespace PWDC.Forms
             {
                 switch (newstate)
                 {
-                    case enumActionState.ActionSucessful:
+                    case enumActionState.DONESUCCESS:
                         m_CurrentActionIndex++;
                         // Once the last action succeeds, the dialog closes with OK. Otherwise the
                         // next action starts.
@@ -228,12 +228,12 @@ namespace PWDC.Forms
                             StartAction();
                         }
                         return;
-                    case enumActionState.ActionError:
+                    case enumActionState.DONECANCEL:
                         // An ActionError cancels the run without setting an error state here.
                         DialogResult = DialogResult.Cancel;
                         CloseWindow();
                         return;
-                    case enumActionState.ActionException:
+                    case enumActionState.DONEERROR:
                         // Only ActionException falls through to the error reporting below. All
                         // other states are ignored.
                         break;

@@ -40,7 +40,7 @@ namespace PWDC.Classes.Data {
         /// <summary>
         /// No constructor assigns SupportLevel, so it is always Full.
         /// </summary>
-        public readonly enumSupportLevel SupportLevel = enumSupportLevel.Full;
+        public readonly enumSupportLevel SupportLevel = enumSupportLevel.Specific;
 
         #endregion
 

@@ -9,6 +9,7 @@ namespace PWDC.Classes.Data {
     /// reference, so callers can change it in place.
     /// </summary>
     public class clsSortValue {
+        public enum enumSortType { Vendor, Protocol }
 
         #region constructor
 

@@ -323,8 +323,8 @@ namespace PWDC.Classes.States
 		{
 			// Text keys are built from the enum member name (for example
 			// "State_Search_ShortInfo"), so renaming a member changes which texts are found.
-			this.ShortInfoText = this.m_Addin.GetText("State_" + this.m_State.ToString() + "_ShortInfo");
-			this.LongInfoText = this.m_Addin.GetText("State_" + this.m_State.ToString() + "_LongInfo");
+			this.ShortInfoText = this.m_Addin.GetText("State_" + this.m_State.ToString() + "_ShortInfo", "");
+			this.LongInfoText = this.m_Addin.GetText("State_" + this.m_State.ToString() + "_LongInfo", "");
 			this.Description = this.m_Addin.GetText("State_" + this.m_State.ToString(), this.m_State.GetDescription());
 		}
 

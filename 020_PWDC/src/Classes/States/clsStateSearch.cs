@@ -69,7 +69,7 @@ namespace PWDC.Classes.States
 			List<clsTopologyNodeItem> nodeList = null;
 			if (this.CommunicationTopologyNode != null)
 			{
-				if (this.CommunicationTopologyNode.ScanState == enumTopologyNodeScanState.Complete)
+				if (this.CommunicationTopologyNode.ScanState == enumTopologyNodeScanState.Scanned)
 				{
 					nodeList = this.GetScanNodeList(this.Model.ScanEngineDevice.NodeList);
 					if (nodeList.Count == 0)
@@ -146,7 +146,7 @@ namespace PWDC.Classes.States
 						}
 					}
 				}
-				else if (this.CommunicationTopologyNode.ScanState == enumTopologyNodeScanState.Error)
+				else if (this.CommunicationTopologyNode.ScanState == enumTopologyNodeScanState.Issue)
 				{
 					if (this.CommunicationTopologyNode.IssueList.Count > 0)
 					{

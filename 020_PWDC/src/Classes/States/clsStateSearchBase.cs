@@ -77,7 +77,7 @@ namespace PWDC.Classes.States
 			{
 				if (item.Parent == this.m_CommunicationTopologyNode)
 				{
-					if (item.NodeType == enumTopologyNodeType.UnassignedMaster)
+					if (item.NodeType == enumTopologyNodeType.ScanPlaceholder)
 					{
 						foreach (clsTopologyNode item2 in scanEngine.NodeList)
 						{

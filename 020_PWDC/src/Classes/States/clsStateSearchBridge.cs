@@ -52,7 +52,7 @@ namespace PWDC.Classes.States
       // While the scan is still running, neither branch fires and only the base handler runs.
       if (CommunicationTopologyNode != null)
       {
-        if (CommunicationTopologyNode.ScanState == enumTopologyNodeScanState.Success)
+        if (CommunicationTopologyNode.ScanState == enumTopologyNodeScanState.Scanned)
         {
           in_List = GetScanNodeList(Model.ScanEngineBridge.NodeList);
 
@@ -82,7 +82,7 @@ namespace PWDC.Classes.States
             }
           }
         }
-        else if (CommunicationTopologyNode.ScanState == enumTopologyNodeScanState.Failed)
+        else if (CommunicationTopologyNode.ScanState == enumTopologyNodeScanState.Issue)
         {
           // Only the first issue is reported. An empty issue list falls back to a generic message.
           if (CommunicationTopologyNode.IssueList.Count > 0)

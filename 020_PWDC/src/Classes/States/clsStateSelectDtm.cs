@@ -51,7 +51,7 @@ namespace PWDC.Classes.States
 			{
 				// An item is a full match at MatchValue 100 or more, or with complete backward
 				// support. Every item lands in exactly one list.
-				isFullMatch = item.MatchValue >= 100 || item.SupportLevel == enumSupportLevel.CompleteBackeward;
+				isFullMatch = item.MatchValue >= 100 || item.SupportLevel == enumSupportLevel.Ident;
 				if (isFullMatch)
 				{
 					this.m_FullMatchList.Add(item);
@@ -119,7 +119,7 @@ namespace PWDC.Classes.States
 			{
 				// Replaces the short info loaded by the base, because the placeholder text needs a
 				// scanned device.
-				this.ShortInfoText = this.Addin.GetText("State_SelectDtm_NoScanSupport_ShortInfo");
+				this.ShortInfoText = this.Addin.GetText("State_SelectDtm_NoScanSupport_ShortInfo", "");
 			}
 			else if (this.Model.SelectedDeviceToplogyNodeItem != null)
 			{

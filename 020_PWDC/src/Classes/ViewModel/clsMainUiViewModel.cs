@@ -296,7 +296,7 @@ namespace PWDC.Classes.ViewModel
                 {
                     // With an empty state stack there is nothing to return to, so the device
                     // button starts as Locked. The default case below can still make it Active.
-                    enumButtonState deviceButtonState = StateMachine.StateStack.Count > 0 ? enumButtonState.Enabled : enumButtonState.Locked;
+                    enumButtonState deviceButtonState = StateMachine.StateStack.Count > 0 ? enumButtonState.Enabled : enumButtonState.Disabled;
                     enumButtonState favButtonState = enumButtonState.Enabled;
                     enumButtonState settingButtonState = enumButtonState.Enabled;
                     
