@@ -3,6 +3,9 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Runtime.Remoting.Messaging;
+using System.Runtime.Remoting.Proxies;
+using Moq;
 using System.Threading;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
@@ -50,6 +53,7 @@ public class PlantFixture : IDisposable
         // The frame gives its add-ins no language yet (so no captions): set it as the frame would,
         // then open the window as the frame's View menu entry does.
         IQuaneVelAddinKernel addin = Main.AddinCollection.First(a => ((IQuaneVelDescriptor)a).Id == "{46D40014-EF62-42a1-82D9-83CEF704E978}");
+        Addin = addin;
         Assert.True(addin.EndSetLanguage(addin.BeginSetLanguage(1033, null, null)));
         Main.BeginShowWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)addin, QuaneVelEnumUserinterfaceType.UserControl, "####PLANTVIEWLOAD####", null, null);
         Assert.True(Wait(() => Window() != null));
@@ -62,6 +66,9 @@ public class PlantFixture : IDisposable
         ToolStripMenuItem view = (ToolStripMenuItem)Main.MainMenuStrip.Items.Cast<ToolStripItem>().First(i => i.Text == "&View");
         return view.DropDownItems.OfType<ToolStripMenuItem>().FirstOrDefault(i => i.Text == "&Plant view");
     }
+
+    public object Addin;
+    public FieldInfo AddinField() => Addin.GetType().GetField("m_PWBO", BindingFlags.NonPublic | BindingFlags.Instance);
 
     public IQuaneVelWindow Window() => Main.WindowCollection.FirstOrDefault(w => w.UiTypInfo == "####PLANTVIEWLOAD####");
 
@@ -132,20 +139,53 @@ public class PlantViewTests : IClassFixture<PlantFixture>
         Assert.True(PlantFixture.Wait(() => m_F.Main.QuaneVelKernel.Plant.GetPlantNode(node.Id) == null));
         Assert.True(PlantFixture.Wait(() => m_F.Row("Gone") < 0));
     }
+
+    [Fact]
+    public void DroppedProjectNodeIsAssigned()
+    {
+        // The kernel's catalogue is empty under test (no DTMs), so no real project node can be
+        // made: the add-in's kernel is wrapped so that its project knows one test node.
+        Mock<IQuaneVelProjectNode> proj = new Mock<IQuaneVelProjectNode>();
+        proj.SetupGet(n => n.Id).Returns("PROJ1");
+        proj.SetupGet(n => n.Tagname).Returns("Dev1");
+        IQuaneVelKernel kernel = m_F.Main.QuaneVelKernel;
+        IQuaneVelProject project = Forward<IQuaneVelProject>.Make(kernel.Project, m => m.MethodName == "GetProjectNode" && (string)m.Args[0] == "PROJ1" ? proj.Object : null);
+        FieldInfo pwbo = m_F.AddinField();
+        pwbo.SetValue(m_F.Addin, Forward<IQuaneVelKernel>.Make(kernel, m => m.MethodName == "get_Project" ? project : null));
+        try
+        {
+            IQuaneVelPlantNode node = m_F.Add("Target");
+            Assert.True(PlantFixture.Wait(() => m_F.Row("Target") > 0));
+            m_F.Ui(() =>
+            {
+                System.Drawing.Rectangle rc = (System.Drawing.Rectangle)typeof(C1FlexGrid).GetMethod("CellRect", BindingFlags.NonPublic | BindingFlags.Instance)
+                    .Invoke(m_F.Grid, new object[] { m_F.Row("Target"), m_F.Grid.Cols["CHANNEL"].Index });
+                System.Drawing.Point p = m_F.Grid.PointToScreen(new System.Drawing.Point(rc.X + 2, rc.Y + 2));
+                DragEventArgs e = new DragEventArgs(new DataObject(DataFormats.Text, "PROJ1"), 0, p.X, p.Y, DragDropEffects.Copy, DragDropEffects.Copy);
+                return m_F.View.GetType().GetMethod("gridData_DragDrop", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(m_F.View, new object[] { m_F.Grid, e });
+            });
+            Assert.True(PlantFixture.Wait(() => node.ProjectNode == proj.Object));
+            Assert.True(PlantFixture.Wait(() => m_F.Ui(() => (string)m_F.Grid[m_F.Row("Target"), "PROJNODEID"]) == "PROJ1"));
+        }
+        finally { pwbo.SetValue(m_F.Addin, kernel); }
+    }
 }
 
-public class TmpProbe : IClassFixture<PlantFixture>
+/// <summary>Forwards every call of an interface to the real object, except those the filter answers.</summary>
+public class Forward<T> : RealProxy
 {
-    private readonly PlantFixture m_F;
-    public TmpProbe(PlantFixture f) { m_F = f; }
-    [Fact]
-    public void Probe()
+    private readonly object m_Target;
+    private readonly Func<IMethodCallMessage, object> m_Filter;
+
+    private Forward(object target, Func<IMethodCallMessage, object> filter) : base(typeof(T)) { m_Target = target; m_Filter = filter; }
+
+    public static T Make(T target, Func<IMethodCallMessage, object> filter) => (T)new Forward<T>(target, filter).GetTransparentProxy();
+
+    public override IMessage Invoke(IMessage msg)
     {
-        var cat = m_F.Main.QuaneVelKernel.Catalogue.Collection;
-        string s = cat.Count + ": " + string.Join(";", cat.Select(c => c.Id + "/" + c.RequiredProtocols.Count));
-        var root = cat.FirstOrDefault(c => c.RequiredProtocols.Count == 0);
-        string id = "";
-        try { id = m_F.Main.QuaneVelKernel.Project.EndAddProjectNodeFromCatalogue(m_F.Main.QuaneVelKernel.Project.BeginAddProjectNodeFromCatalogue("", "", root?.Id, false, false, null, null)); } catch (Exception e) { id = e.ToString(); }
-        Assert.True(false, s + " => " + id + " | " + string.Join(";", m_F.Messages));
+        IMethodCallMessage m = (IMethodCallMessage)msg;
+        object[] args = m.Args;
+        object r = m_Filter(m) ?? m.MethodBase.Invoke(m_Target, args);
+        return new ReturnMessage(r, args, args.Length, m.LogicalCallContext, m);
     }
 }

@@ -141,6 +141,9 @@ namespace PWUtil5
       /// <summary>Präfixe für XPath-Abfragen (die des Dokuments, der Default-Namespace als "x").</summary>
       public System.Xml.XmlNamespaceManager NamespaceManager { get { return m_NsMgr; } }
 
+      /// <summary>Wie XmlDocument.SelectSingleNode, mit den Präfixen des Dokuments ("x" für den Default-Namespace).</summary>
+      public new System.Xml.XmlNode SelectSingleNode(string xpath) { return SelectSingleNode(xpath, m_NsMgr); }
+
       /// <summary>Erstes Element zum Pfad, relativ zu element oder zum Dokument; sonst null.</summary>
       public System.Xml.XmlElement GetFirstElement(string path, System.Xml.XmlElement element = null)
       {

@@ -1,0 +1,122 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using Microsoft.Win32;
+using PWID.Enumerations;
+using PWID.Interfaces;
+using PWUtil5;
+using QuaneVelFrame;
+using Xunit;
+
+/// <summary>
+/// The started frame with the real kernel and the FDT device object; the stand-in DTMs are installed
+/// through HKLM\SOFTWARE\FDT\DTMFolders. The catalogue is scanned once.
+/// </summary>
+public class DeviceObjectFixture : IDisposable
+{
+    public readonly frmMain Main;
+    public readonly ManualResetEvent Started = new ManualResetEvent(false);
+    public readonly bool Scanned;
+
+    public DeviceObjectFixture()
+    {
+        string path = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/"));
+        // The frame's registry data and folders, as its own start writes them (internal types of the frame).
+        var frame = typeof(frmMain).Assembly;
+        var flags = System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic;
+        frame.GetType("QuaneVelFrame.clsRegistryData").GetMethod("Apply", flags).Invoke(null, new object[] { Path.Combine(path, "QuaneVelFrame.reg"), path });
+        Directory.CreateDirectory(((IQuaneVelSystemInformation)Activator.CreateInstance(frame.GetType("QuaneVelFrame.clsSystemInformation"), true)).CommonAppSettingsPath);
+        using (RegistryKey k = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\FDT\DTMFolders"))
+            k.SetValue("StandIn", Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/Dtms/bin/Debug")));
+        frmMain main = null;
+        var created = new ManualResetEvent(false);
+        var t = new Thread(() =>
+        {
+            main = new frmMain(new string[0]);
+            main.ShowMessageBoxValidEvent += (s, e) => { e.MsgReturn = QuaneVelEnumMessageReturn.Ok; e.Cancel = true; };
+            main.InitialiseFinishedEvent += (s, e) => Started.Set();
+            created.Set();
+            Application.Run(main);
+        });
+        t.SetApartmentState(ApartmentState.STA);
+        t.IsBackground = true;
+        t.Start();
+        created.WaitOne();
+        Main = main;
+        Started.WaitOne(60000);
+        var action = Kernel.Action;
+        Scanned = action.EndScanDeviceCatalogue(action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null));
+    }
+
+    public IQuaneVelKernel Kernel { get { return Main.QuaneVelKernel; } }
+
+    public IQuaneVelCatalogueNode Catalogue(string name)
+    {
+        return Kernel.Catalogue.Collection.First(c => c.Name.Contains(name));
+    }
+
+    public void Dispose() { }
+}
+
+public class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
+{
+    private readonly DeviceObjectFixture m_F;
+
+    public DeviceObjectTests(DeviceObjectFixture f) { m_F = f; }
+
+    private IQuaneVelProjectNode Add(IQuaneVelProjectNode parent, IQuaneVelCatalogueNode cat)
+    {
+        IQuaneVelProject p = m_F.Kernel.Project;
+        string id = p.EndAddProjectNodeFromCatalogue(p.BeginAddProjectNodeFromCatalogue(clsGuid.GetGuid(), parent == null ? "" : parent.Id, cat.Id, false, false, null, null));
+        return p.GetProjectNode(id);
+    }
+
+    [Fact]
+    public void CatalogueScanListsStandInDtms()
+    {
+        Assert.True(m_F.Scanned);
+        Assert.Contains(m_F.Kernel.Catalogue.Collection, c => c.DeviceObject is PWDO_FDT.Classes.clsPWDO);
+        Assert.True(m_F.Kernel.Catalogue.Collection.Count >= 2, string.Join(", ", m_F.Kernel.Catalogue.Collection.Select(c => c.Name)));
+    }
+
+    [Fact]
+    public void GatewayAndDeviceUnderItsChannelGiveTheTreeSurviveSaveAndDelete()
+    {
+        IQuaneVelCatalogueNode gwcat = m_F.Kernel.Catalogue.Collection.First(c => c.Name.IndexOf("gateway", StringComparison.OrdinalIgnoreCase) >= 0);
+        IQuaneVelCatalogueNode devcat = m_F.Kernel.Catalogue.Collection.First(c => c != gwcat && c.DeviceObject == gwcat.DeviceObject && c.Name.IndexOf("gateway", StringComparison.OrdinalIgnoreCase) < 0);
+        IQuaneVelProjectNode gw = Add(null, gwcat);
+        Assert.NotNull(gw);
+        IQuaneVelProjectNode channel = gw.Children.Single();
+        Assert.Equal(QuaneVelEnumProjectNodeTyp.Channel, channel.NodeTyp);
+        IQuaneVelProjectNode dev = Add(channel, devcat);
+        Assert.NotNull(dev);
+        Assert.Same(channel, dev.Parents[0]);
+        Assert.Contains(dev, channel.Children);
+
+        var frameproject = (OEMFDTContainer.Runtime.IFrameProject)typeof(PWDO_FDT.Classes.clsPWDO)
+            .GetField("m_CCFrameProject", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(gwcat.DeviceObject);
+        string devid = dev.Id;
+        Assert.True(frameproject.DTMs.Contains(devid));
+        IQuaneVelProject p = m_F.Kernel.Project;
+        Assert.True(p.EndRemoveProjectNode(p.BeginRemoveProjectNode(clsGuid.GetGuid(), devid, null, null)));
+        Assert.False(frameproject.DTMs.Contains(devid));
+    }
+
+    [Fact]
+    public void SavedProjectOpensWithTheSameDevices()
+    {
+        IQuaneVelCatalogueNode gwcat = m_F.Kernel.Catalogue.Collection.First(c => c.Name.IndexOf("gateway", StringComparison.OrdinalIgnoreCase) >= 0);
+        IQuaneVelProjectNode gw = Add(null, gwcat);
+        gw.EndSetTagname(gw.BeginSetTagname(clsGuid.GetGuid(), "GW_SAVED", null, null));
+        string file = Path.Combine(Path.GetTempPath(), "pwdo_fdt_test.PW5");
+        File.Delete(file);
+        IQuaneVelAction a = m_F.Kernel.Action;
+        Assert.True(a.EndSaveProject(a.BeginSaveProject(clsGuid.GetGuid(), file, false, null, null)));
+        Assert.True(a.EndOpenProject(a.BeginOpenProject(clsGuid.GetGuid(), file, QuaneVelEnumSaveMode.noSave, null, null)));
+        IQuaneVelProjectNode opened = m_F.Kernel.Project.GetProjectNodeByTag("GW_SAVED").Single();
+        Assert.Equal(gwcat.Id, opened.CatalogueObject.Id);
+        Assert.Single(opened.Children);
+    }
+}
