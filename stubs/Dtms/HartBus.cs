@@ -1,5 +1,6 @@
 // Stand-in device: the HART bus behind the stand-in gateway, with the field devices on it. Each device holds
-// its own parameter values; commands are "READ" (answers "name=value;...") and "WRITE name=value;...".
+// its own parameter values and its status byte; commands are "READ" (answers "name=value;..."), "WRITE name=value;..."
+// and "CMD0" (HART command 0: answers the device status byte).
 using System.Collections.Generic;
 using System.Linq;
 
@@ -18,6 +19,11 @@ namespace StandInDtms
             return new Dictionary<string, string> { { "Tag", tag }, { "Unit", unit }, { "LowerRange", lower }, { "UpperRange", upper }, { "Damping", damping } };
         }
 
+        private static readonly Dictionary<string, byte> s_Status = new Dictionary<string, byte>();
+
+        /// <summary>Sets the device status byte at address: bit 7 failure, bit 4 check function, bit 0 out of specification.</summary>
+        public static void SetStatus(string address, byte status) { lock (s_Devices) s_Status[address] = status; }
+
         public static string[] Addresses { get { lock (s_Devices) return s_Devices.Keys.ToArray(); } }
 
         public static string Execute(string address, string request)
@@ -27,6 +33,8 @@ namespace StandInDtms
                 Dictionary<string, string> dev;
                 if (address == null || !s_Devices.TryGetValue(address, out dev)) return "ERROR no device at address " + address;
                 if (request == "READ") return Format(dev);
+                byte status;
+                if (request == "CMD0") return s_Status.TryGetValue(address, out status) ? status.ToString() : "0";
                 if (request.StartsWith("WRITE "))
                 {
                     foreach (var kv in Parse(request.Substring(6))) dev[kv.Key] = kv.Value;

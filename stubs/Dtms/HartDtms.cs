@@ -1,6 +1,6 @@
 // Stand-in DTMs (devices) for the stand-in OEMFDTContainer runtime: a HART gateway with one channel that scans
 // its bus and carries commands, and a HART device with a few parameters and a parameter window; each as an
-// FDT 1.2 DTM (Jigfdt.Fdt100.IDtm) and as an FDT 2 DTM (Fdt.Dtm.IDtm).
+// FDT 1.2 DTM (Jigfdt.Fdt100.IDtm) and as an FDT 2 DTM (Fdt.Dtm.IDtm). Diagnosis paths: HartDiagnosis.cs.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -24,6 +24,7 @@ namespace StandInDtms
         public virtual void Init(IDtmSite site, int deviceType) { Site = site; }
         public string Tag { get { string t; Values.TryGetValue("Tag", out t); return t ?? ""; } set { Values["Tag"] = value; } }
         public string Address { get; set; }
+        internal string DtmId { get { return Site?.DtmId; } }
         public byte[] Save() { return Encoding.UTF8.GetBytes(HartBus.Format(Values)); }
         public void Load(byte[] data) { Values = HartBus.Parse(Encoding.UTF8.GetString(data)); }
         public virtual bool Upload() { return false; }
@@ -66,6 +67,7 @@ namespace StandInDtms
         {
             base.Init(site, deviceType);
             Values = HartBus.Values("", "bar", "0", "100", "0");
+            Address = "0";   // a HART device's polling address as delivered
         }
 
         public override bool Upload()
@@ -82,15 +84,33 @@ namespace StandInDtms
             if (answer != "OK") throw new InvalidOperationException(answer);
             return true;
         }
+
+        /// <summary>The status byte (command 0) read from the device as NE 107 state: bit 7 failure, bit 0 out of service, bit 4 function check.</summary>
+        protected StatusFlag ReadStatus()
+        {
+            string answer = Site.Transaction("CMD0");
+            int s;
+            if (!int.TryParse(answer, out s)) throw new InvalidOperationException(answer);
+            return (s & 0x80) != 0 ? StatusFlag.Failure : (s & 0x01) != 0 ? StatusFlag.OutOfService : (s & 0x10) != 0 ? StatusFlag.FunctionCheck : StatusFlag.Ok;
+        }
     }
 
-    public class HartGatewayFdt12 : HartGatewayBase, Jigfdt.Fdt100.IDtm
+    public class HartGatewayFdt12 : HartGatewayBase, Jigfdt.Fdt100.IDtm, Jigfdt.Fdt100.IDtmChannel
     {
+        private HartFdtChannel m_Channel;
+        public Jigfdt.Fdt100.IFdtChannelCollection GetChannels() { return new FdtChannels { m_Channel ?? (m_Channel = new HartFdtChannel(this)) }; }
         public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0001-4D4E-9A51-3C0A7E1B2001", "HART Gateway", true, "HART gateway with one channel (FDT 1.2)") }; } }
     }
 
-    public class HartDeviceFdt12 : HartDeviceBase, Jigfdt.Fdt100.IDtm
+    public class HartDeviceFdt12 : HartDeviceBase, Jigfdt.Fdt100.IDtm, Jigfdt.Fdt100.IDtmParameter
     {
+        /// <summary>The device's tag and bus address, as the frame's HART scan reads them.</summary>
+        public string GetParameters(string parameterPath)
+        {
+            return "<FDT xmlns=\"x-schema:DTMParameterSchema.xml\" xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\"><DtmDevice fdt:tag=\"" + System.Security.SecurityElement.Escape(Tag)
+                + "\"><BusInformation><SlaveAddress slaveAddress=\"" + (Address ?? "0") + "\"/></BusInformation></DtmDevice></FDT>";
+        }
+        public bool SetParameters(string parameterPath, string xmlDocument) { return false; }
         public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0002-4D4E-9A51-3C0A7E1B2001", "HART Device", false, "HART pressure/temperature device (FDT 1.2)") }; } }
     }
 
@@ -103,12 +123,24 @@ namespace StandInDtms
         public IDictionary<string, ICommunicationChannel> CommunicationChannels { get { return new Dictionary<string, ICommunicationChannel> { { "HART Channel 1", new HartChannel(this) } }; } }
     }
 
-    public class HartDeviceFdt2 : HartDeviceBase, IDtm
+    public class HartDeviceFdt2 : HartDeviceBase, IDtm, IOnlineOperation
     {
         public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0004-4D4E-9A51-3C0A7E1B2001", "HART Device 2", false, "HART pressure/temperature device (FDT 2)") }; } }
         public IChannels Channels { get { return null; } }
         public IHardwareInformation HardwareInformation { get { return null; } }
-        public IOnlineOperation OnlineOperations { get { return null; } }
+        public IOnlineOperation OnlineOperations { get { return this; } }
+
+        /// <summary>Reads the device status over the gateway (command 0) as NE 107 state.</summary>
+        public IAsyncResult BeginReadDeviceStatus(ProgressCallback<DeviceStatus> progressCallback, AsyncCallback callback, object asyncState)
+        {
+            Func<DeviceStatus> read = () => new DeviceStatus { StatusFlag = ReadStatus() };
+            return read.BeginInvoke(callback, asyncState);
+        }
+
+        public DeviceStatus EndReadDeviceStatus(IAsyncResult result)
+        {
+            return ((Func<DeviceStatus>)((System.Runtime.Remoting.Messaging.AsyncResult)result).AsyncDelegate).EndInvoke(result);
+        }
     }
 
     /// <summary>The FDT 2 gateway's channel: a bus scan as an FDT 2 asynchronous call.</summary>

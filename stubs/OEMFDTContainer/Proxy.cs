@@ -82,6 +82,7 @@ namespace OEMFDTContainer.Runtime
         private IHostedDtm m_Dtm;
         private byte[] m_Data;
         private string m_Tag, m_Address;
+        private Jigfdt.Fdt100.IFdtContainer m_Container;
         internal DTMStateEnum State = DTMStateEnum.Offline;
 
         internal DTMListItem(FrameProject project, string id, TypeInfoProvider type, byte[] data, string tag, string address)
@@ -103,8 +104,9 @@ namespace OEMFDTContainer.Runtime
                 if (m_Dtm == null)
                 {
                     var dtm = (IHostedDtm)Activator.CreateInstance(DTMCatalog.GetDtmClass(m_Type.Entry.DTM));
+                    m_Container = new FdtContainer(this);
                     if (!Is2 && m_Project.Env?.CallbackInterceptor != null)
-                        m_Project.Env.CallbackInterceptor.GetEnvironment(DTMID, new FdtContainer(this));
+                        m_Container = m_Project.Env.CallbackInterceptor.GetEnvironment(DTMID, (FdtContainer)m_Container);
                     dtm.Init(this, m_Type.Entry.Index);
                     if (m_Data != null && m_Data.Length > 0) dtm.Load(m_Data);
                     if (m_Tag != null) dtm.Tag = m_Tag;
@@ -122,7 +124,7 @@ namespace OEMFDTContainer.Runtime
             m_Dtm.Dispose(); m_Dtm = null;
         }
 
-        public IDTMProxy OpenDTM() { return new DTMProxy(this); }
+        public IDTMProxy OpenDTM() { return Is2 ? (IDTMProxy)new DTMProxy2(this) : new DTMProxy12(this); }
 
         // IDtmSite
         string IDtmSite.DtmId { get { return DTMID; } }
@@ -133,10 +135,11 @@ namespace OEMFDTContainer.Runtime
             return parent.Dtm.Transaction(m_Project.Topo.ChannelOf(DTMID), Dtm.Address, request);
         }
         void IDtmSite.ParameterChanged() { m_Project.List.Events.ParameterChanged(DTMID); }
+        object IDtmSite.Container { get { return m_Container; } }
     }
 
     /// <summary>The FDT 1.2 container the runtime offers a DTM before the frame's interceptor wraps it.</summary>
-    internal class FdtContainer : Jigfdt.Fdt100.IFdtContainer
+    internal class FdtContainer : Jigfdt.Fdt100.IFdtContainer, Jigfdt.Fdt100.IDtmSingleDeviceDataAccessEvents
     {
         private readonly DTMListItem m_Item;
         internal FdtContainer(DTMListItem item) { m_Item = item; }
@@ -144,12 +147,17 @@ namespace OEMFDTContainer.Runtime
         public bool LockDataSet(string systemTag) { return true; }
         public bool SaveRequest(string systemTag) { return true; }
         public bool UnlockDataSet(string systemTag) { return true; }
+        // the runtime itself does nothing with a DTM's item answers; the frame's interceptor passes them on
+        public void OnDeviceItemListChanged(string systemTag) { }
+        public void OnItemListResponse(string invokeId, string response) { }
+        public void OnReadResponse(string invokeId, string response) { }
+        public void OnWriteResponse(string invokeId, string response) { }
     }
 
-    internal class DTMProxy : IFDT12xDTMProxy, IFDT2DTMProxy, IEnvironmentWindowCallback
+    internal class DTMProxy : IDTMProxy, IEnvironmentWindowCallback
     {
         private const int ParameterFunction = 1;
-        private readonly DTMListItem m_Item;
+        protected readonly DTMListItem m_Item;
         private IEnvironmentWindow m_Window;
         internal DTMProxy(DTMListItem item) { m_Item = item; }
         private DTMEvents Events { get { return m_Item.Project.List.Events; } }
@@ -242,8 +250,6 @@ namespace OEMFDTContainer.Runtime
         }
 
         public BusAddress[] BusAddress { get { return new[] { new BusAddress(m_Item.Dtm.Address ?? "", "") }; } }
-        object IFDT12xDTMProxy.FDTDTM { get { return m_Item.Dtm; } }
-        IDtm IFDT2DTMProxy.FDTDTM { get { return m_Item.Dtm as IDtm; } }
 
         // IEnvironmentWindowCallback: the window has no FDT 2 status/action areas.
         IUiStatusFacade IEnvironmentWindowCallback.UiStatus { get { return null; } }
@@ -258,5 +264,18 @@ namespace OEMFDTContainer.Runtime
         }
 
         public void Dispose() { }
+    }
+
+    /// <summary>The proxy of an FDT 1.2 DTM, resp. of an FDT 2 DTM: the frame tells them apart by type.</summary>
+    internal class DTMProxy12 : DTMProxy, IFDT12xDTMProxy
+    {
+        internal DTMProxy12(DTMListItem item) : base(item) { }
+        public object FDTDTM { get { return m_Item.Dtm; } }
+    }
+
+    internal class DTMProxy2 : DTMProxy, IFDT2DTMProxy
+    {
+        internal DTMProxy2(DTMListItem item) : base(item) { }
+        public IDtm FDTDTM { get { return m_Item.Dtm as IDtm; } }
     }
 }
