@@ -215,7 +215,7 @@ namespace QuaneVelFrame
 
         private void ProjectDone(IAsyncResult ar)
         {
-            try { AsyncResultFactory.EndActionBool(ar); }
+            try { AsyncResultFactory.EndAction(ar); }
             catch (Exception ex) { BeginShowMessageBox(clsGuid.GetGuid(false), m_PWBO, ex.Message, Text, QuaneVelEnumMessageTypes.vbCritical, null, null); }
             BeginInvoke((MethodInvoker)delegate { Text = QuaneVel.PWVersion.CPRODUCT + " - " + Path.GetFileName(m_PWBO.Project.Name); });
         }
