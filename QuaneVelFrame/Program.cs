@@ -17,7 +17,15 @@ namespace QuaneVelFrame
             // control there, which only Windows can set); the kernel then does not set that rule itself.
             Directory.CreateDirectory(new clsSystemInformation().CommonAppSettingsPath);
             Application.EnableVisualStyles();
-            Application.Run(new frmMain(args));
+            frmMain main = new frmMain(args);
+            // The project tree opens with the frame: each add-in that gives a PROJECTVIEW window shows it.
+            main.InitialiseFinishedEvent += (s, e) =>
+            {
+                foreach (PWID.Interfaces.IQuaneVelAddinKernel a in main.AddinCollection)
+                    if (a is PWID.Interfaces.IQuaneVelControlInformation)
+                        main.BeginShowWindow(PWUtil5.clsGuid.GetGuid(false), (PWID.Interfaces.IQuaneVelDescriptor)a, PWID.Enumerations.QuaneVelEnumUserinterfaceType.PROJECTVIEW, "", null, null);
+            };
+            Application.Run(main);
         }
     }
 }

@@ -1388,6 +1388,7 @@ Public Class ctrlDeviceCatalogue
                 ' The admin layout has no description label, so the bottom area is lower.
                 pnlModule.Height = IIf(m_Mode = enumCtrlMode.CatalogueAdmin, BOTTOMAREA_ADMIN_HEIGHT, BOTTOMAREA_NORMAL_HEIGHT)
                 SetSelectedProjectNode()
+                SetLanguage()
 
                 retval = True
             End If

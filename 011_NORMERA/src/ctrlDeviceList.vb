@@ -82,7 +82,7 @@ Public Class ctrlDeviceList
             ' holding m_LockObject.
             If selectedIndex >= 0 Then
                 Try
-                    gridDataView.FocusedRowHandle = selectedIndex
+                    gridDataView.FocusedRowHandle = gridDataView.GetRowHandle(selectedIndex)
                 Catch ex As Exception
                     PWDebug.ShowException(ex)
                 End Try

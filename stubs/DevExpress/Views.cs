@@ -105,6 +105,7 @@ namespace DevExpress.XtraGrid.Views.Grid
         GridControl m_Grid;
         bool m_Initializing, m_Built, m_Refreshing;
         int m_LastFocused = InvalidRowHandle;
+        object m_FocusedRow;
         List<int> m_Order = new List<int>();
 
         public GridView() { Columns = new GridColumnCollection(this); }
@@ -152,6 +153,12 @@ namespace DevExpress.XtraGrid.Views.Grid
         {
             var list = List;
             return list != null && rowHandle >= 0 && rowHandle < m_Order.Count ? list[m_Order[rowHandle]] : null;
+        }
+
+        public int GetRowHandle(int dataSourceIndex)
+        {
+            int i = m_Order.IndexOf(dataSourceIndex);
+            return i < 0 ? InvalidRowHandle : i;
         }
 
         public int FocusedRowHandle
@@ -283,6 +290,7 @@ namespace DevExpress.XtraGrid.Views.Grid
 
         void OnFocusChanged()
         {
+            m_FocusedRow = GetRow(FocusedRowHandle);
             if (FocusedRowHandle == m_LastFocused) return;
             m_LastFocused = FocusedRowHandle;
             FocusedRowChanged?.Invoke(this, new FocusedRowChangedEventArgs());
@@ -303,7 +311,7 @@ namespace DevExpress.XtraGrid.Views.Grid
             if (!m_Built) return;
             var list = List;
             var dgv = m_Grid.Grid;
-            object focused = GetRow(FocusedRowHandle);
+            object focused = m_FocusedRow;
             IEnumerable<int> rows = Enumerable.Range(0, list == null ? 0 : list.Count);
             string find = m_Grid.FindBox.Visible ? m_Grid.FindBox.Text.Trim() : "";
             if (find != "")

@@ -19,7 +19,7 @@ namespace StandInDtms
     }
 
     /// <summary>The FDT 1.2 gateway's channel: connects to the device at a short address and carries its commands.</summary>
-    public class HartFdtChannel : IFdtChannel, IFdtCommunication
+    public class HartFdtChannel : IFdtChannel, IFdtCommunication, IFdtChannelScan
     {
         private const string Fdt = "<FDT xmlns=\"x-schema:FDTHARTCommunicationSchema.xml\" xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\">";
         private readonly HartGatewayBase m_Gateway;
@@ -27,6 +27,20 @@ namespace StandInDtms
         internal HartFdtChannel(HartGatewayBase gateway) { m_Gateway = gateway; }
 
         public string GetChannelPath() { return m_Gateway.DtmId + "/HART Channel 1"; }
+
+        /// <summary>FDT 1.2.1 scan: the devices on the bus, answered to the container's IDtmScanEvents.</summary>
+        public bool ScanRequest(string invokeId, string protocolId)
+        {
+            IDtmScanEvents events = m_Gateway.Container as IDtmScanEvents;
+            if (events == null) return false;
+            ThreadPool.QueueUserWorkItem(_ => events.OnScanResponse(invokeId, "<FDT xmlns=\"x-schema:FDTHARTScanIdentSchema.xml\"><ScanIdentifications>"
+                + string.Concat(m_Gateway.Scan("HART Channel 1").Select(d => "<ScanIdentification shortAddress=\"" + d.Address.Address + "\" tag=\"" + SecurityElement.Escape(d.Tag.Value)
+                    + "\" manufacturerId=\"" + SecurityElement.Escape(d.ManufacturerId.Value) + "\" deviceTypeId=\"" + SecurityElement.Escape(d.DeviceTypeId.Value) + "\"/>"))
+                + "</ScanIdentifications></FDT>"));
+            return true;
+        }
+
+        public bool CancelAction(string invokeId) { return true; }
 
         private static string Attribute(string xml, string name)
         {

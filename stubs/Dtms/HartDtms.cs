@@ -25,6 +25,7 @@ namespace StandInDtms
         public string Tag { get { string t; Values.TryGetValue("Tag", out t); return t ?? ""; } set { Values["Tag"] = value; } }
         public string Address { get; set; }
         internal string DtmId { get { return Site?.DtmId; } }
+        internal object Container { get { return Site?.Container; } }
         public byte[] Save() { return Encoding.UTF8.GetBytes(HartBus.Format(Values)); }
         public void Load(byte[] data) { Values = HartBus.Parse(Encoding.UTF8.GetString(data)); }
         public virtual bool Upload() { return false; }

@@ -84,6 +84,7 @@ namespace OEMFDTContainer.Runtime
         private string m_Tag, m_Address;
         private Jigfdt.Fdt100.IFdtContainer m_Container;
         internal DTMStateEnum State = DTMStateEnum.Offline;
+        internal volatile bool Cancelled;
 
         internal DTMListItem(FrameProject project, string id, TypeInfoProvider type, byte[] data, string tag, string address)
         {
@@ -207,15 +208,19 @@ namespace OEMFDTContainer.Runtime
         public void GoOnline(ConnectMode mode) { SetState(DTMStateEnum.Online); }
         public void GoOffline(bool force) { SetState(DTMStateEnum.Offline); }
         private void SetState(DTMStateEnum s) { m_Item.State = s; Events.State(m_Item.DTMID, s); }
-        public bool CancelOperation() { return true; }
+        public bool CancelOperation() { m_Item.Cancelled = true; return true; }
 
+        /// <summary>Up- and download run in the background (the bus transfer takes a moment, in which CancelOperation stops them) and end with their event.</summary>
         public void UploadParameters()
         {
-            bool ok = Run(() => m_Item.Dtm.Upload());
-            Events.Upload(m_Item.DTMID, ok);
-            if (ok) Events.ParameterChanged(m_Item.DTMID);
+            Start(() => m_Item.Dtm.Upload(), ok => { Events.Upload(m_Item.DTMID, ok); if (ok) Events.ParameterChanged(m_Item.DTMID); });
         }
-        public void DownloadParameters() { Events.Download(m_Item.DTMID, Run(() => m_Item.Dtm.Download())); }
+        public void DownloadParameters() { Start(() => m_Item.Dtm.Download(), ok => Events.Download(m_Item.DTMID, ok)); }
+        private void Start(Func<bool> f, Action<bool> done)
+        {
+            m_Item.Cancelled = false;
+            System.Threading.ThreadPool.QueueUserWorkItem(_ => { System.Threading.Thread.Sleep(300); done(!m_Item.Cancelled && Run(f)); });
+        }
         private bool Run(Func<bool> f)
         {
             try { return f(); } catch (Exception e) { Events.Error(m_Item.DTMID, e.Message); return false; }

@@ -30,6 +30,7 @@ public class DeviceObjectFixture : IDisposable
         Directory.CreateDirectory(((IQuaneVelSystemInformation)Activator.CreateInstance(frame.GetType("QuaneVelFrame.clsSystemInformation"), true)).CommonAppSettingsPath);
         using (RegistryKey k = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\FDT\DTMFolders"))
             k.SetValue("StandIn", Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/Dtms/bin/Debug")));
+        System.Diagnostics.Trace.Listeners.Add(new System.Diagnostics.TextWriterTraceListener("/tmp/pwdo_trace.log")); System.Diagnostics.Trace.AutoFlush = true; PWDebug.SetDebugActiveState(true); //DBG
         frmMain main = null;
         var created = new ManualResetEvent(false);
         var t = new Thread(() =>
@@ -118,5 +119,107 @@ public class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         IQuaneVelProjectNode opened = m_F.Kernel.Project.GetProjectNodeByTag("GW_SAVED").Single();
         Assert.Equal(gwcat.Id, opened.CatalogueObject.Id);
         Assert.Single(opened.Children);
+    }
+
+    // Online jobs (issue 11): a gateway with the device at bus address 0 under its channel.
+    private IQuaneVelProjectNode Device(string gateway)
+    {
+        IQuaneVelCatalogueNode gwcat = m_F.Kernel.Catalogue.Collection.First(c => c.Name == gateway);
+        IQuaneVelCatalogueNode devcat = m_F.Kernel.Catalogue.Collection.First(c => c.Name == gateway.Replace("Gateway", "Device"));
+        return Add(Add(null, gwcat).Children.Single(), devcat);
+    }
+
+    private object Dtm(IQuaneVelProjectNode node)
+    {
+        var fp = (OEMFDTContainer.Runtime.IFrameProject)typeof(PWDO_FDT.Classes.clsPWDO)
+            .GetField("m_CCFrameProject", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(node.CatalogueObject.DeviceObject);
+        object proxy = fp.DTMs[node.Id].OpenDTM();
+        return proxy.GetType().GetProperty("FDTDTM").GetValue(proxy);
+    }
+
+    private static System.Collections.Generic.Dictionary<string, string> Values(object dtm)
+    {
+        return (System.Collections.Generic.Dictionary<string, string>)dtm.GetType().GetField("Values").GetValue(dtm);
+    }
+
+    private static string Bus(object dtm, string request)
+    {
+        return (string)dtm.GetType().Assembly.GetType("StandInDtms.HartBus").GetMethod("Execute").Invoke(null, new object[] { "0", request });
+    }
+
+    [Fact]
+    public void ConnectAndDisconnectChangeTheOnlineState()
+    {
+        IQuaneVelProjectNode dev = Device("HART Gateway");
+        IQuaneVelProject p = m_F.Kernel.Project;
+        Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), dev.Id, false, false, null, null)));
+        Assert.Equal(QuaneVelEnumNodeOnlineState.Online, dev.OnlineState);
+        Assert.True(p.EndDisconnectNode(p.BeginDisconnectNode(clsGuid.GetGuid(), dev.Id, false, null, null)));
+        Assert.Equal(QuaneVelEnumNodeOnlineState.Offline, dev.OnlineState);
+    }
+
+    [Theory]
+    [InlineData("HART Gateway")]
+    [InlineData("HART Gateway 2")]
+    public void UploadBringsADeviceSideChangeAndDownloadWritesBack(string gateway)
+    {
+        IQuaneVelProjectNode dev = Device(gateway);
+        object dtm = Dtm(dev);
+        IQuaneVelProject p = m_F.Kernel.Project;
+        Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), dev.Id, false, false, null, null)));
+        Bus(dtm, "WRITE Damping=2.5");
+        Assert.True(p.EndUploadNode(p.BeginUploadNode(clsGuid.GetGuid(), dev.Id, false, false, null, null)));
+        Assert.Equal("2.5", Values(dtm)["Damping"]);
+        Values(dtm)["Damping"] = "4.25";
+        Assert.True(p.EndDownloadNode(p.BeginDownloadNode(clsGuid.GetGuid(), dev.Id, false, false, null, null)));
+        Assert.Contains("Damping=4.25", Bus(dtm, "READ"));
+    }
+
+    [Fact]
+    public void CancelledUploadLeavesTheProjectValue()
+    {
+        IQuaneVelProjectNode dev = Device("HART Gateway");
+        object dtm = Dtm(dev);
+        IQuaneVelProject p = m_F.Kernel.Project;
+        Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), dev.Id, false, false, null, null)));
+        Bus(dtm, "WRITE Damping=7");
+        IAsyncResult r = p.BeginUploadNode(clsGuid.GetGuid(), dev.Id, false, false, null, null);
+        Thread.Sleep(100);
+        Assert.True(p.CancelUpload(r));
+        Assert.False(p.EndUploadNode(r));
+        Thread.Sleep(400);
+        Assert.NotEqual("7", Values(dtm)["Damping"]);
+    }
+
+    [Theory]
+    [InlineData("HART Gateway")]
+    [InlineData("HART Gateway 2")]
+    public void ScanListFindsTheBusDevices(string gateway)
+    {
+        IQuaneVelProjectNode gw = Add(null, m_F.Kernel.Catalogue.Collection.First(c => c.Name == gateway));
+        IQuaneVelProject p = m_F.Kernel.Project;
+        Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), gw.Id, false, false, null, null)));
+        IQuaneVelUIKernel ui = m_F.Main;
+        var old = (Control[])m_F.Main.Invoke(new Func<Control[]>(() => Controls(m_F.Main).OfType<PWDO_FDT.Controls.ctrlScanList>().ToArray()));
+        ui.EndShowWindow(ui.BeginShowWindow(clsGuid.GetGuid(), (IQuaneVelDescriptor)gw, QuaneVelEnumUserinterfaceType.FDTScanList, "##SCANLIST##", null, null));
+        string[] found = new string[0];
+        for (int i = 0; i < 50 && found.Length < 2; i++)
+        {
+            Thread.Sleep(100);
+            found = (string[])m_F.Main.Invoke(new Func<string[]>(() => Controls(m_F.Main).OfType<PWDO_FDT.Controls.ctrlScanList>().Except(old)
+                .SelectMany(c => Controls(c).OfType<TreeView>().SelectMany(t => Nodes(t.Nodes))).ToArray()));
+        }
+        Assert.Contains("Address#FS#0", found);
+        Assert.Contains("Address#FS#1", found);
+    }
+
+    private static System.Collections.Generic.IEnumerable<string> Nodes(TreeNodeCollection nodes)
+    {
+        return nodes.Cast<TreeNode>().SelectMany(n => ((n.Tag as System.Collections.Generic.IEnumerable<string>) ?? new string[0]).Concat(Nodes(n.Nodes)));
+    }
+
+    private static System.Collections.Generic.IEnumerable<Control> Controls(Control c)
+    {
+        return c.Controls.Cast<Control>().SelectMany(x => new[] { x }.Concat(Controls(x)));
     }
 }

@@ -74,7 +74,12 @@ public class PlantFixture : IDisposable
 
     public object Field(string name) => View.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(View);
 
-    public T Ui<T>(Func<T> f) => (T)Main.Invoke(f);
+    public T Ui<T>(Func<T> f)
+    {
+        IAsyncResult ar = Main.BeginInvoke(f);
+        Assert.True(ar.AsyncWaitHandle.WaitOne(30000), "The frame's UI thread does not answer.");
+        return (T)Main.EndInvoke(ar);
+    }
 
     public static bool Wait(Func<bool> cond)
     {

@@ -244,7 +244,7 @@ namespace PWDO_FDT.Controls
 			// If the node is not online, the user is asked whether to connect. The connect call is
 			// awaited synchronously on the UI thread, so the window blocks until the connection
 			// attempt ends.
-			if (m_Source.OnlineState != PWID.Enumerations.QuaneVelEnumNodeOnlineState.OnlineWithQuickScan &&
+			if (m_Source.OnlineState != PWID.Enumerations.QuaneVelEnumNodeOnlineState.OnlineWithQuickScan && m_Source.OnlineState != PWID.Enumerations.QuaneVelEnumNodeOnlineState.Online &&
 				m_Source.OnlineState != PWID.Enumerations.QuaneVelEnumNodeOnlineState.OnlineWithFullScan)
 			{
 				if (modMessage.ShowMessage(m_MainLanguage, m_PWPO, enumMessage.NoConnection, PWID.Enumerations.QuaneVelEnumMessageTypes.Question | PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo, m_Source.Caption) == PWID.Enumerations.QuaneVelEnumMessageReturn.Yes)
@@ -259,7 +259,7 @@ namespace PWDO_FDT.Controls
 
 			// Re-checked after the connect attempt. If the user declined or the connection failed,
 			// nothing happens and no message is shown.
-			if (m_Source.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.OnlineWithQuickScan ||
+			if (m_Source.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.OnlineWithQuickScan || m_Source.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Online ||
 				m_Source.OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.OnlineWithFullScan)
 			{
 				bool success = false;
@@ -350,7 +350,7 @@ namespace PWDO_FDT.Controls
 							{
 								myChannel = Classes.modFdtCall.get_Item(m_Source, channels, index);
 								string channelstring = myChannel.GetChannelPath();
-								if (PWUtil5.clsStringUtil.NextString(ref channelstring, "/", true) == channelname)
+								if (PWUtil5.clsStringUtil.NextString(ref channelstring, "/", true) != null && channelstring == channelname)
 								{
 									// found object according to channelnumidx
 									break;

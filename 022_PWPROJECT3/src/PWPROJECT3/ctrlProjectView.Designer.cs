@@ -281,6 +281,19 @@ namespace PWPROJECT3
                     case "ColWidth":
                         SetGridLayout(items[1]);
                         break;
+                    case "COLLAPSED":
+                        foreach (string id in items[1].Split(';'))
+                        {
+                            for (int row = 1; !m_TableView && id != "" && row < gridData.Rows.Count; row++)
+                            {
+                                if ((string)gridData[row, CCOL_NODEID] == id)
+                                {
+                                    gridData.Rows[row].Node.Expanded = false;
+                                    break;
+                                }
+                            }
+                        }
+                        break;
                 }
             }
         }
