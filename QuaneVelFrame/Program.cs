@@ -18,12 +18,11 @@ namespace QuaneVelFrame
             Directory.CreateDirectory(new clsSystemInformation().CommonAppSettingsPath);
             Application.EnableVisualStyles();
             frmMain main = new frmMain(args);
-            // The project tree opens with the frame: each add-in that gives a PROJECTVIEW window shows it.
+            // The project tree (add-in PWPROJECT3) opens with the frame.
             main.InitialiseFinishedEvent += (s, e) =>
             {
-                foreach (PWID.Interfaces.IQuaneVelAddinKernel a in main.AddinCollection)
-                    if (a is PWID.Interfaces.IQuaneVelControlInformation)
-                        main.BeginShowWindow(PWUtil5.clsGuid.GetGuid(false), (PWID.Interfaces.IQuaneVelDescriptor)a, PWID.Enumerations.QuaneVelEnumUserinterfaceType.PROJECTVIEW, "", null, null);
+                object a = main.GetAddin("{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}");
+                if (a != null) main.BeginShowWindow(PWUtil5.clsGuid.GetGuid(false), (PWID.Interfaces.IQuaneVelDescriptor)a, PWID.Enumerations.QuaneVelEnumUserinterfaceType.PROJECTVIEW, "", null, null);
             };
             Application.Run(main);
         }

@@ -102,7 +102,7 @@ namespace QuaneVelFrame
                 }
                 if (control == null) return null;
             }
-            frmWindow w = (frmWindow)Invoke(new Func<frmWindow>(() => new frmWindow(this, source, typ, typinfo, (Control)control) { Modal = modal, Text = (source as IQuaneVelProcessInformation)?.WindowTitle ?? "" }));
+            frmWindow w = (frmWindow)Invoke(new Func<frmWindow>(() => new frmWindow(this, source, typ, typinfo, (Control)control) { Modal = modal, Text = (source as IQuaneVelProcessInformation)?.WindowTitle ?? (source as IQuaneVelInfomation)?.Name ?? "" }));
             lock (m_Windows) m_Windows.Add(w);
             if (control != null && !control.EndInitialise((IAsyncResult)Invoke(new Func<IAsyncResult>(() => control.BeginInitialise(w, source, typ, typinfo, null, null)))))
             {

@@ -126,6 +126,7 @@ namespace QuaneVelFrame
                     IQuaneVelAddinKernel addin = (IQuaneVelAddinKernel)asm.CreateInstance(asm.GetName().Name + "." + obj);
                     if (addin.EndInitialise(addin.BeginInitialise(this, null, null)))
                     {
+                        addin.EndSetLanguage(addin.BeginSetLanguage(Language, null, null));
                         addin.MenuChangedEvent += Addin_MenuChanged;
                         lock (m_Addins) m_Addins.Add(addin);
                     }

@@ -125,7 +125,7 @@ namespace PWDO_FDT.DiagnosisScan
                 // The direct parent must be a communication node; its caption is the channel name
                 // to find later, and the node that owns the channels is one level further up. For
                 // any other parent type no channel is used.
-                if (m_ParentCommNode.NodeTyp == QuaneVelEnumProjectNodeTyp.Gateway)
+                if (m_ParentCommNode.NodeTyp == QuaneVelEnumProjectNodeTyp.Channel)
                 {
                     this.m_ParentChannelName = m_ParentCommNode.Caption;
                     // Assumes a communication node always has at least one parent of its own; an

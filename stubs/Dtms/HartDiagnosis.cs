@@ -15,7 +15,7 @@ namespace StandInDtms
 {
     public class FdtChannels : List<IFdtChannel>, IFdtChannelCollection
     {
-        IFdtChannel IFdtChannelCollection.this[object index] { get { return this[Convert.ToInt32(index)]; } }
+        IFdtChannel IFdtChannelCollection.this[object index] { get { return this[Convert.ToInt32(index) - 1]; } }   // 1-based, as FDT collections
     }
 
     /// <summary>The FDT 1.2 gateway's channel: connects to the device at a short address and carries its commands.</summary>

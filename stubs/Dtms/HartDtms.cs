@@ -33,6 +33,11 @@ namespace StandInDtms
         public virtual DeviceScanInfo[] Scan(string channelId) { return new DeviceScanInfo[0]; }
         public virtual string Transaction(string channelId, string address, string request) { throw new InvalidOperationException("no channel"); }
         public Control CreateUi(string functionId) { return new ParameterControl(this); }
+        public string Report(int reportId)
+        {
+            return "<html><body><h1>" + System.Security.SecurityElement.Escape(DeviceTypes[0].Name + " " + Tag) + "</h1><table>"
+                + string.Concat(Values.Select(kv => "<tr><td>" + System.Security.SecurityElement.Escape(kv.Key) + "</td><td>" + System.Security.SecurityElement.Escape(kv.Value) + "</td></tr>")) + "</table></body></html>";
+        }
         internal void Changed() { Site?.ParameterChanged(); }
         public void Dispose() { Site = null; }
 

@@ -59,7 +59,7 @@ namespace OEMFDTContainer.Runtime.Callbacks
     {
         void RequestFocus();
         object AddActiveXControl(string progId);
-        void AddWPFControl(System.Windows.UIElement control);
+        void AddWPFControl(object control);   // a System.Windows.UIElement; typed object so that hosts load where WPF does not run (Mono)
         void AddWinFormsControl(Control control);
         void CloseWindow();
         void Resize(int height, int width);

@@ -122,7 +122,7 @@ namespace OEMFDTContainer.Runtime
             using (RegistryKey key = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\FDT\DTMFolders"))
                 if (key != null) folders.AddRange(key.GetValueNames().Select(n => Convert.ToString(key.GetValue(n))));
             var found = new List<string[]>();
-            foreach (string folder in folders.Where(Directory.Exists))
+            foreach (string folder in folders.Where(Directory.Exists).Select(Path.GetFullPath).Distinct())
                 foreach (string file in Directory.GetFiles(folder, "*.dll"))
                 {
                     try

@@ -38,5 +38,7 @@ namespace OEMFDTContainer.Runtime.Hosting
         DeviceScanInfo[] Scan(string channelId);
         string Transaction(string channelId, string address, string request);
         Control CreateUi(string functionId);
+        /// <summary>The DTM's report (HTML) of its device data.</summary>
+        string Report(int reportId);
     }
 }

@@ -38,6 +38,9 @@ namespace OEMFDTContainer.Runtime
         public event DTMFunctionFinishedEventHandler DTMFunctionFinished;
         internal void ParameterChanged(string id) { DTMParameterChanged?.Invoke(this, id); }
         internal void Removed(string id) { DTMRemoved?.Invoke(this, id); }
+        internal void FunctionChanged(string id) { DTMFunctionChanged?.Invoke(this, id); }
+        internal void Print(string id, string f) { DTMPrint?.Invoke(this, id, f); }
+        internal void Progress(string id, int p, string m, bool show) { DTMProgress?.Invoke(this, id, p, m, show); }
         internal void UiOpened(string id, string inv) { DTMUiFunctionOpened?.Invoke(this, id, inv); }
         internal void UiClosed(string id, string inv) { DTMUiFunctionClosed?.Invoke(this, id, inv); }
         internal void Error(string id, string m) { DTMError?.Invoke(this, id, m); }
@@ -179,7 +182,8 @@ namespace OEMFDTContainer.Runtime
 
         public void DisposeRequest(bool force)
         {
-            foreach (DTMListItem item in m_DTMs.ToList()) item.Release();
+            // Disposing the project releases its DTMs and takes them out of the project.
+            foreach (DTMListItem item in m_DTMs.ToList()) { item.Release(); m_DTMs.Drop(item); }
         }
     }
 
@@ -192,6 +196,7 @@ namespace OEMFDTContainer.Runtime
         public IDTMListItem this[string dtmId] { get { return m_Items.First(i => i.DTMID == dtmId); } }
         public bool Contains(string dtmId) { return m_Items.Any(i => i.DTMID == dtmId); }
         internal void Add(DTMListItem item) { m_Items.Add(item); }
+        internal void Drop(DTMListItem item) { m_Items.Remove(item); m_Project.Topo.Nodes.Remove(item.DTMID); }
         public IEnumerator<IDTMListItem> GetEnumerator() { return m_Items.Cast<IDTMListItem>().ToList().GetEnumerator(); }
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
 

@@ -140,7 +140,7 @@ namespace OEMFDTContainer.Runtime
     }
 
     /// <summary>The FDT 1.2 container the runtime offers a DTM before the frame's interceptor wraps it.</summary>
-    internal class FdtContainer : Jigfdt.Fdt100.IFdtContainer, Jigfdt.Fdt100.IDtmSingleDeviceDataAccessEvents
+    internal class FdtContainer : Jigfdt.Fdt100.IFdtContainer, Jigfdt.Fdt100.IDtmSingleDeviceDataAccessEvents, Jigfdt.Fdt100.IDtmEvents, Jigfdt.Fdt100.IDtmScanEvents
     {
         private readonly DTMListItem m_Item;
         internal FdtContainer(DTMListItem item) { m_Item = item; }
@@ -153,6 +153,24 @@ namespace OEMFDTContainer.Runtime
         public void OnItemListResponse(string invokeId, string response) { }
         public void OnReadResponse(string invokeId, string response) { }
         public void OnWriteResponse(string invokeId, string response) { }
+        public void OnScanResponse(string invokeId, string response) { }
+        public void OnScanHardwareResponse(string invokeId, string response) { }
+        public void OnNavigation(string systemTag) { }
+        public void OnPreparedToRelease(string systemTag) { }
+        public void OnPreparedToReleaseCommunication(string systemTag) { }
+        // the DTM's own events become the runtime's DTM events
+        private DTMEvents Ev { get { return m_Item.Project.List.Events; } }
+        public void OnApplicationClosed(string invokeId) { Ev.UiClosed(m_Item.DTMID, invokeId); }
+        public void OnChannelFunctionChanged(string systemTag, string channelPath) { Ev.FunctionChanged(m_Item.DTMID); }
+        public void OnFunctionChanged(string systemTag) { Ev.FunctionChanged(m_Item.DTMID); }
+        public void OnDownloadFinished(string invokeId, bool success) { Ev.Download(m_Item.DTMID, success); }
+        public void OnUploadFinished(string invokeId, bool success) { Ev.Upload(m_Item.DTMID, success); }
+        public void OnErrorMessage(string systemTag, string errorMessage) { Ev.Error(m_Item.DTMID, errorMessage); }
+        public void OnInvokedFunctionFinished(string invokeId, bool success) { Ev.FunctionFinished(m_Item.DTMID, invokeId, success); }
+        public void OnOnlineStateChanged(string systemTag, bool onlineState) { Ev.State(m_Item.DTMID, onlineState ? DTMStateEnum.Online : DTMStateEnum.Offline); }
+        public void OnParameterChanged(string systemTag, string parameter) { Ev.ParameterChanged(m_Item.DTMID); }
+        public void OnPrint(string systemTag, string functionCall) { Ev.Print(m_Item.DTMID, functionCall); }
+        public void OnProgress(string systemTag, string title, short percent, bool show) { Ev.Progress(m_Item.DTMID, percent, title, show); }
     }
 
     internal class DTMProxy : IDTMProxy, IEnvironmentWindowCallback
@@ -174,9 +192,15 @@ namespace OEMFDTContainer.Runtime
             }
         }
 
+        /// <summary>Offline and online parameterisation (online only while connected), also grouped under Parameterization for the menu.</summary>
         public FunctionInfo DTMFunctions
         {
-            get { return new FunctionInfo { FunctionItems = new FdtList<FunctionItem> { new UiFunction { FunctionId = ParameterFunction, Label = "&Parameter", Enabled = true, ApplicationId = ApplicationId.OfflineParameterize } } }; }
+            get
+            {
+                var offline = new UiFunction { FunctionId = ParameterFunction, Label = "&Parameter offline", Enabled = true, ApplicationId = ApplicationId.OfflineParameterize };
+                var online = new UiFunction { FunctionId = ParameterFunction + 1, Label = "Parameter &online", Enabled = m_Item.State == DTMStateEnum.Online, ApplicationId = ApplicationId.OnlineParameterize };
+                return new FunctionInfo { FunctionItems = new FdtList<FunctionItem> { offline, online, new FunctionGroup { Label = "Parameter", Enabled = true, ApplicationId = ApplicationId.Parameterization, FunctionItems = new FdtList<FunctionItem> { offline, online } } } };
+            }
         }
         public string DefaultFunctionId { get { return ParameterFunction.ToString(); } }
         public string FDTXmlFunctions { get { return "<FDT xmlns=\"x-schema:DTMFunctionsSchema.xml\" defaultFunctionId=\"" + ParameterFunction + "\"/>"; } }
@@ -187,27 +211,29 @@ namespace OEMFDTContainer.Runtime
         public bool ExecuteFunction(FunctionItem functionItem)
         {
             string fid = ((functionItem as ExecutableFunction)?.FunctionId ?? ParameterFunction).ToString();
+            ApplicationId app = (functionItem as ExecutableFunction)?.ApplicationId ?? ApplicationId.OfflineParameterize;
             IEnvironmentGui gui = m_Item.Project.Env?.EnvironmentGui;
             if (gui == null) return false;
-            m_Window = gui.OpenWindow(m_Item.DTMID, ApplicationId.OfflineParameterize.ToString(), fid, true, false, true, true, this);
+            m_Window = gui.OpenWindow(m_Item.DTMID, app.ToString(), fid, true, false, true, true, this);
             if (m_Window == null) return false;
             m_Window.AddWinFormsControl(m_Item.Dtm.CreateUi(fid));
             Events.UiOpened(m_Item.DTMID, fid);
             return true;
         }
 
-        public ReportInfo AvailableReports { get { return new ReportInfo { AvailableReports = new FdtList<ReportItem>() }; } }
+        public ReportInfo AvailableReports { get { return new ReportInfo { AvailableReports = new FdtList<ReportItem> { new ExecutableReport { ReportId = ParameterFunction, Label = "Parameter", LinkedFunctionId = ParameterFunction } } }; } }
 
+        /// <summary>Writes the DTM's report into the folder; the answer is the file name in it.</summary>
         public string GetReport(int reportId, Uri folder)
         {
-            string path = Path.Combine(folder.LocalPath, m_Item.DTMID.Trim('{', '}') + ".txt");
-            File.WriteAllText(path, m_Item.DTMTypeInfo.Name + " " + TAG);
-            return path;
+            string name = m_Item.DTMID.Trim('{', '}') + "_" + reportId + ".html";
+            File.WriteAllText(Path.Combine(folder.LocalPath, name), m_Item.Dtm.Report(reportId));
+            return name;
         }
 
         public void GoOnline(ConnectMode mode) { SetState(DTMStateEnum.Online); }
         public void GoOffline(bool force) { SetState(DTMStateEnum.Offline); }
-        private void SetState(DTMStateEnum s) { m_Item.State = s; Events.State(m_Item.DTMID, s); }
+        private void SetState(DTMStateEnum s) { m_Item.State = s; Events.State(m_Item.DTMID, s); Events.FunctionChanged(m_Item.DTMID); }
         public bool CancelOperation() { m_Item.Cancelled = true; return true; }
 
         /// <summary>Up- and download run in the background (the bus transfer takes a moment, in which CancelOperation stops them) and end with their event.</summary>

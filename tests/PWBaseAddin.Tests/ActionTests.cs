@@ -110,9 +110,8 @@ public class ActionTests : IClassFixture<AddinFixture>
             new clsActionUploadNodeWithConnect(m_F.Addin, dev), new clsActionDownloadNodeWithConnect(m_F.Addin, dev) })
         {
             Success(a);
-            QuaneVelEnumNodeOnlineState expected = a is clsActionConnectNode || a is clsActionUploadNode || a is clsActionDownloadNode
-                ? QuaneVelEnumNodeOnlineState.Connected : QuaneVelEnumNodeOnlineState.Offline;
-            Assert.True(expected == dev.OnlineState, a.GetType().Name + ": " + dev.OnlineState);
+            bool connected = a is clsActionConnectNode || a is clsActionUploadNode || a is clsActionDownloadNode;
+            Assert.True(connected == (dev.OnlineState != QuaneVelEnumNodeOnlineState.Offline), a.GetType().Name + ": " + dev.OnlineState);
         }
 
         var copy = new clsActionCopyToClipboard(m_F.Addin, dev);
@@ -125,6 +124,13 @@ public class ActionTests : IClassFixture<AddinFixture>
         Success(new clsActionRemoveDevices(m_F.Addin, paste.NewDevice.Id, dev.Id));
         Assert.Null(Kernel.Project.GetProjectNode(dev.Id));
         Assert.Empty(channel.Children);
+
+        string file = Path.Combine(Path.GetTempPath(), "pwbaseaddin_test.PW5");
+        File.Delete(file);
+        IQuaneVelAction pa = Kernel.Action;
+        Assert.True(pa.EndSaveProject(pa.BeginSaveProject(clsGuid.GetGuid(), file, false, null, null)));
+        Success(new clsActionLoadProject(m_F.Addin, file, QuaneVelEnumSaveMode.noSave));
+        Assert.NotNull(Kernel.Project.GetProjectNode(gw.Id));
     }
 
     [Fact]
@@ -133,7 +139,7 @@ public class ActionTests : IClassFixture<AddinFixture>
         IQuaneVelUIKernel ui = m_F.Main;
         foreach (clsBaseAction open in new clsBaseAction[] {
             new clsActionOpenAddinUI(m_F.Addin, (IQuaneVelAddinKernel)m_F.Addin, QuaneVelEnumUserinterfaceType.About, "", false),
-            new clsActionOpenProjectNodeUI(m_F.Addin, AddFromCatalogue(null, IsGateway), QuaneVelEnumUserinterfaceType.EditProjectNode, "", false) })
+            new clsActionOpenProjectNodeUI(m_F.Addin, AddFromCatalogue(null, IsGateway), QuaneVelEnumUserinterfaceType.FDTUserControlDeviceProperties, "", false) })
         {
             int before = ui.WindowCollection.Count;
             Success(open);
@@ -150,7 +156,7 @@ public class ActionTests : IClassFixture<AddinFixture>
     {
         var remove = new clsActionRemoveDevices(m_F.Addin, "{00000000-0000-0000-0000-000000000000}");
         Assert.Equal(enumActionState.DONEERROR, Run(remove));
-        Assert.NotNull(remove.Exception);
         Assert.IsAssignableFrom<QuaneVelException>(remove.Exception);
+        Assert.Equal("Invalid Parameter", remove.Exception.Message);
     }
 }

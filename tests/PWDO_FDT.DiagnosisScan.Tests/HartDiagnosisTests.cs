@@ -79,7 +79,7 @@ namespace PWDO_FDT.DiagnosisScan.Tests
         {
             FakeChannel channel = new FakeChannel { DeviceStatus = status };
             var gateway = Node("Gateway", QuaneVelEnumProjectNodeTyp.Device, channel);
-            var comm = Node("Channel1", QuaneVelEnumProjectNodeTyp.Gateway, null, gateway.Object);
+            var comm = Node("Channel1", QuaneVelEnumProjectNodeTyp.Channel, null, gateway.Object);
             var device = Node("Device", QuaneVelEnumProjectNodeTyp.Device, new object(), comm.Object);
 
             DiagnosisScanComponentHart component = new DiagnosisScanComponentHart(device.Object);

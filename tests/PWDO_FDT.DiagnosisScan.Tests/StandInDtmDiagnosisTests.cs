@@ -5,7 +5,7 @@ using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 using Microsoft.Win32;
-using Moq;
+using PWID.Exceptions;
 using PWID.Classes;
 using PWID.Enumerations;
 using PWID.EventArgs;
@@ -76,55 +76,72 @@ namespace PWDO_FDT.DiagnosisScan.Tests
             device.BeginReleaseObjectPointer(clsGuid.GetGuid(), null, null);
         }
 
-        /// <summary>The real node as the component sees it; typed Gateway for a channel node (021 says Channel, 010 looks for Gateway).</summary>
-        static IQuaneVelProjectNode Wrap(IQuaneVelProjectNode real, params IQuaneVelProjectNode[] parents)
-        {
-            var n = new Mock<IQuaneVelProjectNode>();
-            n.Setup(x => x.NodeTyp).Returns(real.NodeTyp == QuaneVelEnumProjectNodeTyp.Channel ? QuaneVelEnumProjectNodeTyp.Gateway : real.NodeTyp);
-            n.Setup(x => x.Caption).Returns(real.Caption);
-            n.Setup(x => x.Parents).Returns(parents.Length > 0 ? new ReadOnlyCollection<IQuaneVelProjectNode>(parents) : real.Parents);
-            n.Setup(x => x.BeginGetObjectPointer(It.IsAny<string>(), null, null)).Returns((string i, AsyncCallback c, object s) => real.BeginGetObjectPointer(i, c, s));
-            n.Setup(x => x.EndGetObjectPointer(It.IsAny<IAsyncResult>())).Returns((IAsyncResult a) => real.EndGetObjectPointer(a));
-            n.Setup(x => x.BeginAddObjectCallbackObserver(It.IsAny<string>(), It.IsAny<object>(), null, null)).Returns((string i, object o, AsyncCallback c, object s) => real.BeginAddObjectCallbackObserver(i, o, c, s));
-            n.Setup(x => x.EndAddObjectCallbackObserver(It.IsAny<IAsyncResult>())).Returns((IAsyncResult a) => real.EndAddObjectCallbackObserver(a));
-            return n.Object;
-        }
-
-        /// <summary>One diagnosis update per status byte; the states the component reports.</summary>
-        static QuaneVelEnumProjectNodeDiagnosisState[] Run(Action<AsyncResult<QuaneVelDiagnosisDataItem>> start, IQuaneVelProjectNode device, params byte[] statuses)
+        /// <summary>One diagnosis update of the kernel per status byte; the states it reports for the device.</summary>
+        QuaneVelDiagnosisDataItem[] Run(IQuaneVelProjectNode device, params byte[] statuses)
         {
             return statuses.Select(b =>
             {
                 SetStatus(device, b);
-                var result = new AsyncResult<QuaneVelDiagnosisDataItem>(null, null);
-                start(result);
-                return AsyncResultFactory.EndAction<QuaneVelDiagnosisDataItem>(result).State;
+                QuaneVelDiagnosisDataItem item = null;
+                EventHandler<QuaneVelEventDiagnosisDataItemArgs> h = (s, e) => { if (e.DataItem.Node == device) item = e.DataItem; };
+                m_Kernel.Diagnosis.ProjectNodeDiagnosisUpdateEvent += h;
+                try { Assert.True(m_Kernel.Diagnosis.EndDiagnosisUpdate(m_Kernel.Diagnosis.BeginDiagnosisUpdate(clsGuid.GetGuid(), new ReadOnlyCollection<IQuaneVelProjectNode>(new[] { device }), false, 0, null, null))); }
+                finally { m_Kernel.Diagnosis.ProjectNodeDiagnosisUpdateEvent -= h; }
+                Assert.True(item != null && item.TimeStamp > DateTime.Now.AddMinutes(-1));
+                return item;
             }).ToArray();
         }
+
+        static QuaneVelEnumProjectNodeDiagnosisState[] States(QuaneVelDiagnosisDataItem[] items) { return items.Select(i => i.State).ToArray(); }
 
         [Fact]
         public void HartCommand0OverTheGatewayChannelGivesTheDeviceStatus()
         {
-            IQuaneVelProjectNode channel = Add(null, "HART Gateway").Children.Single();
-            IQuaneVelProjectNode dev = Add(channel, "HART Device");
-            Assert.Equal(new[] { QuaneVelEnumProjectNodeDiagnosisState.OK, QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired },
-                Run(new DiagnosisScanComponentHart(Wrap(dev, Wrap(channel))).StartDiagnosisUpdate, dev, 0x00, 0x10));
+            IQuaneVelProjectNode dev = Add(Add(null, "HART Gateway").Children.Single(), "HART Device");
+            Assert.Equal(new[] { QuaneVelEnumProjectNodeDiagnosisState.OK, QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired }, States(Run(dev, 0x00, 0x10)));
+            Assert.Equal(QuaneVelEnumProjectNodeDiagnosisSource.Protocol, ((IQuaneVelProjectNodeDiagnosis)dev).DiagnosisSource);
         }
 
         [Fact]
         public void Fdt121DeviceStateItemGivesTheDeviceStatus()
         {
             IQuaneVelProjectNode dev = Add(Add(null, "HART Gateway").Children.Single(), "HART Device 1.2.1");
-            Assert.Equal(new[] { QuaneVelEnumProjectNodeDiagnosisState.OK, QuaneVelEnumProjectNodeDiagnosisState.Failure },
-                Run(new DiagnosisScanComponentFdt(Wrap(dev)).StartDiagnosisUpdate, dev, 0x00, 0x80));
+            Assert.Equal(new[] { QuaneVelEnumProjectNodeDiagnosisState.OK, QuaneVelEnumProjectNodeDiagnosisState.Failure }, States(Run(dev, 0x00, 0x80)));
         }
 
         [Fact]
         public void Fdt2ReadDeviceStatusGivesTheDeviceStatus()
         {
             IQuaneVelProjectNode dev = Add(Add(null, "HART Gateway 2").Children.Single(), "HART Device 2");
-            Assert.Equal(new[] { QuaneVelEnumProjectNodeDiagnosisState.OK, QuaneVelEnumProjectNodeDiagnosisState.OutOfService },
-                Run(new DiagnosisScanComponentFdt2(Wrap(dev)).StartDiagnosisUpdate, dev, 0x00, 0x01));
+            Assert.Equal(new[] { QuaneVelEnumProjectNodeDiagnosisState.OK, QuaneVelEnumProjectNodeDiagnosisState.OutOfService }, States(Run(dev, 0x00, 0x01)));
+        }
+
+        [Fact]
+        public void CancelEndsACyclicUpdate()
+        {
+            IQuaneVelProjectNode dev = Add(Add(null, "HART Gateway").Children.Single(), "HART Device");
+            var cycle = new ManualResetEvent(false);
+            EventHandler<QuaneVelEventActionUpdateCyleFinishArgs> h = (s, e) => cycle.Set();
+            m_Kernel.Diagnosis.DiagnosisUpdateCycleFinishedEvent += h;
+            IAsyncResult run = m_Kernel.Diagnosis.BeginDiagnosisUpdate(clsGuid.GetGuid(), new ReadOnlyCollection<IQuaneVelProjectNode>(new[] { dev }), true, 100, null, null);
+            Assert.True(cycle.WaitOne(30000));
+            m_Kernel.Diagnosis.DiagnosisUpdateCycleFinishedEvent -= h;
+            Assert.True(m_Kernel.Diagnosis.EndCancelDiagnosisUpdate(m_Kernel.Diagnosis.BeginCancelDiagnosisUpdate(clsGuid.GetGuid(), null, null)));
+            Assert.Throws<QuaneVelExceptionActionCancelled>(() => m_Kernel.Diagnosis.EndDiagnosisUpdate(run));
+            Assert.False(m_Kernel.Diagnosis.Active);
+        }
+
+        [Fact]
+        public void DeviceStateManagerShowsTheStateFromTheKernel()
+        {
+            IQuaneVelProjectNode dev = Add(Add(null, "HART Gateway").Children.Single(), "HART Device");
+            var manager = new PWDiagnosisDeviceStateManager.BusinessObjects.Manager(null, m_Kernel, null);
+            PWDiagnosisDeviceStateManager.BusinessObjects.PWNode shown = null;
+            manager.DoRefreshEvent = (n, byUpdate) => { if (byUpdate) shown = n; };
+            Run(dev, 0x10);
+            Assert.Same(dev, shown.ProjectNode);
+            Assert.Equal(PWDiagnosisDeviceStateManager.BusinessObjects.DiagnosisStatePriority.MaintenanceRequired, shown.DiagnosisStatePriority);
+            manager.Dispose();
         }
     }
 }

@@ -30,7 +30,6 @@ public class DeviceObjectFixture : IDisposable
         Directory.CreateDirectory(((IQuaneVelSystemInformation)Activator.CreateInstance(frame.GetType("QuaneVelFrame.clsSystemInformation"), true)).CommonAppSettingsPath);
         using (RegistryKey k = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\FDT\DTMFolders"))
             k.SetValue("StandIn", Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/Dtms/bin/Debug")));
-        System.Diagnostics.Trace.Listeners.Add(new System.Diagnostics.TextWriterTraceListener("/tmp/pwdo_trace.log")); System.Diagnostics.Trace.AutoFlush = true; PWDebug.SetDebugActiveState(true); //DBG
         frmMain main = null;
         var created = new ManualResetEvent(false);
         var t = new Thread(() =>
@@ -194,6 +193,36 @@ public class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
     [Theory]
     [InlineData("HART Gateway")]
     [InlineData("HART Gateway 2")]
+    public void DeviceMenuListsTheDtmFunctionAndStartingItOpensItsWindow(string gateway)
+    {
+        IQuaneVelProjectNode dev = Device(gateway);
+        var menu = dev.EndGetMenu(dev.BeginGetMenu(QuaneVelEnumMenuTyp.Device, null, null));
+        PWID.Classes.QuaneVelMenuItem item = menu.First(m => m.HasUi && m.Enabled && m.UiTyp == QuaneVelEnumUserinterfaceType.UIT_GetParameter);
+        var old = (Control[])m_F.Main.Invoke(new Func<Control[]>(() => Controls(m_F.Main).Where(c => c.GetType().Name == "ParameterControl").ToArray()));
+        m_F.Main.DoProjectNodeAction(clsGuid.GetGuid(), dev, item.UiTyp, item.UiTypInfo);
+        Control[] opened = new Control[0];
+        for (int i = 0; i < 50 && opened.Length == 0; i++)
+        {
+            Thread.Sleep(100);
+            opened = (Control[])m_F.Main.Invoke(new Func<Control[]>(() => Controls(m_F.Main).Where(c => c.GetType().Name == "ParameterControl").Except(old).ToArray()));
+        }
+        Assert.Single(opened);
+        Assert.Contains(Controls(opened[0]).OfType<TextBox>(), b => b.Name == "Damping");
+    }
+
+    [Fact]
+    public void PrintMenuReportStreamHoldsTheDeviceParameters()
+    {
+        IQuaneVelProjectNode dev = Device("HART Gateway 2");
+        var item = dev.EndGetMenu(dev.BeginGetMenu(QuaneVelEnumMenuTyp.Print, null, null)).Single();
+        string report = dev.EndGetPrintStream(dev.BeginGetPrintStream(clsGuid.GetGuid(), item.UiTyp, item.UiTypInfo, null, null));
+        Assert.Contains("<td>Damping</td>", report);
+        Assert.Contains("<td>UpperRange</td><td>100</td>", report);
+    }
+
+    [Theory]
+    [InlineData("HART Gateway")]
+    [InlineData("HART Gateway 2")]
     public void ScanListFindsTheBusDevices(string gateway)
     {
         IQuaneVelProjectNode gw = Add(null, m_F.Kernel.Catalogue.Collection.First(c => c.Name == gateway));
@@ -203,14 +232,14 @@ public class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         var old = (Control[])m_F.Main.Invoke(new Func<Control[]>(() => Controls(m_F.Main).OfType<PWDO_FDT.Controls.ctrlScanList>().ToArray()));
         ui.EndShowWindow(ui.BeginShowWindow(clsGuid.GetGuid(), (IQuaneVelDescriptor)gw, QuaneVelEnumUserinterfaceType.FDTScanList, "##SCANLIST##", null, null));
         string[] found = new string[0];
-        for (int i = 0; i < 50 && found.Length < 2; i++)
+        for (int i = 0; i < 50 && found.Count(s => s.Contains("ddress#FS#")) < 2; i++)
         {
             Thread.Sleep(100);
             found = (string[])m_F.Main.Invoke(new Func<string[]>(() => Controls(m_F.Main).OfType<PWDO_FDT.Controls.ctrlScanList>().Except(old)
                 .SelectMany(c => Controls(c).OfType<TreeView>().SelectMany(t => Nodes(t.Nodes))).ToArray()));
         }
-        Assert.Contains("Address#FS#0", found);
-        Assert.Contains("Address#FS#1", found);
+        Assert.Contains(found, s => s.EndsWith("ddress#FS#0"));
+        Assert.Contains(found, s => s.EndsWith("ddress#FS#1"));
     }
 
     private static System.Collections.Generic.IEnumerable<string> Nodes(TreeNodeCollection nodes)

@@ -36,6 +36,9 @@ public class FrameFixture : IDisposable
             k.SetValue("PATH", "/nonexistent/Bad.dll");
             k.SetValue("OBJECT", "clsAddin");
         }
+        // The stand-in DTMs (stubs/Dtms) as the device object's catalogue scan finds them.
+        using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\FDT\DTMFolders"))
+            k.SetValue("StandIn", Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/Dtms/bin/Debug")));
         frmMain main = null;
         ManualResetEvent created = new ManualResetEvent(false);
         Thread t = new Thread(() =>
@@ -54,6 +57,58 @@ public class FrameFixture : IDisposable
         Main = main;
         Started.WaitOne(60000);
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsSystemInformation.CREGPATH + "PWADDIN\\" + BadAddin, false);
+        IQuaneVelAction a = Main.QuaneVelKernel.Action;
+        a.EndScanDeviceCatalogue(a.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null));
+    }
+
+    /// <summary>The first result of f that is not null, asked every 100 ms for up to the given seconds.</summary>
+    public T WaitFor<T>(Func<T> f, int seconds = 30) where T : class
+    {
+        for (int i = 0; i < seconds * 10; i++) { T r = f(); if (r != null) return r; Thread.Sleep(100); }
+        return null;
+    }
+
+    public T OnGui<T>(Func<T> f) => (T)Main.Invoke(f);
+
+    /// <summary>Chooses the frame menu entry (top menu, then entry text) on the GUI thread.</summary>
+    public void Menu(string top, string entry)
+    {
+        OnGui(() => { Main.MainMenuStrip.Items.Cast<ToolStripMenuItem>().First(m => m.Text == top).DropDownItems.Cast<ToolStripItem>().First(m => m.Text == entry).PerformClick(); return true; });
+    }
+
+    /// <summary>Types the file into the open file dialog (Mono's) and confirms it.</summary>
+    public void AnswerFileDialog(string file)
+    {
+        Form dlg = WaitFor(() => OnGui(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f != Main && f.Visible && f.AcceptButton != null)));
+        Assert.NotNull(dlg);
+        OnGui(() =>
+        {
+            ComboBox name = All(dlg).OfType<ComboBox>().First(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle == ComboBoxStyle.DropDown);
+            name.Text = file;
+            dlg.AcceptButton.PerformClick();
+            return true;
+        });
+    }
+
+    private static IEnumerable<Control> All(Control c) => c.Controls.Cast<Control>().SelectMany(x => new[] { x }.Concat(All(x)));
+
+    public IQuaneVelProjectNode Add(IQuaneVelProjectNode parent, string catalogue)
+    {
+        IQuaneVelProject p = Main.QuaneVelKernel.Project;
+        IQuaneVelCatalogueNode cat = Main.QuaneVelKernel.Catalogue.Collection.First(c => c.Name == catalogue);
+        return p.GetProjectNode(p.EndAddProjectNodeFromCatalogue(p.BeginAddProjectNodeFromCatalogue(clsGuid.GetGuid(), parent == null ? "" : parent.Id, cat.Id, false, false, null, null)));
+    }
+
+    /// <summary>The stand-in DTM's parameter values of a node (held by the device object's frame project).</summary>
+    public static Dictionary<string, string> Values(IQuaneVelProjectNode node)
+    {
+        object dobj = node.CatalogueObject.DeviceObject;
+        object fp = dobj.GetType().GetField("m_CCFrameProject", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(dobj);
+        object dtms = fp.GetType().GetProperty("DTMs").GetValue(fp);
+        object item = dtms.GetType().GetProperty("Item", new[] { typeof(string) }).GetValue(dtms, new object[] { node.Id });
+        object proxy = item.GetType().GetMethod("OpenDTM").Invoke(item, null);
+        object dtm = proxy.GetType().GetProperty("FDTDTM").GetValue(proxy);
+        return (Dictionary<string, string>)dtm.GetType().GetField("Values").GetValue(dtm);
     }
 
     public void Dispose() { }
@@ -114,6 +169,89 @@ public class FrameTests : IClassFixture<FrameFixture>
         Assert.IsAssignableFrom<UserControl>(wnd);
         Assert.Null(((Control)wnd).Parent);
         Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+    }
+
+    [Fact]
+    public void FileNewSaveAsOpenGivesBackTheProject()
+    {
+        IQuaneVelKernel k = m_Frame.Main.QuaneVelKernel;
+        string file = Path.Combine(Path.GetTempPath(), "frame_saveas_" + Guid.NewGuid().ToString("N") + ".PW5");
+        m_Frame.Menu("&File", "&New");
+        Assert.NotNull(m_Frame.WaitFor(() => k.Project.Collection.Count == 0 && !k.Project.Changed ? "" : null));
+        IQuaneVelProjectNode gw = m_Frame.Add(null, "HART Gateway");
+        gw.EndSetTagname(gw.BeginSetTagname("", "GW_FRAME", null, null));
+        IQuaneVelProjectNode dev = m_Frame.Add(gw.Children.Single(), "HART Device");
+        dev.EndSetTagname(dev.BeginSetTagname("", "DEV_FRAME", null, null));
+        FrameFixture.Values(dev)["Damping"] = "3.25";
+        m_Frame.Menu("&File", "Save &as ...");
+        m_Frame.AnswerFileDialog(file);
+        Assert.NotNull(m_Frame.WaitFor(() => File.Exists(file) && !k.Project.Changed ? "" : null));
+        m_Frame.Menu("&File", "&New");
+        Assert.NotNull(m_Frame.WaitFor(() => k.Project.Collection.Count == 0 ? "" : null));
+        m_Frame.Menu("&File", "&Open ...");
+        m_Frame.AnswerFileDialog(file);
+        IQuaneVelProjectNode opened = m_Frame.WaitFor(() => k.Project.GetProjectNodeByTag("DEV_FRAME").FirstOrDefault());
+        Assert.NotNull(opened);
+        Assert.Equal(file, k.Project.Name);
+        Assert.Equal("GW_FRAME", opened.Parents[0].Parents[0].Tagname);
+        Assert.Equal("HART Device", opened.CatalogueObject.Name);
+        Assert.Equal("3.25", FrameFixture.Values(opened)["Damping"]);
+        Assert.Contains("frame_saveas_", m_Frame.OnGui(() => m_Frame.Main.Text));
+    }
+
+    [Fact]
+    public void AddinMenuEntryOpensItsWindow()
+    {
+        IQuaneVelUIKernel ui = m_Frame.Main;
+        IQuaneVelAddinKernel monitor = ui.AddinCollection.First(a => ((IQuaneVelInfomation)a).Name == "Trace-Monitor");
+        m_Frame.Menu("&Tools", "&Monitor");
+        IQuaneVelWindow wnd = m_Frame.WaitFor(() => ui.WindowCollection.FirstOrDefault(w => w.Source == monitor));
+        Assert.NotNull(wnd);
+        Assert.Equal("Trace-Monitor", m_Frame.WaitFor(() => m_Frame.OnGui(() => ((frmWindow)wnd).Page?.Text == "Trace-Monitor" ? "Trace-Monitor" : null)));
+        Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+    }
+
+    [Fact]
+    public void ProjectFileOnTheCommandLineIsOpenedAtStart()
+    {
+        IQuaneVelKernel k = m_Frame.Main.QuaneVelKernel;
+        string file = Path.Combine(Path.GetTempPath(), "frame_cmdline_" + Guid.NewGuid().ToString("N") + ".PW5");
+        IQuaneVelAction a = k.Action;
+        Assert.True(a.EndNewProject(a.BeginNewProject("", "", QuaneVelEnumSaveMode.noSave, null, null)));
+        IQuaneVelProjectNode gw = m_Frame.Add(null, "HART Gateway");
+        gw.EndSetTagname(gw.BeginSetTagname("", "GW_CMDLINE", null, null));
+        Assert.True(a.EndSaveProject(a.BeginSaveProject("", file, false, null, null)));
+        string exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/QuaneVelFrame.exe"));
+        AppDomain domain = AppDomain.CreateDomain("frame2", null, new AppDomainSetup { ApplicationBase = Path.GetDirectoryName(exe) });
+        FrameInDomain frame = (FrameInDomain)domain.CreateInstanceFromAndUnwrap(typeof(FrameInDomain).Assembly.Location, typeof(FrameInDomain).FullName);
+        frame.Start(exe, new[] { file });
+        Assert.Equal(file + ":GW_CMDLINE", m_Frame.WaitFor(() => { string p = frame.Project(); return p.StartsWith(file) ? p : null; }, 120));
+    }
+}
+
+/// <summary>
+/// The frame program started in its own application domain (its kernel and add-ins keep their own
+/// globals there), as a second start of QuaneVelFrame.exe with a command line.
+/// </summary>
+public class FrameInDomain : MarshalByRefObject
+{
+    public void Start(string exe, string[] args)
+    {
+        Thread t = new Thread(() => { try { AppDomain.CurrentDomain.ExecuteAssembly(exe, args); } catch (Exception ex) { Err = ex.ToString(); } }) { IsBackground = true };
+        t.SetApartmentState(ApartmentState.STA);
+        t.Start();
+    }
+
+    /// <summary>The opened project's name and its nodes' tags, "" while the frame has no project.</summary>
+    public string Err = "";
+    public string Project()
+    {
+        if (Err != "") return Err;
+        System.IO.File.AppendAllText("/tmp/fid.txt", Application.OpenForms.Count + " " + string.Join(",", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Text)) + "\n");
+        IQuaneVelUIKernel ui = Application.OpenForms.OfType<IQuaneVelUIKernel>().FirstOrDefault();
+        IQuaneVelProject p = ui?.QuaneVelKernel?.Project;
+        if (p == null || p.Name == null) return "";
+        return p.Name + ":" + string.Join(",", p.Collection.Select(n => n.Tagname).Where(t => t != "").OrderBy(t => t));
     }
 }
 

@@ -102,7 +102,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 			{
 				// a node will get children if it is diagnosis capable or a 
 				// device dtm. otherwise it will contain no further info
-				if (node is IQuaneVelProjectNodeDiagnosis || node.NodeTyp == QuaneVelEnumProjectNodeTyp.Device)
+				if (node is IQuaneVelProjectNodeDiagnosis || node.NodeTyp == QuaneVelEnumProjectNodeTyp.Device || node.NodeTyp == QuaneVelEnumProjectNodeTyp.Channel)
 					m_Children.Add(new PWNode(node));
 			}
 			// List.Sort uses IComparable<PWNode>, so children are ordered by SortIndex rather than
@@ -531,7 +531,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 						// Only the first parent is considered. If it is a device, its own first
 						// parent is used as the host whose supported protocols decide.
 						ParentProject = this.ProjectNode.Parents[0];
-						if (ParentProject.NodeTyp == QuaneVelEnumProjectNodeTyp.Device)
+						if (ParentProject.NodeTyp == QuaneVelEnumProjectNodeTyp.Device && m_ProjectNode.NodeTyp != QuaneVelEnumProjectNodeTyp.Channel)
 							ParentProject = ParentProject.Parents[0];
 						SuppProtocols = ParentProject.CatalogueObject.SupportedProtocols;
 						

@@ -93,10 +93,10 @@ namespace PWDO_FDT.Controls {
             throw new InvalidOperationException("SHOULD NOT BE USED");
         }
 
-        void IEnvironmentWindow.AddWPFControl(System.Windows.UIElement control) {
+        void IEnvironmentWindow.AddWPFControl(object control) {
             // A WPF element is wrapped in an ElementHost and then handled like any WinForms
             // control.
-            ElementHost host = new ElementHost() { Child = control };
+            ElementHost host = new ElementHost() { Child = (System.Windows.UIElement)control };
             ((IEnvironmentWindow)this).AddWinFormsControl(host);
         }
 

@@ -71,7 +71,7 @@ namespace PWDO_FDT.Controls
 				// returned by the file system is used.
 				if (xslfile == "")
 				{
-					string xslpath = quanevel.XMLSchemaPath + PWUtil5.clsStringUtil.RemoveBraces(protid);
+					string xslpath = quanevel.XMLSchemaPath + PWUtil5.clsStringUtil.RemoveBraces(protid).ToUpper();
 					if (System.IO.Directory.Exists(xslpath))
 					{
 						string[] xslfiles = System.IO.Directory.GetFiles(xslpath, "*.xsl");
