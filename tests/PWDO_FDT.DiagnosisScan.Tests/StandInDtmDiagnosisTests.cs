@@ -52,7 +52,7 @@ namespace PWDO_FDT.DiagnosisScan.Tests
     }
 
     /// <summary>
-    /// The real scan components against the stand-in DTMs, loaded by the runtime as the device object loads them:
+    /// The kernel's diagnosis update through the device object, which loads the registered scan component for the stand-in DTM:
     /// the device's own status byte on the simulated bus gives the state.
     /// </summary>
     public class StandInDtmDiagnosisTests : IClassFixture<FrameFixture>

@@ -247,7 +247,7 @@ public class FrameInDomain : MarshalByRefObject
     public string Project()
     {
         if (Err != "") return Err;
-        System.IO.File.AppendAllText("/tmp/fid.txt", Application.OpenForms.Count + " " + string.Join(",", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Text)) + "\n");
+        System.IO.File.AppendAllText("/tmp/fid.txt", Application.OpenForms.Count + " " + string.Join(",", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Text)) + " k=" + (Application.OpenForms.OfType<IQuaneVelUIKernel>().FirstOrDefault()?.QuaneVelKernel == null) + " p=" + Application.OpenForms.OfType<IQuaneVelUIKernel>().FirstOrDefault()?.QuaneVelKernel?.Project?.Name + " st=" + string.Join("|", Application.OpenForms.OfType<Form>().First().Controls.OfType<StatusStrip>().Select(x => x.Items[0].Text)) + "\n");
         IQuaneVelUIKernel ui = Application.OpenForms.OfType<IQuaneVelUIKernel>().FirstOrDefault();
         IQuaneVelProject p = ui?.QuaneVelKernel?.Project;
         if (p == null || p.Name == null) return "";
