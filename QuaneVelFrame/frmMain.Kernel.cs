@@ -50,7 +50,8 @@ namespace QuaneVelFrame
         internal void RemoveWindow(frmWindow w)
         {
             lock (m_Windows) m_Windows.Remove(w);
-            if (w.Page != null) { m_Tabs.TabPages.Remove(w.Page); w.Page.Dispose(); }
+            // Mono moves the focus out of a removed page through the tabs, which fails on the last one.
+            if (w.Page != null) { m_Tabs.Select(); m_Tabs.TabPages.Remove(w.Page); w.Page.Dispose(); }
             if (w.Dialog != null) w.Dialog.Close();
             if (!w.Modal) w.Dispose();
         }

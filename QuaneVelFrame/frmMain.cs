@@ -99,7 +99,7 @@ namespace QuaneVelFrame
                 m_StatusText.Text = m_PWBO.UserName;
             });
             InitialiseFinishedEvent?.Invoke(this, new QuaneVelEventBaseArgs());
-            string file = m_Args.FirstOrDefault(a => !a.StartsWith("/"));
+            string file = m_Args.FirstOrDefault(a => !a.StartsWith("/") || File.Exists(a));
             string template = m_Args.Where(a => a.ToUpper().StartsWith("/TEMPLATE=")).Select(a => a.Substring(10)).FirstOrDefault();
             if (file != null) m_PWBO.BeginOpenProject(clsGuid.GetGuid(false), Path.GetFullPath(file), QuaneVelEnumSaveMode.AskForSave, ProjectDone, null);
             else if (template != null) m_PWBO.BeginOpenTemplate(clsGuid.GetGuid(false), Path.GetFullPath(template), QuaneVelEnumSaveMode.AskForSave, ProjectDone, null);

@@ -424,7 +424,8 @@ Public Class clsPWDB
 
 				' Parent validation is on and no database is attached yet. Sort position 0 is
 				' used.
-				ret = GetOrAddPersistentObject(inputPara.Result1.Id, strParentId, inputPara.Result1.ObjectTyp, strPwdOId, Nothing, True, 0)
+				' Project and plant nodes are stored as Project and Plant, the types the loader and the save look for.
+				ret = GetOrAddPersistentObject(inputPara.Result1.Id, strParentId, If(TypeOf inputPara.Result1 Is IQuaneVelProjectNode, QuaneVelEnumObjectTyp.Project, If(TypeOf inputPara.Result1 Is IQuaneVelPlantNode, QuaneVelEnumObjectTyp.Plant, inputPara.Result1.ObjectTyp)), strPwdOId, Nothing, True, 0)
 
 
 			Catch ex As Exception

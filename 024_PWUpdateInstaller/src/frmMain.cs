@@ -90,6 +90,8 @@ namespace PWUpdateInstaller
                     clsMsg.ShowError("Unpack Installfile", ex);
                     error = true;
                 }
+                //a cancelled or failed unpack leaves no temporary files behind
+                if (error && Directory.Exists(unpackedstubpath)) Directory.Delete(unpackedstubpath, true);
             }
 
             if (!error)

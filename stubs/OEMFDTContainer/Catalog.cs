@@ -39,6 +39,8 @@ namespace OEMFDTContainer.Runtime.DTMCatalogData
         private readonly Dictionary<string, string> m_Items = new Dictionary<string, string>();
         public void Add(string key, string value, bool overwrite) { if (overwrite || !m_Items.ContainsKey(key)) m_Items[key] = value; }
         public string this[string key] { get { string v; m_Items.TryGetValue(key, out v); return v; } }
+        public override string ToString() { return string.Join(";", m_Items.Select(i => i.Key + "=" + i.Value)); }
+        internal void Load(string text) { foreach (string[] i in text.Split(';').Where(i => i.Length > 0).Select(i => i.Split(new[] { '=' }, 2))) Add(i[0], i[1], true); }
     }
 
     public class DeviceTypeInfoEntry
@@ -112,7 +114,7 @@ namespace OEMFDTContainer.Runtime
             byte[] saved = env?.Database?.LoadCatalogue();
             if (saved != null)
                 m_Entries = Encoding.UTF8.GetString(saved).Split('\n').Where(l => l.Length > 0).Select(l => l.Split('|'))
-                    .Where(p => File.Exists(p[0])).Select(p => CreateEntry(p[0], p[1])).Where(e => e != null).ToList();
+                    .Where(p => p.Length > 2 && File.Exists(p[0])).Select(p => Restore(CreateEntry(p[0], p[1]), p)).Where(e => e != null).ToList();
         }
 
         /// <summary>Installed DTM classes: (assembly path, type name) of each IHostedDtm in the DTM folders.</summary>
@@ -167,6 +169,13 @@ namespace OEMFDTContainer.Runtime
             return new DTMTypeEntry { DTM = dtm, DeviceTypes = entries.ToArray() };
         }
 
+        // the custom attributes of each device type are kept in the catalogue file after "path|type"; a line without them is outdated
+        private static DTMTypeEntry Restore(DTMTypeEntry e, string[] saved)
+        {
+            for (int i = 0; i < e.DeviceTypes.Length && i + 2 < saved.Length; i++) e.DeviceTypes[i].CustomAttributes.Load(saved[i + 2]);
+            return e;
+        }
+
         private static string Signature(IEnumerable<DTMEntry> dtms) { return string.Join("\n", dtms.Select(d => d.AssemblyPath + "|" + d.TypeName).OrderBy(s => s)); }
 
         public bool DTMInstallationChanged
@@ -197,7 +206,7 @@ namespace OEMFDTContainer.Runtime
 
         public void Save()
         {
-            m_Env?.Database?.SaveCatalogue(Encoding.UTF8.GetBytes(Signature(m_Entries.Select(e => e.DTM))));
+            m_Env?.Database?.SaveCatalogue(Encoding.UTF8.GetBytes(string.Join("\n", m_Entries.Select(e => e.DTM.AssemblyPath + "|" + e.DTM.TypeName + string.Concat(e.DeviceTypes.Select(d => "|" + d.CustomAttributes))))));
         }
 
         public DTMTypeEntry[] DTMTypeQuery(string progId, string deviceType)

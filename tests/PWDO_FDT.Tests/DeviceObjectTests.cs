@@ -20,7 +20,9 @@ public class DeviceObjectFixture : IDisposable
     public readonly ManualResetEvent Started = new ManualResetEvent(false);
     public readonly bool Scanned;
 
-    public DeviceObjectFixture()
+    public DeviceObjectFixture() : this(true) { }
+
+    internal DeviceObjectFixture(bool scan)
     {
         string path = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/"));
         // The frame's registry data and folders, as its own start writes them (internal types of the frame).
@@ -47,7 +49,7 @@ public class DeviceObjectFixture : IDisposable
         Main = main;
         Started.WaitOne(60000);
         var action = Kernel.Action;
-        Scanned = action.EndScanDeviceCatalogue(action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null));
+        if (scan) Scanned = action.EndScanDeviceCatalogue(action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null));
     }
 
     public IQuaneVelKernel Kernel { get { return Main.QuaneVelKernel; } }

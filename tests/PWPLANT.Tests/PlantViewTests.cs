@@ -76,6 +76,7 @@ public class PlantFixture : IDisposable
 
     public T Ui<T>(Func<T> f)
     {
+        if (!Main.InvokeRequired) return f(); // nested call, already on the UI thread
         IAsyncResult ar = Main.BeginInvoke(f);
         Assert.True(ar.AsyncWaitHandle.WaitOne(30000), "The frame's UI thread does not answer.");
         return (T)Main.EndInvoke(ar);

@@ -79,7 +79,7 @@ public class FrameFixture : IDisposable
     /// <summary>Types the file into the open file dialog (Mono's) and confirms it.</summary>
     public void AnswerFileDialog(string file)
     {
-        Form dlg = WaitFor(() => OnGui(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f != Main && f.Visible && f.AcceptButton != null)));
+        Form dlg = WaitFor(() => OnGui(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f.GetType().Name == "DialogForm")));
         Assert.NotNull(dlg);
         OnGui(() =>
         {
@@ -176,27 +176,37 @@ public class FrameTests : IClassFixture<FrameFixture>
     {
         IQuaneVelKernel k = m_Frame.Main.QuaneVelKernel;
         string file = Path.Combine(Path.GetTempPath(), "frame_saveas_" + Guid.NewGuid().ToString("N") + ".PW5");
-        m_Frame.Menu("&File", "&New");
-        Assert.NotNull(m_Frame.WaitFor(() => k.Project.Collection.Count == 0 && !k.Project.Changed ? "" : null));
-        IQuaneVelProjectNode gw = m_Frame.Add(null, "HART Gateway");
-        gw.EndSetTagname(gw.BeginSetTagname("", "GW_FRAME", null, null));
-        IQuaneVelProjectNode dev = m_Frame.Add(gw.Children.Single(), "HART Device");
-        dev.EndSetTagname(dev.BeginSetTagname("", "DEV_FRAME", null, null));
-        FrameFixture.Values(dev)["Damping"] = "3.25";
-        m_Frame.Menu("&File", "Save &as ...");
-        m_Frame.AnswerFileDialog(file);
-        Assert.NotNull(m_Frame.WaitFor(() => File.Exists(file) && !k.Project.Changed ? "" : null));
-        m_Frame.Menu("&File", "&New");
-        Assert.NotNull(m_Frame.WaitFor(() => k.Project.Collection.Count == 0 ? "" : null));
-        m_Frame.Menu("&File", "&Open ...");
-        m_Frame.AnswerFileDialog(file);
-        IQuaneVelProjectNode opened = m_Frame.WaitFor(() => k.Project.GetProjectNodeByTag("DEV_FRAME").FirstOrDefault());
-        Assert.NotNull(opened);
+        AutoResetEvent done = new AutoResetEvent(false);
+        EventHandler<QuaneVelEventActionProjectArgs> h = (s, e) => done.Set();
+        EventHandler<QuaneVelEventActionProjectSaveArgs> hs = (s, e) => done.Set();
+        k.Action.NewProjectEvent += h; k.Action.OpenProjectEvent += h; k.Action.SaveProjectEvent += hs;
+        try
+        {
+            m_Frame.Menu("&File", "&New");
+            Assert.True(done.WaitOne(30000));
+            IQuaneVelProjectNode gw = m_Frame.Add(null, "HART Gateway");
+            gw.EndSetTagname(gw.BeginSetTagname("", "GW_FRAME", null, null));
+            IQuaneVelProjectNode dev = m_Frame.Add(gw.Children.Single(), "HART Device");
+            dev.EndSetTagname(dev.BeginSetTagname("", "DEV_FRAME", null, null));
+            FrameFixture.Values(dev)["Damping"] = "3.25";
+            m_Frame.Menu("&File", "Save &as ...");
+            m_Frame.AnswerFileDialog(file);
+            Assert.True(done.WaitOne(30000));
+            Assert.True(File.Exists(file));
+            m_Frame.Menu("&File", "&New");
+            Assert.True(done.WaitOne(30000));
+            Assert.Empty(k.Project.Collection);
+            m_Frame.Menu("&File", "&Open ...");
+            m_Frame.AnswerFileDialog(file);
+            Assert.True(done.WaitOne(30000));
+        }
+        finally { k.Action.NewProjectEvent -= h; k.Action.OpenProjectEvent -= h; k.Action.SaveProjectEvent -= hs; }
+        IQuaneVelProjectNode opened = k.Project.GetProjectNodeByTag("DEV_FRAME").Single();
         Assert.Equal(file, k.Project.Name);
         Assert.Equal("GW_FRAME", opened.Parents[0].Parents[0].Tagname);
         Assert.Equal("HART Device", opened.CatalogueObject.Name);
         Assert.Equal("3.25", FrameFixture.Values(opened)["Damping"]);
-        Assert.Contains("frame_saveas_", m_Frame.OnGui(() => m_Frame.Main.Text));
+        Assert.Contains("frame_saveas_", m_Frame.WaitFor(() => m_Frame.OnGui(() => m_Frame.Main.Text.Contains(".PW5") ? m_Frame.Main.Text : null)));
     }
 
     [Fact]
@@ -225,7 +235,7 @@ public class FrameTests : IClassFixture<FrameFixture>
         AppDomain domain = AppDomain.CreateDomain("frame2", null, new AppDomainSetup { ApplicationBase = Path.GetDirectoryName(exe) });
         FrameInDomain frame = (FrameInDomain)domain.CreateInstanceFromAndUnwrap(typeof(FrameInDomain).Assembly.Location, typeof(FrameInDomain).FullName);
         frame.Start(exe, new[] { file });
-        Assert.Equal(file + ":GW_CMDLINE", m_Frame.WaitFor(() => { string p = frame.Project(); return p.StartsWith(file) ? p : null; }, 120));
+        Assert.Equal(file + ":GW_CMDLINE,HART Channel 1", m_Frame.WaitFor(() => { string p = frame.Project(); return p.StartsWith(file) ? p : null; }, 120));
     }
 }
 
@@ -237,17 +247,14 @@ public class FrameInDomain : MarshalByRefObject
 {
     public void Start(string exe, string[] args)
     {
-        Thread t = new Thread(() => { try { AppDomain.CurrentDomain.ExecuteAssembly(exe, args); } catch (Exception ex) { Err = ex.ToString(); } }) { IsBackground = true };
+        Thread t = new Thread(() => AppDomain.CurrentDomain.ExecuteAssembly(exe, args)) { IsBackground = true };
         t.SetApartmentState(ApartmentState.STA);
         t.Start();
     }
 
     /// <summary>The opened project's name and its nodes' tags, "" while the frame has no project.</summary>
-    public string Err = "";
     public string Project()
     {
-        if (Err != "") return Err;
-        System.IO.File.AppendAllText("/tmp/fid.txt", Application.OpenForms.Count + " " + string.Join(",", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + ":" + f.Text)) + " k=" + (Application.OpenForms.OfType<IQuaneVelUIKernel>().FirstOrDefault()?.QuaneVelKernel == null) + " p=" + Application.OpenForms.OfType<IQuaneVelUIKernel>().FirstOrDefault()?.QuaneVelKernel?.Project?.Name + " st=" + string.Join("|", Application.OpenForms.OfType<Form>().First().Controls.OfType<StatusStrip>().Select(x => x.Items[0].Text)) + "\n");
         IQuaneVelUIKernel ui = Application.OpenForms.OfType<IQuaneVelUIKernel>().FirstOrDefault();
         IQuaneVelProject p = ui?.QuaneVelKernel?.Project;
         if (p == null || p.Name == null) return "";

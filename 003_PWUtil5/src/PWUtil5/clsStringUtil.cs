@@ -150,11 +150,13 @@ namespace PWUtil5
          return ((System.Xml.XmlNode)element ?? this).SelectSingleNode(path, m_NsMgr) as System.Xml.XmlElement;
       }
 
-      /// <summary>Text des Elements zum Pfad, defvalue wenn es fehlt.</summary>
+      /// <summary>Text des Elements zum Pfad, sonst das Attribut des letzten Pfadteils (z.B. "A/B/Version"), defvalue wenn beides fehlt.</summary>
       public string GetInformation(string path, System.Xml.XmlElement element = null, string defvalue = "")
       {
          System.Xml.XmlElement e = GetFirstElement(path, element);
-         return e == null ? defvalue : e.InnerText;
+         if (e != null) return e.InnerText;
+         System.Xml.XmlNode a = ((System.Xml.XmlNode)element ?? this).SelectSingleNode(path.Insert(path.LastIndexOf('/') + 1, "@"), m_NsMgr);
+         return a == null ? defvalue : a.Value;
       }
 
       public System.Xml.XmlElement GetFirstChildElement(System.Xml.XmlElement element)
