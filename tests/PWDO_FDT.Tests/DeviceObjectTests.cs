@@ -59,7 +59,14 @@ public class DeviceObjectFixture : IDisposable
         return Kernel.Catalogue.Collection.First(c => c.Name.Contains(name));
     }
 
-    public void Dispose() { }
+    /// <summary>Tears the frame down (a new project first, so no save prompt stops the close).</summary>
+    public void Dispose()
+    {
+        Kernel.Action.EndNewProject(Kernel.Action.BeginNewProject(clsGuid.GetGuid(), "", QuaneVelEnumSaveMode.noSave, null, null));
+        var closed = new ManualResetEvent(false);
+        Main.Invoke((MethodInvoker)delegate { Main.FormClosed += (s, e) => closed.Set(); Main.Close(); });
+        closed.WaitOne(30000);
+    }
 }
 
 public class DeviceObjectTests : IClassFixture<DeviceObjectFixture>

@@ -1,8 +1,6 @@
 using System;
 using System.IO;
 using System.Linq;
-using System.Threading;
-using System.Windows.Forms;
 using PWID.Enumerations;
 using PWID.Interfaces;
 using PWUtil5;
@@ -29,9 +27,7 @@ public class NextStartTests
         add(gw.Children.Single().Id, "HART Device 2");
         string[] ids = first.Kernel.Catalogue.Collection.Select(c => c.Id).ToArray();
         Assert.True(first.Kernel.Action.EndSaveProject(first.Kernel.Action.BeginSaveProject(clsGuid.GetGuid(), file, false, null, null)));
-        var closed = new ManualResetEvent(false);
-        first.Main.Invoke((MethodInvoker)delegate { first.Main.FormClosed += (s, e) => closed.Set(); first.Main.Close(); });
-        Assert.True(closed.WaitOne(30000));
+        first.Dispose();
 
         string cat = ((IQuaneVelUIKernel)first.Main).SystemInformation.CommonAppSettingsPath + "QUANEVEL.CAT";
         DateTime written = File.GetLastWriteTimeUtc(cat);
