@@ -67,6 +67,8 @@ namespace QuaneVelFrame
             return Run(callback, state, () =>
             {
                 string id = ShowWindow(invokeid, node, typ, typinfo, null, null, false, false);
+                // a device menu entry without a UI type but with an info is one of the device's functions (hide/show channels, a DTM function)
+                if (typ == QuaneVelEnumUserinterfaceType.None && !string.IsNullOrEmpty(typinfo)) typ = QuaneVelEnumUserinterfaceType.QuaneVelEnumUserinterfaceType_DTMFunction;
                 if (id == "" && node is IQuaneVelProjectNodeInt n) id = n.EndStartApplication(n.BeginStartApplication(typ, typinfo, null, null));
                 return id;
             });

@@ -10,6 +10,7 @@ using Fdt;
 using Fdt.Communication;
 using Fdt.Dtm;
 using Fdt.Dtm.Channels;
+using Fdt.Dtm.Ui;
 using Fdt.Dtm.Network;
 using OEMFDTContainer.Runtime.Hosting;
 
@@ -38,7 +39,18 @@ namespace StandInDtms
             return "<html><body><h1>" + System.Security.SecurityElement.Escape(DeviceTypes[0].Name + " " + Tag) + "</h1><table>"
                 + string.Concat(Values.Select(kv => "<tr><td>" + System.Security.SecurityElement.Escape(kv.Key) + "</td><td>" + System.Security.SecurityElement.Escape(kv.Value) + "</td></tr>")) + "</table></body></html>";
         }
-        internal void Changed() { Site?.ParameterChanged(); }
+        /// <summary>FDT 1.2 (IDtmDocumentation): the device's parameters as documentation XML, which the frame prints through its DTMSTYLE.XSL.</summary>
+        public string GetDocumentation(string functionCall)
+        {
+            Func<string, string> esc = System.Security.SecurityElement.Escape;
+            return "<FDT xmlns=\"x-schema:DTMDocumentationSchema.xml\"><DtmDocumentation deviceType=\"" + esc(DeviceTypes[0].Name) + "\" vendor=\"" + esc(DeviceTypes[0].Vendor) + "\" tag=\"" + esc(Tag) + "\">"
+                + string.Concat(Values.Select(kv => "<Parameter name=\"" + esc(kv.Key) + "\" value=\"" + esc(kv.Value) + "\"/>")) + "</DtmDocumentation></FDT>";
+        }
+        /// <summary>An FDT 1.2 DTM tells its container (the frame's, which passes it on to its observers); an FDT 2 DTM its site.</summary>
+        internal void Changed() { if (this is Jigfdt.Fdt100.IDtm) ((Jigfdt.Fdt100.IDtmEvents)Container).OnParameterChanged(DtmId, ""); else Site?.ParameterChanged(); }
+        internal void CloseUi() { Site?.CloseUi(); }
+        /// <summary>FDT 1.2: asks the frame to print the parameter report (function 1).</summary>
+        internal void Print() { ((Jigfdt.Fdt100.IDtmEvents)Container).OnPrint(DtmId, "<FDT xmlns=\"x-schema:DTMFunctionCallSchema.xml\" xmlns:func=\"x-schema:DTMFunctionsSchema.xml\"><FDTFunctionCall func:functionId=\"1\"/></FDT>"); }
         public void Dispose() { Site = null; }
 
         protected static DtmDeviceType Type(string id, string name, bool comm, string description)
@@ -101,14 +113,14 @@ namespace StandInDtms
         }
     }
 
-    public class HartGatewayFdt12 : HartGatewayBase, Jigfdt.Fdt100.IDtm, Jigfdt.Fdt100.IDtmChannel
+    public class HartGatewayFdt12 : HartGatewayBase, Jigfdt.Fdt100.IDtm, Jigfdt.Fdt100.IDtmChannel, Jigfdt.Fdt100.IDtmDocumentation
     {
         private HartFdtChannel m_Channel;
         public Jigfdt.Fdt100.IFdtChannelCollection GetChannels() { return new FdtChannels { m_Channel ?? (m_Channel = new HartFdtChannel(this)) }; }
         public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0001-4D4E-9A51-3C0A7E1B2001", "HART Gateway", true, "HART gateway with one channel (FDT 1.2)") }; } }
     }
 
-    public class HartDeviceFdt12 : HartDeviceBase, Jigfdt.Fdt100.IDtm, Jigfdt.Fdt100.IDtmParameter
+    public class HartDeviceFdt12 : HartDeviceBase, Jigfdt.Fdt100.IDtm, Jigfdt.Fdt100.IDtmParameter, Jigfdt.Fdt100.IDtmDocumentation
     {
         /// <summary>The device's tag and bus address, as the frame's HART scan reads them.</summary>
         public string GetParameters(string parameterPath)
@@ -170,21 +182,66 @@ namespace StandInDtms
         public void CancelScanRequest(IAsyncResult result) { }
     }
 
-    /// <summary>Parameter window: one text box per parameter; edits go to the DTM's data set.</summary>
-    public class ParameterControl : UserControl
+    /// <summary>Parameter window: one text box per parameter; edits go to the DTM's data set. An FDT 1.2 DTM's window has a Print
+    /// button; an FDT 2 DTM's window offers the actions Ok (keeps the edits), Cancel (takes them back and closes the window) and
+    /// "Delivery values" (the values the device came with).</summary>
+    public class ParameterControl : UserControl, IStandardActions, IApplicationSpecificActions
     {
+        private readonly HartDtmBase m_Dtm;
+        private readonly Dictionary<string, TextBox> m_Boxes = new Dictionary<string, TextBox>();
+        private Dictionary<string, string> m_Kept;
+
         public ParameterControl(HartDtmBase dtm)
         {
+            m_Dtm = dtm;
+            m_Kept = new Dictionary<string, string>(dtm.Values);
             var table = new TableLayoutPanel { Dock = DockStyle.Fill, ColumnCount = 2, AutoScroll = true };
             foreach (string name in dtm.Values.Keys.ToList())
             {
                 var box = new TextBox { Text = dtm.Values[name], Width = 160, Name = name };
                 box.TextChanged += (s, e) => { dtm.Values[name] = box.Text; dtm.Changed(); };
+                m_Boxes[name] = box;
                 table.Controls.Add(new Label { Text = name, AutoSize = true });
                 table.Controls.Add(box);
             }
             Controls.Add(table);
+            if (dtm is Jigfdt.Fdt100.IDtm)
+            {
+                var print = new Button { Text = "Print", Name = "Print" };
+                print.Click += (s, e) => dtm.Print();
+                table.Controls.Add(print);
+            }
             Size = new System.Drawing.Size(300, 30 * dtm.Values.Count + 20);
+        }
+
+        public FdtList<StandardActionItem> ActionItemSet
+        {
+            get { return new FdtList<StandardActionItem> { new StandardActionItem { ActionId = StandardActionId.Ok, Enabled = true }, new StandardActionItem { ActionId = StandardActionId.Cancel, Enabled = true } }; }
+        }
+        public FdtList<ApplicationSpecificActionItem> ApplicationSpecificActionItemSet
+        {
+            get { return new FdtList<ApplicationSpecificActionItem> { new ApplicationSpecificActionItem { ActionId = 1, Label = "Delivery values", Enabled = true } }; }
+        }
+#pragma warning disable 67   // the action sets do not change
+        public event StandardActionItemSetChangedHandler StandardActionItemSetChanged;
+        public event ApplicationSpecificActionHandler ApplicationSpecificActionItemSetChanged;
+#pragma warning restore 67
+
+        public void InvokeStandardAction(StandardActionId actionId)
+        {
+            if (actionId == StandardActionId.Ok) m_Kept = new Dictionary<string, string>(m_Dtm.Values);
+            if (actionId != StandardActionId.Cancel) return;
+            Show(m_Kept);
+            m_Dtm.CloseUi();
+        }
+
+        public void InvokeApplicationSpecificAction(int actionId) { Show(HartBus.Values(m_Dtm.Tag, "bar", "0", "100", "0")); }
+
+        /// <summary>Sets the values through the text boxes, so that the data set follows.</summary>
+        private void Show(Dictionary<string, string> values)
+        {
+            TextBox box;
+            foreach (var kv in values) if (m_Boxes.TryGetValue(kv.Key, out box)) box.Text = kv.Value;
         }
     }
 }

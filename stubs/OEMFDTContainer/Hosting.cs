@@ -22,6 +22,7 @@ namespace OEMFDTContainer.Runtime.Hosting
         string Transaction(string request);   // sent over the parent's channel to this DTM's bus address
         void ParameterChanged();
         object Container { get; }              // FDT 1.2: the container for the DTM's callbacks (the frame's, when it intercepts)
+        void CloseUi();                        // the DTM closes its open window (FDT 2: on its Cancel action)
     }
 
     /// <summary>Implemented by every installed stand-in DTM class (public, parameterless constructor).</summary>

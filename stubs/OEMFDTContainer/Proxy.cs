@@ -11,6 +11,7 @@ using Fdt.Dtm;
 using Fdt.Dtm.Functions;
 using Fdt.Dtm.Network;
 using Fdt.Dtm.Reporting;
+using Fdt.Dtm.DataAccess;
 using Fdt.Dtm.Ui;
 using Fdt.ClrExtension;
 using ApplicationId = Fdt.ApplicationId;
@@ -85,6 +86,8 @@ namespace OEMFDTContainer.Runtime
         private Jigfdt.Fdt100.IFdtContainer m_Container;
         internal DTMStateEnum State = DTMStateEnum.Offline;
         internal volatile bool Cancelled;
+        internal UiStatus Status;      // an FDT 2 DTM's open window's status area
+        internal Action CloseUi;       // closes the DTM's open window
 
         internal DTMListItem(FrameProject project, string id, TypeInfoProvider type, byte[] data, string tag, string address)
         {
@@ -135,7 +138,8 @@ namespace OEMFDTContainer.Runtime
             if (parent == null) throw new DTMOnlineRequestException("DTM " + DTMID + " has no communication channel");
             return parent.Dtm.Transaction(m_Project.Topo.ChannelOf(DTMID), Dtm.Address, request);
         }
-        void IDtmSite.ParameterChanged() { m_Project.List.Events.ParameterChanged(DTMID); }
+        void IDtmSite.ParameterChanged() { Status?.Changed(true); m_Project.List.Events.ParameterChanged(DTMID); }
+        void IDtmSite.CloseUi() { CloseUi?.Invoke(); }
         object IDtmSite.Container { get { return m_Container; } }
     }
 
@@ -169,7 +173,10 @@ namespace OEMFDTContainer.Runtime
         public void OnInvokedFunctionFinished(string invokeId, bool success) { Ev.FunctionFinished(m_Item.DTMID, invokeId, success); }
         public void OnOnlineStateChanged(string systemTag, bool onlineState) { Ev.State(m_Item.DTMID, onlineState ? DTMStateEnum.Online : DTMStateEnum.Offline); }
         public void OnParameterChanged(string systemTag, string parameter) { Ev.ParameterChanged(m_Item.DTMID); }
-        public void OnPrint(string systemTag, string functionCall) { Ev.Print(m_Item.DTMID, functionCall); }
+        public void OnPrint(string systemTag, string functionCall)   // the function call XML names the report's function id
+        {
+            Ev.Print(m_Item.DTMID, System.Xml.Linq.XDocument.Parse(functionCall).Descendants().SelectMany(e => e.Attributes()).First(a => a.Name.LocalName == "functionId").Value);
+        }
         public void OnProgress(string systemTag, string title, short percent, bool show) { Ev.Progress(m_Item.DTMID, percent, title, show); }
     }
 
@@ -178,6 +185,7 @@ namespace OEMFDTContainer.Runtime
         private const int ParameterFunction = 1;
         protected readonly DTMListItem m_Item;
         private IEnvironmentWindow m_Window;
+        private System.Windows.Forms.Control m_Ui;
         internal DTMProxy(DTMListItem item) { m_Item = item; }
         private DTMEvents Events { get { return m_Item.Project.List.Events; } }
 
@@ -216,7 +224,10 @@ namespace OEMFDTContainer.Runtime
             if (gui == null) return false;
             m_Window = gui.OpenWindow(m_Item.DTMID, app.ToString(), fid, true, false, true, true, this);
             if (m_Window == null) return false;
-            m_Window.AddWinFormsControl(m_Item.Dtm.CreateUi(fid));
+            m_Ui = m_Item.Dtm.CreateUi(fid);
+            if (m_Item.Is2) m_Item.Status = new UiStatus(m_Item, app == ApplicationId.OnlineParameterize);
+            m_Item.CloseUi = () => ((IEnvironmentWindowCallback)this).CloseRequest(true);
+            m_Window.AddWinFormsControl(m_Ui);
             Events.UiOpened(m_Item.DTMID, fid);
             return true;
         }
@@ -233,7 +244,7 @@ namespace OEMFDTContainer.Runtime
 
         public void GoOnline(ConnectMode mode) { SetState(DTMStateEnum.Online); }
         public void GoOffline(bool force) { SetState(DTMStateEnum.Offline); }
-        private void SetState(DTMStateEnum s) { m_Item.State = s; Events.State(m_Item.DTMID, s); Events.FunctionChanged(m_Item.DTMID); }
+        private void SetState(DTMStateEnum s) { m_Item.State = s; Events.State(m_Item.DTMID, s); Events.FunctionChanged(m_Item.DTMID); m_Item.Status?.Online(); }
         public bool CancelOperation() { m_Item.Cancelled = true; return true; }
 
         /// <summary>Up- and download run in the background (the bus transfer takes a moment, in which CancelOperation stops them) and end with their event.</summary>
@@ -245,7 +256,16 @@ namespace OEMFDTContainer.Runtime
         private void Start(Func<bool> f, Action<bool> done)
         {
             m_Item.Cancelled = false;
-            System.Threading.ThreadPool.QueueUserWorkItem(_ => { System.Threading.Thread.Sleep(300); done(!m_Item.Cancelled && Run(f)); });
+            UiStatus status = m_Item.Status;
+            status?.Communicating(true);
+            System.Threading.ThreadPool.QueueUserWorkItem(_ =>
+            {
+                System.Threading.Thread.Sleep(300);
+                bool ok = !m_Item.Cancelled && Run(f);
+                status?.Communicating(false);
+                if (ok) status?.Changed(false);   // data set and device now agree
+                done(ok);
+            });
         }
         private bool Run(Func<bool> f)
         {
@@ -282,19 +302,54 @@ namespace OEMFDTContainer.Runtime
 
         public BusAddress[] BusAddress { get { return new[] { new BusAddress(m_Item.Dtm.Address ?? "", "") }; } }
 
-        // IEnvironmentWindowCallback: the window has no FDT 2 status/action areas.
-        IUiStatusFacade IEnvironmentWindowCallback.UiStatus { get { return null; } }
-        IStandardActions IEnvironmentWindowCallback.StandardActions { get { return null; } }
-        IApplicationSpecificActions IEnvironmentWindowCallback.CustomActions { get { return null; } }
+        // IEnvironmentWindowCallback: an FDT 2 DTM's window has a status area (kept by the runtime) and the actions its UI offers.
+        IUiStatusFacade IEnvironmentWindowCallback.UiStatus { get { return m_Item.Is2 ? m_Item.Status : null; } }
+        IStandardActions IEnvironmentWindowCallback.StandardActions { get { return m_Item.Is2 ? m_Ui as IStandardActions : null; } }
+        IApplicationSpecificActions IEnvironmentWindowCallback.CustomActions { get { return m_Item.Is2 ? m_Ui as IApplicationSpecificActions : null; } }
         void IEnvironmentWindowCallback.CloseRequest(bool force)
         {
             IEnvironmentWindow w = m_Window;
             m_Window = null;
+            m_Item.Status = null; m_Item.CloseUi = null;
             w?.CloseWindow();
             Events.UiClosed(m_Item.DTMID, DefaultFunctionId);
         }
 
         public void Dispose() { }
+    }
+
+    /// <summary>The status area of an FDT 2 DTM's open window: online state, data source (device for the online window),
+    /// modified flags and parameter summary (modified after an edit until an up/download), communication while one runs.</summary>
+    internal class UiStatus : IUiStatusFacade
+    {
+        private readonly DTMListItem m_Item;
+        private readonly bool m_Online;
+        private bool m_Modified, m_Busy;
+        internal UiStatus(DTMListItem item, bool online) { m_Item = item; m_Online = online; }
+        private Guid Tag { get { return new Guid(m_Item.DTMID); } }
+        public bool CommunicationInProgress { get { return m_Busy; } }
+        public OnlineState OnlineState { get { return m_Item.State == DTMStateEnum.Online ? OnlineState.ConnectedOnline : OnlineState.NotConnectedStandby; } }
+        public DataSource DataSource { get { return m_Online ? DataSource.Device : DataSource.DtmDataSet; } }
+        public bool ServiceModeIsActive { get { return false; } }
+        public string ServiceModeDescriptor { get { return ""; } }
+        public ModificationInDtm ModifiedInDtm { get { return m_Modified ? ModificationInDtm.Different : ModificationInDtm.Equal; } }
+        public ModificationInDevice? ModifiedInDevice { get { return null; } }
+        public ParametersSummaryState ParameterSummaryState { get { return m_Modified ? ParametersSummaryState.Modified : ParametersSummaryState.Valid; } }
+        public event CommunicationInProgressChangedEventHandler CommunicationInProgressChanged;
+        public event DataSourceChangedHandler DataSourceChanged;
+        public event ModifiedInDtmChangedEventHandler ModifiedInDtmChanged;
+        public event ModifiedInDeviceChangedEventHandler ModifiedInDeviceChanged;
+        public event ParametersSummaryStateChangedHandler ParametersSummaryStateChanged;
+        public event OnlineStateChangedEventHandler OnlineStateChanged;
+        public event ServiceModeActiveChangedHandler ServiceModeActiveChanged;
+        internal void Online() { OnlineStateChanged?.Invoke(Tag, OnlineState, null); }
+        internal void Communicating(bool busy) { m_Busy = busy; CommunicationInProgressChanged?.Invoke(Tag, busy); }
+        internal void Changed(bool modified)
+        {
+            m_Modified = modified;
+            ModifiedInDtmChanged?.Invoke(Tag, modified);
+            ParametersSummaryStateChanged?.Invoke(ParameterSummaryState);
+        }
     }
 
     /// <summary>The proxy of an FDT 1.2 DTM, resp. of an FDT 2 DTM: the frame tells them apart by type.</summary>

@@ -229,6 +229,47 @@ public class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         Assert.Contains("<td>UpperRange</td><td>100</td>", report);
     }
 
+    [Fact]
+    public void Fdt12DocumentationReportThroughDtmStyleHoldsTheParameters()
+    {
+        IQuaneVelProjectNode dev = Device("HART Gateway");
+        var item = dev.EndGetMenu(dev.BeginGetMenu(QuaneVelEnumMenuTyp.Print, null, null)).Single();
+        string report = dev.EndGetPrintStream(dev.BeginGetPrintStream(clsGuid.GetGuid(), item.UiTyp, item.UiTypInfo, null, null));
+        Assert.Contains("<td>UpperRange</td>", report);
+        Assert.Contains("<td>100</td>", report);
+    }
+
+    [Fact]
+    public void PrintTheDtmStartsShowsItsReport()
+    {
+        IQuaneVelProjectNode dev = Device("HART Gateway");
+        var item = dev.EndGetMenu(dev.BeginGetMenu(QuaneVelEnumMenuTyp.Device, null, null)).First(m => m.HasUi && m.Enabled && m.UiTyp == QuaneVelEnumUserinterfaceType.UIT_GetParameter);
+        Func<string, Control[]> find = name => (Control[])m_F.Main.Invoke(new Func<Control[]>(() => Controls(m_F.Main).Where(c => c.GetType().Name == name).ToArray()));
+        Control[] windows = find("ParameterControl"), prints = find("ctrlPWPrint"), opened = new Control[0];
+        m_F.Main.DoProjectNodeAction(clsGuid.GetGuid(), dev, item.UiTyp, item.UiTypInfo);
+        for (int i = 0; i < 50 && opened.Length == 0; i++) { Thread.Sleep(100); opened = find("ParameterControl").Except(windows).ToArray(); }
+        m_F.Main.Invoke((MethodInvoker)(() => Controls(opened.Single()).OfType<Button>().Single(b => b.Name == "Print").PerformClick()));
+        string text = "";
+        for (int i = 0; i < 50 && !text.Contains("Damping"); i++)
+        {
+            Thread.Sleep(100);
+            text = (string)m_F.Main.Invoke(new Func<string>(() => string.Concat(find("ctrlPWPrint").Except(prints).SelectMany(c => Controls(c).OfType<TextBox>()).Select(b => b.Text))));
+        }
+        Assert.Contains("<td>Damping</td>", text);
+    }
+
+    [Fact]
+    public void HideThenShowChannelsFromTheDeviceMenu()
+    {
+        IQuaneVelProjectNode gw = Add(null, m_F.Kernel.Catalogue.Collection.First(c => c.Name == "HART Gateway"));
+        foreach (bool visible in new[] { !gw.Children.Single().Visible, gw.Children.Single().Visible })
+        {
+            var item = gw.EndGetMenu(gw.BeginGetMenu(QuaneVelEnumMenuTyp.Device, null, null)).Single(m => (m.UiTypInfo ?? "").EndsWith("CHANNEL####"));
+            Assert.True(m_F.Main.BeginDoProjectNodeAction(clsGuid.GetGuid(), gw, item.UiTyp, item.UiTypInfo, true, null, null).AsyncWaitHandle.WaitOne(10000));
+            Assert.Equal(visible, gw.Children.Single().Visible);
+        }
+    }
+
     [Theory]
     [InlineData("HART Gateway")]
     [InlineData("HART Gateway 2")]

@@ -38,7 +38,10 @@ namespace QuaneVel.Print
 
         protected override bool OnInitialized()
         {
-            m_Text.Text = m_Node.EndGetPrintStream(m_Node.BeginGetPrintStream(clsGuid.GetGuid(false), m_Type, m_TypInfo, null, null));
+            // typinfo "<UI type as int>|<typinfo>" (a print the DTM starts: "0|REPORTID=<id>") names the print stream's own type and typinfo
+            string[] p = m_TypInfo.Split(new[] { '|' }, 2);
+            QuaneVelEnumUserinterfaceType type = p.Length == 2 ? (QuaneVelEnumUserinterfaceType)int.Parse(p[0]) : m_Type;
+            m_Text.Text = m_Node.EndGetPrintStream(m_Node.BeginGetPrintStream(clsGuid.GetGuid(false), type, p[p.Length - 1], null, null));
             return true;
         }
 
