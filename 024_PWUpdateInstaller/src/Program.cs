@@ -4,6 +4,7 @@ using PWUpdateInstaller;
 using PWUpdateManager.Classes.Data.DataFile;
 using PWUpdateManager.Classes.Data.DataItem;
 using System.Threading;
+using System.IO;
 using PWBO.UpdateManager.Classes.General;
 
 namespace PWUpdateInstaller
@@ -40,6 +41,7 @@ namespace PWUpdateInstaller
             Int32 exitcode = 0;
             Boolean createnew;
             Mutex mutex = null;
+            FileStream lockfile = null;
             
             try
             {
@@ -48,6 +50,9 @@ namespace PWUpdateInstaller
                 if (createnew)
                 {
                     mutex = new Mutex(true, clsConsts.CSINGLEINSTANCEMUTEXID, out createnew);
+                    //Mono sees a named mutex only inside its own process: a locked file in the temp folder refuses a second instance there too
+                    lockfile = new FileStream(Path.Combine(Path.GetTempPath(), clsConsts.CSINGLEINSTANCEMUTEXID), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite);
+                    try { lockfile.Lock(0, 1); } catch (IOException) { createnew = false; }
                     if (!createnew)
                     {
                         //another instance already runs
@@ -97,6 +102,7 @@ namespace PWUpdateInstaller
             }
 
             GC.KeepAlive(mutex);
+            GC.KeepAlive(lockfile);
 
             return exitcode;
         }
