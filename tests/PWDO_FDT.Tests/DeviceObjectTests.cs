@@ -69,7 +69,7 @@ public class DeviceObjectFixture : IDisposable
     }
 }
 
-public class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
+public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
 {
     private readonly DeviceObjectFixture m_F;
 

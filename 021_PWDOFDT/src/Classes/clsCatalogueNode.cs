@@ -1014,7 +1014,7 @@ namespace PWDO_FDT.Classes
                     // Only the description type has a control; any other type completes with null.
                     switch (pars.Result1)
                     {
-                        case QuaneVelEnumUserinterfaceType.DESCRIPTION:
+                        case QuaneVelEnumUserinterfaceType.DTMInfoDialog:
                             {
                                 uiinfo = new QuaneVelUserInterfaceInformation("PWDO_FDT.Controls.ctrlAboutCatalogueNode");
                                 break;

@@ -2542,7 +2542,7 @@ namespace PWDO_FDT.Classes {
                 try {
                     IQuaneVelProjectNode projectnode = param.Result1;
                     IQuaneVelProjectNode newparentnode = param.Result2;
-                    IQuaneVelProjectNode topdeviceold = GetParentNode(projectnode), chnnodeold = null, topdevicenodenew;
+                    IQuaneVelProjectNode topdeviceold = GetParentNode(projectnode), chnnodeold = null, topdevicenodenew = newparentnode;
                     IQuaneVelProjectNode chnnodenew = null;
                     string chnname = null;
 
@@ -2622,7 +2622,7 @@ namespace PWDO_FDT.Classes {
                         // this add.
                         m_TopologyAddActive = true;
                         try {
-                            var topnode = m_CCFrameProject.Topology.AddDTM(projectnode.Id, topdeviceold.Id, chnname, true);
+                            var topnode = m_CCFrameProject.Topology.AddDTM(projectnode.Id, topdevicenodenew.Id, chnname, true);
 
                             success = (topnode != null);
                         } catch (Exception e) {

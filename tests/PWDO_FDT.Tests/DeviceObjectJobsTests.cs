@@ -1,0 +1,41 @@
+using System;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using PWID.Enumerations;
+using PWID.Interfaces;
+using PWUtil5;
+using Xunit;
+
+/// <summary>Moving a device to another gateway; the catalogue node's about box.</summary>
+public partial class DeviceObjectTests
+{
+    [Fact]
+    public void MovedDeviceHangsUnderTheNewGatewayInTheFrameProject()
+    {
+        IQuaneVelProjectNode gw1 = Add(null, m_F.Catalogue("HART Gateway")), gw2 = Add(null, m_F.Catalogue("HART Gateway"));
+        IQuaneVelProjectNode dev = Add(gw1.Children.Single(), m_F.Kernel.Catalogue.Collection.First(c => c.Name == "HART Device"));
+        IQuaneVelProject p = m_F.Kernel.Project;
+        Assert.True(p.EndMoveProjectNode(p.BeginMoveProjectNode(clsGuid.GetGuid(), dev.Id, gw2.Children.Single().Id, null, null)));
+        Assert.Same(gw2, dev.Parents[0].Parents[0]);
+        var fp = (OEMFDTContainer.Runtime.IFrameProject)typeof(PWDO_FDT.Classes.clsPWDO)
+            .GetField("m_CCFrameProject", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(dev.CatalogueObject.DeviceObject);
+        Assert.Equal("HART Channel 1", fp.Topology.AllNodes[dev.Id].GetCommChannelID(gw2.Id));
+    }
+
+    /// <summary>The catalogue add-in's Info: the frame's modal window of type 21 (DTMInfoDialog) for the catalogue node.</summary>
+    [Fact]
+    public void CatalogueNodeInfoShowsTheDtmVersionData()
+    {
+        IQuaneVelUIKernel ui = m_F.Main;
+        IAsyncResult r = ui.BeginShowModalWindow(clsGuid.GetGuid(), m_F.Catalogue("HART Gateway 2"), QuaneVelEnumUserinterfaceType.DTMInfoDialog, "", null, null, null);
+        Func<string[]> rows = () => (string[])m_F.Main.Invoke(new Func<string[]>(() => Application.OpenForms.Cast<Form>().SelectMany(Controls)
+            .OfType<PWDO_FDT.Controls.ctrlAboutCatalogueNode>().SelectMany(Controls).OfType<ListView>().SelectMany(l => l.Items.Cast<ListViewItem>())
+            .Select(i => i.Text + ": " + i.SubItems[1].Text).ToArray()));
+        string[] found = new string[0];
+        for (int i = 0; i < 50 && found.Length == 0; i++) { Thread.Sleep(100); found = rows(); }
+        Assert.Contains("Device: HART Gateway 2", found);
+        m_F.Main.Invoke((MethodInvoker)(() => Application.OpenForms.Cast<Form>().First(f => Controls(f).Any(c => c is PWDO_FDT.Controls.ctrlAboutCatalogueNode)).Close()));
+        Assert.True(r.AsyncWaitHandle.WaitOne(10000));
+    }
+}
