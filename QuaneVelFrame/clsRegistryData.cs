@@ -6,7 +6,7 @@ namespace QuaneVelFrame
 {
     /// <summary>
     /// Puts the installer's values of a .reg-style file in place: every value that is missing is written,
-    /// values already there are kept. $(QuaneVelPath) becomes the given folder.
+    /// values already there are kept, but for those naming the installation folder: $(QuaneVelPath) becomes the given folder.
     /// </summary>
     internal static class clsRegistryData
     {
@@ -29,7 +29,7 @@ namespace QuaneVelFrame
                     int i = line.IndexOf("\"=\"");
                     string name = line.Substring(1, i - 1);
                     string value = line.Substring(i + 3, line.Length - i - 4).Replace("\\\\", "\\").Replace("\\\"", "\"");
-                    if (key.GetValue(name) == null) key.SetValue(name, value.Replace("$(QuaneVelPath)", path));
+                    if (key.GetValue(name) == null || value.Contains("$(QuaneVelPath)")) key.SetValue(name, value.Replace("$(QuaneVelPath)", path));
                 }
             }
             if (key != null) key.Close();

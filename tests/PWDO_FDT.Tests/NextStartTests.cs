@@ -38,5 +38,6 @@ public class NextStartTests
         Assert.True(a.EndOpenProject(a.BeginOpenProject(clsGuid.GetGuid(), file, QuaneVelEnumSaveMode.noSave, null, null)));
         IQuaneVelProjectNode dev = next.Kernel.Project.GetProjectNodeByTag("GW_NEXT").Single().Children.Single().Children.Single();
         Assert.Equal(devcat, dev.CatalogueObject.Id);
+        next.Dispose();
     }
 }

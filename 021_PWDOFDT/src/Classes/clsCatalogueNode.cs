@@ -1011,9 +1011,10 @@ namespace PWDO_FDT.Classes
                 QuaneVelUserInterfaceInformation uiinfo = null;
                 try
                 {
-                    // Only the description type has a control; any other type completes with null.
+                    // Only the description type (the DTM info dialog the catalogue asks for) has a control; any other type completes with null.
                     switch (pars.Result1)
                     {
+                        case QuaneVelEnumUserinterfaceType.DESCRIPTION:
                         case QuaneVelEnumUserinterfaceType.DTMInfoDialog:
                             {
                                 uiinfo = new QuaneVelUserInterfaceInformation("PWDO_FDT.Controls.ctrlAboutCatalogueNode");
