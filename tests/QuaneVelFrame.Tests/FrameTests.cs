@@ -232,7 +232,7 @@ public class FrameTests : IClassFixture<FrameFixture>
         gw.EndSetTagname(gw.BeginSetTagname("", "GW_CMDLINE", null, null));
         Assert.True(a.EndSaveProject(a.BeginSaveProject("", file, false, null, null)));
         string exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/QuaneVelFrame.exe"));
-        AppDomain domain = AppDomain.CreateDomain("frame2", null, new AppDomainSetup { ApplicationBase = Path.GetDirectoryName(exe) });
+        AppDomain domain = AppDomain.CreateDomain("frame2", null, new AppDomainSetup { ApplicationBase = Path.GetDirectoryName(exe) + Path.DirectorySeparatorChar });
         FrameInDomain frame = (FrameInDomain)domain.CreateInstanceFromAndUnwrap(typeof(FrameInDomain).Assembly.Location, typeof(FrameInDomain).FullName);
         frame.Start(exe, new[] { file });
         Assert.Equal(file + ":GW_CMDLINE,HART Channel 1", m_Frame.WaitFor(() => { string p = frame.Project(); return p.StartsWith(file) ? p : null; }, 120));
