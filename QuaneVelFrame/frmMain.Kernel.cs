@@ -227,7 +227,7 @@ namespace QuaneVelFrame
         public QuaneVelEnumMessageReturn EndShowMessageBox(IAsyncResult asyncResult) => AsyncResultFactory.EndAction<QuaneVelEnumMessageReturn>(asyncResult);
 
         /// <summary>
-        /// The context menu of a project node: its own entries and the add-ins' device entries.
+        /// The context menu of a project node: its own entries and the add-ins' device and project tree entries.
         /// </summary>
         public IAsyncResult BeginShowDeviceMenu(string invokeid, IQuaneVelProjectNode node, AsyncCallback callback, object state)
         {
@@ -246,6 +246,7 @@ namespace QuaneVelFrame
                         }
                 });
                 List<ToolStripItem> addins = MenuItems(QuaneVelEnumMenuTyp.Device, node);
+                addins.AddRange(MenuItems(QuaneVelEnumMenuTyp.ProjectNavigationTreeProject, node));
                 Invoke((MethodInvoker)delegate
                 {
                     ContextMenuStrip cm = new ContextMenuStrip();

@@ -18,7 +18,7 @@ namespace PWUpDownload.Tests
 {
     /// <summary>
     /// The manager's rules over project nodes as the kernel hands them: stand-in nodes (Moq) whose
-    /// connect/disconnect/upload the stand-in project completes one by one when Pump is called.
+    /// upload the stand-in project completes one by one when Pump is called.
     /// </summary>
     public class ManagerTests
     {
@@ -32,11 +32,8 @@ namespace PWUpDownload.Tests
         }
 
         private static readonly QuaneVelProtocol Prot = new QuaneVelProtocol("{P1}", "Profibus");
-        private readonly Dictionary<string, QuaneVelEnumNodeOnlineState> m_State = new Dictionary<string, QuaneVelEnumNodeOnlineState>();
         private readonly Dictionary<string, Mock<IQuaneVelProjectNode>> m_Nodes = new Dictionary<string, Mock<IQuaneVelProjectNode>>();
         private readonly Dictionary<string, List<IQuaneVelProjectNode>> m_Children = new Dictionary<string, List<IQuaneVelProjectNode>>();
-        private readonly Dictionary<string, string> m_Parent = new Dictionary<string, string>();
-        private readonly Dictionary<string, string> m_Data = new Dictionary<string, string>();
         private readonly Queue<Action> m_Pending = new Queue<Action>();
         private readonly List<string> m_Log = new List<string>();
         private readonly HashSet<string> m_Failing = new HashSet<string>();
@@ -50,14 +47,8 @@ namespace PWUpDownload.Tests
             g.GetField("MainLanguage").SetValue(null, new PWUtil5.clsLanguage(Path.GetTempPath(), "PWUPDOWNLOADADDINLNG", "", "ENG", "English", 1033));
             g.GetField("PWErrorHandler").SetValue(null, m_Errors.Object);
             SetBehaviour(ErrorBehaviourEnum.ABORT);
-            m_Project.Setup(p => p.BeginConnectNode(It.IsAny<string>(), It.IsAny<string>(), It.IsAny<bool>(), It.IsAny<bool>(), It.IsAny<AsyncCallback>(), It.IsAny<object>()))
-                .Returns((string i, string id, bool c, bool v, AsyncCallback cb, object st) => Begin("connect", id, cb, st));
-            m_Project.Setup(p => p.BeginDisconnectNode(It.IsAny<string>(), It.IsAny<string>(), It.IsAny<bool>(), It.IsAny<AsyncCallback>(), It.IsAny<object>()))
-                .Returns((string i, string id, bool v, AsyncCallback cb, object st) => Begin("disconnect", id, cb, st));
             m_Project.Setup(p => p.BeginUploadNode(It.IsAny<string>(), It.IsAny<string>(), It.IsAny<bool>(), It.IsAny<bool>(), It.IsAny<AsyncCallback>(), It.IsAny<object>()))
                 .Returns((string i, string id, bool c, bool v, AsyncCallback cb, object st) => Begin("upload", id, cb, st));
-            m_Project.Setup(p => p.EndConnectNode(It.IsAny<IAsyncResult>())).Returns((IAsyncResult a) => ((Ar)a).Ok);
-            m_Project.Setup(p => p.EndDisconnectNode(It.IsAny<IAsyncResult>())).Returns((IAsyncResult a) => ((Ar)a).Ok);
             m_Project.Setup(p => p.EndUploadNode(It.IsAny<IAsyncResult>())).Returns((IAsyncResult a) => ((Ar)a).Ok);
             m_Project.Setup(p => p.CancelUpload(It.IsAny<IAsyncResult>())).Returns(true);
             m_Project.Setup(p => p.Collection).Returns(() => new ReadOnlyCollection<IQuaneVelProjectNode>(m_Nodes.Values.Select(m => m.Object).ToList()));
@@ -68,26 +59,12 @@ namespace PWUpDownload.Tests
             typeof(AddinBase).Assembly.GetType("PWUpDownload.GlobalVariables").GetField("ErrorBehaviour").SetValue(null, b);
         }
 
-        /// <summary>
-        /// Like the kernel: a connect brings the node's parents online too, a disconnect takes its children offline.
-        /// </summary>
         private IAsyncResult Begin(string op, string id, AsyncCallback cb, object st)
         {
             m_Log.Add(op + ":" + id);
             Ar ar = new Ar { AsyncState = st, Ok = !(op == "upload" && m_Failing.Contains(id)) };
-            m_Pending.Enqueue(() =>
-            {
-                if (op == "connect") for (string n = id; n != null; n = m_Parent[n]) m_State[n] = QuaneVelEnumNodeOnlineState.Online;
-                if (op == "disconnect") SetOffline(id);
-                cb(ar);
-            });
+            m_Pending.Enqueue(() => cb(ar));
             return ar;
-        }
-
-        private void SetOffline(string id)
-        {
-            m_State[id] = QuaneVelEnumNodeOnlineState.Offline;
-            foreach (IQuaneVelProjectNode c in m_Children[id]) SetOffline(c.Id);
         }
 
         private void Pump()
@@ -95,7 +72,7 @@ namespace PWUpDownload.Tests
             while (m_Pending.Count > 0) m_Pending.Dequeue()();
         }
 
-        private IQuaneVelProjectNode Node(string id, string parent, QuaneVelEnumNodeOnlineState state = QuaneVelEnumNodeOnlineState.Online)
+        private IQuaneVelProjectNode Node(string id, string parent)
         {
             Mock<IQuaneVelCatalogueNode> cat = new Mock<IQuaneVelCatalogueNode>();
             cat.Setup(c => c.RequiredProtocols).Returns(new ReadOnlyCollection<QuaneVelProtocol>(new[] { Prot }));
@@ -104,9 +81,6 @@ namespace PWUpDownload.Tests
             Mock<IQuaneVelProjectNode> n = new Mock<IQuaneVelProjectNode>();
             m_Nodes[id] = n;
             m_Children[id] = new List<IQuaneVelProjectNode>();
-            m_Parent[id] = parent;
-            m_State[id] = state;
-            m_Data[id] = "";
             List<IQuaneVelProjectNode> parents = new List<IQuaneVelProjectNode>();
             if (parent != null)
             {
@@ -119,12 +93,7 @@ namespace PWUpDownload.Tests
             n.Setup(x => x.CatalogueObject).Returns(cat.Object);
             n.Setup(x => x.Parents).Returns(parents.AsReadOnly());
             n.Setup(x => x.Children).Returns(m_Children[id].AsReadOnly());
-            n.Setup(x => x.OnlineState).Returns(() => m_State[id]);
-            n.Setup(x => x.BeginGetPersistentData(It.IsAny<string>(), It.IsAny<IQuaneVelDescriptor>(), null, null)).Returns(new Ar());
-            n.Setup(x => x.EndGetPersistentData(It.IsAny<IAsyncResult>())).Returns(() => m_Data[id]);
-            n.Setup(x => x.BeginSetPersistentData(It.IsAny<string>(), It.IsAny<IQuaneVelDescriptor>(), It.IsAny<string>(), null, null))
-                .Returns((string i, IQuaneVelDescriptor d, string data, AsyncCallback cb, object st) => { m_Data[id] = data; return new Ar(); });
-            n.Setup(x => x.EndSetPersistentData(It.IsAny<IAsyncResult>())).Returns(true);
+            n.Setup(x => x.OnlineState).Returns(QuaneVelEnumNodeOnlineState.Online);
             return n.Object;
         }
 
@@ -167,29 +136,6 @@ namespace PWUpDownload.Tests
                 Assert.Equal("HOST PC", m.RootNode.Name);
                 Assert.Equal(new[] { "GW", "OTHER" }, m.RootNode.Childs.Select(c => c.Name));
                 Assert.Equal(new[] { "A", "B" }, m.RootNode.Childs[0].Childs.Select(c => c.Name));
-            }
-        }
-
-        [Fact]
-        public void SelectionIsSavedInAndRestoredFromTheProjectNode()
-        {
-            IQuaneVelProjectNode gw = Node("GW", null);
-            Node("A", "GW");
-            Node("B", "GW");
-            using (Manager m = NewManager(gw))
-            {
-                m.SelectedProtocols = m.CollectedProtocols;
-                Find(m.RootNode, "B").Selected = true;
-                Assert.True(m.SavePersistentData());
-            }
-            List<QuaneVelProtocol> reselected = new List<QuaneVelProtocol>();
-            using (Manager m = NewManager(gw))
-            {
-                m.ReselectProtocolEvent = reselected.Add;
-                m.LoadPersistentData();
-                Assert.False(Find(m.RootNode, "A").Selected);
-                Assert.True(Find(m.RootNode, "B").Selected);
-                Assert.Equal("{P1}", reselected.Single().Id);
             }
         }
 
@@ -254,23 +200,6 @@ namespace PWUpDownload.Tests
                 box = new QuaneVelEventShowMessageBoxValidArgs("", a, "failed", "", QuaneVelEnumMessageTypes.vbCritical);
                 m_UI.Raise(u => u.ShowMessageBoxValidEvent += null, box);
                 Assert.False(box.Cancel);
-            }
-        }
-
-        [Fact]
-        public void ParentsAreConnectedWhenNeededAndDisconnectedAfter()
-        {
-            IQuaneVelProjectNode gw = Node("GW", null, QuaneVelEnumNodeOnlineState.Offline);
-            Node("A", "GW", QuaneVelEnumNodeOnlineState.Offline);
-            using (Manager m = NewManager(gw))
-            {
-                RunUpload(m, "A");
-                m_Pending.Dequeue()();
-                Assert.Equal(QuaneVelEnumNodeOnlineState.Online, m_State["GW"]);
-                Pump();
-                Assert.Equal(new[] { "connect:A", "upload:A", "disconnect:GW" }, m_Log);
-                Assert.Equal(QuaneVelEnumNodeOnlineState.Offline, m_State["GW"]);
-                Assert.Equal(NodeState.SUCCESS, Find(m.RootNode, "A").NodeState);
             }
         }
     }

@@ -255,6 +255,11 @@ namespace PWUpDownload.BusinessObjects
         public bool IsImplicitlyConnected { get; set; }
 
         /// <summary>
+        /// The key of the selection in the project node's persistent data: the add-in's id, the same for every dialog.
+        /// </summary>
+        protected override string IQuaneVelDescriptor_id { get { return "{A42BF6D6-B81F-4afc-AA1E-E57B848CBC79}"; } }
+
+        /// <summary>
         /// Get the persistent Data for this node.
         /// </summary>
         /// <returns></returns>
