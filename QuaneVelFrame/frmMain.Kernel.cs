@@ -246,6 +246,7 @@ namespace QuaneVelFrame
                         }
                 });
                 List<ToolStripItem> addins = MenuItems(QuaneVelEnumMenuTyp.Device, node);
+                addins.AddRange(MenuItems(QuaneVelEnumMenuTyp.ProjectTree, node));
                 Invoke((MethodInvoker)delegate
                 {
                     ContextMenuStrip cm = new ContextMenuStrip();

@@ -1,6 +1,6 @@
 // Stand-in device: the HART bus behind the stand-in gateway, with the field devices on it. Each device holds
 // its own parameter values and its status byte; commands are "READ" (answers "name=value;..."), "WRITE name=value;..."
-// and "CMD0" (HART command 0: answers the device status byte).
+// and "CMD0" (HART command 0: answers the device status byte). Each device has its device type, as its scan reports it.
 using System.Collections.Generic;
 using System.Linq;
 
@@ -18,6 +18,10 @@ namespace StandInDtms
         {
             return new Dictionary<string, string> { { "Tag", tag }, { "Unit", unit }, { "LowerRange", lower }, { "UpperRange", upper }, { "Damping", damping } };
         }
+
+        private static readonly Dictionary<string, string> s_Types = new Dictionary<string, string> { { "0", "HART Device" }, { "1", "HART Temperature Device" } };
+
+        public static string DeviceType(string address) { lock (s_Devices) return s_Types[address]; }
 
         private static readonly Dictionary<string, byte> s_Status = new Dictionary<string, byte>();
 

@@ -58,7 +58,7 @@ namespace StandInDtms
             {
                 ProtocolId = HartProtocol, Address = new DeviceAddress { Address = a },
                 Tag = new DeviceScanValue { ProtocolSpecificName = "Tag", Value = v["Tag"] },
-                DeviceTypeId = new DeviceScanValue { ProtocolSpecificName = "DeviceType", Value = "HART Device" },
+                DeviceTypeId = new DeviceScanValue { ProtocolSpecificName = "DeviceType", Value = HartBus.DeviceType(a) },
                 ManufacturerId = new DeviceScanValue { ProtocolSpecificName = "Manufacturer", Value = "Stand-in Devices" },
             }).ToArray();
         }
@@ -116,7 +116,15 @@ namespace StandInDtms
             return "<FDT xmlns=\"x-schema:DTMParameterSchema.xml\" xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\"><DtmDevice fdt:tag=\"" + System.Security.SecurityElement.Escape(Tag)
                 + "\"><BusInformation><SlaveAddress slaveAddress=\"" + (Address ?? "0") + "\"/></BusInformation></DtmDevice></FDT>";
         }
-        public bool SetParameters(string parameterPath, string xmlDocument) { return false; }
+        /// <summary>Takes the bus address the frame writes into the parameters (SlaveAddress slaveAddress).</summary>
+        public bool SetParameters(string parameterPath, string xmlDocument)
+        {
+            string address = System.Xml.Linq.XDocument.Parse(xmlDocument).Descendants().Select(e => (string)e.Attribute("slaveAddress")).FirstOrDefault(v => v != null);
+            if (address == null) return false;
+            Address = address;
+            Changed();
+            return true;
+        }
         public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0002-4D4E-9A51-3C0A7E1B2001", "HART Device", false, "HART pressure/temperature device (FDT 1.2)") }; } }
     }
 
@@ -147,6 +155,17 @@ namespace StandInDtms
         {
             return ((Func<DeviceStatus>)((System.Runtime.Remoting.Messaging.AsyncResult)result).AsyncDelegate).EndInvoke(result);
         }
+    }
+
+    /// <summary>The temperature device at bus address 1, with two DTMs that fit it: FDT 1.2 and FDT 2.</summary>
+    public class HartTemperatureDeviceFdt12 : HartDeviceFdt12
+    {
+        public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0006-4D4E-9A51-3C0A7E1B2001", "HART Temperature Device", false, "HART temperature device (FDT 1.2)") }; } }
+    }
+
+    public class HartTemperatureDeviceFdt2 : HartDeviceFdt2
+    {
+        public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0007-4D4E-9A51-3C0A7E1B2001", "HART Temperature Device", false, "HART temperature device (FDT 2)") }; } }
     }
 
     /// <summary>The FDT 2 gateway's channel: a bus scan as an FDT 2 asynchronous call.</summary>

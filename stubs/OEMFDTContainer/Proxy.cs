@@ -271,7 +271,9 @@ namespace OEMFDTContainer.Runtime
             foreach (DeviceAddressInfo ai in addresses)
             {
                 string id = "{" + ai.DtmSystemTag.ToString().ToUpper() + "}";
-                if (m_Item.Project.DTMs.Contains(id)) ((DTMListItem)m_Item.Project.DTMs[id]).Dtm.Address = ai.Address?.Address;
+                if (!m_Item.Project.DTMs.Contains(id)) continue;
+                ((DTMListItem)m_Item.Project.DTMs[id]).Dtm.Address = ai.Address?.Address;
+                Events.ParameterChanged(id);
             }
         }
 

@@ -119,7 +119,7 @@ namespace PWBaseAddin.TopologyScan.Classes
             // A Specific driver that also supports the generic use case is scored as Generic. Its
             // type id and manufacturer are blanked and get a match-all pattern, so they never rule
             // the driver out.
-            if(this.m_SupportLevel == enumSupportLevel.Specific && this.m_CatalogueNode.UseCaseSupported(PWID.Enumerations.QuaneVelEnumDeviceUseCase.duGeneric))
+            if(this.m_SupportLevel == enumSupportLevel.Specific && this.m_CatalogueNode.UseCaseSupported(PWID.Enumerations.QuaneVelEnumDeviceUseCase.Aquisition))
             {
                 //no valid values by genericsupport for idtypeid & idManufacturer
                 clsSemanticId id = null;

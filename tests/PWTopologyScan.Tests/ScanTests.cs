@@ -1,0 +1,144 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
+using PWID.Enumerations;
+using PWID.Interfaces;
+using PWUtil5;
+using Xunit;
+
+namespace PWTopologyScan.Tests
+{
+    /// <summary>The scan window in the started frame, opened from the project tree menu, on the stand-in gateway.</summary>
+    [Collection("Frame")]
+    public class ScanTests : IClassFixture<DeviceObjectFixture>
+    {
+        private readonly DeviceObjectFixture m_F;
+
+        public ScanTests(DeviceObjectFixture f) { m_F = f; }
+
+        private IQuaneVelProjectNode Gateway(string name)
+        {
+            IQuaneVelAction a = m_F.Kernel.Action;
+            a.EndNewProject(a.BeginNewProject(clsGuid.GetGuid(), "", QuaneVelEnumSaveMode.noSave, null, null));
+            IQuaneVelProject p = m_F.Kernel.Project;
+            string id = p.EndAddProjectNodeFromCatalogue(p.BeginAddProjectNodeFromCatalogue(clsGuid.GetGuid(), "", m_F.Catalogue(name).Id, false, false, null, null));
+            return p.GetProjectNode(id);
+        }
+
+        private T OnGui<T>(Func<T> f) { return (T)m_F.Main.Invoke(f); }
+
+        private static IEnumerable<Control> Controls(Control c)
+        {
+            return c.Controls.Cast<Control>().SelectMany(x => new[] { x }.Concat(Controls(x)));
+        }
+
+        /// <summary>Clicks "Advanced Scan" in the project tree menu (host PC row: no node) and gives the scan window it opens.</summary>
+        private ctrlTopologyScan OpenScan()
+        {
+            var items = OnGui(() => (List<ToolStripItem>)typeof(QuaneVelFrame.frmMain).GetMethod("MenuItems", BindingFlags.NonPublic | BindingFlags.Instance)
+                .Invoke(m_F.Main, new object[] { QuaneVelEnumMenuTyp.ProjectTree, null }));
+            ToolStripItem item = items.Single(i => i.Text == "Advanced Scan");
+            Assert.True(item.Enabled);
+            ctrlTopologyScan[] old = OnGui(() => Controls(m_F.Main).OfType<ctrlTopologyScan>().ToArray()), found = old;
+            OnGui(() => { item.PerformClick(); return 0; });
+            for (int i = 0; i < 100 && found.Length == old.Length; i++)
+            {
+                Thread.Sleep(100);
+                found = OnGui(() => Controls(m_F.Main).OfType<ctrlTopologyScan>().ToArray());
+            }
+            return found.Except(old).Single();
+        }
+
+        /// <summary>A click on the button, also while another tab of the frame is in front.</summary>
+        private void Click(Button b)
+        {
+            OnGui(() => typeof(Button).GetMethod("OnClick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(b, new object[] { EventArgs.Empty }));
+        }
+
+        private static bool Wait(Func<bool> done)
+        {
+            for (int i = 0; i < 300 && !done(); i++) Thread.Sleep(100);
+            return done();
+        }
+
+        /// <summary>A new project with the gateway; the scan window's Start, until the device at address 0 is added, the scan has ended
+        /// and the gateway is disconnected again.</summary>
+        private ctrlTopologyScan Scan(string gateway, out IQuaneVelProjectNode channel)
+        {
+            IQuaneVelProjectNode ch = channel = Gateway(gateway).Children.Single();
+            ctrlTopologyScan scan = OpenScan();
+            Click((Button)OnGui(() => scan.Controls.Find("btStart", true)[0]));
+            Assert.True(Wait(() => ch.Children.Any(c => c.Tagname == "PT-101") && !Engine(scan).ScanActive && ch.Parents[0].OnlineState == QuaneVelEnumNodeOnlineState.Offline), "devices: " + ch.Children.Count);
+            return scan;
+        }
+
+        /// <summary>The window's Close button; the window is gone when it has unloaded.</summary>
+        private void Close(ctrlTopologyScan scan)
+        {
+            var close = (Button)OnGui(() => scan.Controls.Find("btClose", true)[0]);
+            Assert.True(Wait(() => OnGui(() => close.Enabled)), "close disabled");
+            Click(close);
+            Assert.True(Wait(() => OnGui(() => !Controls(m_F.Main).Contains(scan))), "not gone");
+        }
+
+        private static PWBaseAddin.TopologyScan.Classes.clsScanEngine Engine(ctrlTopologyScan scan)
+        {
+            return (PWBaseAddin.TopologyScan.Classes.clsScanEngine)typeof(ctrlTopologyScan).GetField("m_ScanEngine", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(scan);
+        }
+
+        [Theory]
+        [InlineData("HART Gateway")]
+        [InlineData("HART Gateway 2")]
+        public void ScanAddsTheBusDeviceUnderTheChannelWithItsTagAndAddress(string gateway)
+        {
+            IQuaneVelProjectNode channel;
+            Close(Scan(gateway, out channel));
+            IQuaneVelProjectNode dev = channel.Children.Single(c => c.Tagname == "PT-101");
+            Assert.Equal("HART Device", dev.CatalogueObject.Name);
+            Assert.Equal("0", dev.Address);
+        }
+
+        [Fact]
+        public void TwoFittingDtmsRaiseTheMatchIssueAndTheChosenOneIsUsedAndRemembered()
+        {
+            var addin = (clsPWAddin)m_F.Main.GetAddin("{626AE439-775D-46E1-AC37-260AED5E0561}");
+            addin.DeviceAssignmentList.List.Clear();
+            IQuaneVelProjectNode channel;
+            ctrlTopologyScan scan = Scan("HART Gateway 2", out channel);
+            var node = Engine(scan).NodeList.Single(n => n.IssueList.Count == 1 && n.IssueList[0].IssueType == PWBaseAddin.TopologyScan.Classes.Issues.enumIssueType.DeviceMatch);
+            var issue = (PWBaseAddin.TopologyScan.Classes.Issues.clsIssueDeviceMatch)node.IssueList[0];
+            Assert.Equal(new[] { 100, 100 }, issue.CatalogueList.Where(m => m.CatalogueNode.Name == "HART Temperature Device").Select(m => m.MatchValue));
+            IQuaneVelCatalogueNode chosen = OnGui(() =>
+            {
+                Controls(scan).OfType<PWTopologyScan.Controls.ctrlScanTree>().Single().SetSelectedNode(node);
+                var ctrl = Controls(scan).OfType<PWTopologyScan.Controls.Issues.ctrlIssueDeviceMatch>().Single();
+                var grid = (C1.Win.C1FlexGrid.C1FlexGrid)ctrl.Controls.Find("gridData", true)[0];
+                grid.Row = Enumerable.Range(1, grid.Rows.Count - 1).First(r => ((PWBaseAddin.TopologyScan.Classes.clsCatalogueMatch)grid.Rows[r].UserData).CatalogueNode.DeviceTypeId.Contains("(FDT 1.2)"));
+                ((CheckBox)ctrl.Controls.Find("chkSave", true)[0]).Checked = true;
+                var cat = ((PWBaseAddin.TopologyScan.Classes.clsCatalogueMatch)grid.Rows[grid.Row].UserData).CatalogueNode;
+                typeof(Button).GetMethod("OnClick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(ctrl.Controls.Find("btApply", true)[0], new object[] { EventArgs.Empty });
+                return cat;
+            });
+            Assert.True(Wait(() => channel.Children.Any(c => c.Tagname == "TT-102")));
+            IQuaneVelProjectNode dev = channel.Children.Single(c => c.Tagname == "TT-102");
+            Assert.Same(chosen, dev.CatalogueObject);
+            Assert.Equal("1", dev.Address);
+            Assert.Contains(addin.DeviceAssignmentList.List, a => a.CatalogueMatch.CatalogueNode == chosen);
+            Close(scan);
+        }
+
+        [Fact]
+        public void AutomaticModeAddsWithoutIssuesAndCloses()
+        {
+            IQuaneVelProjectNode channel = Gateway("HART Gateway").Children.Single();
+            var addin = (IQuaneVelDescriptor)m_F.Main.GetAddin("{626AE439-775D-46E1-AC37-260AED5E0561}");
+            IQuaneVelUIKernel ui = m_F.Main;
+            ui.BeginShowWindow(clsGuid.GetGuid(), addin, QuaneVelEnumUserinterfaceType.AdvancedTopologyScan, "19FC389E-F286-4756-BF62-D7D4AD3DF9EA", null, null);
+            Assert.True(Wait(() => channel.Children.Any(c => c.Tagname == "PT-101")));
+            Assert.True(Wait(() => OnGui(() => !Controls(m_F.Main).OfType<ctrlTopologyScan>().Any(c => !Engine(c).IssueHandling))));
+        }
+    }
+}
