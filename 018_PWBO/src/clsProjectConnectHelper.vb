@@ -330,6 +330,8 @@ Friend Class clsProjectConnectHelper
                     m_Result = Nothing
                 End SyncLock
                 If ToCancel IsNot Nothing Then
+                    ' The window is closed before the caller learns of the end, so its next modal window is not opened inside this one.
+                    If IsDisposed = False Then m_Progress.UnloadWindow()
                     If exception Is Nothing Then
                         ToCancel.SetAsCompleted(success, False)
                     Else
@@ -346,7 +348,6 @@ Friend Class clsProjectConnectHelper
                         Next
                     End If
                     If IsDisposed = False Then
-                        m_Progress.UnloadWindow()
                         Dispose()
                     End If
                 End If

@@ -376,6 +376,8 @@ CompleteAction:
                     m_Result = Nothing
                 End SyncLock
 
+                ' The window is closed before the caller learns of the end, so its next modal window is not opened inside this one.
+                If Not IsDisposed Then m_Progress.UnloadWindow()
                 If [exception] Is Nothing Then
                     result.SetAsCompleted(success, False)
                 Else
@@ -400,8 +402,6 @@ CompleteAction:
                 End If
 
                 If Not IsDisposed Then
-                    m_Progress.UnloadWindow()
-
                     Dispose()
                 End If
             End If

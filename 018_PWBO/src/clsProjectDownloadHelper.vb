@@ -470,6 +470,8 @@ Friend Class clsProjectDownloadHelper
           m_Result = Nothing
         End SyncLock
 
+        ' The window is closed before the caller learns of the end, so its next modal window is not opened inside this one.
+        If Not IsDisposed Then m_Progress.UnloadWindow()
         'Send the result
         If result1 IsNot Nothing Then
           result1.SetAsCompleted(success, False)
@@ -485,9 +487,6 @@ Friend Class clsProjectDownloadHelper
 
         'Release the ressources
         If Not IsDisposed Then
-
-          m_Progress.UnloadWindow()
-
           Dispose()
         End If
       End If

@@ -405,6 +405,8 @@ Friend Class clsProjectUploadHelper
           m_Result = Nothing
         End SyncLock
 
+        ' The window is closed before the caller learns of the end, so its next modal window is not opened inside this one.
+        If Not Me.IsDisposed Then m_Progress.UnloadWindow()
         If Not AsyncResult Is Nothing Then
           AsyncResult.SetAsCompleted(success, False)
         End If
@@ -416,7 +418,6 @@ Friend Class clsProjectUploadHelper
         End If
 
         If Not Me.IsDisposed Then
-          m_Progress.UnloadWindow()
           Me.Dispose()
         End If
 

@@ -122,7 +122,8 @@ namespace PWTopologyScan.Tests
                 typeof(Button).GetMethod("OnClick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(ctrl.Controls.Find("btApply", true)[0], new object[] { EventArgs.Empty });
                 return cat;
             });
-            Assert.True(Wait(() => channel.Children.Any(c => c.Tagname == "TT-102")));
+            // The add (connect, upload, disconnect) has ended when the node counts as scanned again.
+            Assert.True(Wait(() => channel.Children.Any(c => c.Tagname == "TT-102") && node.ScanState == PWBaseAddin.TopologyScan.Classes.enumTopologyNodeScanState.Scanned));
             IQuaneVelProjectNode dev = channel.Children.Single(c => c.Tagname == "TT-102");
             Assert.Same(chosen, dev.CatalogueObject);
             Assert.Equal("1", dev.Address);
