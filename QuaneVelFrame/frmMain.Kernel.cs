@@ -247,6 +247,7 @@ namespace QuaneVelFrame
                 });
                 List<ToolStripItem> addins = MenuItems(QuaneVelEnumMenuTyp.Device, node);
                 addins.AddRange(MenuItems(QuaneVelEnumMenuTyp.ProjectNavigationTreeProject, node));
+                addins.AddRange(MenuItems(QuaneVelEnumMenuTyp.ProjectTree, node));
                 Invoke((MethodInvoker)delegate
                 {
                     ContextMenuStrip cm = new ContextMenuStrip();
