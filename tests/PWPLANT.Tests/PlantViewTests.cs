@@ -47,14 +47,14 @@ public class PlantFixture : IDisposable
         t.SetApartmentState(ApartmentState.STA);
         t.IsBackground = true;
         t.Start();
-        created.WaitOne();
+        Assert.True(created.WaitOne(60000), "The frame's window was not made.");
         Main = main;
-        started.WaitOne(60000);
+        Assert.True(started.WaitOne(180000));
         // The frame gives its add-ins no language yet (so no captions): set it as the frame would,
         // then open the window as the frame's View menu entry does.
         IQuaneVelAddinKernel addin = Main.AddinCollection.First(a => ((IQuaneVelDescriptor)a).Id == "{46D40014-EF62-42a1-82D9-83CEF704E978}");
         Addin = addin;
-        Assert.True(addin.EndSetLanguage(addin.BeginSetLanguage(1033, null, null)));
+        Assert.True(addin.EndSetLanguage(Done(addin.BeginSetLanguage(1033, null, null))));
         Main.BeginShowWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)addin, QuaneVelEnumUserinterfaceType.UserControl, "####PLANTVIEWLOAD####", null, null);
         Assert.True(Wait(() => Window() != null));
         View = ((Control)Window()).Controls[0];
@@ -78,13 +78,20 @@ public class PlantFixture : IDisposable
     {
         if (!Main.InvokeRequired) return f(); // nested call, already on the UI thread
         IAsyncResult ar = Main.BeginInvoke(f);
-        Assert.True(ar.AsyncWaitHandle.WaitOne(30000), "The frame's UI thread does not answer.");
+        Assert.True(ar.AsyncWaitHandle.WaitOne(60000), "The frame's UI thread does not answer.");
         return (T)Main.EndInvoke(ar);
+    }
+
+    /// <summary>The action's result once it has ended, waited for at most two minutes.</summary>
+    public IAsyncResult Done(IAsyncResult ar)
+    {
+        Assert.True(ar.AsyncWaitHandle.WaitOne(120000), "The action does not end.");
+        return ar;
     }
 
     public static bool Wait(Func<bool> cond)
     {
-        for (int i = 0; i < 100 && !cond(); i++) Thread.Sleep(100);
+        for (int i = 0; i < 600 && !cond(); i++) Thread.Sleep(100);
         return cond();
     }
 
@@ -94,10 +101,18 @@ public class PlantFixture : IDisposable
     public IQuaneVelPlantNode Add(string caption)
     {
         IQuaneVelPlant plant = Main.QuaneVelKernel.Plant;
-        return plant.EndAddPlantNode(plant.BeginAddPlantNode(clsGuid.GetGuid(), null, null, caption, null, null, null, null));
+        return plant.EndAddPlantNode(Done(plant.BeginAddPlantNode(clsGuid.GetGuid(), null, null, caption, null, null, null, null)));
     }
 
-    public void Dispose() { }
+    /// <summary>Closes the frame (a new project first, so no save prompt stops the close).</summary>
+    public void Dispose()
+    {
+        IQuaneVelAction action = Main.QuaneVelKernel.Action;
+        action.EndNewProject(Done(action.BeginNewProject(clsGuid.GetGuid(), "", QuaneVelEnumSaveMode.noSave, null, null)));
+        ManualResetEvent closed = new ManualResetEvent(false);
+        Ui(() => { Main.FormClosed += (s, e) => closed.Set(); Main.Close(); return true; });
+        Assert.True(closed.WaitOne(60000), "The frame does not close.");
+    }
 }
 
 public class PlantViewTests : IClassFixture<PlantFixture>

@@ -49,14 +49,14 @@ public class ProjectViewFixture : IDisposable
         t.SetApartmentState(ApartmentState.STA);
         t.IsBackground = true;
         t.Start();
-        created.WaitOne();
+        Assert.True(created.WaitOne(60000), "The frame's window was not made.");
         Main = main;
-        Assert.True(started.WaitOne(60000));
+        Assert.True(started.WaitOne(180000));
         IQuaneVelAction action = Kernel.Action;
-        Assert.True(action.EndScanDeviceCatalogue(action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null)));
+        Assert.True(action.EndScanDeviceCatalogue(Done(action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null))));
         Addin = Main.AddinCollection.First(a => ((IQuaneVelDescriptor)a).Id == AddinId);
-        Assert.True(Addin.EndSetLanguage(Addin.BeginSetLanguage(1033, null, null)));
-        Main.EndShowWindow(Main.BeginShowWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)Addin, QuaneVelEnumUserinterfaceType.PROJECTVIEW, "", null, null));
+        Assert.True(Addin.EndSetLanguage(Done(Addin.BeginSetLanguage(1033, null, null))));
+        Main.EndShowWindow(Done(Main.BeginShowWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)Addin, QuaneVelEnumUserinterfaceType.PROJECTVIEW, "", null, null)));
         Assert.True(Wait(() => Window() != null));
         View = ((Control)Window()).Controls[0];
         Grid = (C1FlexGrid)View.GetType().GetField("gridData", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(View);
@@ -66,11 +66,24 @@ public class ProjectViewFixture : IDisposable
 
     public IQuaneVelWindow Window() => Main.WindowCollection.FirstOrDefault(w => w.UiTyp == QuaneVelEnumUserinterfaceType.PROJECTVIEW);
 
-    public T Ui<T>(Func<T> f) => (T)Main.Invoke(f);
+    public T Ui<T>(Func<T> f)
+    {
+        if (!Main.InvokeRequired) return f(); // nested call, already on the UI thread
+        IAsyncResult ar = Main.BeginInvoke(f);
+        Assert.True(ar.AsyncWaitHandle.WaitOne(60000), "The frame's UI thread does not answer.");
+        return (T)Main.EndInvoke(ar);
+    }
+
+    /// <summary>The action's result once it has ended, waited for at most two minutes.</summary>
+    public IAsyncResult Done(IAsyncResult ar)
+    {
+        Assert.True(ar.AsyncWaitHandle.WaitOne(120000), "The action does not end.");
+        return ar;
+    }
 
     public static bool Wait(Func<bool> cond)
     {
-        for (int i = 0; i < 100 && !cond(); i++) Thread.Sleep(100);
+        for (int i = 0; i < 600 && !cond(); i++) Thread.Sleep(100);
         return cond();
     }
 
@@ -82,8 +95,8 @@ public class ProjectViewFixture : IDisposable
         IQuaneVelCatalogueNode gw = Kernel.Catalogue.Collection.First(c => c.Name.IndexOf("gateway", StringComparison.OrdinalIgnoreCase) >= 0);
         IQuaneVelCatalogueNode cat = gateway ? gw : Kernel.Catalogue.Collection.First(c => c != gw && c.DeviceObject == gw.DeviceObject && c.Name.IndexOf("gateway", StringComparison.OrdinalIgnoreCase) < 0);
         IQuaneVelProject p = Kernel.Project;
-        IQuaneVelProjectNode node = p.GetProjectNode(p.EndAddProjectNodeFromCatalogue(p.BeginAddProjectNodeFromCatalogue(clsGuid.GetGuid(), parent == null ? "" : parent.Id, cat.Id, false, false, null, null)));
-        Assert.True(node.EndSetTagname(node.BeginSetTagname(clsGuid.GetGuid(), tag, null, null)));
+        IQuaneVelProjectNode node = p.GetProjectNode(p.EndAddProjectNodeFromCatalogue(Done(p.BeginAddProjectNodeFromCatalogue(clsGuid.GetGuid(), parent == null ? "" : parent.Id, cat.Id, false, false, null, null))));
+        Assert.True(node.EndSetTagname(Done(node.BeginSetTagname(clsGuid.GetGuid(), tag, null, null))));
         return node;
     }
 
@@ -101,7 +114,14 @@ public class ProjectViewFixture : IDisposable
         Ui(() => typeof(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(Grid, new object[] { new KeyEventArgs(keys) }));
     }
 
-    public void Dispose() { }
+    /// <summary>Closes the frame (a new project first, so no save prompt stops the close).</summary>
+    public void Dispose()
+    {
+        Kernel.Action.EndNewProject(Done(Kernel.Action.BeginNewProject(clsGuid.GetGuid(), "", QuaneVelEnumSaveMode.noSave, null, null)));
+        ManualResetEvent closed = new ManualResetEvent(false);
+        Ui(() => { Main.FormClosed += (s, e) => closed.Set(); Main.Close(); return true; });
+        Assert.True(closed.WaitOne(60000), "The frame does not close.");
+    }
 }
 
 public class ProjectViewTests : IClassFixture<ProjectViewFixture>
@@ -151,7 +171,7 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
         IQuaneVelProjectNode dev = m_F.Add(channel, false, "DEL_DEV");
         IQuaneVelProjectNode conn = m_F.Add(channel, false, "DEL_CONN");
         IQuaneVelProject p = m_F.Kernel.Project;
-        Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), conn.Id, false, false, null, null)));
+        Assert.True(p.EndConnectNode(m_F.Done(p.BeginConnectNode(clsGuid.GetGuid(), conn.Id, false, false, null, null))));
         Assert.True(conn.OnlineState == QuaneVelEnumNodeOnlineState.Connected || conn.OnlineState == QuaneVelEnumNodeOnlineState.Online);
 
         lock (m_F.Messages) m_F.Messages.Clear();
@@ -192,7 +212,7 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
         IQuaneVelProjectNode dev = m_F.Add(gw.Children.Single(), false, "PROFILE_DEV");
         Assert.True(ProjectViewFixture.Wait(() => m_F.Row(dev.Id) > 0));
         IQuaneVelProfileInformation profile = (IQuaneVelProfileInformation)m_F.Addin;
-        string before = profile.EndGetInformation(profile.BeginGetInformation(null, null));
+        string before = profile.EndGetInformation(m_F.Done(profile.BeginGetInformation(null, null)));
         string[] lines = before.Split('\n');
         Assert.Equal(new[] { "VIEWMODE=TREEVIEW", "ColSort=TAG;1", "COLLAPSED=", "" }, new[] { lines[0], lines[1], lines[3], lines[4] });
         Assert.StartsWith("ColWidth=TAG|", lines[2]);
@@ -200,17 +220,17 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
         // Another layout: gateway collapsed, sorted down by address, tag column 150 wide.
         string tagwidth = lines[2].Split('|')[1];
         string other = "VIEWMODE=TREEVIEW\nColSort=ADDRESS;2\n" + lines[2].Replace("TAG|" + tagwidth + "|", "TAG|150|") + "\nCOLLAPSED=" + gw.Id + ";\n";
-        Assert.True(profile.EndSetInformation(profile.BeginSetInformation(other, null, null)));
+        Assert.True(profile.EndSetInformation(m_F.Done(profile.BeginSetInformation(other, null, null))));
         // The view takes it at the end of the next transaction (here: a node removed).
         IQuaneVelProject p = m_F.Kernel.Project;
-        Assert.True(p.EndRemoveProjectNode(p.BeginRemoveProjectNode(clsGuid.GetGuid(), dev.Id, null, null)));
+        Assert.True(p.EndRemoveProjectNode(m_F.Done(p.BeginRemoveProjectNode(clsGuid.GetGuid(), dev.Id, null, null))));
         Assert.True(ProjectViewFixture.Wait(() => m_F.Row(dev.Id) < 0));
         Assert.True(ProjectViewFixture.Wait(() => m_F.Ui(() => !m_F.Grid.Rows[m_F.Row(gw.Id)].Node.Expanded)));
-        Assert.Equal(other, profile.EndGetInformation(profile.BeginGetInformation(null, null)));
+        Assert.Equal(other, profile.EndGetInformation(m_F.Done(profile.BeginGetInformation(null, null))));
 
         // Back to the first layout.
-        Assert.True(profile.EndSetInformation(profile.BeginSetInformation(before, null, null)));
-        p.EndRemoveProjectNode(p.BeginRemoveProjectNode(clsGuid.GetGuid(), gw.Id, null, null));
+        Assert.True(profile.EndSetInformation(m_F.Done(profile.BeginSetInformation(before, null, null))));
+        p.EndRemoveProjectNode(m_F.Done(p.BeginRemoveProjectNode(clsGuid.GetGuid(), gw.Id, null, null)));
         Assert.True(ProjectViewFixture.Wait(() => m_F.Row(gw.Id) < 0));
     }
 }

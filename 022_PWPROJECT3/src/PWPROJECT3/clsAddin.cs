@@ -499,7 +499,8 @@ namespace PWPROJECT3
 				// 20. 08. 08 : memory-management
 				if (projectView != null)
 				{
-					this.m_ProfileInfoDataStream = projectView.GetProfileInformation();
+					// The grid belongs to the GUI thread, which may be rebuilding it: it is read there.
+					this.m_ProfileInfoDataStream = (string)projectView.Invoke(new Func<string>(projectView.GetProfileInformation));
 				}
 
 				stream = this.m_ProfileInfoDataStream;

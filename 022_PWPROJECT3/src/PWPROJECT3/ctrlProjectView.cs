@@ -634,9 +634,8 @@ namespace PWPROJECT3
                     {
                         if (this.InvokeRequired)
                         {
-                            // Only the icon update is marshalled. The caption, state, address and
-                            // tag handlers below write to the grid directly on whatever thread
-                            // raises them.
+                            // Only the icon update is marshalled; the caption, state, address and
+                            // tag handlers below re-post themselves whole.
                             this.BeginInvoke(new UpdateRowDataDelegate(UpdateRowIcon), row, (IQuaneVelProjectNode)sender);
                         }
                         else
@@ -674,6 +673,8 @@ namespace PWPROJECT3
             PWDebug.TraceIn();
             if (!this.IsDisposed)
             {
+                // The grid and its image list belong to the UI thread: the handler is re-posted there.
+                if (this.InvokeRequired) { this.BeginInvoke(new EventHandler<QuaneVelEventBaseArgs>(ProjectNode_CaptionEvent), sender, e); return; }
                 int row;
                 string id = ((IQuaneVelProjectNode)sender).Id;
 
@@ -694,6 +695,7 @@ namespace PWPROJECT3
             PWDebug.TraceIn();
             if (!this.IsDisposed)
             {
+                if (this.InvokeRequired) { this.BeginInvoke(new EventHandler<QuaneVelEventBaseArgs>(ProjectNode_ChangeStateEvent), sender, e); return; }
                 int row;
                 string id = ((IQuaneVelProjectNode)sender).Id;
 
@@ -714,6 +716,7 @@ namespace PWPROJECT3
             PWDebug.TraceIn();
             if (!this.IsDisposed)
             {
+                if (this.InvokeRequired) { this.BeginInvoke(new EventHandler<QuaneVelEventBaseArgs>(ProjectNode_OnlineStateEvent), sender, e); return; }
                 int row;
                 string id = ((IQuaneVelProjectNode)sender).Id;
 
@@ -734,6 +737,7 @@ namespace PWPROJECT3
             PWDebug.TraceIn();
             if (!this.IsDisposed)
             {
+                if (this.InvokeRequired) { this.BeginInvoke(new EventHandler<QuaneVelEventBaseArgs>(ProjectNode_DeviceChangeStateEvent), sender, e); return; }
                 int row;
                 string id = ((IQuaneVelProjectNode)sender).Id;
 
@@ -754,6 +758,7 @@ namespace PWPROJECT3
             PWDebug.TraceIn();
             if (!this.IsDisposed)
             {
+                if (this.InvokeRequired) { this.BeginInvoke(new EventHandler<QuaneVelEventBaseArgs>(ProjectNode_AddressEvent), sender, e); return; }
                 int row;
                 string id = ((IQuaneVelProjectNode)sender).Id;
 
@@ -774,6 +779,7 @@ namespace PWPROJECT3
             PWDebug.TraceIn();
             if (!this.IsDisposed)
             {
+                if (this.InvokeRequired) { this.BeginInvoke(new EventHandler<QuaneVelEventBaseArgs>(ProjectNode_TagnameEvent), sender, e); return; }
                 int row;
                 string id = ((IQuaneVelProjectNode)sender).Id;
                 
