@@ -50,7 +50,7 @@ public class AddinFixture : IDisposable
         t.SetApartmentState(ApartmentState.STA);
         t.IsBackground = true;
         t.Start();
-        created.WaitOne();
+        Assert.True(created.WaitOne(60000));
         started.WaitOne(60000);
         IQuaneVelAction action = Main.QuaneVelKernel.Action;
         action.EndScanDeviceCatalogue(action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null));

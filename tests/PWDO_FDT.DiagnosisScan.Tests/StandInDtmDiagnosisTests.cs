@@ -44,7 +44,7 @@ namespace PWDO_FDT.DiagnosisScan.Tests
             t.SetApartmentState(ApartmentState.STA);
             t.IsBackground = true;
             t.Start();
-            created.WaitOne();
+            Assert.True(created.WaitOne(60000));
             started.WaitOne(60000);
             Kernel = main.QuaneVelKernel;
             Kernel.Action.EndScanDeviceCatalogue(Kernel.Action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null));

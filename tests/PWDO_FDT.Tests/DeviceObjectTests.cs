@@ -45,7 +45,7 @@ public class DeviceObjectFixture : IDisposable
         t.SetApartmentState(ApartmentState.STA);
         t.IsBackground = true;
         t.Start();
-        created.WaitOne();
+        Assert.True(created.WaitOne(60000));
         Main = main;
         Started.WaitOne(60000);
         var action = Kernel.Action;

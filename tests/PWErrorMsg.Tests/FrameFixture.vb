@@ -45,7 +45,7 @@ Public Class FrameFixture
         t.SetApartmentState(ApartmentState.STA)
         t.IsBackground = True
         t.Start()
-        created.WaitOne()
+        Xunit.Assert.True(created.WaitOne(60000))
         Main = m
         Started.WaitOne(60000)
     End Sub

@@ -47,7 +47,7 @@ public class PlantFixture : IDisposable
         t.SetApartmentState(ApartmentState.STA);
         t.IsBackground = true;
         t.Start();
-        created.WaitOne();
+        Assert.True(created.WaitOne(60000));
         Main = main;
         started.WaitOne(60000);
         // The frame gives its add-ins no language yet (so no captions): set it as the frame would,

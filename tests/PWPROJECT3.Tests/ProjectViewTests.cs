@@ -49,7 +49,7 @@ public class ProjectViewFixture : IDisposable
         t.SetApartmentState(ApartmentState.STA);
         t.IsBackground = true;
         t.Start();
-        created.WaitOne();
+        Assert.True(created.WaitOne(60000));
         Main = main;
         Assert.True(started.WaitOne(60000));
         IQuaneVelAction action = Kernel.Action;

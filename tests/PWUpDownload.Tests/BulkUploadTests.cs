@@ -52,7 +52,7 @@ namespace PWUpDownload.Tests
             t.SetApartmentState(ApartmentState.STA);
             t.IsBackground = true;
             t.Start();
-            created.WaitOne();
+            Assert.True(created.WaitOne(60000));
             Assert.True(started.WaitOne(60000));
             return main;
         }

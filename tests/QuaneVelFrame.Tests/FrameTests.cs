@@ -53,7 +53,7 @@ public class FrameFixture : IDisposable
         t.SetApartmentState(ApartmentState.STA);
         t.IsBackground = true;
         t.Start();
-        created.WaitOne();
+        Assert.True(created.WaitOne(60000));
         Main = main;
         Started.WaitOne(60000);
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsSystemInformation.CREGPATH + "PWADDIN\\" + BadAddin, false);

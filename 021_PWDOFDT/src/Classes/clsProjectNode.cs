@@ -286,16 +286,16 @@ namespace PWDO_FDT.Classes
                     if (m_DiagnosisScanComponent != null)
                         m_DiagnosisScanComponent.Dispose();
 
-                    // Only the first parent is told about the removal, and the call is started
-                    // asynchronously without waiting for it.
+                    // Only the first parent is told about the removal; it is waited for (as the
+                    // channel's Dispose does), so a finished removal leaves no child behind.
                     if (m_ParentCol != null && m_ParentCol.Count > 0)
                     {
                         IQuaneVelProjectNodeInt parent
                             = m_ParentCol[0] as IQuaneVelProjectNodeInt;
                         if (parent != null)
                         {
-                            parent.BeginOnRemoveChild
-                              (this, null, null);
+                            parent.EndOnRemoveChild(parent.BeginOnRemoveChild
+                              (this, null, null));
                         }
                     }
 
