@@ -1,64 +1,25 @@
 using System;
 using System.Collections.ObjectModel;
-using System.IO;
 using System.Linq;
 using System.Threading;
-using System.Windows.Forms;
-using Microsoft.Win32;
 using PWID.Exceptions;
 using PWID.Classes;
 using PWID.Enumerations;
 using PWID.EventArgs;
 using PWID.Interfaces;
 using PWUtil5;
-using QuaneVelFrame;
 using Xunit;
 
 namespace PWDO_FDT.DiagnosisScan.Tests
 {
-    /// <summary>The started frame with the FDT device object; the stand-in DTMs come in through HKLM\SOFTWARE\FDT\DTMFolders.</summary>
-    public class FrameFixture
-    {
-        public readonly IQuaneVelKernel Kernel;
-
-        public FrameFixture()
-        {
-            string path = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/"));
-            var frame = typeof(frmMain).Assembly;
-            var flags = System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic;
-            frame.GetType("QuaneVelFrame.clsRegistryData").GetMethod("Apply", flags).Invoke(null, new object[] { Path.Combine(path, "QuaneVelFrame.reg"), path });
-            Directory.CreateDirectory(((IQuaneVelSystemInformation)Activator.CreateInstance(frame.GetType("QuaneVelFrame.clsSystemInformation"), true)).CommonAppSettingsPath);
-            using (RegistryKey k = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\FDT\DTMFolders"))
-                k.SetValue("StandIn", Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/Dtms/bin/Debug")));
-            frmMain main = null;
-            var created = new ManualResetEvent(false);
-            var started = new ManualResetEvent(false);
-            var t = new Thread(() =>
-            {
-                main = new frmMain(new string[0]);
-                main.ShowMessageBoxValidEvent += (s, e) => { e.MsgReturn = QuaneVelEnumMessageReturn.Ok; e.Cancel = true; };
-                main.InitialiseFinishedEvent += (s, e) => started.Set();
-                created.Set();
-                Application.Run(main);
-            });
-            t.SetApartmentState(ApartmentState.STA);
-            t.IsBackground = true;
-            t.Start();
-            Assert.True(created.WaitOne(60000));
-            started.WaitOne(60000);
-            Kernel = main.QuaneVelKernel;
-            Kernel.Action.EndScanDeviceCatalogue(Kernel.Action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null));
-        }
-    }
-
     /// <summary>
     /// The kernel's diagnosis update through the device object, which loads the registered scan component for the stand-in DTM:
     /// the device's own status byte on the simulated bus gives the state.
     /// </summary>
-    public class StandInDtmDiagnosisTests : IClassFixture<FrameFixture>
+    public class StandInDtmDiagnosisTests : IClassFixture<DeviceObjectFixture>
     {
         readonly IQuaneVelKernel m_Kernel;
-        public StandInDtmDiagnosisTests(FrameFixture f) { m_Kernel = f.Kernel; }
+        public StandInDtmDiagnosisTests(DeviceObjectFixture f) { m_Kernel = f.Kernel; }
 
         IQuaneVelProjectNode Add(IQuaneVelProjectNode parent, string name)
         {

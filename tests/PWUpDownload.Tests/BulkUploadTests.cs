@@ -4,7 +4,6 @@ using System.Linq;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
-using Microsoft.Win32;
 using PWID.Classes;
 using PWID.Enumerations;
 using PWID.Interfaces;
@@ -20,7 +19,7 @@ using Xunit;
 namespace PWUpDownload.Tests
 {
     /// <summary>
-    /// The dialog in the started frame (real kernel, FDT device object, stand-in HART gateway with two
+    /// The dialog in the started frame (DeviceObjectFixture) (real kernel, FDT device object, stand-in HART gateway with two
     /// devices at bus addresses 0 and 1), opened from the add-in's menu entry through its start.
     /// </summary>
     public class BulkUploadTests
@@ -29,32 +28,6 @@ namespace PWUpDownload.Tests
         {
             for (int i = 0; i < 300 && !cond(); i++) Thread.Sleep(100);
             return cond();
-        }
-
-        private static frmMain StartFrame()
-        {
-            string path = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/"));
-            Assembly frame = typeof(frmMain).Assembly;
-            BindingFlags flags = BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic;
-            frame.GetType("QuaneVelFrame.clsRegistryData").GetMethod("Apply", flags).Invoke(null, new object[] { Path.Combine(path, "QuaneVelFrame.reg"), path });
-            Directory.CreateDirectory(((IQuaneVelSystemInformation)Activator.CreateInstance(frame.GetType("QuaneVelFrame.clsSystemInformation"), true)).CommonAppSettingsPath);
-            using (RegistryKey k = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\FDT\DTMFolders"))
-                k.SetValue("StandIn", Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/Dtms/bin/Debug")));
-            frmMain main = null;
-            ManualResetEvent created = new ManualResetEvent(false), started = new ManualResetEvent(false);
-            Thread t = new Thread(() =>
-            {
-                main = new frmMain(new string[0]);
-                main.InitialiseFinishedEvent += (s, e) => started.Set();
-                created.Set();
-                Application.Run(main);
-            });
-            t.SetApartmentState(ApartmentState.STA);
-            t.IsBackground = true;
-            t.Start();
-            Assert.True(created.WaitOne(60000));
-            Assert.True(started.WaitOne(60000));
-            return main;
         }
 
         private static object Dtm(IQuaneVelProjectNode node)
@@ -68,12 +41,13 @@ namespace PWUpDownload.Tests
         [Fact]
         public void DialogUploadsBothBusDevicesIntoTheProjectAndItsSelectionSurvivesSaveAndOpen()
         {
-            frmMain main = StartFrame();
-            IQuaneVelKernel k = main.QuaneVelKernel;
+            DeviceObjectFixture f = new DeviceObjectFixture();
+            frmMain main = f.Main;
+            IQuaneVelKernel k = f.Kernel;
             IQuaneVelProject p = k.Project;
             try
             {
-                Assert.True(k.Action.EndScanDeviceCatalogue(k.Action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null)));
+                Assert.True(f.Scanned);
                 Func<IQuaneVelProjectNode, string, IQuaneVelProjectNode> add = (parent, name) => p.GetProjectNode(p.EndAddProjectNodeFromCatalogue(p.BeginAddProjectNodeFromCatalogue(
                     clsGuid.GetGuid(), parent == null ? "" : parent.Id, k.Catalogue.Collection.First(c => c.Name == name).Id, false, false, null, null)));
                 IQuaneVelProjectNode gw = add(null, "HART Gateway 2");
@@ -127,8 +101,7 @@ namespace PWUpDownload.Tests
             }
             finally
             {
-                k.Action.EndNewProject(k.Action.BeginNewProject(clsGuid.GetGuid(), "", QuaneVelEnumSaveMode.noSave, null, null));
-                main.Invoke((MethodInvoker)delegate { main.Close(); });
+                f.Dispose();
             }
         }
 
