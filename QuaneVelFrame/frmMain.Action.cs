@@ -9,7 +9,7 @@ namespace QuaneVelFrame
     /// <summary>
     /// IQuaneVelUIKernelAction: user actions on project, catalogue and clipboard nodes. The short forms
     /// start the kernel's action and give its invoke id ("" when nothing started); they do not wait, as
-    /// the add-ins call them on the GUI thread.
+    /// the add-ins call them on the GUI thread. No parent (the host PC row selected) is the project root.
     /// </summary>
     public partial class frmMain
     {
@@ -17,15 +17,15 @@ namespace QuaneVelFrame
 
         public string ProjectAddCatalogueNode(string invokeid, IQuaneVelProjectNode parent, IQuaneVelCatalogueNode node)
         {
-            if (parent == null || node == null) return "";
-            m_PWBO.Project.BeginAddProjectNodeFromCatalogue(invokeid, parent.Id, node.Id, ProjectDone, null);
+            if (node == null) return "";
+            m_PWBO.Project.BeginAddProjectNodeFromCatalogue(invokeid, parent == null ? "" : parent.Id, node.Id, ProjectDone, null);
             return invokeid;
         }
 
         public string ProjectAddClipboardNode(string invokeid, IQuaneVelProjectNode parent, IQuaneVelClipboardNode node)
         {
-            if (parent == null || node == null) return "";
-            m_PWBO.Project.BeginAddProjectNodeFromClipboard(invokeid, parent.Id, node.Id, ProjectDone, null);
+            if (node == null) return "";
+            m_PWBO.Project.BeginAddProjectNodeFromClipboard(invokeid, parent == null ? "" : parent.Id, node.Id, ProjectDone, null);
             return invokeid;
         }
 

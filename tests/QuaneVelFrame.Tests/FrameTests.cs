@@ -162,6 +162,23 @@ public class FrameTests : IClassFixture<FrameFixture>
     }
 
     [Fact]
+    public void ModalWindowsOpenedOnTheGuiThreadOneAfterTheOther()
+    {
+        // As a control does from a click: each call waits on the GUI thread until its window is closed.
+        IQuaneVelUIKernel ui = m_Frame.Main;
+        for (int i = 0; i < 2; i++)
+        {
+            TestSource source = new TestSource();
+            ManualResetEvent done = new ManualResetEvent(false);
+            m_Frame.Main.BeginInvoke((MethodInvoker)(() => { AsyncActionHelper.ShowModalWindow(ui, source, QuaneVelEnumUserinterfaceType.Others, "modal"); done.Set(); }));
+            IQuaneVelWindow wnd = m_Frame.WaitFor(() => ui.WindowCollection.FirstOrDefault(w => w.Source == source));
+            Assert.NotNull(wnd);
+            Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+            Assert.True(done.WaitOne(30000), "window " + (i + 1) + " did not end");
+        }
+    }
+
+    [Fact]
     public void GetWindowControlGivesAnUnhostedUserControl()
     {
         IQuaneVelUIKernel ui = m_Frame.Main;

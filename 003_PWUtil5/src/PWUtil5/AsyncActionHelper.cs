@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 using PWID.Enumerations;
@@ -38,11 +39,22 @@ namespace PWUtil5
 
       private static void Wait(IAsyncResult ar)
       {
-         while (!ar.IsCompleted && Application.MessageLoop)
+         if (!OnGuiThread()) return;
+         while (!ar.IsCompleted)
          {
             Application.DoEvents();
             Thread.Sleep(10);
          }
+      }
+
+      /// <summary>
+      /// Whether the caller runs on the thread of the open windows. Application.MessageLoop does not tell:
+      /// under Mono it stays false once a nested modal loop has ended.
+      /// </summary>
+      private static bool OnGuiThread()
+      {
+         try { return Application.OpenForms.Cast<Form>().Any(f => f.IsHandleCreated && !f.InvokeRequired); }
+         catch (InvalidOperationException) { return Application.MessageLoop; }
       }
    }
 }
