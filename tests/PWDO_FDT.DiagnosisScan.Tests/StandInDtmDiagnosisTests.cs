@@ -28,21 +28,23 @@ namespace PWDO_FDT.DiagnosisScan.Tests
             return p.GetProjectNode(p.EndAddProjectNodeFromCatalogue(p.BeginAddProjectNodeFromCatalogue(clsGuid.GetGuid(), parent == null ? "" : parent.Id, cat.Id, false, false, null, null)));
         }
 
-        /// <summary>Sets the status byte of the device on the bus, in the DTM assembly the runtime loaded.</summary>
-        static void SetStatus(IQuaneVelProjectNode device, byte status)
+        /// <summary>Sets the status of the device on its bus (HartBus, ProfibusBus), in the DTM assembly the runtime loaded.</summary>
+        static void SetStatus(IQuaneVelProjectNode device, string bus, object status)
         {
             object dtm = device.EndGetObjectPointer(device.BeginGetObjectPointer(clsGuid.GetGuid(), null, null));
             object address = dtm.GetType().GetProperty("Address").GetValue(dtm);
-            dtm.GetType().Assembly.GetType("StandInDtms.HartBus").GetMethod("SetStatus").Invoke(null, new[] { address, status });
+            dtm.GetType().Assembly.GetType("StandInDtms." + bus).GetMethod("SetStatus").Invoke(null, new[] { address, status });
             device.BeginReleaseObjectPointer(clsGuid.GetGuid(), null, null);
         }
 
         /// <summary>One diagnosis update of the kernel per status byte; the states it reports for the device.</summary>
-        QuaneVelDiagnosisDataItem[] Run(IQuaneVelProjectNode device, params byte[] statuses)
+        QuaneVelDiagnosisDataItem[] Run(IQuaneVelProjectNode device, params byte[] statuses) { return Run(device, "HartBus", statuses.Cast<object>().ToArray()); }
+
+        QuaneVelDiagnosisDataItem[] Run(IQuaneVelProjectNode device, string bus, object[] statuses)
         {
             return statuses.Select(b =>
             {
-                SetStatus(device, b);
+                SetStatus(device, bus, b);
                 QuaneVelDiagnosisDataItem item = null;
                 EventHandler<QuaneVelEventDiagnosisDataItemArgs> h = (s, e) => { if (e.DataItem.Node == device) item = e.DataItem; };
                 m_Kernel.Diagnosis.ProjectNodeDiagnosisUpdateEvent += h;
@@ -60,6 +62,14 @@ namespace PWDO_FDT.DiagnosisScan.Tests
         {
             IQuaneVelProjectNode dev = Add(Add(null, "HART Gateway").Children.Single(), "HART Device");
             Assert.Equal(new[] { QuaneVelEnumProjectNodeDiagnosisState.OK, QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired }, States(Run(dev, 0x00, 0x10)));
+            Assert.Equal(QuaneVelEnumProjectNodeDiagnosisSource.Protocol, ((IQuaneVelProjectNodeDiagnosis)dev).DiagnosisSource);
+        }
+
+        [Fact]
+        public void ProfibusPaDiagnosisOverTheGatewayChannelGivesTheDeviceState()
+        {
+            IQuaneVelProjectNode dev = Add(Add(null, "Profibus Gateway").Children.Single(), "PA Device");
+            Assert.Equal(new[] { QuaneVelEnumProjectNodeDiagnosisState.OK, QuaneVelEnumProjectNodeDiagnosisState.Failure }, States(Run(dev, "ProfibusBus", new object[] { 0u, 0x01000000u })));
             Assert.Equal(QuaneVelEnumProjectNodeDiagnosisSource.Protocol, ((IQuaneVelProjectNodeDiagnosis)dev).DiagnosisSource);
         }
 
