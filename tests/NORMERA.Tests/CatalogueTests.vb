@@ -99,7 +99,7 @@ Public Class CatalogueTests
     <Fact>
     Public Sub DoubleClickAddsTheSelectedNodeToTheProject()
         Dim channel As IQuaneVelProjectNode = NewChannel()
-        Dim dev As IQuaneVelCatalogueNode = m_K.Catalogue.Collection.Last(Function(c) c.Visible AndAlso c.RequiredProtocols.Count > 0)
+        Dim dev As IQuaneVelCatalogueNode = m_K.Catalogue.Collection.Last(Function(c) c.Visible AndAlso c.RequiredProtocols.Count > 0 AndAlso c.RequiredProtocols(0).Id = channel.CatalogueObject.SupportedProtocols(0).Id)
         Dim ctrl As Control = Window("")
         ClickRow(ctrl, dev)
         Assert.Same(dev, m_F.WaitFor(Function() If(m_K.SelectedCatalogueNode Is dev, dev, Nothing)))
