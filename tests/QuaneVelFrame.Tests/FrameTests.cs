@@ -248,11 +248,17 @@ public class FrameTests : IClassFixture<FrameFixture>
         IQuaneVelProjectNode gw = m_Frame.Add(null, "HART Gateway");
         gw.EndSetTagname(gw.BeginSetTagname("", "GW_CMDLINE", null, null));
         Assert.True(a.EndSaveProject(a.BeginSaveProject("", file, false, null, null)));
-        string exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/QuaneVelFrame.exe"));
-        AppDomain domain = AppDomain.CreateDomain("frame2", null, new AppDomainSetup { ApplicationBase = Path.GetDirectoryName(exe) + Path.DirectorySeparatorChar });
-        FrameInDomain frame = (FrameInDomain)domain.CreateInstanceFromAndUnwrap(typeof(FrameInDomain).Assembly.Location, typeof(FrameInDomain).FullName);
-        frame.Start(exe, new[] { file });
+        FrameInDomain frame = FrameInDomain.Create(file);
         Assert.Equal(file + ":GW_CMDLINE,HART Channel 1", m_Frame.WaitFor(() => { string p = frame.Project(); return p.StartsWith(file) ? p : null; }, 120));
+    }
+
+    [Fact]
+    public void SaveOnAFreshStartAsksForTheFile()
+    {
+        FrameInDomain frame = FrameInDomain.Create();
+        Assert.NotNull(m_Frame.WaitFor(() => frame.Menu("&File", "&Save") ? "" : null, 120));
+        Assert.NotNull(m_Frame.WaitFor(() => frame.FileDialogShown() ? "" : null));
+        Assert.Empty(frame.Messages());
     }
 }
 
@@ -262,11 +268,48 @@ public class FrameTests : IClassFixture<FrameFixture>
 /// </summary>
 public class FrameInDomain : MarshalByRefObject
 {
+    private readonly List<string> m_Messages = new List<string>();
+
+    public static FrameInDomain Create(params string[] args)
+    {
+        string exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/QuaneVelFrame.exe"));
+        AppDomain domain = AppDomain.CreateDomain("frame" + Guid.NewGuid().ToString("N"), null, new AppDomainSetup { ApplicationBase = Path.GetDirectoryName(exe) + Path.DirectorySeparatorChar });
+        FrameInDomain frame = (FrameInDomain)domain.CreateInstanceFromAndUnwrap(typeof(FrameInDomain).Assembly.Location, typeof(FrameInDomain).FullName);
+        frame.Start(exe, args);
+        return frame;
+    }
+
+    /// <summary>Starts the program; its message boxes are answered OK and recorded (the kernel starts after the window is shown).</summary>
     public void Start(string exe, string[] args)
     {
         Thread t = new Thread(() => AppDomain.CurrentDomain.ExecuteAssembly(exe, args)) { IsBackground = true };
         t.SetApartmentState(ApartmentState.STA);
         t.Start();
+        IQuaneVelUIKernel ui = null;
+        for (int i = 0; i < 1200 && (ui = Main()) == null; i++) Thread.Sleep(50);
+        ui.ShowMessageBoxValidEvent += (s, e) => { lock (m_Messages) m_Messages.Add(e.Message); e.MsgReturn = QuaneVelEnumMessageReturn.Ok; e.Cancel = true; };
+    }
+
+    private static IQuaneVelUIKernel Main() => Application.OpenForms.OfType<IQuaneVelUIKernel>().FirstOrDefault();
+
+    public string[] Messages() { lock (m_Messages) return m_Messages.ToArray(); }
+
+    /// <summary>Chooses the frame menu entry once its top menu is enabled (the kernel is up); false before.</summary>
+    public bool Menu(string top, string entry)
+    {
+        Form f = (Form)Main();
+        return (bool)f.Invoke(new Func<bool>(() =>
+        {
+            ToolStripMenuItem m = f.MainMenuStrip.Items.Cast<ToolStripMenuItem>().First(i => i.Text == top);
+            if (m.Enabled) m.DropDownItems.Cast<ToolStripItem>().First(i => i.Text == entry).PerformClick();
+            return m.Enabled;
+        }));
+    }
+
+    public bool FileDialogShown()
+    {
+        Form f = (Form)Main();
+        return (bool)f.Invoke(new Func<bool>(() => Application.OpenForms.Cast<Form>().Any(d => d.Visible && d.GetType().Name == "DialogForm")));
     }
 
     /// <summary>The opened project's name and its nodes' tags, "" while the frame has no project.</summary>

@@ -10,10 +10,10 @@ namespace PWUtil5
    /// </summary>
    public static class clsFile
    {
-      /// <summary>Endung ohne Punkt, z.B. "PW5".</summary>
+      /// <summary>Endung ohne Punkt, z.B. "PW5"; "" auch für Nothing (ein neues Projekt hat noch keinen Namen).</summary>
       public static string GetExtension(string filename)
       {
-         string ext = Path.GetExtension(filename);
+         string ext = Path.GetExtension(filename) ?? "";
          return ext.StartsWith(".") ? ext.Substring(1) : ext;
       }
 
