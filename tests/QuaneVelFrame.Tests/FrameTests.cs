@@ -260,6 +260,18 @@ public class FrameTests : IClassFixture<FrameFixture>
         Assert.NotNull(m_Frame.WaitFor(() => frame.FileDialogShown() ? "" : null));
         Assert.Empty(frame.Messages());
     }
+
+    [Fact]
+    public void ToolsMenuOpensTheUserOptionsPage()
+    {
+        IQuaneVelUIKernel ui = m_Frame.Main;
+        object ua = ((PWID.Intern.Interfaces.IQuaneVelKernelInt)ui.QuaneVelKernel).UserAuthentication;
+        m_Frame.Menu("&Tools", "&User administration ...");
+        IQuaneVelWindow wnd = m_Frame.WaitFor(() => ui.WindowCollection.FirstOrDefault(w => w.Source == ua));
+        Assert.NotNull(wnd);
+        Assert.Equal("ctrlOptions", m_Frame.OnGui(() => ((Control)wnd).Controls[0].GetType().Name));
+        Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+    }
 }
 
 /// <summary>
