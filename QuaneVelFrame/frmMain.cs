@@ -198,6 +198,8 @@ namespace QuaneVelFrame
             foreach (IQuaneVelAddinKernel addin in AddinList())
             {
                 IQuaneVelAddinKernel a = addin;
+                // Only add-ins that name an About page get an entry.
+                if (!(a is IQuaneVelControlInformation ci) || ci.EndGetUserInterfaceInfo(ci.BeginGetUserInterfaceInfo(QuaneVelEnumUserinterfaceType.About, "", null, null)) == null) continue;
                 m_Help.DropDownItems.Add("About " + ((IQuaneVelInfomation)a).Name, null, (s, e) => BeginShowModalWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)a, QuaneVelEnumUserinterfaceType.About, "", null, null, null));
             }
         }

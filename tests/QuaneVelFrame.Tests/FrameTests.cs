@@ -272,6 +272,14 @@ public class FrameTests : IClassFixture<FrameFixture>
         Assert.Equal("ctrlOptions", m_Frame.OnGui(() => ((Control)wnd).Controls[0].GetType().Name));
         Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
     }
+
+    [Fact]
+    public void HelpMenuListsOnlyTheAddinsWithAnAboutPage()
+    {
+        string[] items = m_Frame.OnGui(() => ((ToolStripMenuItem)m_Frame.Main.MainMenuStrip.Items[3]).DropDownItems.Cast<ToolStripItem>().Select(i => i.Text).ToArray());
+        Assert.Contains("About Project view", items);
+        Assert.Empty(items.Intersect(new[] { "About Trace-Monitor", "About Gerätekatalog", "About Fehlermeldungen" }));
+    }
 }
 
 /// <summary>
