@@ -99,7 +99,8 @@ namespace QuaneVelFrame
                 m_StatusText.Text = m_PWBO.UserName;
             });
             InitialiseFinishedEvent?.Invoke(this, new QuaneVelEventBaseArgs());
-            string file = m_Args.FirstOrDefault(a => !a.StartsWith("/") || File.Exists(a));
+            // A switch is "/" and a name, maybe with "=value" (/INITDB, /TEMPLATE=..); an absolute path is a file.
+            string file = m_Args.FirstOrDefault(a => !System.Text.RegularExpressions.Regex.IsMatch(a, @"^/\w+(=|$)"));
             string template = m_Args.Where(a => a.ToUpper().StartsWith("/TEMPLATE=")).Select(a => a.Substring(10)).FirstOrDefault();
             if (file != null) m_PWBO.BeginOpenProject(clsGuid.GetGuid(false), Path.GetFullPath(file), QuaneVelEnumSaveMode.AskForSave, ProjectDone, null);
             else if (template != null) m_PWBO.BeginOpenTemplate(clsGuid.GetGuid(false), Path.GetFullPath(template), QuaneVelEnumSaveMode.AskForSave, ProjectDone, null);

@@ -253,6 +253,14 @@ public class FrameTests : IClassFixture<FrameFixture>
     }
 
     [Fact]
+    public void MissingProjectFileWithAnAbsolutePathIsReported()
+    {
+        string file = Path.Combine(Path.GetTempPath(), "frame_missing_" + Guid.NewGuid().ToString("N") + ".PW5");
+        FrameInDomain frame = FrameInDomain.Create(file);
+        Assert.Contains("<" + file + ">", m_Frame.WaitFor(() => frame.Messages().FirstOrDefault(), 120) ?? "no message");
+    }
+
+    [Fact]
     public void SaveOnAFreshStartAsksForTheFile()
     {
         FrameInDomain frame = FrameInDomain.Create();
