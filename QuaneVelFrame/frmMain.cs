@@ -99,7 +99,8 @@ namespace QuaneVelFrame
                 m_StatusText.Text = m_PWBO.UserName;
             });
             InitialiseFinishedEvent?.Invoke(this, new QuaneVelEventBaseArgs());
-            string file = m_Args.FirstOrDefault(a => !a.StartsWith("/") || File.Exists(a));
+            // A switch is "/" and a name, maybe with "=value" (/INITDB, /TEMPLATE=..); an absolute path is a file.
+            string file = m_Args.FirstOrDefault(a => !System.Text.RegularExpressions.Regex.IsMatch(a, @"^/\w+(=|$)"));
             string template = m_Args.Where(a => a.ToUpper().StartsWith("/TEMPLATE=")).Select(a => a.Substring(10)).FirstOrDefault();
             if (file != null) m_PWBO.BeginOpenProject(clsGuid.GetGuid(false), Path.GetFullPath(file), QuaneVelEnumSaveMode.AskForSave, ProjectDone, null);
             else if (template != null) m_PWBO.BeginOpenTemplate(clsGuid.GetGuid(false), Path.GetFullPath(template), QuaneVelEnumSaveMode.AskForSave, ProjectDone, null);
@@ -177,6 +178,8 @@ namespace QuaneVelFrame
         {
             top.DropDownItems.Clear();
             top.DropDownItems.AddRange(MenuItems(typ, null).ToArray());
+            // The user options page (roles, passwords) of the kernel's user authentication.
+            if (top == m_Tools) top.DropDownItems.Add("&User administration ...", null, (s, e) => BeginShowModalWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)m_PWBO.UserAuthentication, QuaneVelEnumUserinterfaceType.Options, "", null, null, null));
         }
 
         /// <summary>
@@ -196,6 +199,8 @@ namespace QuaneVelFrame
             foreach (IQuaneVelAddinKernel addin in AddinList())
             {
                 IQuaneVelAddinKernel a = addin;
+                // Only add-ins that name an About page get an entry.
+                if (!(a is IQuaneVelControlInformation ci) || ci.EndGetUserInterfaceInfo(ci.BeginGetUserInterfaceInfo(QuaneVelEnumUserinterfaceType.About, "", null, null)) == null) continue;
                 m_Help.DropDownItems.Add("About " + ((IQuaneVelInfomation)a).Name, null, (s, e) => BeginShowModalWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)a, QuaneVelEnumUserinterfaceType.About, "", null, null, null));
             }
         }
