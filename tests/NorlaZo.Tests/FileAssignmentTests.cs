@@ -3,6 +3,7 @@ using System.Linq;
 using System.Windows.Forms;
 using Microsoft.Win32;
 using NorlaZo.Controls;
+using NorlaZo.Forms;
 using Xunit;
 
 namespace NorlaZo.Tests
@@ -44,6 +45,17 @@ namespace NorlaZo.Tests
 
             Assert.Null(Registry.ClassesRoot.OpenSubKey("PW5"));
             Assert.True(Radio(NewControl(), "rdAssingNothing").Checked);
+        }
+
+        [Fact]
+        public void ShownWindowKeepsEachRowsButtonsInsideTheRow()
+        {
+            using (frmMain form = new frmMain())
+            {
+                form.Show();
+                foreach (ctrlFileAssignment row in form.Controls.OfType<ctrlFileAssignment>())
+                    Assert.True(row.ClientRectangle.Contains(Radio(row, "rdAssignPW5").Bounds), row.Text);
+            }
         }
     }
 }
