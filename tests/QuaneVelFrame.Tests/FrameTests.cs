@@ -136,6 +136,12 @@ public class FrameTests : IClassFixture<FrameFixture>
     }
 
     [Fact]
+    public void NorlaZoSeesTheStartedFrameAsVersion5()
+    {
+        Assert.True(NorlaZo.Classes.clsQuaneVelInfo.PW5Installed);
+    }
+
+    [Fact]
     public void ProgramParameterHidesMenuBar()
     {
         IQuaneVelProgramParameter p = m_Frame.Main.ProgramParameter;
