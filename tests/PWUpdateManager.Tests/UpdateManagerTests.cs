@@ -1,13 +1,14 @@
 using System;
 using System.CodeDom.Compiler;
+using System.Diagnostics;
 using System.IO;
 using System.Reflection;
 using System.Runtime.Remoting.Messaging;
 using System.Runtime.Remoting.Proxies;
 using System.Threading;
+using Ionic.Zip;
 using Microsoft.CSharp;
 using PWBO.UpdateManager;
-using PWBO.UpdateManager.Classes;
 using PWID.Enumerations;
 using PWID.Exceptions;
 using PWID.Interfaces;
@@ -36,12 +37,19 @@ namespace PWUpdateManager.Tests
 
         const string CID = "{0A1B2C3D-0000-4000-8000-000000000001}";
 
+        // The package's setup.exe writes this file.
+        static readonly string StubRan = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+
         static IQuaneVelUpdateManager NewManager()
         {
             string root = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
             string data = Path.Combine(root, "UpdateManager");
             Directory.CreateDirectory(Path.Combine(data, "Files"));
-            File.WriteAllText(Path.Combine(data, "Files", "pkg.zip"), "");
+            string stub = Path.Combine(root, "setup.exe");
+            CompilerResults cr = new CSharpCodeProvider().CompileAssemblyFromSource(new CompilerParameters { GenerateExecutable = true, OutputAssembly = stub },
+                "class P { static void Main() { System.IO.File.WriteAllText(@\"" + StubRan + "\", \"\"); } }");
+            Assert.Empty(cr.Errors);
+            using (ZipFile zip = new ZipFile()) { zip.AddFile(stub, ""); zip.Save(Path.Combine(data, "Files", "pkg.zip")); }
             File.WriteAllText(Path.Combine(data, "demo.pwupd"),
                 "<PWUPDATEMANAGER_DESCRIPTION><COMPONENT Id=\"" + CID + "\" Type=\"Download\" Caption=\"Demo\" />" +
                 "<LOCALINSTALL LocalFile=\"pkg.zip\" /><INSTALL Stub=\"setup.exe\" RequiresAdminRights=\"No\" /></PWUPDATEMANAGER_DESCRIPTION>");
@@ -64,23 +72,26 @@ namespace PWUpdateManager.Tests
             Assert.Null(um.GetUpdateInfo(QuaneVelEnumUpdateInfoType.Download, "x"));
         }
 
-        [Fact]
-        public void RefusesSecondInstallWhileOneRuns()
+        static void XDoTool(string args)
         {
-            // An installer program that takes three seconds, where clsInstaller looks for it.
-            string exe = Path.Combine(Path.GetDirectoryName(typeof(clsInstaller).Assembly.Location), "PWUpdateInstaller.exe");
-            CompilerResults cr = new CSharpCodeProvider().CompileAssemblyFromSource(new CompilerParameters { GenerateExecutable = true, OutputAssembly = exe },
-                "class P { static void Main() { System.Threading.Thread.Sleep(3000); } }");
-            Assert.Empty(cr.Errors);
+            using (Process x = Process.Start(new ProcessStartInfo("xdotool", args) { UseShellExecute = false }))
+                x.WaitForExit(60000);
+        }
 
+        [Fact]
+        public void InstallerRunsThePackageStubAndASecondInstallIsRefusedMeanwhile()
+        {
             IQuaneVelUpdateManager um = NewManager();
             IQuaneVelUpdateInfo package = um.Collection[0];
 
+            // The installer (PWUpdateInstaller.exe) ends on its "completed" message, after the stub has run.
             IAsyncResult first = um.BeginInstall(package, null, null);
-            Thread.Sleep(500);
+            XDoTool("search --sync --name \"^PWUpdateInstaller$\"");
             IAsyncResult second = um.BeginInstall(package, null, null);
-
             Assert.Throws<QuaneVelExceptionFunctionAlreadyRunning>(() => um.EndInstall(second));
+            Assert.True(File.Exists(StubRan));
+
+            XDoTool("search --name \"^OK$\" mousemove --window %1 10 10 click 1");
             um.EndInstall(first);
         }
     }

@@ -1,10 +1,14 @@
 using System;
+using System.CodeDom.Compiler;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
+using Ionic.Zip;
+using Microsoft.CSharp;
 using PWID.Classes;
 using PWID.Enumerations;
 using PWID.EventArgs;
@@ -24,12 +28,27 @@ public class FrameFixture : IDisposable
     public readonly List<string> ModalWindows = new List<string>();
     public readonly ManualResetEvent Started = new ManualResetEvent(false);
     public const string BadAddin = "{00000000-0000-0000-0000-00000000BAD0}";
+    public readonly string UpdateStubRan = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
 
     public FrameFixture()
     {
         string path = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/"));
+        // The update manager switch as on a fresh install.
+        using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(clsSystemInformation.CREGPATH + "PWBO"))
+            k.DeleteValue("UpdateManager", false);
         clsRegistryData.Apply(Path.Combine(path, "QuaneVelFrame.reg"), path);
         Directory.CreateDirectory(new clsSystemInformation().CommonAppSettingsPath);
+        // Two update packages for the kernel's update manager, which reads them at start; their setup.exe writes UpdateStubRan.
+        string updates = Path.Combine(new clsSystemInformation().CommonAppSettingsPath, "UpdateManager");
+        if (Directory.Exists(updates)) Directory.Delete(updates, true);
+        Directory.CreateDirectory(Path.Combine(updates, "Files"));
+        string stub = Path.Combine(updates, "setup.exe");
+        new CSharpCodeProvider().CompileAssemblyFromSource(new CompilerParameters { GenerateExecutable = true, OutputAssembly = stub },
+            "class P { static void Main() { System.IO.File.WriteAllText(@\"" + UpdateStubRan + "\", \"\"); } }");
+        using (ZipFile zip = new ZipFile()) { zip.AddFile(stub, ""); zip.Save(Path.Combine(updates, "Files", "pkg.zip")); }
+        foreach (string n in new[] { "A", "B" })
+            File.WriteAllText(Path.Combine(updates, n + ".pwupd"), "<PWUPDATEMANAGER_DESCRIPTION><COMPONENT Id=\"" + n + "\" Type=\"Download\" Caption=\"Package " + n + "\" />" +
+                "<LOCALINSTALL LocalFile=\"pkg.zip\" /><INSTALL Stub=\"setup.exe\" RequiresAdminRights=\"No\" /></PWUPDATEMANAGER_DESCRIPTION>");
         // An add-in registered with a bad path, for the time of the start.
         using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(clsSystemInformation.CREGPATH + "PWADDIN\\" + BadAddin))
         {
@@ -139,6 +158,20 @@ public class FrameTests : IClassFixture<FrameFixture>
     public void NorlaZoSeesTheStartedFrameAsVersion5()
     {
         Assert.True(NorlaZo.Classes.clsQuaneVelInfo.PW5Installed);
+    }
+
+    [Fact]
+    public void UpdateManagerListsThePackagesAndInstallsOneWithTheInstaller()
+    {
+        IQuaneVelUpdateManager um = m_Frame.Main.QuaneVelKernel.UpdateManager;
+        Assert.Equal("A,B", string.Join(",", um.Collection.Select(p => p.TypeId).OrderBy(p => p)));
+        IAsyncResult ar = um.BeginInstall(um.Collection.First(), null, null);
+        // The installer ends on its "completed" message; the user presses OK.
+        foreach (string args in new[] { "search --sync --name \"^PWUpdateInstaller$\"", "search --name \"^OK$\" mousemove --window %1 10 10 click 1" })
+            using (Process x = Process.Start(new ProcessStartInfo("xdotool", args) { UseShellExecute = false }))
+                x.WaitForExit(60000);
+        um.EndInstall(ar);
+        Assert.True(File.Exists(m_Frame.UpdateStubRan));
     }
 
     [Fact]
