@@ -2,6 +2,9 @@ using System;
 using System.Collections.ObjectModel;
 using System.Linq;
 using System.Threading;
+using System.Windows.Forms;
+using C1.Win.C1FlexGrid;
+using PWDiagnosisDeviceStateManager.BusinessObjects;
 using PWID.Exceptions;
 using PWID.Classes;
 using PWID.Enumerations;
@@ -19,7 +22,8 @@ namespace PWDO_FDT.DiagnosisScan.Tests
     public class StandInDtmDiagnosisTests : IClassFixture<DeviceObjectFixture>
     {
         readonly IQuaneVelKernel m_Kernel;
-        public StandInDtmDiagnosisTests(DeviceObjectFixture f) { m_Kernel = f.Kernel; }
+        readonly DeviceObjectFixture m_F;
+        public StandInDtmDiagnosisTests(DeviceObjectFixture f) { m_F = f; m_Kernel = f.Kernel; }
 
         IQuaneVelProjectNode Add(IQuaneVelProjectNode parent, string name)
         {
@@ -92,17 +96,27 @@ namespace PWDO_FDT.DiagnosisScan.Tests
             Assert.False(m_Kernel.Diagnosis.Active);
         }
 
+        /// <summary>View, Device State Manager in the started frame: the device ticked in its grid is read, Status and Timestamp follow the bus.</summary>
         [Fact]
-        public void DeviceStateManagerShowsTheStateFromTheKernel()
+        public void DeviceStateManagerReadsTheTickedDevice()
         {
             IQuaneVelProjectNode dev = Add(Add(null, "HART Gateway").Children.Single(), "HART Device");
-            var manager = new PWDiagnosisDeviceStateManager.BusinessObjects.Manager(null, m_Kernel, null);
-            PWDiagnosisDeviceStateManager.BusinessObjects.PWNode shown = null;
-            manager.DoRefreshEvent = (n, byUpdate) => { if (byUpdate) shown = n; };
-            Run(dev, 0x10);
-            Assert.Same(dev, shown.ProjectNode);
-            Assert.Equal(PWDiagnosisDeviceStateManager.BusinessObjects.DiagnosisStatePriority.MaintenanceRequired, shown.DiagnosisStatePriority);
-            manager.Dispose();
+            SetStatus(dev, 0x10);
+            Func<Func<object>, object> gui = f => m_F.Main.Invoke(f);
+            gui(() => { ((ToolStripMenuItem)m_F.Main.MainMenuStrip.Items.Cast<ToolStripItem>().First(i => i.Text == "&View")).DropDownItems.Cast<ToolStripItem>().First(i => i.Text == "Device State Manager").PerformClick(); return null; });
+            Control form = null;
+            for (int i = 0; i < 300 && form == null; i++, Thread.Sleep(100))
+                form = (Control)gui(() => m_F.Main.WindowCollection.Where(w => w.UiTypInfo == "###PWDIAGNOSTICSCANPLUGINLOADVIAVIEMENU###").Select(w => ((Control)w).Controls[0]).FirstOrDefault());
+            Assert.NotNull(form);
+            var grid = (C1FlexGrid)form.Controls.Find("gridTree", true).Single();
+            int row = (int)gui(() => grid.Rows.Cast<Row>().Single(r => (r.UserData as PWNode)?.ProjectNode == dev).Index);
+            // Begun, not waited for: with no device selected the window shows a message box.
+            m_F.Main.BeginInvoke((MethodInvoker)(() => { grid.SetCellCheck(row, grid.Cols["SELECTED"].Index, CheckEnum.Checked); ((Button)form.Controls.Find("bReadDeviceState", true).Single()).PerformClick(); }));
+            object state = null;
+            for (int i = 0; i < 300 && !Equals(state, (int)QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired); i++, Thread.Sleep(100))
+                state = gui(() => grid[row, "STATUS_SORT"]);
+            Assert.Equal((int)QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired, state);
+            Assert.IsType<DateTime>(gui(() => grid[row, "TIMESTAMP"]));
         }
     }
 }

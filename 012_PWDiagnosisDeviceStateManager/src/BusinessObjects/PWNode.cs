@@ -102,7 +102,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 			{
 				// a node will get children if it is diagnosis capable or a 
 				// device dtm. otherwise it will contain no further info
-				if (node is IQuaneVelProjectNodeDiagnosis || node.NodeTyp == QuaneVelEnumProjectNodeTyp.Device || node.NodeTyp == QuaneVelEnumProjectNodeTyp.Channel)
+				if (node is IQuaneVelProjectNodeDiagnosis || node.NodeTyp == QuaneVelEnumProjectNodeTyp.Module || node.NodeTyp == QuaneVelEnumProjectNodeTyp.Channel)
 					m_Children.Add(new PWNode(node));
 			}
 			// List.Sort uses IComparable<PWNode>, so children are ordered by SortIndex rather than
@@ -139,7 +139,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 			get
 			{
 				bool Result = false;
-				if (Type == QuaneVelEnumProjectNodeTyp.HOST_PC)
+				if (Type == QuaneVelEnumProjectNodeTyp.Device)
 					Result = true;
 
 				return Result;
@@ -279,9 +279,9 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 			get { return m_Selected; }
 			set
 			{
-				// Device_Main nodes ignore selection. The root node has no project node, so Type
-				// reports Device_Main and the root cannot be selected either.
-				if (this.Type != QuaneVelEnumProjectNodeTyp.Device)
+				// Modular device nodes ignore selection. The root node has no project node, so Type
+				// reports Module and the root cannot be selected either.
+				if (this.Type != QuaneVelEnumProjectNodeTyp.Module)
 					if (m_Selected != value)
 					{
 						m_Selected = value;
@@ -414,8 +414,8 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 		{
 			get
 			{
-				// With no project node, Device_Main is returned rather than HOST_PC.
-				QuaneVelEnumProjectNodeTyp Result = QuaneVelEnumProjectNodeTyp.Device;
+				// With no project node, Module is returned rather than Device.
+				QuaneVelEnumProjectNodeTyp Result = QuaneVelEnumProjectNodeTyp.Module;
 
 				if (m_ProjectNode != null)
 					Result = m_ProjectNode.NodeTyp;
@@ -531,7 +531,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 						// Only the first parent is considered. If it is a device, its own first
 						// parent is used as the host whose supported protocols decide.
 						ParentProject = this.ProjectNode.Parents[0];
-						if (ParentProject.NodeTyp == QuaneVelEnumProjectNodeTyp.Device && m_ProjectNode.NodeTyp != QuaneVelEnumProjectNodeTyp.Channel)
+						if (ParentProject.NodeTyp == QuaneVelEnumProjectNodeTyp.Module)
 							ParentProject = ParentProject.Parents[0];
 						SuppProtocols = ParentProject.CatalogueObject.SupportedProtocols;
 						
