@@ -153,9 +153,14 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
     {
         IQuaneVelProjectNode dev = m_F.Add(m_F.Add(null, true, "GW_RENAME").Children.Single(), false, "OLD_TAG");
         m_F.Select(dev);
+        // A slow second click on the selected device's tag cell opens the editor.
+        BindingFlags nonpublic = BindingFlags.NonPublic | BindingFlags.Instance;
+        System.Drawing.Rectangle rc = m_F.Ui(() => (System.Drawing.Rectangle)typeof(C1FlexGrid).GetMethod("CellRect", nonpublic).Invoke(m_F.Grid, new object[] { m_F.Row(dev.Id), 0 }));
+        for (int i = 0; i < 2; i++)
+            m_F.Ui(() => typeof(Control).GetMethod("OnMouseDown", nonpublic).Invoke(m_F.Grid, new object[] { new MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0) }));
+        Assert.True(ProjectViewFixture.Wait(() => m_F.Ui(() => m_F.Grid.Editor != null)));
         m_F.Ui(() =>
         {
-            Assert.True(m_F.Grid.StartEditing(m_F.Row(dev.Id), 0));
             m_F.Grid.Editor.Text = "NEW_TAG";
             m_F.Grid.FinishEditing(false);
             return true;

@@ -744,7 +744,7 @@ namespace PWPROJECT3
                     if (gridData.Rows[cnt].Node.Children > 1)
                     {
                         IQuaneVelProjectNode node = m_Source.PWBO.Project.GetProjectNode((string)gridData[cnt + 1, CCOL_NODEID]);
-                        if ((node != null) && (node.NodeTyp == QuaneVelEnumProjectNodeTyp.Module))
+                        if ((node != null) && (node.NodeTyp == QuaneVelEnumProjectNodeTyp.Device))
                         {
                             gridData.Rows[cnt].Node.Sort(m_SortOrder, iSortCol, iSortCol);
                         }
@@ -1109,7 +1109,7 @@ namespace PWPROJECT3
                     id = node.Id;
                     gridData[hitrow, CCOL_NODEID] = (object)id;
                     string parentName = "";
-                    if (node.NodeTyp == QuaneVelEnumProjectNodeTyp.Module && node.Parents != null && node.Parents.Count > 0)
+                    if (node.NodeTyp == QuaneVelEnumProjectNodeTyp.Device && node.Parents != null && node.Parents.Count > 0)
                     {
                         parentName = node.Parents[0].Caption;
                     }

@@ -899,11 +899,11 @@ namespace PWPROJECT3
             m_StartRowEditor = false;
             hitRow = gridData.HitTest(new Point(e.X, e.Y));
             // A slow second click on the tag cell of the row that was already clicked arms the
-            // rename editor. The node must also be the current selection and a module.
+            // rename editor. The node must also be the current selection and a device.
             if (e.Button == MouseButtons.Left && hitRow.Row > 0 && hitRow.Column == 0 && m_LastClickedRow == hitRow.Row) // clicked on relevant cell only
             {
                 projectnode = m_Source.PWBO.Project.GetProjectNode((string)gridData[hitRow.Row, CCOL_NODEID]);
-                if (projectnode != null && projectnode == m_Source.PWBO.SelectedProjectNode && projectnode.NodeTyp == QuaneVelEnumProjectNodeTyp.Module) // fieldbus device (no channels)
+                if (projectnode != null && projectnode == m_Source.PWBO.SelectedProjectNode && projectnode.NodeTyp == QuaneVelEnumProjectNodeTyp.Device) // fieldbus device (no channels)
                 {
                     m_StartRowEditor = true;
                     m_EditTimer.Start();
@@ -941,12 +941,12 @@ namespace PWPROJECT3
             {
                 for (int sortrow = 1; sortrow < gridData.Rows.Count; sortrow++)
                 {
-                    // In tree view only the children of nodes whose first child is a module are
+                    // In tree view only the children of nodes whose first child is a device are
                     // sorted, so channel order and tree structure are kept.
                     if (gridData.Rows[sortrow].Node.Children > 0)
                     {
                         IQuaneVelProjectNode projnode = m_Source.PWBO.Project.GetProjectNode((string)gridData[sortrow + 1, CCOL_NODEID]);
-                        if ((projnode != null) && (projnode.NodeTyp == QuaneVelEnumProjectNodeTyp.Module))
+                        if ((projnode != null) && (projnode.NodeTyp == QuaneVelEnumProjectNodeTyp.Device))
                         {
                             gridData.Rows[sortrow].Node.Sort(e.Order, col, col);
                         }
