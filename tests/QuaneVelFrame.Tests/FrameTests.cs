@@ -254,6 +254,17 @@ public class FrameTests : IClassFixture<FrameFixture>
         frame.Start(exe, new[] { file });
         Assert.Equal(file + ":GW_CMDLINE,HART Channel 1", m_Frame.WaitFor(() => { string p = frame.Project(); return p.StartsWith(file) ? p : null; }, 120));
     }
+
+    [Fact]
+    public void AddWithNoSelectedNodeAddsAtTheProjectRoot()
+    {
+        // As the catalogue's Hinzufuegen and double-click and the project view's add do while HOST PC is selected.
+        IQuaneVelProject p = m_Frame.Main.QuaneVelKernel.Project;
+        IQuaneVelCatalogueNode cat = m_Frame.Main.QuaneVelKernel.Catalogue.Collection.First(c => c.Name == "HART Gateway 2");
+        int count = p.Collection.Count(n => n.Parents.Count == 0);
+        Assert.NotEqual("", m_Frame.Main.Action.ProjectAddCatalogueNode(clsGuid.GetGuid(), null, cat));
+        Assert.NotNull(m_Frame.WaitFor(() => p.Collection.Count(n => n.Parents.Count == 0) > count ? p : null));
+    }
 }
 
 /// <summary>
