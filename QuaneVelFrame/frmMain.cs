@@ -32,7 +32,7 @@ namespace QuaneVelFrame
         private readonly ToolStripMenuItem m_Tools = new ToolStripMenuItem("&Tools");
         private readonly ToolStripMenuItem m_View = new ToolStripMenuItem("&View");
         private readonly ToolStripMenuItem m_Help = new ToolStripMenuItem("&Help");
-        private readonly TabControl m_Tabs = new TabControl { Dock = DockStyle.Fill };
+        private readonly TabControl m_Tabs = new TabControl { Dock = DockStyle.Fill, AllowDrop = true };
         private readonly StatusStrip m_Status = new StatusStrip();
         private readonly ToolStripStatusLabel m_StatusText = new ToolStripStatusLabel("Starting ...");
         private bool m_Terminated;
@@ -54,6 +54,8 @@ namespace QuaneVelFrame
             m_File.Enabled = false;
             m_Menu.Items.AddRange(new ToolStripItem[] { m_File, m_View, m_Tools, m_Help });
             m_Status.Items.Add(m_StatusText);
+            // While a node is dragged, the tab under the cursor comes to the front, so it can be dropped into another add-in's window.
+            m_Tabs.DragOver += (s, e) => { for (int i = 0; i < m_Tabs.TabCount; i++) if (m_Tabs.GetTabRect(i).Contains(m_Tabs.PointToClient(new System.Drawing.Point(e.X, e.Y)))) m_Tabs.SelectedIndex = i; };
             Controls.Add(m_Tabs);
             Controls.Add(m_Status);
             Controls.Add(m_Menu);

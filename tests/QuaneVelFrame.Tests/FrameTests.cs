@@ -265,6 +265,22 @@ public class FrameTests : IClassFixture<FrameFixture>
         Assert.NotEqual("", m_Frame.Main.Action.ProjectAddCatalogueNode(clsGuid.GetGuid(), null, cat));
         Assert.NotNull(m_Frame.WaitFor(() => p.Collection.Count(n => n.Parents.Count == 0) > count ? p : null));
     }
+
+    [Fact]
+    public void DraggingOverATabBringsItToTheFront()
+    {
+        IQuaneVelUIKernel ui = m_Frame.Main;
+        IQuaneVelWindow wnd = ui.GetWindow(ui.EndShowWindow(ui.BeginShowWindow("", new TestSource(), QuaneVelEnumUserinterfaceType.Others, "x", null, null)));
+        TabControl tabs = m_Frame.OnGui(() => m_Frame.Main.Controls.OfType<TabControl>().Single());
+        Assert.Equal(0, m_Frame.OnGui(() =>
+        {
+            Point p = tabs.PointToScreen(tabs.GetTabRect(0).Location + new Size(3, 3));
+            typeof(Control).GetMethod("OnDragOver", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .Invoke(tabs, new object[] { new DragEventArgs(new DataObject(DataFormats.Text, "id"), 1, p.X, p.Y, DragDropEffects.Move, DragDropEffects.None) });
+            return tabs.SelectedIndex;
+        }));
+        Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+    }
 }
 
 /// <summary>
