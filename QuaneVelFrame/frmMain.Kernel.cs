@@ -227,37 +227,64 @@ namespace QuaneVelFrame
         public QuaneVelEnumMessageReturn EndShowMessageBox(IAsyncResult asyncResult) => AsyncResultFactory.EndAction<QuaneVelEnumMessageReturn>(asyncResult);
 
         /// <summary>
-        /// The context menu of a project node: its own entries and the add-ins' device and project tree entries.
+        /// The context menu of a project node: its own entries as the node gives them (under their parents,
+        /// "-" a separator), its additional entries, its reports under Print, then the add-ins' device and
+        /// project tree entries.
         /// </summary>
         public IAsyncResult BeginShowDeviceMenu(string invokeid, IQuaneVelProjectNode node, AsyncCallback callback, object state)
         {
             return Run(callback, state, () =>
             {
-                List<ToolStripItem> items = new List<ToolStripItem>();
-                ReadOnlyCollection<QuaneVelMenuItem> own = null;
-                try { own = node.EndGetMenu(node.BeginGetMenu(QuaneVelEnumMenuTyp.Device, null, null)); } catch (Exception) { }
-                Invoke((MethodInvoker)delegate
-                {
-                    if (own != null)
-                        foreach (QuaneVelMenuItem mi in own)
-                        {
-                            QuaneVelMenuItem m = mi;
-                            items.Add(new ToolStripMenuItem(m.Caption, m.Icon?.ToBitmap(), (s, e) => DoProjectNodeAction(clsGuid.GetGuid(false), node, m.UiTyp, m.UiTypInfo)) { Checked = m.Checked, Enabled = m.Enabled });
-                        }
-                });
+                ReadOnlyCollection<QuaneVelMenuItem> own = NodeMenu(node, QuaneVelEnumMenuTyp.Device), additional = NodeMenu(node, QuaneVelEnumMenuTyp.DeviceAdditional), print = NodeMenu(node, QuaneVelEnumMenuTyp.Print);
                 List<ToolStripItem> addins = MenuItems(QuaneVelEnumMenuTyp.Device, node);
                 addins.AddRange(MenuItems(QuaneVelEnumMenuTyp.ProjectNavigationTreeProject, node));
                 addins.AddRange(MenuItems(QuaneVelEnumMenuTyp.ProjectTree, node));
                 Invoke((MethodInvoker)delegate
                 {
                     ContextMenuStrip cm = new ContextMenuStrip();
-                    cm.Items.AddRange(items.ToArray());
-                    if (addins.Count > 0 && items.Count > 0) cm.Items.Add(new ToolStripSeparator());
+                    AddNodeMenu(cm.Items, node, own, false);
+                    if (additional.Count > 0 && cm.Items.Count > 0) cm.Items.Add(new ToolStripSeparator());
+                    AddNodeMenu(cm.Items, node, additional, false);
+                    ToolStripMenuItem printmenu = new ToolStripMenuItem("&Print");
+                    AddNodeMenu(printmenu.DropDownItems, node, print, true);
+                    if (print.Count > 0) cm.Items.Add(printmenu);
+                    if (addins.Count > 0 && cm.Items.Count > 0) cm.Items.Add(new ToolStripSeparator());
                     cm.Items.AddRange(addins.ToArray());
                     cm.Show(Cursor.Position);
                 });
                 return true;
             });
+        }
+
+        private static ReadOnlyCollection<QuaneVelMenuItem> NodeMenu(IQuaneVelProjectNode node, QuaneVelEnumMenuTyp typ)
+        {
+            try { return node.EndGetMenu(node.BeginGetMenu(typ, null, null)) ?? new List<QuaneVelMenuItem>().AsReadOnly(); }
+            catch (Exception) { return new List<QuaneVelMenuItem>().AsReadOnly(); }
+        }
+
+        /// <summary>
+        /// A report opens the print window (PWID_UI_PRINTING, typinfo "report UI type|report typinfo", as a
+        /// print the DTM starts); any other entry is the node's action. An entry with entries below only opens.
+        /// </summary>
+        private void AddNodeMenu(ToolStripItemCollection to, IQuaneVelProjectNode node, ReadOnlyCollection<QuaneVelMenuItem> menu, bool print)
+        {
+            Dictionary<QuaneVelMenuItem, ToolStripMenuItem> map = new Dictionary<QuaneVelMenuItem, ToolStripMenuItem>();
+            foreach (QuaneVelMenuItem mi in menu)
+            {
+                QuaneVelMenuItem m = mi;
+                ToolStripMenuItem t = m.Caption == "-" ? null : new ToolStripMenuItem(m.Caption, m.Icon?.ToBitmap()) { Checked = m.Checked, Enabled = m.Enabled };
+                if (t != null)
+                {
+                    t.Click += (s, e) =>
+                    {
+                        if (t.HasDropDownItems) return;
+                        if (print) BeginShowWindow(clsGuid.GetGuid(false), node, QuaneVelEnumUserinterfaceType.PWID_UI_PRINTING, (int)m.UiTyp + "|" + m.UiTypInfo, null, null);
+                        else DoProjectNodeAction(clsGuid.GetGuid(false), node, m.UiTyp, m.UiTypInfo);
+                    };
+                    map[m] = t;
+                }
+                (m.Parent != null && map.ContainsKey(m.Parent) ? map[m.Parent].DropDownItems : to).Add(t ?? (ToolStripItem)new ToolStripSeparator());
+            }
         }
 
         /// <summary>

@@ -281,6 +281,25 @@ public class FrameTests : IClassFixture<FrameFixture>
         }));
         Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
     }
+
+    [Fact]
+    public void DeviceMenuKeepsTheNodesStructureAndItsReportOpensThePrintWindow()
+    {
+        IQuaneVelUIKernel ui = m_Frame.Main;
+        IQuaneVelProjectNode gw = m_Frame.Add(null, "HART Gateway");
+        Assert.True(AsyncResultFactory.EndActionBool(ui.BeginShowDeviceMenu("", gw, null, null)));
+        ContextMenuStrip cm = m_Frame.OnGui(() => ((List<WeakReference>)typeof(ToolStripManager).GetField("toolstrips", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).GetValue(null))
+            .Select(w => w.Target).OfType<ContextMenuStrip>().Last(c => c.Visible));
+        ToolStripItem[] items = m_Frame.OnGui(() => cm.Items.Cast<ToolStripItem>().ToArray());
+        Assert.DoesNotContain(items, i => i.Text == "-");
+        Assert.Contains(items, i => i is ToolStripSeparator);
+        Assert.Contains(items, i => i.Text != "&Print" && (i as ToolStripMenuItem)?.HasDropDownItems == true);
+        m_Frame.OnGui(() => { ((ToolStripMenuItem)items.Single(i => i.Text == "&Print")).DropDownItems[0].PerformClick(); cm.Close(); return true; });
+        IQuaneVelWindow wnd = m_Frame.WaitFor(() => ui.WindowCollection.FirstOrDefault(w => w.Source == gw && w.UiTyp == QuaneVelEnumUserinterfaceType.PWID_UI_PRINTING));
+        Assert.NotNull(wnd);
+        Assert.Contains(gw.Tagname, m_Frame.WaitFor(() => m_Frame.OnGui(() => ((Control)wnd).Controls[0].Controls.OfType<TextBox>().FirstOrDefault(t => t.Text != "")?.Text)));
+        Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+    }
 }
 
 /// <summary>

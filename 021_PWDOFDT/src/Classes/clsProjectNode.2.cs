@@ -577,6 +577,10 @@ namespace PWDO_FDT.Classes
 
                     switch (typ)
                     {
+                        case PWID.Enumerations.QuaneVelEnumUserinterfaceType.PWID_UI_PRINTING:
+                            // The print window of a report: typinfo "<report UI type>|<report typinfo>", as DoPrint gives it.
+                            ret = new PWID.Classes.QuaneVelUserInterfaceInformation(typeof(QuaneVel.Print.ctrlPWPrint).FullName, PWID.Enumerations.QuaneVelEnumWindowDisplayTyp.Docked, typ, typinfo);
+                            break;
                         case PWID.Enumerations.QuaneVelEnumUserinterfaceType.FDTUserControl:
                             // A plain user control request is redirected to the UI type and info
                             // of the device's default function.

@@ -14,11 +14,14 @@ namespace QuaneVel.Print
     /// </summary>
     public class ctrlPWPrint : ctrlPWBase
     {
-        private readonly IQuaneVelProjectNode m_Node;
+        private IQuaneVelProjectNode m_Node;
         private readonly QuaneVelEnumUserinterfaceType m_Type;
-        private readonly string m_TypInfo;
+        private string m_TypInfo;
         private readonly TextBox m_Text = new TextBox();
         private readonly Button m_Print = new Button();
+
+        /// <summary>The window the frame creates for the node's PWID_UI_PRINTING: node and typinfo come with the initialisation.</summary>
+        public ctrlPWPrint() : this(null, QuaneVelEnumUserinterfaceType.PWID_UI_PRINTING, null) { }
 
         public ctrlPWPrint(IQuaneVelProjectNode node, QuaneVelEnumUserinterfaceType type, string typinfo)
         {
@@ -38,6 +41,7 @@ namespace QuaneVel.Print
 
         protected override bool OnInitialized()
         {
+            if (m_Node == null) { m_Node = (IQuaneVelProjectNode)Source; m_TypInfo = UiTypInfo; }
             // typinfo "<UI type as int>|<typinfo>" (a print the DTM starts: "0|REPORTID=<id>") names the print stream's own type and typinfo
             string[] p = m_TypInfo.Split(new[] { '|' }, 2);
             QuaneVelEnumUserinterfaceType type = p.Length == 2 ? (QuaneVelEnumUserinterfaceType)int.Parse(p[0]) : m_Type;
