@@ -225,7 +225,7 @@ namespace QuaneVelFrame
 
         /// <summary>
         /// Closing asks PrepareUIKernelUnload and the kernel's save prompt (a new project with the save
-        /// prompt), then unloads the windows and add-ins and terminates the kernel.
+        /// prompt), then unloads the add-ins and the windows left and terminates the kernel.
         /// </summary>
         protected override void OnFormClosing(FormClosingEventArgs e)
         {
@@ -238,11 +238,12 @@ namespace QuaneVelFrame
             ThreadPool.QueueUserWorkItem(delegate
             {
                 if (m_PWBO.Project != null && !m_PWBO.EndNewProject(m_PWBO.BeginNewProject(clsGuid.GetGuid(false), "", QuaneVelEnumSaveMode.AskForSave, null, null))) return;
-                foreach (frmWindow w in WindowList()) if (!w.EndUnload(((IQuaneVelWindow)w).BeginUnload(clsGuid.GetGuid(false), null, null))) return;
+                // The add-ins first: they save which of their windows are open (and close them).
                 foreach (IQuaneVelAddinKernel a in AddinList())
                 {
                     try { a.EndUnload(a.BeginUnload(null, null)); } catch (Exception) { }
                 }
+                foreach (frmWindow w in WindowList()) if (!w.EndUnload(((IQuaneVelWindow)w).BeginUnload(clsGuid.GetGuid(false), null, null))) return;
                 m_PWBO.EndTerminate(m_PWBO.BeginTerminate(null, null));
                 BeginInvoke((MethodInvoker)delegate { m_Terminated = true; Close(); });
             });

@@ -24,6 +24,7 @@ namespace QuaneVelFrame
         internal bool Modal;
         internal Form Dialog;
         private bool m_Unloaded;
+        private readonly object m_UnloadLock = new object();
         private ProgressBar m_Progress;
         private Label m_State;
 
@@ -118,8 +119,9 @@ namespace QuaneVelFrame
             AsyncResult<bool> ar = new AsyncResult<bool>(callback, state);
             ThreadPool.QueueUserWorkItem(delegate
             {
-                bool ok = false;
-                try
+                bool ok = true;
+                // Two unloads at once (an add-in closing its window while the frame closes it at Exit): the second waits and finds it done.
+                try { lock (m_UnloadLock) if (!m_Unloaded)
                 {
                     QuaneVelEventCancelBaseArgs args = new QuaneVelEventCancelBaseArgs();
                     UnloadValidEvent?.Invoke(this, args);
@@ -131,7 +133,7 @@ namespace QuaneVelFrame
                         m_Main.Invoke((MethodInvoker)delegate { m_Main.RemoveWindow(this); });
                         UnloadEvent?.Invoke(this, new QuaneVelEventActionBaseArgs(invokeid, true, null));
                     }
-                }
+                } }
                 catch (Exception ex) { ar.SetAsCompleted(ex, false); return; }
                 ar.SetAsCompleted(ok, false);
             });

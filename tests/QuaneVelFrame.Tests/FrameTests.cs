@@ -300,6 +300,23 @@ public class FrameTests : IClassFixture<FrameFixture>
         Assert.Contains(gw.Tagname, m_Frame.WaitFor(() => m_Frame.OnGui(() => ((Control)wnd).Controls[0].Controls.OfType<TextBox>().FirstOrDefault(t => t.Text != "")?.Text)));
         Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
     }
+
+    private static FrameInDomain StartFrame(params string[] args)
+    {
+        string exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/QuaneVelFrame.exe"));
+        AppDomain domain = AppDomain.CreateDomain("frame" + Guid.NewGuid().ToString("N"), null, new AppDomainSetup { ApplicationBase = Path.GetDirectoryName(exe) + Path.DirectorySeparatorChar });
+        FrameInDomain frame = (FrameInDomain)domain.CreateInstanceFromAndUnwrap(typeof(FrameInDomain).Assembly.Location, typeof(FrameInDomain).FullName);
+        frame.Start(exe, args);
+        return frame;
+    }
+
+    [Fact]
+    public void ClipboardWindowOpenAtExitIsSavedToComeBack()
+    {
+        using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"Software\QuaneVel\QuaneVel 4.0\Settings"))
+            k.SetValue("frmClipboard", "0");
+        Assert.Equal("1", StartFrame().ExitWithClipboardOpen());
+    }
 }
 
 /// <summary>
@@ -313,6 +330,21 @@ public class FrameInDomain : MarshalByRefObject
         Thread t = new Thread(() => AppDomain.CurrentDomain.ExecuteAssembly(exe, args)) { IsBackground = true };
         t.SetApartmentState(ApartmentState.STA);
         t.Start();
+    }
+
+    /// <summary>Opens the clipboard (Tools menu) and exits as a user does; then the clipboard's saved window setting once the frame has closed.</summary>
+    public string ExitWithClipboardOpen()
+    {
+        frmMain main = null;
+        ToolStripItem clip = null;
+        for (int i = 0; i < 1200 && clip == null; i++, Thread.Sleep(100))
+            if ((main = Application.OpenForms.OfType<frmMain>().FirstOrDefault()) != null && main.IsHandleCreated)
+                clip = (ToolStripItem)main.Invoke(new Func<ToolStripItem>(() => ((ToolStripMenuItem)main.MainMenuStrip.Items[2]).DropDownItems.Cast<ToolStripItem>().FirstOrDefault(t => t.Text.Replace("&", "") == "Clipboard")));
+        main.Invoke((MethodInvoker)clip.PerformClick);
+        for (int i = 0; i < 300 && !main.WindowCollection.Any(w => w.Caption == "Clipboard"); i++) Thread.Sleep(100);
+        main.Invoke((MethodInvoker)main.Close);
+        for (int i = 0; i < 600 && !main.IsDisposed; i++) Thread.Sleep(100);
+        return main.IsDisposed ? PWUtil5.clsRegistry.GetSettingExt(@"Software\QuaneVel\QuaneVel 4.0\", "Settings", "frmClipboard", "0") : "the frame did not close";
     }
 
     /// <summary>The opened project's name and its nodes' tags, "" while the frame has no project.</summary>
