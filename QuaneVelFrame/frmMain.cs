@@ -100,7 +100,9 @@ namespace QuaneVelFrame
                 BuildHelpMenu();
                 m_StatusText.Text = m_PWBO.UserName;
             });
-            InitialiseFinishedEvent?.Invoke(this, new QuaneVelEventBaseArgs());
+            // A handler that fails (e.g. a window that can't be created) is reported; the start goes on.
+            foreach (EventHandler<QuaneVelEventBaseArgs> h in InitialiseFinishedEvent?.GetInvocationList() ?? new Delegate[0])
+                try { h(this, new QuaneVelEventBaseArgs()); } catch (Exception ex) { BeginShowMessageBox(clsGuid.GetGuid(false), m_PWBO, ex.GetBaseException().Message, Text, QuaneVelEnumMessageTypes.vbCritical, null, null); }
             string file = m_Args.FirstOrDefault(a => !a.StartsWith("/") || File.Exists(a));
             string template = m_Args.Where(a => a.ToUpper().StartsWith("/TEMPLATE=")).Select(a => a.Substring(10)).FirstOrDefault();
             if (file != null) m_PWBO.BeginOpenProject(clsGuid.GetGuid(false), Path.GetFullPath(file), QuaneVelEnumSaveMode.AskForSave, ProjectDone, null);

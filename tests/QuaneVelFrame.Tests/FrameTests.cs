@@ -317,6 +317,37 @@ public class FrameTests : IClassFixture<FrameFixture>
             k.SetValue("frmClipboard", "0");
         Assert.Equal("1", StartFrame().ExitWithClipboardOpen());
     }
+
+    [Fact]
+    public void WindowThatCannotBeCreatedIsReportedAndTheStartGoesOn()
+    {
+        // The device configuration wizard's WPF window does not load under Mono; the wizard reads the process's command line.
+        IQuaneVelAction a = m_Frame.Main.QuaneVelKernel.Action;
+        string file = Path.Combine(Path.GetTempPath(), "frame_exclusive_" + Guid.NewGuid().ToString("N") + ".PW5");
+        Assert.True(a.EndNewProject(a.BeginNewProject("", "", QuaneVelEnumSaveMode.noSave, null, null)));
+        Assert.True(a.EndSaveProject(a.BeginSaveProject("", file, false, null, null)));
+        string exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/QuaneVelFrame.exe"));
+        using (System.Diagnostics.Process p = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("mono", "\"" + exe + "\" /EXCLUSIVEADDIN /ADDIN={5F25B385-9066-4CEA-869C-7ED38A22EF80} /SANDBOX \"" + file + "\"") { UseShellExecute = false }))
+        {
+            try
+            {
+                // On the screen: the main window named after the opened project, the error in a message box under the product name.
+                Assert.NotNull(m_Frame.WaitFor(() => XWindows(Path.GetFileName(file)), 120));
+                Assert.NotNull(m_Frame.WaitFor(() => XWindows("^QuaneVel 5\\.0$")));
+            }
+            finally { p.Kill(); }
+        }
+    }
+
+    private static string XWindows(string name)
+    {
+        using (System.Diagnostics.Process x = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("xdotool", "search --name \"" + name + "\"") { UseShellExecute = false, RedirectStandardOutput = true }))
+        {
+            string ids = x.StandardOutput.ReadToEnd().Trim();
+            x.WaitForExit();
+            return ids == "" ? null : ids;
+        }
+    }
 }
 
 /// <summary>
