@@ -327,13 +327,14 @@ public class FrameTests : IClassFixture<FrameFixture>
         Assert.True(a.EndNewProject(a.BeginNewProject("", "", QuaneVelEnumSaveMode.noSave, null, null)));
         Assert.True(a.EndSaveProject(a.BeginSaveProject("", file, false, null, null)));
         string exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/QuaneVelFrame.exe"));
+        string[] named = (XWindows("^QuaneVel 5\\.0$") ?? "").Split('\n');
         using (System.Diagnostics.Process p = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("mono", "\"" + exe + "\" /EXCLUSIVEADDIN /ADDIN={5F25B385-9066-4CEA-869C-7ED38A22EF80} /SANDBOX \"" + file + "\"") { UseShellExecute = false }))
         {
             try
             {
-                // On the screen: the main window named after the opened project, the error in a message box under the product name.
+                // On the screen: the main window named after the opened project, then a new window under the product name: the error's message box.
                 Assert.NotNull(m_Frame.WaitFor(() => XWindows(Path.GetFileName(file)), 120));
-                Assert.NotNull(m_Frame.WaitFor(() => XWindows("^QuaneVel 5\\.0$")));
+                Assert.NotNull(m_Frame.WaitFor(() => (XWindows("^QuaneVel 5\\.0$") ?? "").Split('\n').Except(named).FirstOrDefault()));
             }
             finally { p.Kill(); }
         }
