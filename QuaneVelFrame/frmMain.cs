@@ -32,7 +32,7 @@ namespace QuaneVelFrame
         private readonly ToolStripMenuItem m_Tools = new ToolStripMenuItem("&Tools");
         private readonly ToolStripMenuItem m_View = new ToolStripMenuItem("&View");
         private readonly ToolStripMenuItem m_Help = new ToolStripMenuItem("&Help");
-        private readonly TabControl m_Tabs = new TabControl { Dock = DockStyle.Fill };
+        private readonly TabControl m_Tabs = new TabControl { Dock = DockStyle.Fill, AllowDrop = true };
         private readonly StatusStrip m_Status = new StatusStrip();
         private readonly ToolStripStatusLabel m_StatusText = new ToolStripStatusLabel("Starting ...");
         private bool m_Terminated;
@@ -54,6 +54,8 @@ namespace QuaneVelFrame
             m_File.Enabled = false;
             m_Menu.Items.AddRange(new ToolStripItem[] { m_File, m_View, m_Tools, m_Help });
             m_Status.Items.Add(m_StatusText);
+            // While a node is dragged, the tab under the cursor comes to the front, so it can be dropped into another add-in's window.
+            m_Tabs.DragOver += (s, e) => { for (int i = 0; i < m_Tabs.TabCount; i++) if (m_Tabs.GetTabRect(i).Contains(m_Tabs.PointToClient(new System.Drawing.Point(e.X, e.Y)))) m_Tabs.SelectedIndex = i; };
             Controls.Add(m_Tabs);
             Controls.Add(m_Status);
             Controls.Add(m_Menu);
@@ -98,7 +100,9 @@ namespace QuaneVelFrame
                 BuildHelpMenu();
                 m_StatusText.Text = m_PWBO.UserName;
             });
-            InitialiseFinishedEvent?.Invoke(this, new QuaneVelEventBaseArgs());
+            // A handler that fails (e.g. a window that can't be created) is reported; the start goes on.
+            foreach (EventHandler<QuaneVelEventBaseArgs> h in InitialiseFinishedEvent?.GetInvocationList() ?? new Delegate[0])
+                try { h(this, new QuaneVelEventBaseArgs()); } catch (Exception ex) { BeginShowMessageBox(clsGuid.GetGuid(false), m_PWBO, ex.GetBaseException().Message, Text, QuaneVelEnumMessageTypes.vbCritical, null, null); }
             // A switch is "/" and a name, maybe with "=value" (/INITDB, /TEMPLATE=..); an absolute path is a file.
             string file = m_Args.FirstOrDefault(a => !System.Text.RegularExpressions.Regex.IsMatch(a, @"^/\w+(=|$)"));
             string template = m_Args.Where(a => a.ToUpper().StartsWith("/TEMPLATE=")).Select(a => a.Substring(10)).FirstOrDefault();
@@ -228,7 +232,7 @@ namespace QuaneVelFrame
 
         /// <summary>
         /// Closing asks PrepareUIKernelUnload and the kernel's save prompt (a new project with the save
-        /// prompt), then unloads the windows and add-ins and terminates the kernel.
+        /// prompt), then unloads the add-ins and the windows left and terminates the kernel.
         /// </summary>
         protected override void OnFormClosing(FormClosingEventArgs e)
         {
@@ -241,11 +245,12 @@ namespace QuaneVelFrame
             ThreadPool.QueueUserWorkItem(delegate
             {
                 if (m_PWBO.Project != null && !m_PWBO.EndNewProject(m_PWBO.BeginNewProject(clsGuid.GetGuid(false), "", QuaneVelEnumSaveMode.AskForSave, null, null))) return;
-                foreach (frmWindow w in WindowList()) if (!w.EndUnload(((IQuaneVelWindow)w).BeginUnload(clsGuid.GetGuid(false), null, null))) return;
+                // The add-ins first: they save which of their windows are open (and close them).
                 foreach (IQuaneVelAddinKernel a in AddinList())
                 {
                     try { a.EndUnload(a.BeginUnload(null, null)); } catch (Exception) { }
                 }
+                foreach (frmWindow w in WindowList()) if (!w.EndUnload(((IQuaneVelWindow)w).BeginUnload(clsGuid.GetGuid(false), null, null))) return;
                 m_PWBO.EndTerminate(m_PWBO.BeginTerminate(null, null));
                 BeginInvoke((MethodInvoker)delegate { m_Terminated = true; Close(); });
             });

@@ -111,7 +111,7 @@ namespace PWDO_FDT.DiagnosisScan.Tests
         public void DeviceStateManagerReadsTheTickedDevice()
         {
             IQuaneVelProjectNode dev = Add(Add(null, "HART Gateway").Children.Single(), "HART Device");
-            SetStatus(dev, 0x10);
+            SetStatus(dev, "HartBus", (byte)0x10);
             Func<Func<object>, object> gui = f => m_F.Main.Invoke(f);
             gui(() => { ((ToolStripMenuItem)m_F.Main.MainMenuStrip.Items.Cast<ToolStripItem>().First(i => i.Text == "&View")).DropDownItems.Cast<ToolStripItem>().First(i => i.Text == "Device State Manager").PerformClick(); return null; });
             Control form = null;

@@ -321,11 +321,97 @@ public class FrameTests : IClassFixture<FrameFixture>
     }
 
     [Fact]
+    public void AddWithNoSelectedNodeAddsAtTheProjectRoot()
+    {
+        // As the catalogue's Hinzufuegen and double-click and the project view's add do while HOST PC is selected.
+        IQuaneVelProject p = m_Frame.Main.QuaneVelKernel.Project;
+        IQuaneVelCatalogueNode cat = m_Frame.Main.QuaneVelKernel.Catalogue.Collection.First(c => c.Name == "HART Gateway 2");
+        int count = p.Collection.Count(n => n.Parents.Count == 0);
+        Assert.NotEqual("", m_Frame.Main.Action.ProjectAddCatalogueNode(clsGuid.GetGuid(), null, cat));
+        Assert.NotNull(m_Frame.WaitFor(() => p.Collection.Count(n => n.Parents.Count == 0) > count ? p : null));
+    }
+
+    [Fact]
+    public void DraggingOverATabBringsItToTheFront()
+    {
+        IQuaneVelUIKernel ui = m_Frame.Main;
+        IQuaneVelWindow wnd = ui.GetWindow(ui.EndShowWindow(ui.BeginShowWindow("", new TestSource(), QuaneVelEnumUserinterfaceType.Others, "x", null, null)));
+        TabControl tabs = m_Frame.OnGui(() => m_Frame.Main.Controls.OfType<TabControl>().Single());
+        Assert.Equal(0, m_Frame.OnGui(() =>
+        {
+            Point p = tabs.PointToScreen(tabs.GetTabRect(0).Location + new Size(3, 3));
+            typeof(Control).GetMethod("OnDragOver", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .Invoke(tabs, new object[] { new DragEventArgs(new DataObject(DataFormats.Text, "id"), 1, p.X, p.Y, DragDropEffects.Move, DragDropEffects.None) });
+            return tabs.SelectedIndex;
+        }));
+        Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+    }
+
+    [Fact]
     public void HelpMenuListsOnlyTheAddinsWithAnAboutPage()
     {
         string[] items = m_Frame.OnGui(() => ((ToolStripMenuItem)m_Frame.Main.MainMenuStrip.Items[3]).DropDownItems.Cast<ToolStripItem>().Select(i => i.Text).ToArray());
         Assert.Contains("About Project view", items);
         Assert.Empty(items.Intersect(new[] { "About Trace-Monitor", "About Gerätekatalog", "About Fehlermeldungen" }));
+    }
+
+    [Fact]
+    public void DeviceMenuKeepsTheNodesStructureAndItsReportOpensThePrintWindow()
+    {
+        IQuaneVelUIKernel ui = m_Frame.Main;
+        IQuaneVelProjectNode gw = m_Frame.Add(null, "HART Gateway");
+        Assert.True(AsyncResultFactory.EndActionBool(ui.BeginShowDeviceMenu("", gw, null, null)));
+        ContextMenuStrip cm = m_Frame.OnGui(() => ((List<WeakReference>)typeof(ToolStripManager).GetField("toolstrips", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).GetValue(null))
+            .Select(w => w.Target).OfType<ContextMenuStrip>().Last(c => c.Visible));
+        ToolStripItem[] items = m_Frame.OnGui(() => cm.Items.Cast<ToolStripItem>().ToArray());
+        Assert.DoesNotContain(items, i => i.Text == "-");
+        Assert.Contains(items, i => i is ToolStripSeparator);
+        Assert.Contains(items, i => i.Text != "&Print" && (i as ToolStripMenuItem)?.HasDropDownItems == true);
+        m_Frame.OnGui(() => { ((ToolStripMenuItem)items.Single(i => i.Text == "&Print")).DropDownItems[0].PerformClick(); cm.Close(); return true; });
+        IQuaneVelWindow wnd = m_Frame.WaitFor(() => ui.WindowCollection.FirstOrDefault(w => w.Source == gw && w.UiTyp == QuaneVelEnumUserinterfaceType.PWID_UI_PRINTING));
+        Assert.NotNull(wnd);
+        Assert.Contains(gw.Tagname, m_Frame.WaitFor(() => m_Frame.OnGui(() => ((Control)wnd).Controls[0].Controls.OfType<TextBox>().FirstOrDefault(t => t.Text != "")?.Text)));
+        Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+    }
+
+    [Fact]
+    public void ClipboardWindowOpenAtExitIsSavedToComeBack()
+    {
+        using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"Software\QuaneVel\QuaneVel 4.0\Settings"))
+            k.SetValue("frmClipboard", "0");
+        Assert.Equal("1", FrameInDomain.Create().ExitWithClipboardOpen());
+    }
+
+    [Fact]
+    public void WindowThatCannotBeCreatedIsReportedAndTheStartGoesOn()
+    {
+        // The device configuration wizard's WPF window does not load under Mono; the wizard reads the process's command line.
+        IQuaneVelAction a = m_Frame.Main.QuaneVelKernel.Action;
+        string file = Path.Combine(Path.GetTempPath(), "frame_exclusive_" + Guid.NewGuid().ToString("N") + ".PW5");
+        Assert.True(a.EndNewProject(a.BeginNewProject("", "", QuaneVelEnumSaveMode.noSave, null, null)));
+        Assert.True(a.EndSaveProject(a.BeginSaveProject("", file, false, null, null)));
+        string exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../QuaneVelFrame/bin/Debug/QuaneVelFrame.exe"));
+        string[] named = (XWindows("^QuaneVel 5\\.0$") ?? "").Split('\n');
+        using (System.Diagnostics.Process p = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("mono", "\"" + exe + "\" /EXCLUSIVEADDIN /ADDIN={5F25B385-9066-4CEA-869C-7ED38A22EF80} /SANDBOX \"" + file + "\"") { UseShellExecute = false }))
+        {
+            try
+            {
+                // On the screen: the main window named after the opened project, then a new window under the product name: the error's message box.
+                Assert.NotNull(m_Frame.WaitFor(() => XWindows(Path.GetFileName(file)), 120));
+                Assert.NotNull(m_Frame.WaitFor(() => (XWindows("^QuaneVel 5\\.0$") ?? "").Split('\n').Except(named).FirstOrDefault()));
+            }
+            finally { p.Kill(); }
+        }
+    }
+
+    private static string XWindows(string name)
+    {
+        using (System.Diagnostics.Process x = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("xdotool", "search --name \"" + name + "\"") { UseShellExecute = false, RedirectStandardOutput = true }))
+        {
+            string ids = x.StandardOutput.ReadToEnd().Trim();
+            x.WaitForExit();
+            return ids == "" ? null : ids;
+        }
     }
 }
 
@@ -377,6 +463,21 @@ public class FrameInDomain : MarshalByRefObject
     {
         Form f = (Form)Main();
         return (bool)f.Invoke(new Func<bool>(() => Application.OpenForms.Cast<Form>().Any(d => d.Visible && d.GetType().Name == "DialogForm")));
+    }
+
+    /// <summary>Opens the clipboard (Tools menu) and exits as a user does; then the clipboard's saved window setting once the frame has closed.</summary>
+    public string ExitWithClipboardOpen()
+    {
+        frmMain main = null;
+        ToolStripItem clip = null;
+        for (int i = 0; i < 1200 && clip == null; i++, Thread.Sleep(100))
+            if ((main = Application.OpenForms.OfType<frmMain>().FirstOrDefault()) != null && main.IsHandleCreated)
+                clip = (ToolStripItem)main.Invoke(new Func<ToolStripItem>(() => ((ToolStripMenuItem)main.MainMenuStrip.Items[2]).DropDownItems.Cast<ToolStripItem>().FirstOrDefault(t => t.Text.Replace("&", "") == "Clipboard")));
+        main.Invoke((MethodInvoker)clip.PerformClick);
+        for (int i = 0; i < 300 && !main.WindowCollection.Any(w => w.Caption == "Clipboard"); i++) Thread.Sleep(100);
+        main.Invoke((MethodInvoker)main.Close);
+        for (int i = 0; i < 600 && !main.IsDisposed; i++) Thread.Sleep(100);
+        return main.IsDisposed ? PWUtil5.clsRegistry.GetSettingExt(@"Software\QuaneVel\QuaneVel 4.0\", "Settings", "frmClipboard", "0") : "the frame did not close";
     }
 
     /// <summary>The opened project's name and its nodes' tags, "" while the frame has no project.</summary>
