@@ -199,10 +199,14 @@ namespace PWTopologyScan
 
                 if (m_ActiveIssueCtrl != null)
                 {
+                    // As in ShowIssue: the closed handler must not show the node's issue again
+                    // (after File > Exit the project's nodes are gone).
+                    m_ShowBlocked = true;
                     panelActionArea.Controls.Remove(m_ActiveIssueCtrl);
 
                     m_ActiveIssueCtrl.CloseIssue();
                     m_ActiveIssueCtrl = null;
+                    m_ShowBlocked = false;
                 }
 
                 if (Addin != null)

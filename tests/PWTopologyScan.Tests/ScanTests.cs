@@ -106,6 +106,8 @@ namespace PWTopologyScan.Tests
         {
             var addin = (clsPWAddin)m_F.Main.GetAddin("{626AE439-775D-46E1-AC37-260AED5E0561}");
             addin.DeviceAssignmentList.List.Clear();
+            string dir = ((IQuaneVelUIKernel)m_F.Main).SystemInformation.CommonAppSettingsPath;
+            System.IO.File.Delete(dir + "PWScanAssignmentList.dat");
             IQuaneVelProjectNode channel;
             ctrlTopologyScan scan = Scan("HART Gateway 2", out channel);
             var node = Engine(scan).NodeList.Single(n => n.IssueList.Count == 1 && n.IssueList[0].IssueType == PWBaseAddin.TopologyScan.Classes.Issues.enumIssueType.DeviceMatch);
@@ -128,7 +130,13 @@ namespace PWTopologyScan.Tests
             Assert.Same(chosen, dev.CatalogueObject);
             Assert.Equal("1", dev.Address);
             Assert.Contains(addin.DeviceAssignmentList.List, a => a.CatalogueMatch.CatalogueNode == chosen);
-            Close(scan);
+            // File > Exit: the project goes, then the windows unload; the next start reads the list anew.
+            IQuaneVelAction act = m_F.Kernel.Action;
+            act.EndNewProject(act.BeginNewProject(clsGuid.GetGuid(), "", QuaneVelEnumSaveMode.noSave, null, null));
+            IQuaneVelWindow wnd = ((IQuaneVelUIKernel)m_F.Main).WindowCollection.Single(w => OnGui(() => ((Control)w).Contains(scan)));
+            Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+            var next = new PWBaseAddin.TopologyScan.Classes.clsDeviceAssignmentList(dir, m_F.Kernel.Catalogue.Collection);
+            Assert.Contains(next.List, a => a.CatalogueMatch.CatalogueNode == chosen);
         }
 
         [Fact]

@@ -13,7 +13,7 @@ namespace PWUtil5
       /// <summary>Endung ohne Punkt, z.B. "PW5".</summary>
       public static string GetExtension(string filename)
       {
-         string ext = Path.GetExtension(filename);
+         string ext = Path.GetExtension(filename) ?? "";
          return ext.StartsWith(".") ? ext.Substring(1) : ext;
       }
 
