@@ -54,7 +54,8 @@ namespace C1.Win.C1FlexGrid
         public int Height { get => m_Height; set { m_Height = value; Grid.LayoutChanged(); } }
         public bool IsNode { get => m_IsNode; set { m_IsNode = value; Grid.LayoutChanged(); } }
         public Node Node => m_Node ?? (m_Node = new Node(this));
-        public bool Selected { get => m_Selected; set { m_Selected = value; Grid.Invalidate(); } }
+        // A change made in code raises the grid's SelChange, as a click does.
+        public bool Selected { get => m_Selected; set { if (m_Selected == value) return; m_Selected = value; Grid.Invalidate(); Grid.OnSelChange(); } }
         public object this[int col] { get => Grid.GetData(m_Index, col); set => Grid.SetData(m_Index, col, value); }
         public object this[string col] { get => Grid.GetData(m_Index, col); set => Grid.SetData(m_Index, col, value); }
         public override string Caption { get => Convert.ToString(Grid.GetData(m_Index, 0)); set => Grid.SetData(m_Index, 0, value); }

@@ -210,6 +210,32 @@ Public Class MonitorTests
     End Sub
 
     <Fact>
+    Public Sub PropertiesFollowTheRegExSearch()
+        Start()
+        Add(QuaneVelEnumLogTyp.TRACE_LOG, "Device scan started")
+        Add(QuaneVelEnumLogTyp.TRACE_LOG, "Project saved")
+        Grid.Select(1, 0)
+        ' In the dialog a double-click opens: expand, search on with a pattern; the fields show the found row.
+        Dim shown As String = Nothing
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   Dim frm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "frmMsgProperties")
+                                   If frm Is Nothing Then Exit Sub
+                                   timer.Stop()
+                                   CType(frm.Controls.Find("btExpand", True)(0), Button).PerformClick()
+                                   frm.Controls.Find("CtrlRegExEditor1", True)(0).Text = "saved$"
+                                   CType(frm.Controls.Find("btNext", True)(0), Button).PerformClick()
+                                   shown = frm.Controls.Find("txtMsgText", True)(0).Text
+                                   frm.Close()
+                               End Sub
+        timer.Start()
+        GetType(Control).GetMethod("OnDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Grid, {EventArgs.Empty})
+        timer.Dispose()
+        Assert.True(Grid.Rows(2).Selected)
+        Assert.Equal("Project saved", shown)
+    End Sub
+
+    <Fact>
     Public Sub SavedCsvOpensAgainWithSameRows()
         Start()
         Add(QuaneVelEnumLogTyp.TRACE_LOG, "Device scan started")
