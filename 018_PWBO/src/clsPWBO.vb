@@ -1966,6 +1966,14 @@ Public Class clsPWBO
     End Property
 
     ''' <summary>
+    ''' Where PWDebug writes while the log is active: the entry is added at once, on the tracing
+    ''' thread, so the lines keep their order.
+    ''' </summary>
+    Private Sub AddDebugLog(ByVal src As IQuaneVelDescriptor, ByVal dest As IQuaneVelDescriptor, ByVal typ As QuaneVelEnumLogTyp, ByVal desc As String)
+        ActionLogAdd(New ActionParameterResult4(Of IQuaneVelDescriptor, IQuaneVelDescriptor, QuaneVelEnumLogTyp, String)(New AsyncResult(Of QuaneVelLogDescriptor)(Nothing, Nothing), "", src, dest, typ, desc))
+    End Sub
+
+    ''' <summary>
     ''' The first handler added turns debug tracing on, and removing the last one turns it off.
     ''' Both transitions raise LogActiveEvent, and LogActive reflects the same state.
     ''' </summary>
@@ -1975,7 +1983,7 @@ Public Class clsPWBO
             setactive = (m_LogEvent Is Nothing)
             m_LogEvent = CType([Delegate].Combine(m_LogEvent, value), EventHandler(Of QuaneVelEventLogDescriptorArgs))
             If setactive Then
-                PWDebug.SetDebugActiveState(True)
+                PWDebug.SetDebugActiveState(True, AddressOf AddDebugLog)
                 RaiseEvent LogActiveEvent(Me, New QuaneVelEventBaseArgs)
             End If
         End AddHandler

@@ -239,6 +239,24 @@ public class FrameTests : IClassFixture<FrameFixture>
     }
 
     [Fact]
+    public void MonitorShowsTheKernelsTraceLive()
+    {
+        IQuaneVelUIKernel ui = m_Frame.Main;
+        IQuaneVelAddinKernel monitor = ui.AddinCollection.First(a => ((IQuaneVelInfomation)a).Name == "Trace-Monitor");
+        m_Frame.Menu("&Tools", "&Monitor");
+        IQuaneVelWindow wnd = m_Frame.WaitFor(() => ui.WindowCollection.FirstOrDefault(w => w.Source == monitor));
+        Assert.NotNull(m_Frame.WaitFor(() => m_Frame.Main.QuaneVelKernel.Log.LogActive ? "" : null));
+        m_Frame.Add(null, "HART Gateway");
+        // The monitor's grid (row texts and classes), as the user reads it.
+        Control ctrl = m_Frame.OnGui(() => ((Control)wnd).Controls[0]);
+        dynamic grid = ctrl.GetType().GetProperty("flxComm", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(ctrl);
+        Func<string> row = () => m_Frame.OnGui(() => { for (int r = 1; r < grid.Rows.Count; r++) if (grid.GetData(r, "MsgText") == "+PWBO.clsProject.ActionAddProjectNodeFromCatalogue") return (string)grid.GetData(r, "MsgClass"); return null; });
+        Assert.Equal("Trace", m_Frame.WaitFor(row));
+        Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
+        Assert.False(m_Frame.Main.QuaneVelKernel.Log.LogActive);
+    }
+
+    [Fact]
     public void ProjectFileOnTheCommandLineIsOpenedAtStart()
     {
         IQuaneVelKernel k = m_Frame.Main.QuaneVelKernel;
