@@ -148,6 +148,7 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         IQuaneVelProjectNode dev = Device(gateway);
         var menu = dev.EndGetMenu(dev.BeginGetMenu(QuaneVelEnumMenuTyp.Device, null, null));
         PWID.Classes.QuaneVelMenuItem item = menu.First(m => m.HasUi && m.Enabled && m.UiTyp == QuaneVelEnumUserinterfaceType.UIT_GetParameter);
+        Assert.Equal("Offline &Parametrierung", item.Caption);
         var old = (Control[])m_F.Main.Invoke(new Func<Control[]>(() => Controls(m_F.Main).Where(c => c.GetType().Name == "ParameterControl").ToArray()));
         m_F.Main.DoProjectNodeAction(clsGuid.GetGuid(), dev, item.UiTyp, item.UiTypInfo);
         Control[] opened = new Control[0];

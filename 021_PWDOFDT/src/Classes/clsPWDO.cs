@@ -2331,13 +2331,13 @@ namespace PWDO_FDT.Classes {
                         m_LabelCol.Add(keyid, new clsLabel(keyid, "Netzwerk &Management"));
                         keyid = "fdt" + Fdt.ApplicationId.MeasuredValue.ToString();
                         m_LabelCol.Add(keyid, new clsLabel(keyid, "Mess&wert"));
-                        keyid = "fdt" + Fdt.ApplicationId.OfflineComparison.ToString();
+                        keyid = "fdt" + Fdt.ApplicationId.OfflineCompare.ToString();
                         m_LabelCol.Add(keyid, new clsLabel(keyid, "Offline &Vergleich"));
-                        keyid = "fdt" + Fdt.ApplicationId.OfflineParametering.ToString();
+                        keyid = "fdt" + Fdt.ApplicationId.OfflineParameterize.ToString();
                         m_LabelCol.Add(keyid, new clsLabel(keyid, "Offline &Parametrierung"));
-                        keyid = "fdt" + Fdt.ApplicationId.OnlineComparison.ToString();
+                        keyid = "fdt" + Fdt.ApplicationId.OnlineCompare.ToString();
                         m_LabelCol.Add(keyid, new clsLabel(keyid, "Online &Vergleich"));
-                        keyid = "fdt" + Fdt.ApplicationId.OnlineParametering.ToString();
+                        keyid = "fdt" + Fdt.ApplicationId.OnlineParameterize.ToString();
                         m_LabelCol.Add(keyid, new clsLabel(keyid, "Online &Parametrierung"));
 
                         keyid = "classificationId_flow";

@@ -15,8 +15,8 @@ namespace Fdt
     {
         AdjustSetValue, Adjustment, AssetManagement, AuditTrail, Calibration, Commissioning, Configuration, Connect,
         Diagnosis, DoSimulation, Edit, Force, Identification, Identify, MainOperation, Management, MeasuredValue,
-        Monitoring, NetworkManagement, Observe, Offline, OfflineCompare, OfflineComparison, OfflineParametering,
-        OfflineParameterize, Online, OnlineCompare, OnlineComparison, OnlineParametering, OnlineParameterize,
+        Monitoring, NetworkManagement, Observe, Offline, OfflineCompare,
+        OfflineParameterize, Online, OnlineCompare, OnlineParameterize,
         Parameterization, View
     }
 
