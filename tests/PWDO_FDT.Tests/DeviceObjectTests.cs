@@ -159,6 +159,7 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         }
         Assert.Single(opened);
         Assert.Contains(Controls(opened[0]).OfType<TextBox>(), b => b.Name == "Damping");
+        Assert.False((bool)m_F.Main.Invoke(new Func<bool>(() => opened[0].InvokeRequired)));   // made on the GUI thread
     }
 
     [Fact]

@@ -103,6 +103,11 @@ namespace PWDO_FDT.Controls {
         void IEnvironmentWindow.AddWinFormsControl(Control control) {
 
             try {
+                // The controls are created and added on the GUI thread: the DTM calls from its own thread.
+                if (m_PWDO.PWPOUiKernel.GUIThreadInvoker.InvokeRequired) {
+                    m_PWDO.PWPOUiKernel.GUIThreadInvoker.Invoke(new Action<Control>(((IEnvironmentWindow)this).AddWinFormsControl), control);
+                    return;
+                }
                 PWDebug.TraceIn();
                 // Size adds up the driver control plus the action and status areas. The control's
                 // PreferredSize is used if it is set, otherwise its current size.
