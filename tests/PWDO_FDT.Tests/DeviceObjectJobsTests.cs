@@ -7,7 +7,7 @@ using PWID.Interfaces;
 using PWUtil5;
 using Xunit;
 
-/// <summary>Moving a device to another gateway; the catalogue node's about box.</summary>
+/// <summary>Moving a device to another gateway; the catalogue node's about box; rename.</summary>
 public partial class DeviceObjectTests
 {
     [Fact]
@@ -21,6 +21,18 @@ public partial class DeviceObjectTests
         var fp = (OEMFDTContainer.Runtime.IFrameProject)typeof(PWDO_FDT.Classes.clsPWDO)
             .GetField("m_CCFrameProject", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(dev.CatalogueObject.DeviceObject);
         Assert.Equal("HART Channel 1", fp.Topology.AllNodes[dev.Id].GetCommChannelID(gw2.Id));
+    }
+
+    [Fact]
+    public void RenameShowsTheNewTagAndMarksTheProjectChanged()
+    {
+        IQuaneVelProjectNode gw = Add(null, m_F.Catalogue("HART Gateway"));
+        IQuaneVelAction a = m_F.Kernel.Action;
+        Assert.True(a.EndSaveProject(a.BeginSaveProject(clsGuid.GetGuid(), System.IO.Path.Combine(System.IO.Path.GetTempPath(), "pwdo_rename.PW5"), false, null, null)));
+        Assert.False(m_F.Kernel.Project.Changed);
+        gw.EndSetTagname(gw.BeginSetTagname(clsGuid.GetGuid(), "GW_RENAMED", null, null));
+        Assert.StartsWith("<GW_RENAMED>", gw.Caption);
+        Assert.True(m_F.Kernel.Project.Changed);
     }
 
     /// <summary>The catalogue add-in's Info: the frame's modal window of type 21 (DTMInfoDialog) for the catalogue node.</summary>

@@ -264,6 +264,7 @@ namespace PWDO_FDT.Classes
 
         private void OnTagnameEvent()
         {
+            UpdateCaption(true);
             if (m_TagnameEvent != null)
             {
                 m_TagnameEvent(this, new QuaneVelEventBaseArgs());
@@ -537,6 +538,7 @@ namespace PWDO_FDT.Classes
                     }
                 }
                 OnTagnameEvent();
+                SetChangeState(PWID.Enumerations.QuaneVelEnumNodeChangeState.CHANGED);
             }
         }
 
