@@ -221,9 +221,9 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         IQuaneVelProjectNode gw = Add(null, m_F.Kernel.Catalogue.Collection.First(c => c.Name == gateway));
         IQuaneVelProject p = m_F.Kernel.Project;
         Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), gw.Id, false, false, null, null)));
-        IQuaneVelUIKernel ui = m_F.Main;
         var old = (Control[])m_F.Main.Invoke(new Func<Control[]>(() => Controls(m_F.Main).OfType<PWDO_FDT.Controls.ctrlScanList>().ToArray()));
-        ui.EndShowWindow(ui.BeginShowWindow(clsGuid.GetGuid(), (IQuaneVelDescriptor)gw, QuaneVelEnumUserinterfaceType.FDTScanList, "##SCANLIST##", null, null));
+        var item = gw.EndGetMenu(gw.BeginGetMenu(QuaneVelEnumMenuTyp.Device, null, null)).Single(m => m.Caption == "Busteilnehmerliste");
+        m_F.Main.DoProjectNodeAction(clsGuid.GetGuid(), gw, item.UiTyp, item.UiTypInfo);
         string[] found = new string[0];
         for (int i = 0; i < 50 && found.Count(s => s.Contains("ddress#FS#")) < 2; i++)
         {

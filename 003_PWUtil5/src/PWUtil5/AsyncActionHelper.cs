@@ -37,7 +37,8 @@ namespace PWUtil5
          return wnd.EndUnload(ar);
       }
 
-      private static void Wait(IAsyncResult ar)
+      /// <summary>Waits for the end of ar; on the GUI thread the messages go on being processed.</summary>
+      public static void Wait(IAsyncResult ar)
       {
          if (!OnGuiThread()) return;
          while (!ar.IsCompleted)

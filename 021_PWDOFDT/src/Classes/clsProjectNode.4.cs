@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Drawing;
+using System.Linq;
 using System.Threading;
 using Fdt;
 using Fdt.Dtm.Reporting;
@@ -143,6 +144,10 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                                                     null, QuaneVelEnumUserinterfaceType.None, 
                                                     CCHANNEL_SHOW, 
                                                     null));
+                        // The scan list window of a DTM whose channel scans its bus.
+                        if (ChannelScans(proxy))
+                            __result1.Add(new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("ScanMenue"), false, true, null, null,
+                                                    QuaneVelEnumUserinterfaceType.None, CSCANLIST, null));
 
                         newChannelItem = new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("Channels"), 
                                                     false, true, null, 
@@ -163,6 +168,27 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
             }
         }
         return __result1;
+    }
+
+    /// <summary>
+    /// True when a channel of the DTM scans: FDT 1.2 IFdtChannelScan or IFdtChannelSubTopology, FDT 2 Scanning.
+    /// </summary>
+    private bool ChannelScans(IDTMProxy proxy)
+    {
+        if (proxy is IFDT2DTMProxy)
+        {
+            Fdt.Dtm.IDtm dtm = ((IFDT2DTMProxy)proxy).FDTDTM;
+            return dtm != null && dtm.Channels != null && dtm.Channels.CommunicationChannels.Values.Any(c => c.Scanning != null);
+        }
+        IDtmChannel dtm12 = proxy is IFDT12xDTMProxy ? ((IFDT12xDTMProxy)proxy).FDTDTM as IDtmChannel : null;
+        IFdtChannelCollection channels = dtm12 == null ? null : modFdtCall.GetChannels(this, dtm12);
+        for (int index = 1; channels != null && index <= channels.Count; index++)
+        {
+            IFdtChannel channel = modFdtCall.get_Item(this, channels, index);
+            if (channel is IFdtChannelScan || channel is IFdtChannelSubTopology)
+                return true;
+        }
+        return false;
     }
 
     /// <summary>

@@ -497,11 +497,13 @@ namespace PWDO_FDT.Classes
                     if (param.Result1 == PWID.Enumerations.QuaneVelEnumUserinterfaceType.QuaneVelEnumUserinterfaceType_DTMFunction &&
                             param.Result2 != null)
                     {
-                        // The scan-list keyword is accepted but does nothing here, so setRes stays
-                        // false and the caller receives an empty string as the result.
                         switch (param.Result2)
                         {
                             case CSCANLIST:
+                                // The scan list window (ctrlScanList); its id is the result.
+                                result.SetAsCompleted(m_PWDOInt.PWPOUiKernel.EndShowWindow(m_PWDOInt.PWPOUiKernel.BeginShowWindow(PWUtil5.clsGuid.GetGuid(false),
+                                    this, PWID.Enumerations.QuaneVelEnumUserinterfaceType.FDTScanList, CSCANLIST, null, null)), false);
+                                setRes = true;
                                 break;
                             case CCHANNEL_HIDE:
                                 setRes = StartApplicationHideChannels(result);

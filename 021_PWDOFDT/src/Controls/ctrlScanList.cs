@@ -242,8 +242,8 @@ namespace PWDO_FDT.Controls
 		private void StartScan()
 		{
 			// If the node is not online, the user is asked whether to connect. The connect call is
-			// awaited synchronously on the UI thread, so the window blocks until the connection
-			// attempt ends.
+			// awaited on the UI thread, which goes on processing messages (the connect's progress
+			// window) until the connection attempt ends.
 			if (m_Source.OnlineState != PWID.Enumerations.QuaneVelEnumNodeOnlineState.OnlineWithQuickScan && m_Source.OnlineState != PWID.Enumerations.QuaneVelEnumNodeOnlineState.Online &&
 				m_Source.OnlineState != PWID.Enumerations.QuaneVelEnumNodeOnlineState.OnlineWithFullScan)
 			{
@@ -252,6 +252,7 @@ namespace PWDO_FDT.Controls
 					IAsyncResult n = m_PWPO.QuaneVelKernel.Project.BeginConnectNode(PWUtil5.clsGuid.GetGuid(), m_Source.Id, false, true, null, null);
 					if (n != null)
 					{
+						PWUtil5.AsyncActionHelper.Wait(n);
 						m_PWPO.QuaneVelKernel.Project.EndConnectNode(n);
 					}
 				}
