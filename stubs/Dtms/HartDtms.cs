@@ -33,7 +33,8 @@ namespace StandInDtms
         public virtual bool Download() { return false; }
         public virtual DeviceScanInfo[] Scan(string channelId) { return new DeviceScanInfo[0]; }
         public virtual string Transaction(string channelId, string address, string request) { throw new InvalidOperationException("no channel"); }
-        public Control CreateUi(string functionId) { return new ParameterControl(this); }
+        public virtual void Connect(string channelId, string address) { }
+        public Control CreateUi(string functionId, bool online) { return new ParameterControl(this, online); }
         public string Report(int reportId)
         {
             return "<html><body><h1>" + System.Security.SecurityElement.Escape(DeviceTypes[0].Name + " " + Tag) + "</h1><table>"
@@ -76,6 +77,13 @@ namespace StandInDtms
         }
 
         public override string Transaction(string channelId, string address, string request) { return HartBus.Execute(address, request); }
+
+        /// <summary>HART command 0 to the address: an error answer means no device is there.</summary>
+        public override void Connect(string channelId, string address)
+        {
+            string answer = HartBus.Execute(address, "CMD0");
+            if (answer.StartsWith("ERROR")) throw new InvalidOperationException(answer);
+        }
     }
 
     /// <summary>HART device: Tag, Unit, LowerRange, UpperRange, Damping; upload reads them from the device, download writes them.</summary>
@@ -88,19 +96,22 @@ namespace StandInDtms
             Address = "0";   // a HART device's polling address as delivered
         }
 
-        public override bool Upload()
+        public override bool Upload() { Values = ReadDevice(); return true; }
+
+        public override bool Download() { WriteDevice(Values); return true; }
+
+        /// <summary>The device's values, read over the bus.</summary>
+        internal Dictionary<string, string> ReadDevice()
         {
             string answer = Site.Transaction("READ");
             if (answer.StartsWith("ERROR")) throw new InvalidOperationException(answer);
-            Values = HartBus.Parse(answer);
-            return true;
+            return HartBus.Parse(answer);
         }
 
-        public override bool Download()
+        internal void WriteDevice(Dictionary<string, string> values)
         {
-            string answer = Site.Transaction("WRITE " + HartBus.Format(Values));
+            string answer = Site.Transaction("WRITE " + HartBus.Format(values));
             if (answer != "OK") throw new InvalidOperationException(answer);
-            return true;
         }
 
         /// <summary>The status byte (command 0) read from the device as NE 107 state: bit 7 failure, bit 0 out of service, bit 4 function check.</summary>
@@ -201,36 +212,40 @@ namespace StandInDtms
         public void CancelScanRequest(IAsyncResult result) { }
     }
 
-    /// <summary>Parameter window: one text box per parameter; edits go to the DTM's data set. An FDT 1.2 DTM's window has a Print
-    /// button; an FDT 2 DTM's window offers the actions Ok (keeps the edits), Cancel (takes them back and closes the window) and
-    /// "Delivery values" (the values the device came with).</summary>
+    /// <summary>Parameter window: one text box per parameter. An FDT 1.2 DTM's window has a Print button, and its edits go to the
+    /// DTM's data set at once. An FDT 2 DTM's window shows the data set, or the device's values in its online window, and offers the
+    /// actions Ok (Apply: writes the edits to the data set, resp. the device), Cancel (takes the edits since then back and closes
+    /// the window) and "Delivery values" (the values the device came with).</summary>
     public class ParameterControl : UserControl, IStandardActions, IApplicationSpecificActions
     {
         private readonly HartDtmBase m_Dtm;
+        private readonly HartDeviceBase m_Device;   // the FDT 2 online window's device
         private readonly Dictionary<string, TextBox> m_Boxes = new Dictionary<string, TextBox>();
         private Dictionary<string, string> m_Kept;
 
-        public ParameterControl(HartDtmBase dtm)
+        public ParameterControl(HartDtmBase dtm, bool online)
         {
             m_Dtm = dtm;
-            m_Kept = new Dictionary<string, string>(dtm.Values);
+            bool fdt12 = dtm is Jigfdt.Fdt100.IDtm;
+            m_Device = online && !fdt12 ? dtm as HartDeviceBase : null;
+            m_Kept = m_Device != null ? m_Device.ReadDevice() : new Dictionary<string, string>(dtm.Values);
             var table = new TableLayoutPanel { Dock = DockStyle.Fill, ColumnCount = 2, AutoScroll = true };
-            foreach (string name in dtm.Values.Keys.ToList())
+            foreach (string name in m_Kept.Keys.ToList())
             {
-                var box = new TextBox { Text = dtm.Values[name], Width = 160, Name = name };
-                box.TextChanged += (s, e) => { dtm.Values[name] = box.Text; dtm.Changed(); };
+                var box = new TextBox { Text = m_Kept[name], Width = 160, Name = name };
+                if (fdt12) box.TextChanged += (s, e) => { dtm.Values[name] = box.Text; dtm.Changed(); };
                 m_Boxes[name] = box;
                 table.Controls.Add(new Label { Text = name, AutoSize = true });
                 table.Controls.Add(box);
             }
             Controls.Add(table);
-            if (dtm is Jigfdt.Fdt100.IDtm)
+            if (fdt12)
             {
                 var print = new Button { Text = "Print", Name = "Print" };
                 print.Click += (s, e) => dtm.Print();
                 table.Controls.Add(print);
             }
-            Size = new System.Drawing.Size(300, 30 * dtm.Values.Count + 20);
+            Size = new System.Drawing.Size(300, 30 * m_Kept.Count + 20);
         }
 
         public FdtList<StandardActionItem> ActionItemSet
@@ -248,7 +263,7 @@ namespace StandInDtms
 
         public void InvokeStandardAction(StandardActionId actionId)
         {
-            if (actionId == StandardActionId.Ok) m_Kept = new Dictionary<string, string>(m_Dtm.Values);
+            if (actionId == StandardActionId.Ok) Apply();
             if (actionId != StandardActionId.Cancel) return;
             Show(m_Kept);
             m_Dtm.CloseUi();
@@ -256,7 +271,14 @@ namespace StandInDtms
 
         public void InvokeApplicationSpecificAction(int actionId) { Show(HartBus.Values(m_Dtm.Tag, "bar", "0", "100", "0")); }
 
-        /// <summary>Sets the values through the text boxes, so that the data set follows.</summary>
+        private void Apply()
+        {
+            m_Kept = m_Boxes.ToDictionary(kv => kv.Key, kv => kv.Value.Text);
+            if (m_Device != null) { m_Device.WriteDevice(m_Kept); return; }
+            foreach (var kv in m_Kept) m_Dtm.Values[kv.Key] = kv.Value;
+            m_Dtm.Changed();
+        }
+
         private void Show(Dictionary<string, string> values)
         {
             TextBox box;

@@ -38,7 +38,9 @@ namespace OEMFDTContainer.Runtime.Hosting
         bool Download();
         DeviceScanInfo[] Scan(string channelId);
         string Transaction(string channelId, string address, string request);
-        Control CreateUi(string functionId);
+        /// <summary>Connects to the device at the address on the channel (a child's connect); throws when no device answers there.</summary>
+        void Connect(string channelId, string address);
+        Control CreateUi(string functionId, bool online);   // online: the window of the device's values
         /// <summary>The DTM's report (HTML) of its device data.</summary>
         string Report(int reportId);
     }

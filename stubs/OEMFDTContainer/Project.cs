@@ -276,5 +276,18 @@ namespace OEMFDTContainer.Runtime
             return Nodes.TryGetValue(dtmId, out n) && n.Parent != null && m_Project.DTMs.Contains(n.Parent) ? (DTMListItem)m_Project.DTMs[n.Parent] : null;
         }
         internal string ChannelOf(string dtmId) { TopologyNode n; return Nodes.TryGetValue(dtmId, out n) ? n.Channel : null; }
+
+        /// <summary>Puts a placed DTM under another parent's channel (the protocols must fit) and tells of the move.</summary>
+        internal bool Move(string dtmId, string parentDtmId, string channelId)
+        {
+            TopologyNode n;
+            if (!Nodes.TryGetValue(dtmId, out n) || n.Parent == null || !m_Project.DTMs.Contains(parentDtmId)) return false;
+            var parent = (DTMListItem)m_Project.DTMs[parentDtmId];
+            if (!parent.Type.Channels.Contains(channelId) || ((DTMListItem)m_Project.DTMs[dtmId]).Type.Protocol != parent.Type.Protocol) return false;
+            string fromParent = n.Parent, fromChannel = n.Channel;
+            n.Parent = parentDtmId; n.Channel = channelId;
+            Events.Moved(dtmId, fromParent, fromChannel, parentDtmId, channelId);
+            return true;
+        }
     }
 }

@@ -144,7 +144,7 @@ namespace OEMFDTContainer.Runtime
     }
 
     /// <summary>The FDT 1.2 container the runtime offers a DTM before the frame's interceptor wraps it.</summary>
-    internal class FdtContainer : Jigfdt.Fdt100.IFdtContainer, Jigfdt.Fdt100.IDtmSingleDeviceDataAccessEvents, Jigfdt.Fdt100.IDtmEvents, Jigfdt.Fdt100.IDtmScanEvents
+    internal class FdtContainer : Jigfdt.Fdt100.IFdtContainer, Jigfdt.Fdt100.IDtmSingleDeviceDataAccessEvents, Jigfdt.Fdt100.IDtmEvents, Jigfdt.Fdt100.IDtmScanEvents, Jigfdt.Fdt100.IFdtTopology
     {
         private readonly DTMListItem m_Item;
         internal FdtContainer(DTMListItem item) { m_Item = item; }
@@ -178,6 +178,20 @@ namespace OEMFDTContainer.Runtime
             Ev.Print(m_Item.DTMID, System.Xml.Linq.XDocument.Parse(functionCall).Descendants().SelectMany(e => e.Attributes()).First(a => a.Name.LocalName == "functionId").Value);
         }
         public void OnProgress(string systemTag, string title, short percent, bool show) { Ev.Progress(m_Item.DTMID, percent, title, show); }
+        // IFdtTopology: a DTM moves a child DTM to the channel "<parent DTM id>/<channel>"; the project tells the frame (NodeMoved).
+        public bool MoveChild(string systemTag, string destinationchannelPath)
+        {
+            string[] to = destinationchannelPath.Split(new[] { '/' }, 2);
+            return to.Length == 2 && m_Item.Project.Topo.Move(systemTag, to[0], to[1]);
+        }
+        // the runtime offers its DTMs no other topology calls
+        public string CreateChild(string deviceType, string channelPath) { throw new NotSupportedException(); }
+        public bool DeleteChild(string systemTag, string channelPath) { throw new NotSupportedException(); }
+        public string GetChildNodes(string systemTag, string channelPath) { throw new NotSupportedException(); }
+        public Jigfdt.Fdt100.IDtm GetDtmForSystemTag(string systemTag) { throw new NotSupportedException(); }
+        public string GetDtmInfoList() { throw new NotSupportedException(); }
+        public string GetParentNodes(string systemTag) { throw new NotSupportedException(); }
+        public bool ReleaseDtmForSystemTag(string systemTag) { throw new NotSupportedException(); }
     }
 
     internal class DTMProxy : IDTMProxy, IEnvironmentWindowCallback
@@ -224,7 +238,7 @@ namespace OEMFDTContainer.Runtime
             if (gui == null) return false;
             m_Window = gui.OpenWindow(m_Item.DTMID, app.ToString(), fid, true, false, true, true, this);
             if (m_Window == null) return false;
-            m_Ui = m_Item.Dtm.CreateUi(fid);
+            m_Ui = m_Item.Dtm.CreateUi(fid, app == ApplicationId.OnlineParameterize);
             if (m_Item.Is2) m_Item.Status = new UiStatus(m_Item, app == ApplicationId.OnlineParameterize);
             m_Item.CloseUi = () => ((IEnvironmentWindowCallback)this).CloseRequest(true);
             m_Window.AddWinFormsControl(m_Ui);
@@ -242,7 +256,12 @@ namespace OEMFDTContainer.Runtime
             return name;
         }
 
-        public void GoOnline(ConnectMode mode) { SetState(DTMStateEnum.Online); }
+        /// <summary>A DTM under a channel connects over its parent's bus, which fails when no device answers at its address.</summary>
+        public void GoOnline(ConnectMode mode)
+        {
+            m_Item.Project.Topo.ParentOf(m_Item.DTMID)?.Dtm.Connect(m_Item.Project.Topo.ChannelOf(m_Item.DTMID), m_Item.Dtm.Address);
+            SetState(DTMStateEnum.Online);
+        }
         public void GoOffline(bool force) { SetState(DTMStateEnum.Offline); }
         private void SetState(DTMStateEnum s) { m_Item.State = s; Events.State(m_Item.DTMID, s); Events.FunctionChanged(m_Item.DTMID); m_Item.Status?.Online(); }
         public bool CancelOperation() { m_Item.Cancelled = true; return true; }
