@@ -18,6 +18,13 @@ namespace StandInDtms
         public override void Init(IDtmSite site, int deviceType) { base.Init(site, deviceType); if (!Values.ContainsKey("Tag")) Tag = ""; }
         public IFdtChannelCollection GetChannels() { return new FdtChannels { m_Channel ?? (m_Channel = new ProfibusFdtChannel(this)) }; }
         public override string Transaction(string channelId, string address, string request) { return ProfibusBus.Execute(address, request); }
+
+        /// <summary>Reads the directory header (slot 1, index 0) at the address: an error answer means no device is there.</summary>
+        public override void Connect(string channelId, string address)
+        {
+            string answer = ProfibusBus.Execute(address, "READ 1 0");
+            if (answer.StartsWith("ERROR")) throw new InvalidOperationException(answer);
+        }
         public override DtmDeviceType[] DeviceTypes { get { return new[] { ProfibusType("6F1C2A10-0008-4D4E-9A51-3C0A7E1B2001", "Profibus Gateway", true, "Profibus DP-V1 gateway with one PA channel (FDT 1.2)") }; } }
 
         internal static DtmDeviceType ProfibusType(string id, string name, bool comm, string description)
