@@ -148,6 +148,7 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         IQuaneVelProjectNode dev = Device(gateway);
         var menu = dev.EndGetMenu(dev.BeginGetMenu(QuaneVelEnumMenuTyp.Device, null, null));
         PWID.Classes.QuaneVelMenuItem item = menu.First(m => m.HasUi && m.Enabled && m.UiTyp == QuaneVelEnumUserinterfaceType.UIT_GetParameter);
+        Assert.Equal("Offline &Parametrierung", item.Caption);
         var old = (Control[])m_F.Main.Invoke(new Func<Control[]>(() => Controls(m_F.Main).Where(c => c.GetType().Name == "ParameterControl").ToArray()));
         m_F.Main.DoProjectNodeAction(clsGuid.GetGuid(), dev, item.UiTyp, item.UiTypInfo);
         Control[] opened = new Control[0];
@@ -158,6 +159,7 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         }
         Assert.Single(opened);
         Assert.Contains(Controls(opened[0]).OfType<TextBox>(), b => b.Name == "Damping");
+        Assert.False((bool)m_F.Main.Invoke(new Func<bool>(() => opened[0].InvokeRequired)));   // made on the GUI thread
     }
 
     [Fact]
@@ -219,9 +221,9 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         IQuaneVelProjectNode gw = Add(null, m_F.Kernel.Catalogue.Collection.First(c => c.Name == gateway));
         IQuaneVelProject p = m_F.Kernel.Project;
         Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), gw.Id, false, false, null, null)));
-        IQuaneVelUIKernel ui = m_F.Main;
         var old = (Control[])m_F.Main.Invoke(new Func<Control[]>(() => Controls(m_F.Main).OfType<PWDO_FDT.Controls.ctrlScanList>().ToArray()));
-        ui.EndShowWindow(ui.BeginShowWindow(clsGuid.GetGuid(), (IQuaneVelDescriptor)gw, QuaneVelEnumUserinterfaceType.FDTScanList, "##SCANLIST##", null, null));
+        var item = gw.EndGetMenu(gw.BeginGetMenu(QuaneVelEnumMenuTyp.Device, null, null)).Single(m => m.Caption == "Busteilnehmerliste");
+        m_F.Main.DoProjectNodeAction(clsGuid.GetGuid(), gw, item.UiTyp, item.UiTypInfo);
         string[] found = new string[0];
         for (int i = 0; i < 50 && found.Count(s => s.Contains("ddress#FS#")) < 2; i++)
         {
