@@ -56,7 +56,7 @@ namespace PWDC.Classes.States
 
 		#region protected methods
 		/// <summary>
-		/// Collects the direct children of the scanned channel. An UnassignedMaster child is
+		/// Collects the direct children of the scanned communication node. A channel child is
 		/// replaced by its own children, one level deep only.
 		/// </summary>
 		protected List<clsTopologyNodeItem> GetScanNodeList(List<clsTopologyNode> nodelist)
@@ -77,7 +77,7 @@ namespace PWDC.Classes.States
 			{
 				if (item.Parent == this.m_CommunicationTopologyNode)
 				{
-					if (item.NodeType == enumTopologyNodeType.ScanPlaceholder)
+					if (item.NodeType == enumTopologyNodeType.ProjectChannel)
 					{
 						foreach (clsTopologyNode item2 in scanEngine.NodeList)
 						{

@@ -164,16 +164,16 @@ namespace PWDC.Classes.Data.DataFile
                             {
                                 foreach (XmlNode cnode in node.ChildNodes)
                                 {
-                                    if ((!m_SettingElementList.ContainsKey(elName)))
+                                    if ((!m_SettingElementList.ContainsKey(cnode.LocalName)))
                                     {
-                                        XmlElement additionalNode = node as XmlElement;
+                                        XmlElement additionalNode = cnode as XmlElement;
                                         if (additionalNode != null)
                                         {
-                                            clsDataItemBase item = clsDataItemBase.FactoryGetDataItem(m_SupportedTypeList, elName);
+                                            clsDataItemBase item = clsDataItemBase.FactoryGetDataItem(m_SupportedTypeList, cnode.LocalName);
                                             if (item != null)
                                             {
                                                 item.LoadData(additionalNode);
-                                                m_SettingElementList.Add(elName, item);
+                                                m_SettingElementList.Add(cnode.LocalName, item);
                                             }
                                         }
                                     }
@@ -184,16 +184,16 @@ namespace PWDC.Classes.Data.DataFile
                             {
                                 foreach (XmlNode cnode in node.ChildNodes)
                                 {
-                                    if ((!m_AdditionalElementList.ContainsKey(elName)))
+                                    if ((!m_AdditionalElementList.ContainsKey(cnode.LocalName)))
                                     {
-                                        XmlElement additionalNode = node as XmlElement;
+                                        XmlElement additionalNode = cnode as XmlElement;
                                         if (additionalNode != null)
                                         {
-                                            clsDataItemBase item = clsDataItemBase.FactoryGetDataItem(m_SupportedTypeList, elName);
+                                            clsDataItemBase item = clsDataItemBase.FactoryGetDataItem(m_SupportedTypeList, cnode.LocalName);
                                             if (item != null)
                                             {
                                                 item.LoadData(additionalNode);
-                                                m_AdditionalElementList.Add(elName, item);
+                                                m_AdditionalElementList.Add(cnode.LocalName, item);
                                             }
                                         }
                                     }
