@@ -187,7 +187,8 @@ namespace QuaneVelFrame
             {
                 QuaneVelEventSetExternalProgressWindowArgs ext = new QuaneVelEventSetExternalProgressWindowArgs(invokeid, source, title, loaded);
                 SetExternalProgressWindow?.Invoke(this, ext);
-                if (ext.Handled) return ext.ProgressWindow == null ? "" : ext.ProgressWindow.Id;
+                // The add-in's own progress window is shown as the frame's would be: its show calls the loaded callback.
+                if (ext.Handled) return ext.ProgressWindow != null && ext.ProgressWindow.EndShow(ext.ProgressWindow.BeginShow(invokeid, null, null)) ? ext.ProgressWindow.Id : "";
                 return ShowWindow(invokeid, source, QuaneVelEnumUserinterfaceType.None, title, loaded, null, true, true);
             });
         }

@@ -619,7 +619,7 @@ namespace PWDC.Classes
             {
                 clsDataFileTemplate tpl = (clsDataFileTemplate)template;
                 IAsyncResult ar = Kernel.Action.BeginOpenTemplate(PWUtil5.clsGuid.GetGuid(false), tpl.TemplateFile, QuaneVelEnumSaveMode.noSave, null, null);
-                res = ar != null && Kernel.Action.EndOpenTemplate(ar);
+                res = ar != null && Kernel.Action.EndOpenTemplate(Wait(ar));
                 if (res)
                 {
                     m_CommunicationItem = tpl.GetCommunicationItem(this);
@@ -687,7 +687,18 @@ namespace PWDC.Classes
             tpl.CommunicationDtmId = m_CommunicationItem.CatalogueNode.DTMId;
             tpl.CommunicationDtmName = m_CommunicationItem.CatalogueNode.Name;
             IAsyncResult ar = Kernel.Action.BeginSaveTemplate(PWUtil5.clsGuid.GetGuid(false), Path.ChangeExtension(filename, clsDataFileBase.CTEMPLATEFILEEXTENSION), null, null);
-            return ar != null && Kernel.Action.EndSaveTemplate(ar) && tpl.Save(filename);
+            return ar != null && Kernel.Action.EndSaveTemplate(Wait(ar)) && tpl.Save(filename);
+        }
+
+        /// <summary>Waits for the kernel as StartAction does: the GUI thread goes on with its messages meanwhile.</summary>
+        private static IAsyncResult Wait(IAsyncResult ar)
+        {
+            while (!ar.IsCompleted)
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(10);
+            }
+            return ar;
         }
 
         public void MyScanDelete(IEnumerable<clsDataFileBase> list)
