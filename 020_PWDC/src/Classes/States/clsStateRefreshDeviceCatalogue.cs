@@ -57,15 +57,29 @@ namespace PWDC.Classes.States
     }
 
     /// <summary>
-    /// Runs when the scan ends, including after a cancel. The catalogue lists are reloaded before
-    /// returning to Settings.
+    /// Runs when the scan ends, including after a cancel. The scan is ended and the catalogue lists
+    /// are reloaded before returning to Settings; a failed scan is shown as an error.
     /// </summary>
     private void ScanDeviceCatalogue_Finished(object state)
     {
+      Exception error = null;
+      try
+      {
+        Addin.UIKernel.QuaneVelKernel.Action.EndScanDeviceCatalogue((IAsyncResult)state);
+      }
+      catch (Exception ex)
+      {
+        error = ex;
+      }
+
       //Reload catalogue lists
       Model.RefreshCatalogLists();
 
       StateMachine.SetState(enumState.Settings);
+      if (error != null)
+      {
+        StateMachine.SetStateError(false, Title, error.Message);
+      }
     }
   }
 }
