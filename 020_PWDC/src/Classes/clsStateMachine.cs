@@ -78,6 +78,12 @@ namespace PWDC.Classes
             {
                 SetState(enumState.Favorites);
             }
+
+            // Started with /Dashboard, the wizard opens at the dashboard of the device.
+            if (new clsCmdLine().GetCmdLineEntry("Dashboard") != null)
+            {
+                SetState(enumState.Dashboard);
+            }
         }
 
 
