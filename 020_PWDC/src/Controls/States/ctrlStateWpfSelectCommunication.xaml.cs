@@ -46,6 +46,20 @@ namespace PWDC.Controls.States
             this.Tag = columns;
         }
 
+        /// <summary>
+        /// The sort radio buttons show the state's sort type; checking one sets it.
+        /// </summary>
+        protected override void OnInitialized()
+        {
+            base.OnInitialized();
+            (((clsStateSelectCommunication)State).SortType == (int)clsSortValue.enumSortType.Vendor ? rdSortVendor : rdSortInterface).IsChecked = true;
+        }
+
+        private void rdSort_Checked(object sender, RoutedEventArgs e)
+        {
+            ((clsStateSelectCommunication)State).SortType = (int)(sender == rdSortVendor ? clsSortValue.enumSortType.Vendor : clsSortValue.enumSortType.Protocol);
+        }
+
         private void Button_Click(object sender, RoutedEventArgs e)
         {
             Button btn = sender as Button;
