@@ -1,3 +1,5 @@
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("PWDC.Tests")]
+
 namespace PWDC
 {
     /// <summary>

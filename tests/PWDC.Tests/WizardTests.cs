@@ -1,0 +1,215 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using PWDC.Classes;
+using PWDC.Classes.Data;
+using PWDC.Classes.States;
+using PWDC.Classes.ViewModel;
+using PWDC.Interfaces;
+using PWID.Enumerations;
+using PWID.EventArgs;
+using PWID.Interfaces;
+using PWUtil5;
+using Xunit;
+
+namespace PWDC.Tests
+{
+    /// <summary>
+    /// The wizard of the frame's PWDC add-in, built as ctrlPWDCWpf builds it: its state machine and model, and the
+    /// kernel's progress windows handed to it. WPF does not run here, so this class stands for the WPF main control:
+    /// it keeps the last message box's answers, and gives what the user types into the favourite and file dialogs.
+    /// </summary>
+    internal class Wizard : IDCUiWrapper, IDisposable
+    {
+        private readonly Form m_Frame;
+        public readonly clsStateMachine Machine;
+        public Action[] Answers;
+        public string Caption = "", File = "";
+
+        public Wizard(clsPWAddin addin, Form frame)
+        {
+            m_Frame = frame;
+            Machine = new clsStateMachine(addin, this, true);
+            addin.UIKernel.SetExternalProgressWindow += Progress;
+        }
+
+        private void Progress(object sender, QuaneVelEventSetExternalProgressWindowArgs e)
+        {
+            e.Handled = true;
+            e.ProgressWindow = new clsQuaneVelProgressWindow(this, Machine, Machine.Addin.UIKernel.GUIThreadInvoker, e.InvokeId, e.Source, e.Title, e.WindowloadedCallback);
+        }
+
+        public void Dispose() { Machine.Addin.UIKernel.SetExternalProgressWindow -= Progress; }
+
+        public IWin32Window Parent => m_Frame;
+        public bool InvokeRequired => m_Frame.InvokeRequired;
+        public IAsyncResult BeginInvoke(Delegate method, params object[] args) => m_Frame.BeginInvoke(method, args);
+        public bool ControlInitializationActive { get; set; }
+        public bool ShowDeviceDtmUi(QuaneVelEnumUserinterfaceType uitype, string uiinfo) => false;
+        public bool CloseControl(enumState? state = null) => true;
+        public void ShowStateUI(clsState state, bool force = false) { }
+        public DialogResult ShowDialog(CommonDialog dlg) { ((FileDialog)dlg).FileName = File; return DialogResult.OK; }
+        public void ShowDialog(Form frm)
+        {
+            frm.Shown += (s, e) => { frm.Controls.Find("txtDescription", true)[0].Text = Caption; ((Button)frm.Controls.Find("btOK", true)[0]).PerformClick(); };
+            frm.ShowDialog(m_Frame);
+        }
+        public void MessageBox(string text, enumMsgBoxButtons buttons, params Action[] actionlist) { Answers = actionlist; }
+        public void SetProgress(float progress) { }
+        public void ShowHelp() { }
+        public void ShowWaitWindow(string title) { }
+        public void HideWaitWindow() { }
+        public void ShowStateList() { }
+    }
+
+    /// <summary>The wizard's jobs in the started frame, from its buttons (state actions and commands) to their results.</summary>
+    public class WizardTests : IClassFixture<DeviceObjectFixture>
+    {
+        private readonly DeviceObjectFixture m_F;
+
+        public WizardTests(DeviceObjectFixture f)
+        {
+            m_F = f;
+            string data = Path.Combine(m_F.Main.SystemInformation.CommonAppSettingsPath, "PWDC");
+            if (Directory.Exists(data)) Directory.Delete(data, true);
+        }
+
+        /// <summary>On the GUI thread; fails when it does not answer.</summary>
+        private T On<T>(Func<T> f)
+        {
+            IAsyncResult ar = m_F.Main.BeginInvoke(f);
+            Assert.True(ar.AsyncWaitHandle.WaitOne(120000), "GUI thread blocked");
+            return (T)m_F.Main.EndInvoke(ar);
+        }
+
+        private void On(Action a) => On(() => { a(); return 0; });
+
+        private Wizard Start() => On(() => new Wizard((clsPWAddin)m_F.Main.GetAddin(Consts.CADDIN_ID), m_F.Main));
+
+        private T Wait<T>(Wizard w, enumState state) where T : clsState
+        {
+            for (int i = 0; i < 600 && On(() => w.Machine.CurrentState?.State) != state; i++) Thread.Sleep(100);
+            clsState s = On(() => w.Machine.CurrentState);
+            Assert.True(s?.State == state, s?.State + " " + (s as clsStateError)?.ErrorList.FirstOrDefault()?.DisplayText);
+            return (T)s;
+        }
+
+        private void Run(System.Windows.Input.ICommand command) => On(() => command.Execute(null));
+
+        private void Act(clsState state, string name) => Run(state.ActionList.Single(a => a.Name == name).Command);
+
+        private static void Select(System.Collections.Generic.List<clsDataFileTemplateViewModel> list, string caption)
+            => list.Single(t => t.Favorite.Caption == caption).Command.Execute(null);
+
+        /// <summary>"Search new device" on the start page.</summary>
+        private clsStateSelectCommunication NewSearch(Wizard w)
+        {
+            On(() => { if (w.Machine.Model.MyScanSetTemplate(null)) w.Machine.SetNextState(w.Machine.GetStateStackItem(enumState.Start)); });
+            return Wait<clsStateSelectCommunication>(w, enumState.SelectCommunication);
+        }
+
+        /// <summary>A new search: the HART gateway, "Continue search", the found device at address 0.</summary>
+        private clsState Search(Wizard w)
+        {
+            clsStateSelectCommunication select = NewSearch(w);
+            clsCatalogueItemCommunication gateway = select.CatalogItemList.SelectMany(g => g.CatalogueList).First(c => c.Caption == "HART Gateway");
+            On(() => { if (w.Machine.Model.SetCommunicationItem(gateway)) w.Machine.SetNextState(select); });
+            Act(Wait<clsState>(w, enumState.CommunicationParameter), "btContinueSearch");
+            clsStateSelectDevice found = Wait<clsStateSelectDevice>(w, enumState.SelectDevice);
+            Assert.Equal(new[] { "0 PT-101", "1 TT-102" }, found.DeviceTopologyNodeList.Select(n => n.DeviceAddress + " " + n.TopologyNode.Tag));
+            On(() => found.SelectedNode = found.DeviceTopologyNodeList[0]);
+            Act(found, "btUseSelectedDevice");
+            return Wait<clsState>(w, enumState.DeviceParameter);
+        }
+
+        [Fact]
+        public void SearchFindsTheBusDevicesAndLoadsTheChosenOne()
+        {
+            using (Wizard w = Start())
+            {
+                Search(w);
+                IQuaneVelProjectNode device = w.Machine.Model.SelectedDeviceNode;
+                Assert.Equal("HART Device", device.CatalogueObject.Name);
+                Assert.Equal(w.Machine.Model.CommunicationProjectNode.Children[0].Id, device.Parents[0].Id);
+            }
+        }
+
+        [Fact]
+        public void FavouritesAreSavedExportedImportedDeletedAndOpened()
+        {
+            using (Wizard w = Start())
+            {
+                clsState device = Search(w);
+                foreach (string caption in new[] { "Fav A", "Fav B" })
+                {
+                    w.Caption = caption;
+                    Act(device, "btSaveAsFavorite");
+                }
+                On(() => w.Machine.SetState(enumState.Favorites));
+                Run(Wait<clsStateFavorites>(w, enumState.Favorites).CommandEdit);
+                clsStateEditFavorites edit = Wait<clsStateEditFavorites>(w, enumState.EditFavorites);
+                On(() => Select(edit.TemplateList, "Fav A"));
+                w.File = Path.Combine(Path.GetTempPath(), "wizard.pwdcpck");
+                Act(edit, "btExport");
+                Run(Wait<clsStateFavorites>(w, enumState.Favorites).CommandImport);
+                clsStateImportFavorites import = Wait<clsStateImportFavorites>(w, enumState.ImportFavorites);
+                On(() => Select(import.TemplateList, "Fav A"));
+                Act(import, "btImport");
+                On(() => w.Answers[0]());
+                Run(Wait<clsStateFavorites>(w, enumState.Favorites).CommandEdit);
+                edit = Wait<clsStateEditFavorites>(w, enumState.EditFavorites);
+                On(() => Select(edit.TemplateList, "Fav B"));
+                Act(edit, "btDelete");
+                On(() => w.Answers[0]());
+                clsStateFavorites favorites = Wait<clsStateFavorites>(w, enumState.Favorites);
+                Assert.Equal(new[] { "Fav A", "Fav A (1)" }, w.Machine.Model.MyScanList.Select(f => f.Caption).OrderBy(c => c));
+
+                IQuaneVelAction a = m_F.Kernel.Action;
+                a.EndNewProject(a.BeginNewProject(clsGuid.GetGuid(), "", QuaneVelEnumSaveMode.noSave, null, null));
+                On(() => Select(favorites.TemplateList, "Fav A (1)"));
+                Wait<clsState>(w, enumState.DeviceParameter);
+                Assert.Equal("HART Device", w.Machine.Model.SelectedDeviceNode.CatalogueObject.Name);
+                Assert.Equal(3, m_F.Kernel.Project.Collection.Count);
+            }
+        }
+
+        [Fact]
+        public void CommunicationSortIsReadBackAfterRestart()
+        {
+            using (Wizard w = Start())
+            {
+                clsStateSelectCommunication select = NewSearch(w);
+                On(() => select.SortType = (int)clsSortValue.enumSortType.Protocol);
+            }
+            using (Wizard w = Start())
+                Assert.Equal((int)clsSortValue.enumSortType.Protocol, NewSearch(w).SortType);
+        }
+
+        [Fact]
+        public void CatalogueRebuildRefusedByTheKernelShowsItsError()
+        {
+            IQuaneVelAction a = m_F.Kernel.Action;
+            EventHandler<QuaneVelEventCancelBaseArgs> veto = (s, e) => e.Cancel = true;
+            using (Wizard w = Start())
+            {
+                On(() => w.Machine.SetState(enumState.Settings));
+                clsStateSettings settings = Wait<clsStateSettings>(w, enumState.Settings);
+                a.ScanDeviceCatalogueValidEvent += veto;
+                try
+                {
+                    // "Update device catalogue", Yes.
+                    On(() => { settings.CommandRefreshDeviceCatalogue.Execute(null); w.Answers[0](); });
+                    Assert.Contains("QuaneVelExceptionValidCancel", Wait<clsStateError>(w, enumState.Error).ErrorList.Single().DisplayText);
+                }
+                finally
+                {
+                    // The refused rebuild leaves the catalogue empty: built again for the other tests.
+                    a.ScanDeviceCatalogueValidEvent -= veto;
+                    a.EndScanDeviceCatalogue(a.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null));
+                }
+            }
+        }
+    }
+}
