@@ -120,20 +120,26 @@ namespace QuaneVelFrame
             ThreadPool.QueueUserWorkItem(delegate
             {
                 bool ok = true;
-                // Two unloads at once (an add-in closing its window while the frame closes it at Exit): the second waits and finds it done.
-                try { lock (m_UnloadLock) if (!m_Unloaded)
+                try
                 {
-                    QuaneVelEventCancelBaseArgs args = new QuaneVelEventCancelBaseArgs();
-                    UnloadValidEvent?.Invoke(this, args);
-                    ok = !args.Cancel;
-                    if (ok && QControl != null) ok = QControl.EndUnload((IAsyncResult)m_Main.Invoke(new Func<IAsyncResult>(() => QControl.BeginUnload(null, null))));
-                    if (ok)
+                    // Two unloads at once (an add-in closing its window while the frame closes it at Exit): the second waits and finds it done.
+                    lock (m_UnloadLock)
                     {
-                        m_Unloaded = true;
-                        m_Main.Invoke((MethodInvoker)delegate { m_Main.RemoveWindow(this); });
-                        UnloadEvent?.Invoke(this, new QuaneVelEventActionBaseArgs(invokeid, true, null));
+                        if (!m_Unloaded)
+                        {
+                            QuaneVelEventCancelBaseArgs args = new QuaneVelEventCancelBaseArgs();
+                            UnloadValidEvent?.Invoke(this, args);
+                            ok = !args.Cancel;
+                            if (ok && QControl != null) ok = QControl.EndUnload((IAsyncResult)m_Main.Invoke(new Func<IAsyncResult>(() => QControl.BeginUnload(null, null))));
+                            if (ok)
+                            {
+                                m_Unloaded = true;
+                                m_Main.Invoke((MethodInvoker)delegate { m_Main.RemoveWindow(this); });
+                                UnloadEvent?.Invoke(this, new QuaneVelEventActionBaseArgs(invokeid, true, null));
+                            }
+                        }
                     }
-                } }
+                }
                 catch (Exception ex) { ar.SetAsCompleted(ex, false); return; }
                 ar.SetAsCompleted(ok, false);
             });

@@ -693,11 +693,7 @@ namespace PWDC.Classes
         /// <summary>Waits for the kernel as StartAction does: the GUI thread goes on with its messages meanwhile.</summary>
         private static IAsyncResult Wait(IAsyncResult ar)
         {
-            while (!ar.IsCompleted)
-            {
-                Application.DoEvents();
-                System.Threading.Thread.Sleep(10);
-            }
+            PWUtil5.AsyncActionHelper.Wait(ar);
             return ar;
         }
 
