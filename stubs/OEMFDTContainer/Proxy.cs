@@ -302,6 +302,7 @@ namespace OEMFDTContainer.Runtime
                 while (used.Contains(a.ToString())) a++;
                 ((DTMListItem)m_Item.Project.DTMs[id]).Dtm.Address = a.ToString();
                 used.Add(a.ToString());
+                Events.ParameterChanged(id);
             }
         }
 

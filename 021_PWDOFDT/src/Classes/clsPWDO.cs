@@ -1148,8 +1148,6 @@ namespace PWDO_FDT.Classes {
                                                         IDTMProxy parentProxy = parentwrp.GetProxy();
                                                         if (parentProxy != null) {
                                                             parentProxy.SetChildBusAddresses(new string[] { dtmitem.DTMID });
-                                                            // the node takes the address it was given
-                                                            (projnod as clsProjectNode).DtmProxy_Events_DTMParameterChanged(this, dtmitem.DTMID);
                                                         }
                                                     }
                                                 }
