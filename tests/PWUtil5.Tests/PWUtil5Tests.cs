@@ -30,5 +30,16 @@ namespace PWUtil5.Tests
             var ex = Assert.Throws<InvalidOperationException>(() => AsyncResultFactory.EndActionBool(ar));
             Assert.Equal("worker", ex.Message);
         }
+
+        [Fact]
+        public void FactoryStartsAnActionWithoutParameter()
+        {
+            object got = "";
+            var ran = new ManualResetEventSlim();
+            Assert.Null(AsyncResultFactory.StartAction(null, state => { got = state; ran.Set(); }));
+
+            Assert.True(ran.Wait(5000));
+            Assert.Null(got);
+        }
     }
 }

@@ -175,7 +175,7 @@ namespace PWUtil5
       {
          if (guithreadinvoker == null) ThreadPool.QueueUserWorkItem(threadcallback, par);
          else guithreadinvoker.BeginInvoke(threadcallback, new object[] { par });
-         return par.AsyncResult;
+         return par?.AsyncResult;
       }
 
       public static void EndAction(IAsyncResult result)
