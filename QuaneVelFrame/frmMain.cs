@@ -182,8 +182,8 @@ namespace QuaneVelFrame
         {
             top.DropDownItems.Clear();
             top.DropDownItems.AddRange(MenuItems(typ, null).ToArray());
-            // The user options page (roles, passwords) of the kernel's user authentication.
-            if (top == m_Tools) top.DropDownItems.Add("&User administration ...", null, (s, e) => BeginShowModalWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)m_PWBO.UserAuthentication, QuaneVelEnumUserinterfaceType.Options, "", null, null, null));
+            // The user options page (roles, passwords) of the kernel's user authentication, for the administrator only.
+            if (top == m_Tools && m_PWBO.UserRole >= QuaneVelEnumUserRole.Administrator) top.DropDownItems.Add("&User administration ...", null, (s, e) => BeginShowModalWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)m_PWBO.UserAuthentication, QuaneVelEnumUserinterfaceType.Options, "", null, null, null));
         }
 
         /// <summary>
