@@ -1,5 +1,3 @@
-[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("PWDC.Tests")]
-
 namespace PWDC
 {
     /// <summary>
