@@ -345,8 +345,8 @@ namespace PWDO_FDT.Controls
 							string channelname = m_Source.Children[channelnumidx].Caption;
 							IFdtChannel myChannel = null;
 							// FDT channel collections are indexed from 1. The channel is matched
-							// on the first segment of its channel path, compared against the
-							// caption of the selected child node.
+							// on its channel path without the first segment, compared against
+							// the caption of the selected child node.
 							for (int index = 1; index <= channels.Count; index++)
 							{
 								myChannel = Classes.modFdtCall.get_Item(m_Source, channels, index);

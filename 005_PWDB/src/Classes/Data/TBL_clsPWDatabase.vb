@@ -379,7 +379,7 @@ Namespace Classes.Data
                 Catch ex As Exception
                     Throw New Exceptions.QuaneVelException("Invalid node type " & CStr(dr("NODETYPE")))
                 End Try
-                ' Only FILE children are returned, keyed by Name; two such children with the same
+                ' Only Setting children are returned, keyed by Name; two such children with the same
                 ' name raise ArgumentException.
                 If obt = QuaneVelEnumObjectTyp.Setting Then
                     pdo = CreateDataItem(Nothing, dr, True)

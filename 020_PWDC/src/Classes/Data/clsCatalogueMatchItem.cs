@@ -38,7 +38,7 @@ namespace PWDC.Classes.Data {
         public readonly IQuaneVelCatalogueNode CatalogueNode;
         public readonly int MatchValue = 100;
         /// <summary>
-        /// No constructor assigns SupportLevel, so it is always Full.
+        /// No constructor assigns SupportLevel, so it is always Specific.
         /// </summary>
         public readonly enumSupportLevel SupportLevel = enumSupportLevel.Specific;
 
