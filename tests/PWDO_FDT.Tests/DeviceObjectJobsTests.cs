@@ -7,7 +7,7 @@ using PWID.Interfaces;
 using PWUtil5;
 using Xunit;
 
-/// <summary>Moving a device to another gateway; the catalogue node's about box; rename; child addresses.</summary>
+/// <summary>Moving a device to another gateway; the catalogue node's about box; child addresses.</summary>
 public partial class DeviceObjectTests
 {
     [Fact]
@@ -35,18 +35,6 @@ public partial class DeviceObjectTests
         Assert.True(topology.MoveChild(dev.Id, gw2.Id + "/HART Channel 1"));
         Assert.Same(gw2.Children.Single(), dev.Parents[0]);
         Assert.Contains(dev, gw2.Children.Single().Children);
-    }
-
-    [Fact]
-    public void RenameShowsTheNewTagAndMarksTheProjectChanged()
-    {
-        IQuaneVelProjectNode gw = Add(null, m_F.Catalogue("HART Gateway"));
-        IQuaneVelAction a = m_F.Kernel.Action;
-        Assert.True(a.EndSaveProject(a.BeginSaveProject(clsGuid.GetGuid(), System.IO.Path.Combine(System.IO.Path.GetTempPath(), "pwdo_rename.PW5"), false, null, null)));
-        Assert.False(m_F.Kernel.Project.Changed);
-        gw.EndSetTagname(gw.BeginSetTagname(clsGuid.GetGuid(), "GW_RENAMED", null, null));
-        Assert.StartsWith("<GW_RENAMED>", gw.Caption);
-        Assert.True(m_F.Kernel.Project.Changed);
     }
 
     /// <summary>An FDT 2 gateway gives the devices added (as the frame adds them) the next free addresses; at the third one no bus device answers.</summary>

@@ -152,6 +152,9 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
     public void RenameInTheTagCellReachesTheKernel()
     {
         IQuaneVelProjectNode dev = m_F.Add(m_F.Add(null, true, "GW_RENAME").Children.Single(), false, "OLD_TAG");
+        IQuaneVelAction a = m_F.Kernel.Action;
+        Assert.True(a.EndSaveProject(m_F.Done(a.BeginSaveProject(clsGuid.GetGuid(), Path.Combine(Path.GetTempPath(), "pwproject3_rename.PW5"), false, null, null))));
+        Assert.False(m_F.Kernel.Project.Changed);
         m_F.Select(dev);
         // A slow second click on the selected device's tag cell opens the editor.
         BindingFlags nonpublic = BindingFlags.NonPublic | BindingFlags.Instance;
@@ -166,6 +169,8 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
             return true;
         });
         Assert.Equal("NEW_TAG", dev.Tagname);
+        Assert.StartsWith("<NEW_TAG>", dev.Caption);
+        Assert.True(m_F.Kernel.Project.Changed);
         Assert.True(ProjectViewFixture.Wait(() => (string)m_F.Ui(() => m_F.Grid[m_F.Row(dev.Id), "TAG"]) == "NEW_TAG"));
     }
 

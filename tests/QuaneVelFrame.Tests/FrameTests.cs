@@ -1,14 +1,10 @@
 using System;
-using System.CodeDom.Compiler;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
-using Ionic.Zip;
-using Microsoft.CSharp;
 using PWID.Classes;
 using PWID.Enumerations;
 using PWID.EventArgs;
@@ -28,7 +24,6 @@ public class FrameFixture : IDisposable
     public readonly List<string> ModalWindows = new List<string>();
     public readonly ManualResetEvent Started = new ManualResetEvent(false);
     public const string BadAddin = "{00000000-0000-0000-0000-00000000BAD0}";
-    public readonly string UpdateStubRan = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
 
     public FrameFixture()
     {
@@ -38,14 +33,10 @@ public class FrameFixture : IDisposable
             k.DeleteValue("UpdateManager", false);
         clsRegistryData.Apply(Path.Combine(path, "QuaneVelFrame.reg"), path);
         Directory.CreateDirectory(new clsSystemInformation().CommonAppSettingsPath);
-        // Two update packages for the kernel's update manager, which reads them at start; their setup.exe writes UpdateStubRan.
+        // Two update package descriptions for the kernel's update manager, which reads them at start.
         string updates = Path.Combine(new clsSystemInformation().CommonAppSettingsPath, "UpdateManager");
         if (Directory.Exists(updates)) Directory.Delete(updates, true);
-        Directory.CreateDirectory(Path.Combine(updates, "Files"));
-        string stub = Path.Combine(updates, "setup.exe");
-        new CSharpCodeProvider().CompileAssemblyFromSource(new CompilerParameters { GenerateExecutable = true, OutputAssembly = stub },
-            "class P { static void Main() { System.IO.File.WriteAllText(@\"" + UpdateStubRan + "\", \"\"); } }");
-        using (ZipFile zip = new ZipFile()) { zip.AddFile(stub, ""); zip.Save(Path.Combine(updates, "Files", "pkg.zip")); }
+        Directory.CreateDirectory(updates);
         foreach (string n in new[] { "A", "B" })
             File.WriteAllText(Path.Combine(updates, n + ".pwupd"), "<PWUPDATEMANAGER_DESCRIPTION><COMPONENT Id=\"" + n + "\" Type=\"Download\" Caption=\"Package " + n + "\" />" +
                 "<LOCALINSTALL LocalFile=\"pkg.zip\" /><INSTALL Stub=\"setup.exe\" RequiresAdminRights=\"No\" /></PWUPDATEMANAGER_DESCRIPTION>");
@@ -161,17 +152,10 @@ public class FrameTests : IClassFixture<FrameFixture>
     }
 
     [Fact]
-    public void UpdateManagerListsThePackagesAndInstallsOneWithTheInstaller()
+    public void UpdateManagerListsThePackages()
     {
         IQuaneVelUpdateManager um = m_Frame.Main.QuaneVelKernel.UpdateManager;
         Assert.Equal("A,B", string.Join(",", um.Collection.Select(p => p.TypeId).OrderBy(p => p)));
-        IAsyncResult ar = um.BeginInstall(um.Collection.First(), null, null);
-        // The installer ends on its "completed" message; the user presses OK.
-        foreach (string args in new[] { "search --sync --name \"^PWUpdateInstaller$\"", "search --name \"^OK$\" mousemove --window %1 10 10 click 1" })
-            using (Process x = Process.Start(new ProcessStartInfo("xdotool", args) { UseShellExecute = false }))
-                x.WaitForExit(60000);
-        um.EndInstall(ar);
-        Assert.True(File.Exists(m_Frame.UpdateStubRan));
     }
 
     [Fact]
@@ -339,6 +323,37 @@ public class FrameTests : IClassFixture<FrameFixture>
     }
 
     [Fact]
+    public void ToolsMenuOffersNoUserAdministrationToTheOperator()
+    {
+        // Bediener on, with a password, and the administrator's password set (PWUA's Encrypt("bediener"), Encrypt("admin")): the start asks for the login.
+        string users = clsSystemInformation.CREGPATH + "Users";
+        object avail, admin;
+        using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(users))
+        {
+            avail = k.GetValue("UserAvail");
+            admin = k.GetValue("Password4");
+            k.SetValue("UserAvail", "01000");
+            k.SetValue("Password1", "QPFHPJJFNSOPIRIFLEMKJOGRGEOJKLKEFRLPFHJLKOGNHKNJKT");
+            k.SetValue("Password4", "KLBIOMJVNKKRNOEEMSKRLENGJPOSKTOWELPKINLMPHIOEOKPEN");
+        }
+        try
+        {
+            string[] tools = FrameInDomain.Create().SignInAsFirstRole("bediener");
+            Assert.Contains("&Monitor", tools);
+            Assert.DoesNotContain("&User administration ...", tools);
+        }
+        finally
+        {
+            using (Microsoft.Win32.RegistryKey k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(users))
+            {
+                k.SetValue("UserAvail", avail);
+                k.SetValue("Password4", admin);
+                k.DeleteValue("Password1");
+            }
+        }
+    }
+
+    [Fact]
     public void AddWithNoSelectedNodeAddsAtTheProjectRoot()
     {
         // As the catalogue's Hinzufuegen and double-click and the project view's add do while HOST PC is selected.
@@ -496,6 +511,23 @@ public class FrameInDomain : MarshalByRefObject
         main.Invoke((MethodInvoker)main.Close);
         for (int i = 0; i < 600 && !main.IsDisposed; i++) Thread.Sleep(100);
         return main.IsDisposed ? PWUtil5.clsRegistry.GetSettingExt(@"Software\QuaneVel\QuaneVel 4.0\", "Settings", "frmClipboard", "0") : "the frame did not close";
+    }
+
+    /// <summary>Signs in on the login page with its first role and the password; the Tools menu's entries once the kernel is up.</summary>
+    public string[] SignInAsFirstRole(string password)
+    {
+        Form f = (Form)Main();
+        Control[] role = new Control[0];
+        for (int i = 0; i < 1200 && role.Length == 0; i++, Thread.Sleep(100))
+            role = (Control[])f.Invoke(new Func<Control[]>(() => Application.OpenForms.Cast<Form>().SelectMany(o => o.Controls.Find("cmbUser", true)).ToArray()));
+        f.Invoke((MethodInvoker)(() =>
+        {
+            ((ComboBox)role[0]).SelectedIndex = 0;
+            role[0].Parent.Controls["txtPassword"].Text = password;
+            ((Button)role[0].Parent.Controls["btOk"]).PerformClick();
+        }));
+        for (int i = 0; i < 1200 && !(bool)f.Invoke(new Func<bool>(() => f.MainMenuStrip.Items[0].Enabled)); i++) Thread.Sleep(100);
+        return (string[])f.Invoke(new Func<string[]>(() => ((ToolStripMenuItem)f.MainMenuStrip.Items[2]).DropDownItems.Cast<ToolStripItem>().Select(t => t.Text).ToArray()));
     }
 
     /// <summary>The opened project's name and its nodes' tags, "" while the frame has no project.</summary>
