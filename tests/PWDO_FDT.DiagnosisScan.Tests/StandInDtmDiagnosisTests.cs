@@ -106,12 +106,17 @@ namespace PWDO_FDT.DiagnosisScan.Tests
             Assert.False(m_Kernel.Diagnosis.Active);
         }
 
-        /// <summary>View, Device State Manager in the started frame: the device ticked in its grid is read, Status and Timestamp follow the bus.</summary>
+        /// <summary>View, Device State Manager in the started frame: the devices ticked in its grid are read, Status (the state's image)
+        /// and Timestamp follow the bus.</summary>
         [Fact]
-        public void DeviceStateManagerReadsTheTickedDevice()
+        public void DeviceStateManagerReadsTheTickedDevices()
         {
-            IQuaneVelProjectNode dev = Add(Add(null, "HART Gateway").Children.Single(), "HART Device");
-            SetStatus(dev, "HartBus", (byte)0x10);
+            // Added as the frame adds them, under the FDT 2 gateway, the devices get the bus addresses 0 and 1.
+            IQuaneVelProject p = m_Kernel.Project;
+            IQuaneVelProjectNode channel = Add(null, "HART Gateway 2").Children.Single();
+            IQuaneVelProjectNode[] devs = new int[2].Select(n => p.GetProjectNode(p.EndAddProjectNodeFromCatalogue(p.BeginAddProjectNodeFromCatalogue(clsGuid.GetGuid(), channel.Id, m_Kernel.Catalogue.Collection.First(c => c.Name == "HART Device 2").Id, null, null)))).ToArray();
+            SetStatus(devs[0], "HartBus", (byte)0x00);
+            SetStatus(devs[1], "HartBus", (byte)0x80);
             Func<Func<object>, object> gui = f => m_F.Main.Invoke(f);
             gui(() => { ((ToolStripMenuItem)m_F.Main.MainMenuStrip.Items.Cast<ToolStripItem>().First(i => i.Text == "&View")).DropDownItems.Cast<ToolStripItem>().First(i => i.Text == "Device State Manager").PerformClick(); return null; });
             Control form = null;
@@ -119,14 +124,28 @@ namespace PWDO_FDT.DiagnosisScan.Tests
                 form = (Control)gui(() => m_F.Main.WindowCollection.Where(w => w.UiTypInfo == "###PWDIAGNOSTICSCANPLUGINLOADVIAVIEMENU###").Select(w => ((Control)w).Controls[0]).FirstOrDefault());
             Assert.NotNull(form);
             var grid = (C1FlexGrid)form.Controls.Find("gridTree", true).Single();
-            int row = (int)gui(() => grid.Rows.Cast<Row>().Single(r => (r.UserData as PWNode)?.ProjectNode == dev).Index);
-            // Begun, not waited for: with no device selected the window shows a message box.
-            m_F.Main.BeginInvoke((MethodInvoker)(() => { grid.SetCellCheck(row, grid.Cols["SELECTED"].Index, CheckEnum.Checked); ((Button)form.Controls.Find("bReadDeviceState", true).Single()).PerformClick(); }));
-            object state = null;
-            for (int i = 0; i < 300 && !Equals(state, (int)QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired); i++, Thread.Sleep(100))
-                state = gui(() => grid[row, "STATUS_SORT"]);
-            Assert.Equal((int)QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired, state);
-            Assert.IsType<DateTime>(gui(() => grid[row, "TIMESTAMP"]));
+            var button = (Button)form.Controls.Find("bReadDeviceState", true).Single();
+            string idle = (string)gui(() => button.Text);
+            int[] rows = devs.Select(dev => (int)gui(() => grid.Rows.Cast<Row>().Single(r => (r.UserData as PWNode)?.ProjectNode == dev).Index)).ToArray();
+            // Read once, until both rows show the states and the read has ended; the colour in the middle of each Status image. Begun, not waited for:
+            // with no device selected the window shows a message box.
+            Func<QuaneVelEnumProjectNodeDiagnosisState[], System.Drawing.Color[]> read = states =>
+            {
+                m_F.Main.BeginInvoke((MethodInvoker)(() => { foreach (int row in rows) grid.SetCellCheck(row, grid.Cols["SELECTED"].Index, CheckEnum.Checked); button.PerformClick(); }));
+                object[] want = states.Select(st => (object)(int)st).ToArray(), sorts = new object[0];
+                for (int i = 0; i < 300 && !sorts.SequenceEqual(want); i++, Thread.Sleep(100))
+                    sorts = rows.Select(row => gui(() => grid[row, "STATUS_SORT"])).ToArray();
+                Assert.Equal(want, sorts);
+                for (int i = 0; i < 300 && !Equals(gui(() => button.Text), idle); i++) Thread.Sleep(100);
+                Assert.IsType<DateTime>(gui(() => grid[rows[0], "TIMESTAMP"]));
+                return rows.Select(row => (System.Drawing.Color)gui(() => ((System.Drawing.Bitmap)grid.GetCellImage(row, grid.Cols["STATUS"].Index)).GetPixel(8, 8))).ToArray();
+            };
+            System.Drawing.Color[] first = read(new[] { QuaneVelEnumProjectNodeDiagnosisState.OK, QuaneVelEnumProjectNodeDiagnosisState.Failure });
+            Assert.NotEqual(first[0], first[1]);
+            SetStatus(devs[0], "HartBus", (byte)0x01);
+            System.Drawing.Color[] next = read(new[] { QuaneVelEnumProjectNodeDiagnosisState.OutOfService, QuaneVelEnumProjectNodeDiagnosisState.Failure });
+            Assert.NotEqual(first[0], next[0]);
+            Assert.NotEqual(next[0], next[1]);
         }
     }
 }
