@@ -188,7 +188,15 @@ namespace StandInDtms
 
     public class HartTemperatureDeviceFdt2 : HartDeviceFdt2
     {
-        public override DtmDeviceType[] DeviceTypes { get { return new[] { Type("6F1C2A10-0007-4D4E-9A51-3C0A7E1B2001", "HART Temperature Device", false, "HART temperature device (FDT 2)") }; } }
+        public override DtmDeviceType[] DeviceTypes
+        {
+            get
+            {
+                DtmDeviceType t = Type("6F1C2A10-0007-4D4E-9A51-3C0A7E1B2001", "HART Temperature Device 2", false, "HART temperature device (FDT 2)");
+                t.DeviceTypeId = HartBus.DeviceType("1");
+                return new[] { t };
+            }
+        }
     }
 
     /// <summary>The FDT 2 gateway's channel: a bus scan as an FDT 2 asynchronous call.</summary>

@@ -226,7 +226,7 @@ namespace OEMFDTContainer.Runtime
             DeviceTypeInfoEntry d = Find(deviceTypeId);
             if (d == null || d.Source.Protocol != busCategory.ProtocolId) return null;
             Func<string, Fdt.Dtm.DeviceIdentValue<string>> v = s => new Fdt.Dtm.DeviceIdentValue<string> { Value = s };
-            return new[] { new Fdt.Dtm.DeviceIdentInfo { SupportLevel = Fdt.Dtm.DeviceSupportLevel.SpecificSupport, DeviceTypeId = v(d.Name), ManufacturerId = v(d.Vendor.Name), SoftwareRevision = v(d.Version) } };
+            return new[] { new Fdt.Dtm.DeviceIdentInfo { SupportLevel = Fdt.Dtm.DeviceSupportLevel.SpecificSupport, DeviceTypeId = v(d.Source.DeviceTypeId ?? d.Name), ManufacturerId = v(d.Vendor.Name), SoftwareRevision = v(d.Version) } };
         }
 
         public void Dispose() { m_Stop = true; }

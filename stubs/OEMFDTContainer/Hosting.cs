@@ -10,6 +10,7 @@ namespace OEMFDTContainer.Runtime.Hosting
     public class DtmDeviceType
     {
         public Guid Id; public string Name, Vendor, Version, Description;
+        public string DeviceTypeId;    // the device type its devices report in a scan (FDT 2 identification), when it is not Name
         public Guid Protocol; public string ProtocolName;
         public bool IsCommunication;   // true: its channels offer Protocol, false: it requires Protocol
         public string[] Channels = new string[0];

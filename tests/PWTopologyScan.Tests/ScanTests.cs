@@ -112,13 +112,13 @@ namespace PWTopologyScan.Tests
             ctrlTopologyScan scan = Scan("HART Gateway 2", out channel);
             var node = Engine(scan).NodeList.Single(n => n.IssueList.Count == 1 && n.IssueList[0].IssueType == PWBaseAddin.TopologyScan.Classes.Issues.enumIssueType.DeviceMatch);
             var issue = (PWBaseAddin.TopologyScan.Classes.Issues.clsIssueDeviceMatch)node.IssueList[0];
-            Assert.Equal(new[] { 100, 100 }, issue.CatalogueList.Where(m => m.CatalogueNode.Name == "HART Temperature Device").Select(m => m.MatchValue));
+            Assert.Equal(new[] { 100, 100 }, issue.CatalogueList.Where(m => m.CatalogueNode.Name.StartsWith("HART Temperature Device")).Select(m => m.MatchValue));
             IQuaneVelCatalogueNode chosen = OnGui(() =>
             {
                 Controls(scan).OfType<PWTopologyScan.Controls.ctrlScanTree>().Single().SetSelectedNode(node);
                 var ctrl = Controls(scan).OfType<PWTopologyScan.Controls.Issues.ctrlIssueDeviceMatch>().Single();
                 var grid = (C1.Win.C1FlexGrid.C1FlexGrid)ctrl.Controls.Find("gridData", true)[0];
-                grid.Row = Enumerable.Range(1, grid.Rows.Count - 1).First(r => ((PWBaseAddin.TopologyScan.Classes.clsCatalogueMatch)grid.Rows[r].UserData).CatalogueNode.DeviceTypeId.Contains("(FDT 1.2)"));
+                grid.Row = Enumerable.Range(1, grid.Rows.Count - 1).First(r => ((PWBaseAddin.TopologyScan.Classes.clsCatalogueMatch)grid.Rows[r].UserData).CatalogueNode.DeviceTypeId.Contains("(FDT 2)"));
                 ((CheckBox)ctrl.Controls.Find("chkSave", true)[0]).Checked = true;
                 var cat = ((PWBaseAddin.TopologyScan.Classes.clsCatalogueMatch)grid.Rows[grid.Row].UserData).CatalogueNode;
                 typeof(Button).GetMethod("OnClick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(ctrl.Controls.Find("btApply", true)[0], new object[] { EventArgs.Empty });
@@ -137,6 +137,11 @@ namespace PWTopologyScan.Tests
             Assert.True(wnd.EndUnload(wnd.BeginUnload("", null, null)));
             var next = new PWBaseAddin.TopologyScan.Classes.clsDeviceAssignmentList(dir, m_F.Kernel.Catalogue.Collection);
             Assert.Contains(next.List, a => a.CatalogueMatch.CatalogueNode == chosen);
+            // The next start's scan, with the list read anew, adds TT-102 with the chosen DTM.
+            typeof(clsPWAddin).GetField("m_DeviceAssignmentList", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(addin, next);
+            Close(Scan("HART Gateway 2", out channel));
+            Assert.True(Wait(() => channel.Children.Any(c => c.Tagname == "TT-102")));
+            Assert.Same(chosen, channel.Children.Single(c => c.Tagname == "TT-102").CatalogueObject);
         }
 
         [Fact]
