@@ -110,19 +110,28 @@ namespace PWDC.Tests
             return Wait<clsStateSelectCommunication>(w, enumState.SelectCommunication);
         }
 
-        /// <summary>A new search: the HART gateway, "Continue search", the found device at address 0.</summary>
-        private clsState Search(Wizard w)
+        /// <summary>A new search: the gateway, "Continue search"; the scan lists the bus devices.</summary>
+        private clsStateSelectDevice Found(Wizard w, string caption)
         {
             clsStateSelectCommunication select = NewSearch(w);
-            clsCatalogueItemCommunication gateway = select.CatalogItemList.SelectMany(g => g.CatalogueList).First(c => c.Caption == "HART Gateway");
+            clsCatalogueItemCommunication gateway = select.CatalogItemList.SelectMany(g => g.CatalogueList).First(c => c.Caption == caption);
             On(() => { if (w.Machine.Model.SetCommunicationItem(gateway)) w.Machine.SetNextState(select); });
             Act(Wait<clsState>(w, enumState.CommunicationParameter), "btContinueSearch");
             clsStateSelectDevice found = Wait<clsStateSelectDevice>(w, enumState.SelectDevice);
             Assert.Equal(new[] { "0 PT-101", "1 TT-102" }, found.DeviceTopologyNodeList.Select(n => n.DeviceAddress + " " + n.TopologyNode.Tag));
-            On(() => found.SelectedNode = found.DeviceTopologyNodeList[0]);
-            Act(found, "btUseSelectedDevice");
-            return Wait<clsState>(w, enumState.DeviceParameter);
+            return found;
         }
+
+        /// <summary>"Use selected device" with the found device at the index.</summary>
+        private T Use<T>(Wizard w, clsStateSelectDevice found, int index, enumState state) where T : clsState
+        {
+            On(() => found.SelectedNode = found.DeviceTopologyNodeList[index]);
+            Act(found, "btUseSelectedDevice");
+            return Wait<T>(w, state);
+        }
+
+        /// <summary>A new search with the HART gateway, the found device at address 0.</summary>
+        private clsState Search(Wizard w) => Use<clsState>(w, Found(w, "HART Gateway"), 0, enumState.DeviceParameter);
 
         [Fact]
         public void SearchFindsTheBusDevicesAndLoadsTheChosenOne()
@@ -133,6 +142,33 @@ namespace PWDC.Tests
                 IQuaneVelProjectNode device = w.Machine.Model.SelectedDeviceNode;
                 Assert.Equal("HART Device", device.CatalogueObject.Name);
                 Assert.Equal(w.Machine.Model.CommunicationProjectNode.Children[0].Id, device.Parents[0].Id);
+            }
+        }
+
+        /// <summary>TT-102, which two DTMs fit (FDT 1.2 and FDT 2), is loaded with one; the choice among them stays listed.</summary>
+        [Fact]
+        public void DeviceThatTwoDtmsFitIsLoadedWithOneOfThem()
+        {
+            using (Wizard w = Start())
+            {
+                Use<clsState>(w, Found(w, "HART Gateway 2"), 1, enumState.DeviceParameter);
+                IQuaneVelProjectNode device = w.Machine.Model.SelectedDeviceNode;
+                Assert.Equal("HART Temperature Device", device.CatalogueObject.Name);
+                Assert.Equal(w.Machine.Model.CommunicationProjectNode.Children[0].Id, device.Parents[0].Id);
+                Assert.False(On(() => w.Machine.GetStateStackItem(enumState.SelectDtm).IntermediateState));
+            }
+        }
+
+        [Fact]
+        public void DeviceThatNoDtmFitsEndsInTheErrorState()
+        {
+            using (Wizard w = Start())
+            {
+                clsStateSelectDevice found = Found(w, "HART Gateway 2");
+                On(() => found.DeviceTopologyNodeList[1].MatchList.RemoveAll(m => m.MatchValue >= 100));
+                clsStateError error = Use<clsStateError>(w, found, 1, enumState.Error);
+                Assert.Equal("Scan did not find a matching dtm", error.ErrorList.Single().DisplayText);
+                Assert.Null(w.Machine.Model.SelectedDeviceNode);
             }
         }
 

@@ -406,9 +406,9 @@ namespace PWDC.Classes
         }
 
         /// <summary>
-        /// The catalogue match of a found device (item, else the selected one): the full match
-        /// (100 %) when there is exactly one; with userselection only then, otherwise the best
-        /// full match. count returns the number of full matches.
+        /// The catalogue match of a found device (item, else the selected one): its first full match
+        /// (100 %), null when none fits fully. count returns the number of full matches; with more
+        /// than one the user may choose another on the DTM selection (userselection).
         /// </summary>
         public clsCatalogueMatch GetCatalogueMatch(bool userselection, clsTopologyNodeItem item, out int count)
         {
@@ -427,10 +427,6 @@ namespace PWDC.Classes
                         count++;
                         if (res == null) res = match;
                     }
-                }
-                if (userselection && count != 1)
-                {
-                    res = null;
                 }
             }
             return res;
