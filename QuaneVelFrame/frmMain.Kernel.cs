@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.Diagnostics;
+using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Threading;
@@ -17,11 +19,17 @@ namespace QuaneVelFrame
     /// <summary>
     /// IQuaneVelUIKernel: windows, message boxes, progress and context menus for the kernel and the add-ins.
     /// Window work runs off the GUI thread and enters it through Invoke, so callers may wait on End.
+    /// The frame is a descriptor too: the source of its own windows, such as its help.
     /// </summary>
-    public partial class frmMain
+    public partial class frmMain : IQuaneVelDescriptor
     {
         private readonly clsSystemInformation m_SystemInformation;
         private readonly clsProgramParameter m_ProgramParameter;
+        private readonly string m_Id = clsGuid.GetGuid(false);
+
+        public string Id => m_Id;
+        public QuaneVelEnumObjectTyp ObjectTyp => QuaneVelEnumObjectTyp.UI;
+        public string Version => QuaneVel.PWVersion.CVERSION;
 
         public IQuaneVelKernel QuaneVelKernel => m_PWBO;
         public IQuaneVelSystemInformation SystemInformation => m_SystemInformation;
@@ -129,6 +137,7 @@ namespace QuaneVelFrame
             QuaneVelEventShowWindowValidArgs valid = new QuaneVelEventShowWindowValidArgs(invokeid, source, typ, typinfo);
             (modal ? ShowModalWindowValidEvent : ShowWindowValidEvent)?.Invoke(this, valid);
             if (valid.Cancel) return "";
+            if (source == this && typ == QuaneVelEnumUserinterfaceType.ShowHelp) return ShowHelp();
             frmWindow w = CreateWindow(invokeid, source, typ, typinfo, loaded, control, modal, progress);
             if (w == null) return "";
             w.Dock = DockStyle.Fill;
@@ -157,6 +166,23 @@ namespace QuaneVelFrame
                 });
             }
             return w.Id;
+        }
+
+        /// <summary>
+        /// Opens the help file that the frame's language names, in its folder, or says that it is missing; the
+        /// message is not waited for, as the caller may wait on the GUI thread. No window: the result is "".
+        /// </summary>
+        private string ShowHelp()
+        {
+            clsLanguage language = new clsLanguage(m_SystemInformation, "PWBOLNG", "PWHLPGER.CHM");
+            language.SetLanguageLcid(Language, false);
+            string helpfile = Path.Combine(m_SystemInformation.Path, language.HelpFile);
+            if (File.Exists(helpfile))
+            {
+                try { Process.Start(helpfile); } catch (Exception) { }
+            }
+            else BeginShowMessageBox(clsGuid.GetGuid(false), this, "Helpfile <" + helpfile + "> not found.", QuaneVel.PWVersion.CPRODUCT, QuaneVelEnumMessageTypes.Ok, null, null);
+            return "";
         }
 
         public IAsyncResult BeginShowWindow(string invokeid, IQuaneVelDescriptor source, QuaneVelEnumUserinterfaceType typ, string typinfo, AsyncCallback callback, object state)

@@ -172,6 +172,29 @@ namespace PWDC.Tests
             }
         }
 
+        /// <summary>
+        /// The help button ("?") asks the frame for its help, on the GUI thread: the file is missing here, which the
+        /// frame says. The view model holds WPF types and does not load here, so its call is made as it makes it.
+        /// </summary>
+        [Fact]
+        public void HelpReachesTheFrameWhichSaysTheFileIsMissing()
+        {
+            string message = null;
+            EventHandler<QuaneVelEventShowMessageBoxValidArgs> said = (s, e) => message = e.Message;
+            m_F.Main.ShowMessageBoxValidEvent += said;
+            try
+            {
+                using (Wizard w = Start())
+                {
+                    IQuaneVelUIKernel kernel = w.Machine.Addin.UIKernel;
+                    On(() => kernel.EndShowModalWindow(kernel.BeginShowModalWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)kernel, QuaneVelEnumUserinterfaceType.ShowHelp, "", null, null, null)));
+                    for (int i = 0; i < 100 && message == null; i++) Thread.Sleep(100);
+                    Assert.Matches("^Helpfile <.*> not found\\.$", message);
+                }
+            }
+            finally { m_F.Main.ShowMessageBoxValidEvent -= said; }
+        }
+
         [Fact]
         public void FavouritesAreSavedExportedImportedDeletedAndOpened()
         {
