@@ -200,8 +200,6 @@ namespace QuaneVelFrame
         private void BuildHelpMenu()
         {
             m_Help.DropDownItems.Clear();
-            // The frame's own help, as the add-ins ask for it (the wizard's help button).
-            m_Help.DropDownItems.Add("&Help", null, (s, e) => BeginShowModalWindow(clsGuid.GetGuid(false), this, QuaneVelEnumUserinterfaceType.ShowHelp, "", null, null, null));
             foreach (IQuaneVelAddinKernel addin in AddinList())
             {
                 IQuaneVelAddinKernel a = addin;
