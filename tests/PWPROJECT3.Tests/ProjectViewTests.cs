@@ -170,6 +170,25 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
     }
 
     [Fact]
+    public void TagEditEndsOnItsOwnRowWhenADeviceAddedFromTheCatalogueIsSelected()
+    {
+        IQuaneVelProjectNode gw = m_F.Add(null, true, "GW_EDIT");
+        m_F.Select(gw);
+        BindingFlags nonpublic = BindingFlags.NonPublic | BindingFlags.Instance;
+        System.Drawing.Rectangle rc = m_F.Ui(() => (System.Drawing.Rectangle)typeof(C1FlexGrid).GetMethod("CellRect", nonpublic).Invoke(m_F.Grid, new object[] { m_F.Row(gw.Id), 0 }));
+        for (int i = 0; i < 2; i++)
+            m_F.Ui(() => typeof(Control).GetMethod("OnMouseDown", nonpublic).Invoke(m_F.Grid, new object[] { new MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0) }));
+        Assert.True(ProjectViewFixture.Wait(() => m_F.Ui(() => m_F.Grid.Editor != null)));
+        m_F.Ui(() => m_F.Grid.Editor.Text = "GW-A");
+        // The new device becomes the selected row while the gateway's editor is open.
+        IQuaneVelProjectNode dev = m_F.Add(gw.Children.Single(), false, "DEV_EDIT");
+        Assert.True(ProjectViewFixture.Wait(() => m_F.Ui(() => m_F.Grid.RowSel) == m_F.Row(dev.Id)));
+        Assert.Null(m_F.Ui(() => m_F.Grid.Editor));
+        Assert.Equal("GW-A", gw.Tagname);
+        Assert.Equal("DEV_EDIT", dev.Tagname);
+    }
+
+    [Fact]
     public void DeleteAsksAndRemovesAndIsRefusedWhileConnected()
     {
         IQuaneVelProjectNode channel = m_F.Add(null, true, "GW_DELETE").Children.Single();
