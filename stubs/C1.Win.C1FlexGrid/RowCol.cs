@@ -110,6 +110,7 @@ namespace C1.Win.C1FlexGrid
             var r = new Row(m_Grid);
             List.Insert(index, r);
             Renumber(index);
+            m_Grid.RowsInserted(index, 1);
             return r;
         }
 
@@ -129,7 +130,7 @@ namespace C1.Win.C1FlexGrid
             m_Grid.FinishEditing(true);
             List.RemoveRange(index, count);
             Renumber(index);
-            m_Grid.RowsRemoved();
+            m_Grid.RowsRemoved(index, count);
         }
 
         // The rows selected by the user or by code, in row order.

@@ -162,6 +162,25 @@ public class PlantViewTests : IClassFixture<PlantFixture>
     }
 
     [Fact]
+    public void SelectionFollowsTheRemovalSoEachDeleteRemovesTheNextNode()
+    {
+        IQuaneVelPlantNode[] nodes = { m_F.Add("Next1"), m_F.Add("Next2"), m_F.Add("Next3") };
+        Assert.True(PlantFixture.Wait(() => nodes.All(n => m_F.Row(n.Caption) > 0)));
+        // In the grid's order: each removal leaves the next node in the removed row's place.
+        nodes = nodes.OrderBy(n => m_F.Row(n.Caption)).ToArray();
+        lock (m_F.Messages) m_F.Messages.Clear();
+        m_F.Ui(() => { m_F.Grid.Select(m_F.Row(nodes[0].Caption), 0); return true; });
+        foreach (IQuaneVelPlantNode node in nodes)
+        {
+            Assert.True(PlantFixture.Wait(() => m_F.Main.QuaneVelKernel.SelectedPlantNode == node));
+            m_F.Ui(() => m_F.View.GetType().GetMethod("gridData_KeyDown", BindingFlags.NonPublic | BindingFlags.Instance)
+                .Invoke(m_F.View, new object[] { m_F.Grid, new KeyEventArgs(Keys.Delete) }));
+            Assert.True(PlantFixture.Wait(() => m_F.Row(node.Caption) < 0));
+        }
+        Assert.Equal(nodes.Select(n => n.Caption), m_F.Messages.Select(m => nodes.First(n => m.Contains(n.Caption)).Caption));
+    }
+
+    [Fact]
     public void DroppedProjectNodeIsAssigned()
     {
         // The kernel's catalogue is empty under test (no DTMs), so no real project node can be
