@@ -239,7 +239,7 @@ Public Class ctrlDeviceList
 
     Private Sub gridDataView_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles gridDataView.MouseMove
         ' A drag can start only while m_DragBox is non-empty; MouseUp clears it.
-        If m_DragAllowed AndAlso Not m_DragBox.IsEmpty AndAlso m_DragBox.Contains(e.Location) Then
+        If m_DragAllowed AndAlso Not m_DragBox.IsEmpty AndAlso Not m_DragBox.Contains(e.Location) Then
             Dim hitInfo As GridHitInfo = gridDataView.CalcHitInfo(e.Location)
             If hitInfo.InDataRow Then
                 Dim catalogueItem As clsCatalogueItem = TryCast(gridDataView.GetRow(hitInfo.RowHandle), clsCatalogueItem)

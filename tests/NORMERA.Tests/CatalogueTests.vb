@@ -108,6 +108,51 @@ Public Class CatalogueTests
     End Sub
 
     <Fact>
+    Public Sub DragLeavingTheBoxAddsTheDeviceWhereItIsDroppedAndADoubleClickThenAddsOne()
+        Dim channel As IQuaneVelProjectNode = NewChannel()
+        Dim dev As IQuaneVelCatalogueNode = m_K.Catalogue.Collection.Last(Function(c) c.Visible AndAlso c.RequiredProtocols.Count > 0 AndAlso c.RequiredProtocols(0).Id = channel.CatalogueObject.SupportedProtocols(0).Id)
+        ' The project view opened beside the catalogue, which then comes to the front.
+        m_F.Main.EndShowWindow(m_F.Main.BeginShowWindow(clsGuid.GetGuid(), CType(m_F.Main.GetAddin("{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}"), IQuaneVelDescriptor), QuaneVelEnumUserinterfaceType.PROJECTVIEW, "", Nothing, Nothing))
+        Dim ctrl As Control = Window("")
+        Dim w As IQuaneVelWindow = CType(ctrl.Parent, IQuaneVelWindow)
+        w.EndShow(w.BeginShow(clsGuid.GetGuid(), Nothing, Nothing))
+        ShowAll(ctrl)
+        ' On the screen: the device's row in the list, the project view's tab and its gateway row.
+        Dim p As Drawing.Point() = m_F.WaitFor(Function() m_F.OnGui(Function()
+                                                 Dim list As Object = m_F.Child(ctrl, "ctrlDeviceList")
+                                                 list.SelectedItem = dev
+                                                 Dim dgv As DataGridView = Grid(ctrl)
+                                                 Dim r As Drawing.Rectangle = dgv.GetCellDisplayRectangle(1, dgv.CurrentCell.RowIndex, False)
+                                                 Dim view As Control = CType(m_F.Main.WindowCollection.First(Function(x) x.UiTyp = QuaneVelEnumUserinterfaceType.PROJECTVIEW), Control)
+                                                 Dim tabs As TabControl = m_F.Main.Controls.OfType(Of TabControl)().Single()
+                                                 Dim pv As Object = m_F.Child(view, "gridData")
+                                                 Dim row As Integer = Enumerable.Range(1, pv.Rows.Count - 1).FirstOrDefault(Function(i) CStr(pv(i, "NODEID")) = channel.Parents(0).Id)
+                                                 If row = 0 Then Return Nothing
+                                                 Dim cell As Drawing.Rectangle = pv.GetType().GetMethod("CellRect", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(pv, New Object() {row, 0})
+                                                 Return {dgv.PointToScreen(New Drawing.Point(r.X + r.Width \ 2, r.Y + r.Height \ 2)), tabs.PointToScreen(tabs.GetTabRect(tabs.TabPages.IndexOf(CType(view.Parent, TabPage))).Location + New Drawing.Size(5, 5)),
+                                                     CType(pv, Control).PointToScreen(cell.Location + New Drawing.Size(10, 5))}
+                                             End Function))
+        Dim xdo As Action(Of String) = Sub(args)
+                                           Using x As Process = Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False})
+                                               x.WaitForExit(30000)
+                                           End Using
+                                       End Sub
+        ' The first move leaves the box around the press; over the tab the project view comes to the front.
+        xdo(String.Format("mousemove {0} {1} mousedown 1 mousemove {2} {1} sleep 0.3 mousemove {3} {4} sleep 1.5 mousemove {5} {6} sleep 0.5 mousemove {7} {6} sleep 0.5 mouseup 1", p(0).X, p(0).Y, p(0).X + 20, p(1).X, p(1).Y, p(2).X, p(2).Y, p(2).X + 1))
+        Assert.NotNull(m_F.WaitFor(Function() If(channel.Children.Count = 1, channel, Nothing)))
+        Assert.Same(dev, channel.Children(0).CatalogueObject)
+        ' Back in the catalogue a double-click on the same row adds one device.
+        w.EndShow(w.BeginShow(clsGuid.GetGuid(), Nothing, Nothing))
+        m_K.EndSetSelectedProjectNode(m_K.BeginSetSelectedProjectNode(clsGuid.GetGuid(), channel, Nothing, Nothing))
+        xdo(String.Format("mousemove {0} {1} click --repeat 2 --delay 80 1", p(0).X, p(0).Y))
+        m_F.WaitFor(Function() If(channel.Children.Count >= 2, channel, Nothing))
+        Thread.Sleep(1500)
+        Assert.Equal(2, channel.Children.Count)
+        ' The pointer leaves the window, so the other tests' presses see no move of it.
+        xdo("mousemove 1279 1023")
+    End Sub
+
+    <Fact>
     Public Sub LowRoleIsRefused()
         Dim channel As IQuaneVelProjectNode = NewChannel()
         Dim dev As IQuaneVelCatalogueNode = m_K.Catalogue.Collection.First(Function(c) c.Visible AndAlso c.RequiredProtocols.Count > 0)
