@@ -156,12 +156,7 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
         Assert.True(a.EndSaveProject(m_F.Done(a.BeginSaveProject(clsGuid.GetGuid(), Path.Combine(Path.GetTempPath(), "pwproject3_rename.PW5"), false, null, null))));
         Assert.False(m_F.Kernel.Project.Changed);
         m_F.Select(dev);
-        // A slow second click on the selected device's tag cell opens the editor.
-        BindingFlags nonpublic = BindingFlags.NonPublic | BindingFlags.Instance;
-        System.Drawing.Rectangle rc = m_F.Ui(() => (System.Drawing.Rectangle)typeof(C1FlexGrid).GetMethod("CellRect", nonpublic).Invoke(m_F.Grid, new object[] { m_F.Row(dev.Id), 0 }));
-        for (int i = 0; i < 2; i++)
-            m_F.Ui(() => typeof(Control).GetMethod("OnMouseDown", nonpublic).Invoke(m_F.Grid, new object[] { new MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0) }));
-        Assert.True(ProjectViewFixture.Wait(() => m_F.Ui(() => m_F.Grid.Editor != null)));
+        OpenTagEditor(dev);
         m_F.Ui(() =>
         {
             m_F.Grid.Editor.Text = "NEW_TAG";
@@ -179,11 +174,7 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
     {
         IQuaneVelProjectNode gw = m_F.Add(null, true, "GW_EDIT");
         m_F.Select(gw);
-        BindingFlags nonpublic = BindingFlags.NonPublic | BindingFlags.Instance;
-        System.Drawing.Rectangle rc = m_F.Ui(() => (System.Drawing.Rectangle)typeof(C1FlexGrid).GetMethod("CellRect", nonpublic).Invoke(m_F.Grid, new object[] { m_F.Row(gw.Id), 0 }));
-        for (int i = 0; i < 2; i++)
-            m_F.Ui(() => typeof(Control).GetMethod("OnMouseDown", nonpublic).Invoke(m_F.Grid, new object[] { new MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0) }));
-        Assert.True(ProjectViewFixture.Wait(() => m_F.Ui(() => m_F.Grid.Editor != null)));
+        OpenTagEditor(gw);
         m_F.Ui(() => m_F.Grid.Editor.Text = "GW-A");
         // The new device becomes the selected row while the gateway's editor is open.
         IQuaneVelProjectNode dev = m_F.Add(gw.Children.Single(), false, "DEV_EDIT");
@@ -191,6 +182,16 @@ public class ProjectViewTests : IClassFixture<ProjectViewFixture>
         Assert.Null(m_F.Ui(() => m_F.Grid.Editor));
         Assert.Equal("GW-A", gw.Tagname);
         Assert.Equal("DEV_EDIT", dev.Tagname);
+    }
+
+    // A slow second click on the selected node's tag cell opens the editor.
+    private void OpenTagEditor(IQuaneVelProjectNode node)
+    {
+        BindingFlags nonpublic = BindingFlags.NonPublic | BindingFlags.Instance;
+        System.Drawing.Rectangle rc = m_F.Ui(() => (System.Drawing.Rectangle)typeof(C1FlexGrid).GetMethod("CellRect", nonpublic).Invoke(m_F.Grid, new object[] { m_F.Row(node.Id), 0 }));
+        for (int i = 0; i < 2; i++)
+            m_F.Ui(() => typeof(Control).GetMethod("OnMouseDown", nonpublic).Invoke(m_F.Grid, new object[] { new MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0) }));
+        Assert.True(ProjectViewFixture.Wait(() => m_F.Ui(() => m_F.Grid.Editor != null)));
     }
 
     [Fact]
