@@ -102,6 +102,28 @@ namespace PWTopologyScan.Tests
         }
 
         [Fact]
+        public void ASecondScanOfTheGatewayMarkedAsNotScannedEndsAndFindsItsDeviceAgain()
+        {
+            IQuaneVelProjectNode channel;
+            ctrlTopologyScan scan = Scan("HART Gateway", out channel);
+            IQuaneVelProjectNode ch = channel;
+            // The gateway's "Mark as not scanned" in the scan tree, answered Yes: its devices go; the first scan's
+            // issue control is closed by then.
+            var gw = Engine(scan).GetNode(ch.Parents[0]);
+            EventHandler<PWID.EventArgs.QuaneVelEventShowMessageBoxValidArgs> yes = (s, e) => e.MsgReturn = QuaneVelEnumMessageReturn.Yes;
+            m_F.Main.ShowMessageBoxValidEvent += yes;
+            try
+            {
+                OnGui(() => typeof(PWBaseAddin.TopologyScan.Classes.clsTopologyNode).GetMethod("NotScanned_Click", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(gw, new object[] { null, EventArgs.Empty }));
+            }
+            finally { m_F.Main.ShowMessageBoxValidEvent -= yes; }
+            Assert.True(Wait(() => ch.Children.Count == 0 && !Engine(scan).ActionActive), "devices: " + ch.Children.Count);
+            Click((Button)OnGui(() => scan.Controls.Find("btStart", true)[0]));
+            Assert.True(Wait(() => ch.Children.Any(c => c.Tagname == "PT-101") && !Engine(scan).ScanActive && ch.Parents[0].OnlineState == QuaneVelEnumNodeOnlineState.Offline), "second scan: " + ch.Children.Count);
+            Close(scan);
+        }
+
+        [Fact]
         public void TwoFittingDtmsRaiseTheMatchIssueAndTheChosenOneIsUsedAndRemembered()
         {
             var addin = (clsPWAddin)m_F.Main.GetAddin("{626AE439-775D-46E1-AC37-260AED5E0561}");

@@ -47,6 +47,7 @@ namespace PWTopologyScan.Controls.Issues
             clsIssueScanActive si = Issue as clsIssueScanActive;
             if (si != null) 
                 si.ScanEngine.OnScanNodeStart -= new DelegateOnNodeAction(ScanEngine_OnScanNodeStart);
+            if (m_Node != null) m_Node.ScanProgress -= new DelegateScanProgress(Node_ScanProgress);
 
             base.Dispose(disposing);
         }
