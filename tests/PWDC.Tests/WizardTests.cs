@@ -145,7 +145,10 @@ namespace PWDC.Tests
             }
         }
 
-        /// <summary>TT-102, which two DTMs fit (FDT 1.2 and FDT 2), is loaded with one; the choice among them stays listed.</summary>
+        /// <summary>
+        /// TT-102, which two DTMs fit (FDT 1.2 and FDT 2), is loaded with one, at the address it was found at and with its
+        /// tag; the choice among them stays listed.
+        /// </summary>
         [Fact]
         public void DeviceThatTwoDtmsFitIsLoadedWithOneOfThem()
         {
@@ -155,6 +158,7 @@ namespace PWDC.Tests
                 IQuaneVelProjectNode device = w.Machine.Model.SelectedDeviceNode;
                 Assert.Equal("HART Temperature Device", device.CatalogueObject.Name);
                 Assert.Equal(w.Machine.Model.CommunicationProjectNode.Children[0].Id, device.Parents[0].Id);
+                Assert.Equal("1 TT-102", device.Address + " " + device.Tagname);
                 Assert.False(On(() => w.Machine.GetStateStackItem(enumState.SelectDtm).IntermediateState));
             }
         }

@@ -6,6 +6,7 @@ using System.Windows.Forms;
 using PWBaseAddin.ActionClasses;
 using PWBaseAddin.BaseClasses;
 using PWBaseAddin.TopologyScan.Classes;
+using PWBaseAddin.TopologyScan.Classes.Actions;
 
 using PWDC.Classes.Data;
 using PWDC.Classes.Data.DataFile;
@@ -507,7 +508,7 @@ namespace PWDC.Classes
         /// <summary>
         /// Puts the device DTM into the project: the device of a favourite as it is, a device from
         /// the clipboard (device exchange), or the selected catalogue entry below the channel the
-        /// device was found on (or below the communication DTM).
+        /// device was found on, at its scanned address and with its tag (or below the communication DTM).
         /// </summary>
         public bool DeviceDtmLoad()
         {
@@ -522,18 +523,25 @@ namespace PWDC.Classes
                 IQuaneVelProjectNode parent = (m_SelectedDeviceToplogyNodeItem != null) ? m_SelectedDeviceToplogyNodeItem.ParentProjectNode :
                                               (m_BridgeProjectNode ?? m_CommunicationProjectNode);
                 clsActionAddDevice add = null;
+                clsActionAddDeviceWithParameter found = null;
                 if (m_ClipboardNode != null)
                 {
                     add = new clsActionAddDevice(Addin, parent, m_ClipboardNode, false);
+                }
+                else if (m_SelectedDeviceCatalogMatchItem != null && m_SelectedDeviceToplogyNodeItem != null)
+                {
+                    // A found device goes in as the topology scan adds it: with its scanned tag and bus address.
+                    found = new clsActionAddDeviceWithParameter(Addin, m_SelectedDeviceToplogyNodeItem.TopologyNode, parent, m_SelectedDeviceCatalogMatchItem.CatalogueNode,
+                                                                m_SelectedDeviceToplogyNodeItem.DeviceMatch.SemanticIdList, false);
                 }
                 else if (m_SelectedDeviceCatalogMatchItem != null)
                 {
                     add = new clsActionAddDevice(Addin, parent, m_SelectedDeviceCatalogMatchItem.CatalogueNode, true);
                 }
-                res = add != null && DeviceDtmRemove(false) && RunAction(add);
+                res = (add != null || found != null) && DeviceDtmRemove(false) && RunAction((clsBaseAction)found ?? add);
                 if (res)
                 {
-                    m_SelectedDeviceNode = add.NewDevice;
+                    m_SelectedDeviceNode = (found != null) ? found.NewDevice : add.NewDevice;
                     res = m_SelectedDeviceNode != null;
                 }
             }
