@@ -64,15 +64,21 @@ namespace PWTopologyScan.Tests
             return done();
         }
 
-        /// <summary>A new project with the gateway; the scan window's Start, until the device at address 0 is added, the scan has ended
-        /// and the gateway is disconnected again.</summary>
+        /// <summary>A new project with the gateway, its scan window started.</summary>
         private ctrlTopologyScan Scan(string gateway, out IQuaneVelProjectNode channel)
         {
-            IQuaneVelProjectNode ch = channel = Gateway(gateway).Children.Single();
+            channel = Gateway(gateway).Children.Single();
             ctrlTopologyScan scan = OpenScan();
+            Start(scan, channel);
+            return scan;
+        }
+
+        /// <summary>The scan window's Start, until the device at address 0 is added, the scan has ended and the gateway is
+        /// disconnected again.</summary>
+        private void Start(ctrlTopologyScan scan, IQuaneVelProjectNode ch)
+        {
             Click((Button)OnGui(() => scan.Controls.Find("btStart", true)[0]));
             Assert.True(Wait(() => ch.Children.Any(c => c.Tagname == "PT-101") && !Engine(scan).ScanActive && ch.Parents[0].OnlineState == QuaneVelEnumNodeOnlineState.Offline), "devices: " + ch.Children.Count);
-            return scan;
         }
 
         /// <summary>The window's Close button; the window is gone when it has unloaded.</summary>
@@ -118,8 +124,7 @@ namespace PWTopologyScan.Tests
             }
             finally { m_F.Main.ShowMessageBoxValidEvent -= yes; }
             Assert.True(Wait(() => ch.Children.Count == 0 && !Engine(scan).ActionActive), "devices: " + ch.Children.Count);
-            Click((Button)OnGui(() => scan.Controls.Find("btStart", true)[0]));
-            Assert.True(Wait(() => ch.Children.Any(c => c.Tagname == "PT-101") && !Engine(scan).ScanActive && ch.Parents[0].OnlineState == QuaneVelEnumNodeOnlineState.Offline), "second scan: " + ch.Children.Count);
+            Start(scan, ch);
             Close(scan);
         }
 
