@@ -60,7 +60,8 @@ namespace QuaneVelFrame
             lock (m_Windows) m_Windows.Remove(w);
             // Mono moves the focus out of a removed page through the tabs, which fails on the last one.
             if (w.Page != null) { m_Tabs.Select(); m_Tabs.TabPages.Remove(w.Page); w.Page.Dispose(); }
-            if (w.Dialog != null) w.Dialog.Close();
+            // Mono loses a Close of a dialog that has another open over it; its result ends it once that one has ended.
+            if (w.Dialog != null) { w.Dialog.DialogResult = DialogResult.Cancel; w.Dialog.Close(); }
             if (!w.Modal) w.Dispose();
         }
 

@@ -202,6 +202,28 @@ public class FrameTests : IClassFixture<FrameFixture>
     }
 
     [Fact]
+    public void ModalProgressWindowClosedUnderASecondEndsWhenTheSecondHasEnded()
+    {
+        // As the scan's safe copy and a device's connect: the second opens over the first, the first is closed first.
+        IQuaneVelUIKernel ui = m_Frame.Main;
+        IQuaneVelWindow[] wnd = new IQuaneVelWindow[2];
+        IAsyncResult[] shown = new IAsyncResult[2];
+        for (int i = 0; i < 2; i++)
+        {
+            int n = i;
+            ManualResetEvent loaded = new ManualResetEvent(false);
+            shown[i] = ui.BeginShowProgressWindow("", new TestSource(), "progress " + i, (s, e) => { wnd[n] = e.Window; loaded.Set(); }, null, null);
+            Assert.True(loaded.WaitOne(30000));
+        }
+        foreach (IQuaneVelWindow w in wnd) Assert.True(w.EndUnload(w.BeginUnload("", null, null)));
+        for (int i = 1; i >= 0; i--)
+        {
+            Assert.True(shown[i].AsyncWaitHandle.WaitOne(30000), "window " + i + " did not end");
+            Assert.Equal(wnd[i].Id, ui.EndShowProgressWindow(shown[i]));
+        }
+    }
+
+    [Fact]
     public void GetWindowControlGivesAnUnhostedUserControl()
     {
         IQuaneVelUIKernel ui = m_Frame.Main;
