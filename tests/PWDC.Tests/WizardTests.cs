@@ -5,6 +5,7 @@ using System.Threading;
 using System.Windows.Forms;
 using PWDC.Classes;
 using PWDC.Classes.Data;
+using PWDC.Classes.Functions;
 using PWDC.Classes.States;
 using PWDC.Classes.ViewModel;
 using PWDC.Interfaces;
@@ -117,6 +118,12 @@ namespace PWDC.Tests
             clsCatalogueItemCommunication gateway = select.CatalogItemList.SelectMany(g => g.CatalogueList).First(c => c.Caption == caption);
             On(() => { if (w.Machine.Model.SetCommunicationItem(gateway)) w.Machine.SetNextState(select); });
             Act(Wait<clsState>(w, enumState.CommunicationParameter), "btContinueSearch");
+            return Listed(w);
+        }
+
+        /// <summary>The end of a scan: the bus devices listed.</summary>
+        private clsStateSelectDevice Listed(Wizard w)
+        {
             clsStateSelectDevice found = Wait<clsStateSelectDevice>(w, enumState.SelectDevice);
             Assert.Equal(new[] { "0 PT-101", "1 TT-102" }, found.DeviceTopologyNodeList.Select(n => n.DeviceAddress + " " + n.TopologyNode.Tag));
             return found;
@@ -160,6 +167,32 @@ namespace PWDC.Tests
                 Assert.Equal(w.Machine.Model.CommunicationProjectNode.Children[0].Id, device.Parents[0].Id);
                 Assert.Equal("1 TT-102", device.Address + " " + device.Tagname);
                 Assert.False(On(() => w.Machine.GetStateStackItem(enumState.SelectDtm).IntermediateState));
+            }
+        }
+
+        /// <summary>
+        /// Device exchange of the connected TT-102, Yes, OK: the search lists the bus devices again, and TT-102 picked
+        /// there goes in as the old device (its data from the clipboard) at its address, where an upload reads it.
+        /// </summary>
+        [Fact]
+        public void DeviceExchangePutsTheOldDeviceAtTheFoundAddress()
+        {
+            using (Wizard w = Start())
+            {
+                clsState device = Use<clsState>(w, Found(w, "HART Gateway 2"), 1, enumState.DeviceParameter);
+                On(() => w.Machine.Model.ConnectDevice());
+                Act(device, "btExchangeDevice");
+                Run(Wait<clsStatePrepareDeviceExchange>(w, enumState.PrepareDeviceExchange).YesCommand);
+                On(() => w.Answers[0]());
+                device = Use<clsState>(w, Listed(w), 1, enumState.DeviceParameter);
+                IQuaneVelProjectNode node = w.Machine.Model.SelectedDeviceNode;
+                Assert.Equal("1 TT-102", node.Address + " " + node.Tagname);
+                Assert.Null(w.Machine.Model.ClipboardNode);
+                On(() => w.Machine.Model.ConnectDevice());
+                Run(device.NodeFunctionList.Single(f => f.FunctionType == enumFunctionType.Upload).Command);
+                object dtm = node.EndGetObjectPointer(node.BeginGetObjectPointer(clsGuid.GetGuid(), null, null));
+                var values = (System.Collections.Generic.Dictionary<string, string>)dtm.GetType().GetField("Values").GetValue(dtm);
+                Assert.Equal("degC -50 150 1", string.Join(" ", new[] { "Unit", "LowerRange", "UpperRange", "Damping" }.Select(k => values[k])));
             }
         }
 

@@ -507,8 +507,9 @@ namespace PWDC.Classes
 
         /// <summary>
         /// Puts the device DTM into the project: the device of a favourite as it is, a device from
-        /// the clipboard (device exchange), or the selected catalogue entry below the channel the
-        /// device was found on, at its scanned address and with its tag (or below the communication DTM).
+        /// the clipboard (device exchange, at the address the new device was found at; the exchange
+        /// then ends), or the selected catalogue entry below the channel the device was found on, at
+        /// its scanned address and with its tag (or below the communication DTM).
         /// </summary>
         public bool DeviceDtmLoad()
         {
@@ -524,7 +525,13 @@ namespace PWDC.Classes
                                               (m_BridgeProjectNode ?? m_CommunicationProjectNode);
                 clsActionAddDevice add = null;
                 clsActionAddDeviceWithParameter found = null;
-                if (m_ClipboardNode != null)
+                clsActionAddClipboardNodeWithAddressInfo exchange = null;
+                if (m_ClipboardNode != null && m_SelectedDeviceToplogyNodeItem != null)
+                {
+                    exchange = new clsActionAddClipboardNodeWithAddressInfo(Addin, m_SelectedDeviceToplogyNodeItem.TopologyNode, parent, m_ClipboardNode,
+                                                                            m_SelectedDeviceToplogyNodeItem.DeviceMatch.SemanticIdList, false);
+                }
+                else if (m_ClipboardNode != null)
                 {
                     add = new clsActionAddDevice(Addin, parent, m_ClipboardNode, false);
                 }
@@ -538,11 +545,15 @@ namespace PWDC.Classes
                 {
                     add = new clsActionAddDevice(Addin, parent, m_SelectedDeviceCatalogMatchItem.CatalogueNode, true);
                 }
-                res = (add != null || found != null) && DeviceDtmRemove(false) && RunAction((clsBaseAction)found ?? add);
+                res = (add != null || found != null || exchange != null) && DeviceDtmRemove(false) && RunAction((clsBaseAction)found ?? (clsBaseAction)exchange ?? add);
                 if (res)
                 {
-                    m_SelectedDeviceNode = (found != null) ? found.NewDevice : add.NewDevice;
+                    m_SelectedDeviceNode = (found != null) ? found.NewDevice : (exchange != null) ? exchange.NewDevice : add.NewDevice;
                     res = m_SelectedDeviceNode != null;
+                }
+                if (res && m_ClipboardNode != null)
+                {
+                    ClipboardNode = null;
                 }
             }
             return res;

@@ -47,9 +47,10 @@ namespace PWDC.Classes.States
 			else
 			{
 				this.IntermediateState = false;
-				// The scan only starts when BridgeDtmRemove succeeds. Otherwise Success is
+				// The device DTM (and the bridge DTM) go out of the project first, so that the scan runs
+				// below the channel. The scan only starts when both removes succeed. Otherwise Success is
 				// returned without a scan.
-				if (this.Model.BridgeDtmRemove(true))
+				if (this.Model.DeviceDtmRemove(true) && this.Model.BridgeDtmRemove(true))
 				{
 					if (!this.StartScan())
 					{
