@@ -66,13 +66,21 @@ namespace PWDC.Tests
     }
 
     /// <summary>The wizard's jobs in the started frame, from its buttons (state actions and commands) to their results.</summary>
-    public class WizardTests : IClassFixture<DeviceObjectFixture>
+    public class WizardTests : IClassFixture<DeviceObjectFixture>, IDisposable
     {
         private readonly DeviceObjectFixture m_F;
 
         public WizardTests(DeviceObjectFixture f)
         {
             m_F = f;
+            RemoveData();
+        }
+
+        /// <summary>The wizard's data that a test writes (favourites, AutoSave, settings) goes when it is done.</summary>
+        public void Dispose() => RemoveData();
+
+        private void RemoveData()
+        {
             string data = Path.Combine(m_F.Main.SystemInformation.CommonAppSettingsPath, "PWDC");
             if (Directory.Exists(data)) Directory.Delete(data, true);
         }

@@ -13,11 +13,14 @@ namespace PWTopologyScan.Tests
 {
     /// <summary>The scan window in the started frame, opened from the project tree menu, on the stand-in gateway.</summary>
     [Collection("Frame")]
-    public class ScanTests : IClassFixture<DeviceObjectFixture>
+    public class ScanTests : IClassFixture<DeviceObjectFixture>, IDisposable
     {
         private readonly DeviceObjectFixture m_F;
 
         public ScanTests(DeviceObjectFixture f) { m_F = f; }
+
+        /// <summary>A saved assignment that a test wrote goes when it is done.</summary>
+        public void Dispose() => System.IO.File.Delete(((IQuaneVelUIKernel)m_F.Main).SystemInformation.CommonAppSettingsPath + "PWScanAssignmentList.dat");
 
         private IQuaneVelProjectNode Gateway(string name)
         {

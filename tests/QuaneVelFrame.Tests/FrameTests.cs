@@ -121,7 +121,8 @@ public class FrameFixture : IDisposable
         return (Dictionary<string, string>)dtm.GetType().GetField("Values").GetValue(dtm);
     }
 
-    public void Dispose() { }
+    /// <summary>The update package descriptions written for the tests go when they are done.</summary>
+    public void Dispose() => Directory.Delete(Path.Combine(new clsSystemInformation().CommonAppSettingsPath, "UpdateManager"), true);
 }
 
 public class FrameTests : IClassFixture<FrameFixture>
