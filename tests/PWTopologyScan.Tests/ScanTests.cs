@@ -172,6 +172,37 @@ namespace PWTopologyScan.Tests
         }
 
         [Fact]
+        public void TheScanTreesExchangeDeviceKeepsTheBusAddressAndTag()
+        {
+            // No DTM assignment remembered from another test: TT-102 comes with its matching issue.
+            ((clsPWAddin)m_F.Main.GetAddin("{626AE439-775D-46E1-AC37-260AED5E0561}")).DeviceAssignmentList.List.Clear();
+            IQuaneVelProjectNode channel;
+            ctrlTopologyScan scan = Scan("HART Gateway 2", out channel);
+            // TT-102's matching issue, applied with the DTM the grid offers first.
+            var tt = Engine(scan).NodeList.Single(n => n.IssueList.Count == 1 && n.IssueList[0].IssueType == PWBaseAddin.TopologyScan.Classes.Issues.enumIssueType.DeviceMatch);
+            Button apply = OnGui(() =>
+            {
+                Controls(scan).OfType<PWTopologyScan.Controls.ctrlScanTree>().Single().SetSelectedNode(tt);
+                return (Button)Controls(scan).OfType<PWTopologyScan.Controls.Issues.ctrlIssueDeviceMatch>().Single().Controls.Find("btApply", true)[0];
+            });
+            Click(apply);
+            Assert.True(Wait(() => channel.Children.Any(c => c.Tagname == "TT-102") && tt.ScanState == PWBaseAddin.TopologyScan.Classes.enumTopologyNodeScanState.Scanned));
+            IQuaneVelProjectNode old = channel.Children.Single(c => c.Tagname == "TT-102");
+            Assert.Equal("1", old.Address);
+            // The catalogue's selection, then TT-102's "Exchange device" in the scan tree.
+            IQuaneVelCatalogueNode cat = m_F.Catalogue("HART Temperature Device 2");
+            Assert.NotSame(cat, old.CatalogueObject);
+            Assert.True(m_F.Kernel.EndSetSelectedCatalogueNode(m_F.Kernel.BeginSetSelectedCatalogueNode(clsGuid.GetGuid(), cat, null, null)));
+            var node = Engine(scan).GetNode(old);
+            OnGui(() => typeof(PWBaseAddin.TopologyScan.Classes.clsTopologyNode).GetMethod("ExchangeDevice_Click", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(node, new object[] { null, EventArgs.Empty }));
+            Assert.True(Wait(() => Engine(scan).NodeList.Any(n => n.ProjectNode != null && n.ProjectNode.CatalogueObject == cat)));
+            IQuaneVelProjectNode dev = channel.Children.Single(c => c.Tagname == "TT-102");
+            Assert.Same(cat, dev.CatalogueObject);
+            Assert.Equal("1", dev.Address);
+            Close(scan);
+        }
+
+        [Fact]
         public void AutomaticModeAddsWithoutIssuesAndCloses()
         {
             IQuaneVelProjectNode channel = Gateway("HART Gateway").Children.Single();
