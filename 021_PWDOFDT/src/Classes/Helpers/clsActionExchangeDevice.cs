@@ -13,8 +13,8 @@ namespace PWDO_FDT.Classes.Helpers
 {
     /// <summary>
     /// Action to exchange a device incl. progress bar: a node of the new catalogue entry is created
-    /// under the old node's parent and takes its tag and bus address, then the kernel removes the
-    /// old node; the exchange completes when the removal has ended.
+    /// under the old node's parent and takes its tag, the kernel removes the old node (waited for),
+    /// then the new node takes the old node's bus address.
     /// </summary>
     internal class clsActionExchangeDevice : clsProgressAction
     {
