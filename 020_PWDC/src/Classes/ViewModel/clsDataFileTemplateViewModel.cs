@@ -34,14 +34,14 @@ namespace PWDC.Classes.ViewModel
             }
             
             // The running counter makes keys unique, so equal captions don't collide, while
-            // sorting still follows the caption. For example, two "Tank" items become "Tank0" and
-            // "Tank1".
+            // sorting still follows the caption. For example, two "Tank" items become "Tank0000000000" and
+            // "Tank0000000001".
             SortedList<string, clsDataFileTemplateViewModel> scanlist = new SortedList<string, clsDataFileTemplateViewModel>();
             int count = 0;
             foreach (clsDataFileBase dataitem in statemachine.Model.MyScanList)
             {
                 // Items that are not clsDataFileTemplate get a null Favorite.
-                scanlist.Add(dataitem.Caption + (count++).ToString(), new clsDataFileTemplateViewModel((dataitem as clsDataFileTemplate), statemachine, editable));
+                scanlist.Add(dataitem.Caption + (count++).ToString("D10"), new clsDataFileTemplateViewModel((dataitem as clsDataFileTemplate), statemachine, editable));
             }
             favoritelist.AddRange(scanlist.Values);
 
@@ -60,7 +60,7 @@ namespace PWDC.Classes.ViewModel
             var list = new clsDCInfoList<clsDataFileTemplate>(filelist,statemachine.Model);
             foreach (clsDataFileBase dataitem in list)
             {
-                scanlist.Add(dataitem.Caption + (count++).ToString(), new clsDataFileTemplateViewModel((dataitem as clsDataFileTemplate), statemachine, true));
+                scanlist.Add(dataitem.Caption + (count++).ToString("D10"), new clsDataFileTemplateViewModel((dataitem as clsDataFileTemplate), statemachine, true));
             }
             favoritelist.AddRange(scanlist.Values);
 
