@@ -5,6 +5,7 @@ using System.Threading;
 using System.Windows.Forms;
 using PWDC.Classes;
 using PWDC.Classes.Data;
+using PWDC.Classes.Data.DataFile;
 using PWDC.Classes.Functions;
 using PWDC.Classes.States;
 using PWDC.Classes.ViewModel;
@@ -276,6 +277,38 @@ namespace PWDC.Tests
                 Wait<clsState>(w, enumState.DeviceParameter);
                 Assert.Equal("HART Device", w.Machine.Model.SelectedDeviceNode.CatalogueObject.Name);
                 Assert.Equal(3, m_F.Kernel.Project.Collection.Count);
+            }
+        }
+
+        [Fact]
+        public void ImportListsAPackageWhereACaptionAndItsPlaceReadAsAnother()
+        {
+            using (Wizard w = Start())
+            {
+                clsState device = Search(w);
+                foreach (string caption in new[] { "Tank1", "Tank" })
+                {
+                    w.Caption = caption;
+                    Act(device, "btSaveAsFavorite");
+                }
+                // "Tank1" first and "Tank" eleventh: caption and place both read "Tank10".
+                w.File = Path.Combine(Path.GetTempPath(), "tanks.pwdcpck");
+                using (Ionic.Zip.ZipFile zip = new Ionic.Zip.ZipFile())
+                {
+                    for (int i = 0; i < 11; i++)
+                    {
+                        clsDataFileTemplate favorite = (clsDataFileTemplate)w.Machine.Model.MyScanList.Single(f => f.Caption == (i == 0 ? "Tank1" : "Tank"));
+                        zip.AddEntry("tank" + i + ".pwdc", File.ReadAllBytes(favorite.Filename));
+                        zip.AddEntry("tank" + i + ".tp5", File.ReadAllBytes(favorite.TemplateFile));
+                    }
+                    zip.Save(w.File);
+                }
+                On(() => w.Machine.SetState(enumState.Favorites));
+                Run(Wait<clsStateFavorites>(w, enumState.Favorites).CommandImport);
+                clsStateImportFavorites import = Wait<clsStateImportFavorites>(w, enumState.ImportFavorites);
+                Assert.Equal(Enumerable.Repeat("Tank", 10).Append("Tank1"), import.TemplateList.Select(t => t.Favorite.Caption));
+                Act(import, "btCancel");
+                File.Delete(w.File);
             }
         }
 
