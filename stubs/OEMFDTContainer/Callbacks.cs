@@ -1,5 +1,5 @@
 // Stands in for the OEMFDTContainer runtime: the environment callbacks a frame gives the runtime
-// (OEMFDTContainer.Runtime.Callbacks), written from 021_PWDOFDT's implementations of them.
+// (OEMFDTContainer.Runtime.Callbacks), written from PWDO_FDT's implementations of them.
 using System;
 using System.Windows.Forms;
 using Fdt.ClrExtension;

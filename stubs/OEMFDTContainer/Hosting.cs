@@ -1,4 +1,4 @@
-// Stands in for the OEMFDTContainer runtime (the FDT container 021_PWDOFDT drives): the contract
+// Stands in for the OEMFDTContainer runtime (the FDT container PWDO_FDT drives): the contract
 // through which this stand-in runtime drives an installed stand-in DTM (stubs/Dtms).
 using System;
 using System.Windows.Forms;

@@ -1,5 +1,5 @@
 // Stands in for the OEMFDTContainer runtime (RuntimeFactory, IRuntimeFrame, user information, log events):
-// the FDT container that 021_PWDOFDT drives, written from 021's calls.
+// the FDT container that PWDO_FDT drives, written from PWDO_FDT's calls.
 using System;
 using System.Collections.Generic;
 using System.Xml;

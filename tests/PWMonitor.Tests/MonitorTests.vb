@@ -13,7 +13,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The kernel's log as the monitor receives it: stores each entry and raises LogEvent (and
-''' ClearEvent on clear), as 018's clsPWBO does.
+''' ClearEvent on clear), as PWBO's clsPWBO does.
 ''' </summary>
 Public Class LogDouble
     Implements IQuaneVelLog

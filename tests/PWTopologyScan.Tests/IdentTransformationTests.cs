@@ -16,7 +16,7 @@ using Xunit;
 
 namespace PWTopologyScan.Tests
 {
-    /// <summary>017's ident transformation and catalogue matching on the stand-in gateway's scan answer, with the frame's shipped XSLT.</summary>
+    /// <summary>PWBaseAddin's ident transformation and catalogue matching on the stand-in gateway's scan answer, with the frame's shipped XSLT.</summary>
     [Collection("Frame")]
     public class IdentTransformationTests
     {

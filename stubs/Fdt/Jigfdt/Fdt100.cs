@@ -1,6 +1,6 @@
 // Stands in for the FDT 1.2 interface definitions (COM interop Jigfdt.Fdt100); written from this program's callers.
 // The channel interfaces IDtmChannel, IFdtChannel, IFdtChannelCollection, IFdtChannelSubTopology(2) are the
-// files in 017_PWBaseAddin/src/Jigfdt/Fdt100, compiled into this assembly.
+// files in PWBaseAddin/src/Jigfdt/Fdt100, compiled into this assembly.
 namespace Jigfdt.Fdt100
 {
     public interface IFdtContainer
