@@ -70,7 +70,7 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         Assert.Single(opened.Children);
     }
 
-    // Online jobs (issue 11): a gateway with the device at bus address 0 under its channel.
+    // Online jobs: a gateway with the device at bus address 0 under its channel.
     private IQuaneVelProjectNode Device(string gateway)
     {
         IQuaneVelCatalogueNode gwcat = m_F.Kernel.Catalogue.Collection.First(c => c.Name == gateway);
