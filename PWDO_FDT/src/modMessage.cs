@@ -19,44 +19,43 @@ namespace PWDO_FDT
         /// </summary>
         public static string GetMessage(clsLanguage lanuguage, enumMessage msg)
         {
-            string @string = "";
-            @string = lanuguage.GetString("Errors", msg.ToString(), "");
+            string message = lanuguage.GetString("Errors", msg.ToString(), "");
             // An empty result, whether for a missing entry or an empty text, selects the built-in
             // German fallback below.
-            if (@string == "")
+            if (message == "")
             {
                 switch (msg)
                 {
                     case enumMessage.InvalidProjectFile:
-                        @string = "Defekte oder nicht untertütze Projektdatei.";
+                        message = "Defekte oder nicht untertütze Projektdatei.";
                         break;
                     case enumMessage.CatalogueEntryNotFound:
                         // This text uses the placeholder "%s1" while the others use "%s".
-                        @string = "Der angeforderte DTM <%s1> konnte im Gerätekatalog nicht gefunden werden.";
+                        message = "Der angeforderte DTM <%s1> konnte im Gerätekatalog nicht gefunden werden.";
                         break;
                     case enumMessage.DtmNotInstalled:
-                        @string = "Der DTM <%s> ist nicht mehr auf Ihrem System installiert. Bitte aktualisieren Sie den Gerätekatalog.";
+                        message = "Der DTM <%s> ist nicht mehr auf Ihrem System installiert. Bitte aktualisieren Sie den Gerätekatalog.";
                         break;
                     case enumMessage.DeleteDtmFailed:
-                        @string = "Das Löschen des DTMs ist fehlgeschlagen.\n\nFehler: %s";
+                        message = "Das Löschen des DTMs ist fehlgeschlagen.\n\nFehler: %s";
                         break;
                     case enumMessage.MoveDtmFailed:
-                        @string = "Das Verschieben des DTMs ist fehlgeschlagen.\n\nFehler: %s";
+                        message = "Das Verschieben des DTMs ist fehlgeschlagen.\n\nFehler: %s";
                         break;
                     case enumMessage.UpdateTagNameFailed:
-                        @string = "Beim Aktualisieren des Tagnames ist ein Fehler aufgetreten.\n\nFehler: %s";
+                        message = "Beim Aktualisieren des Tagnames ist ein Fehler aufgetreten.\n\nFehler: %s";
                         break;
                     case enumMessage.CancelScanDtms:
-                        @string = "Wollen Sie den Aufbau des Gerätekatalogs wirklich abbrechen? Durch den vorzeitigen Abbruch stehen Ihnen keine neuen Geräte zur Verfügung.";
+                        message = "Wollen Sie den Aufbau des Gerätekatalogs wirklich abbrechen? Durch den vorzeitigen Abbruch stehen Ihnen keine neuen Geräte zur Verfügung.";
                         break;
                     case enumMessage.CloseUIFailed:
-                        @string = "Beim Schließen des DTM-Fensters ist ein Fehler aufgetreten:\nFehler: %s\nWollen Sie das Fenster trotzdem schließen?";
+                        message = "Beim Schließen des DTM-Fensters ist ein Fehler aufgetreten:\nFehler: %s\nWollen Sie das Fenster trotzdem schließen?";
                         break;
                     case enumMessage.NoConnection:
-                        @string = "Es besteht keine Verbindung zu %s. Soll die Verbindung aufgebaut werden?";
+                        message = "Es besteht keine Verbindung zu %s. Soll die Verbindung aufgebaut werden?";
                         break;
                     case enumMessage.ScanRequestRejected:
-                        @string = "Die Bus-Teilnehmerliste kann nicht neu erzeugt werden, da der DTM die Aktion ablehnt.";
+                        message = "Die Bus-Teilnehmerliste kann nicht neu erzeugt werden, da der DTM die Aktion ablehnt.";
                         break;
                     default:
                         break;
@@ -64,21 +63,20 @@ namespace PWDO_FDT
             }
             // Ids without a built-in text still return a non-empty string naming the id, so
             // callers never show an empty message.
-            if (@string == "")
+            if (message == "")
             {
-                @string = "Unknown message id " + msg.ToString();
+                message = "Unknown message id " + msg.ToString();
             }
-            return @string;
+            return message;
         }
         public static string GetMessage(clsLanguage language, enumMessage msg, string fillstr)
         {
-            string @string = "";
-            @string = GetMessage(language, msg);
+            string message = GetMessage(language, msg);
             // Placeholders are filled before formatting, so the filled-in value also passes
             // through FormatString.
-            @string = clsStringUtil.FillString(@string, fillstr);
-            @string = clsStringUtil.FormatString(@string);
-            return @string;
+            message = clsStringUtil.FillString(message, fillstr);
+            message = clsStringUtil.FormatString(message);
+            return message;
         }
         public static QuaneVelEnumMessageReturn ShowMessage(clsLanguage mlanguage, IQuaneVelUIKernel kernel, enumMessage msg, QuaneVelEnumMessageTypes buttons, string fstr)
         {
@@ -87,7 +85,7 @@ namespace PWDO_FDT
             string title = mlanguage.GetString("frmMessage", "frmMessage", "QuaneVel");
             message = modMessage.GetMessage(mlanguage, msg, fstr);
             // No descriptor is passed, and the user's answer is returned unchanged to the caller.
-            return AsyncActionHelper.ShowMessageBox(kernel, (IQuaneVelDescriptor)null, message, title, buttons);
+            return AsyncActionHelper.ShowMessageBox(kernel, null, message, title, buttons);
         }
     }
 }

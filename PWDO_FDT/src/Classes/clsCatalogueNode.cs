@@ -58,7 +58,7 @@ namespace PWDO_FDT.Classes
             // stops.
             bool isDeviceinClassFound = false;
             //set Device name to current variant		
-            if ((object)m_CCDeviceInfoEntry.CurrentDataSetFormatInfo != null)
+            if (m_CCDeviceInfoEntry.CurrentDataSetFormatInfo != null)
             {
                 this.m_CurrentDatasetFormat = new QuaneVelDatasetFormat(this.m_CCDeviceInfoEntry.CurrentDataSetFormatInfo.Id.ToString(), m_CCDeviceInfoEntry.CurrentDataSetFormatInfo.Description, true);
                
@@ -933,8 +933,8 @@ namespace PWDO_FDT.Classes
 							{
 								// The array is wrapped in a read-only list so callers cannot
 								// change the catalogue's result.
-								List < Fdt.Dtm.DeviceIdentInfo > List = new List<Fdt.Dtm.DeviceIdentInfo>(diis);
-								identifikationData = List.AsReadOnly();
+								List < Fdt.Dtm.DeviceIdentInfo > identinfos = new List<Fdt.Dtm.DeviceIdentInfo>(diis);
+								identifikationData = identinfos.AsReadOnly();
 							}
 						}
 					}
@@ -1091,12 +1091,12 @@ namespace PWDO_FDT.Classes
                     // Serialises the node state in the same key layout that the reading
                     // constructor expects: DataId1/Data1, DataId2/Data2 and so on, numbered from 1
                     // without gaps, followed by Visible.
-                    MemoryStream datanoganzinweg = null;
+                    MemoryStream datastream = null;
                     PWDataWriter dataw = null;
                     int i = 0;
 
-                    datanoganzinweg = new MemoryStream();
-                    dataw = new PWDataWriter(datanoganzinweg, "CATALOGUENODE", "1");
+                    datastream = new MemoryStream();
+                    dataw = new PWDataWriter(datastream, "CATALOGUENODE", "1");
 
                     dataw.AddData("Version", "1");
                     dataw.AddData("Name", m_CCDeviceInfoEntry.Name);
@@ -1115,11 +1115,11 @@ namespace PWDO_FDT.Classes
                     // The writer is closed before the buffer is read so that all pending data is
                     // flushed into the stream; ToArray still works on a closed MemoryStream.
                     dataw.Close();
-                    datanoganzinweg.Close();
+                    datastream.Close();
                     // Saving clears the change flag; SetChangeFlag raises ChangedEvent only on an
                     // actual change, so a save with no prior change raises nothing.
                     SetChangeFlag(false);
-                    descriptiondata = Encoding.UTF8.GetString(datanoganzinweg.ToArray());
+                    descriptiondata = Encoding.UTF8.GetString(datastream.ToArray());
 
                 }
                 catch (Exception ex)

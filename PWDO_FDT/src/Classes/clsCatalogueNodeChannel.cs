@@ -104,7 +104,7 @@ namespace PWDO_FDT.Classes
         /// <returns>True...wenn erfolgreich</returns>
         protected override bool Dispose(bool disposing)
         {
-            Boolean dummy = false;
+            Boolean success = false;
             try
             {
                 PWDebug.TraceIn();
@@ -116,7 +116,7 @@ namespace PWDO_FDT.Classes
                 m_ProjectNode = null;
                 m_PersDataCol = null;
                 m_SupportedProtocollCol = null;
-                dummy = true;
+                success = true;
 
                 PWDebug.TraceOut();
             }
@@ -125,7 +125,7 @@ namespace PWDO_FDT.Classes
                 PWDebug.ShowException(exp);
             }
             // True only if every reference was dropped without an exception.
-            return dummy;
+            return success;
         } //Dispose
 
 		#endregion Dispose

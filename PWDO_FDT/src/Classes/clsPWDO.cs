@@ -316,7 +316,7 @@ namespace PWDO_FDT.Classes {
                 List<String> catids = new List<string>();
 
                 dtmentries = m_CCDtmCatalog.DTMTypeQuery("", "");
-                PWDebug.ShowData((IQuaneVelDescriptor)this, 2, "CATNODE ANZ = " + dtmentries.Length.ToString());
+                PWDebug.ShowData(this, 2, "CATNODE ANZ = " + dtmentries.Length.ToString());
                 m_CatNodeCol = new List<IQuaneVelCatalogueNode>();
                 for (int dti = 0; dti < dtmentries.Length; dti++) {
                     DTMTypeEntry dtmentry = dtmentries[dti];
@@ -331,13 +331,13 @@ namespace PWDO_FDT.Classes {
                             // the same brace form that clsGuid produces elsewhere in this class.
                             id = "{" + cnod.Id.ToString().ToUpper() + "}";
                             if (catids.Contains(id)) {
-                                PWDebug.ShowData((IQuaneVelDescriptor)this, 1, "CATNODE " + cnod.Name + " ID " + id + " already uses by other dtm");
+                                PWDebug.ShowData(this, 1, "CATNODE " + cnod.Name + " ID " + id + " already uses by other dtm");
                                 id = clsGuid.GetGuid(false);
                             } else {
                                 catids.Add(id);
                             }
                         }
-                        PWDebug.ShowData((IQuaneVelDescriptor)this, 2, "CATNODE = " + cnod.Name + " ID = " + id);
+                        PWDebug.ShowData(this, 2, "CATNODE = " + cnod.Name + " ID = " + id);
                         // The id is written into the device type's own attributes. This lets a
                         // catalogue node saved as a blob be matched back to this entry in
                         // ActionCreateCatalogueNodeFromBlob.
@@ -582,7 +582,7 @@ namespace PWDO_FDT.Classes {
                         // back to creating a new empty project under the same name.
                         m_CCFrameProject = m_CCRuntimeFrame.OpenProject("CC.PRJ", this, DataAccessModeEnum.DatabaseAndFileSystem, out modules, this);
                     } catch (System.Exception e) {
-                        PWDebug.ShowData((IQuaneVelDescriptor)this, 1, "IRuntimeFrame->OpenProject failed: " + e.Message);
+                        PWDebug.ShowData(this, 1, "IRuntimeFrame->OpenProject failed: " + e.Message);
                     }
                     if (m_CCFrameProject != null) {
                         IQuaneVelProjectNode parent;
@@ -605,7 +605,7 @@ namespace PWDO_FDT.Classes {
                         m_CCFrameProject = m_CCRuntimeFrame.CreateProject("CC.PRJ", this, this);
                     }
                     catch (System.Exception e) {
-                        PWDebug.ShowData((IQuaneVelDescriptor)this, 1, "IRuntimeFrame->CreateProject failed: " + e.Message);
+                        PWDebug.ShowData(this, 1, "IRuntimeFrame->CreateProject failed: " + e.Message);
                     }
                 }
 
@@ -1739,7 +1739,7 @@ namespace PWDO_FDT.Classes {
                         if (ldataitem != null) {
                             using (var inmemstream = new MemoryStream(Encoding.UTF8.GetBytes(param.Result7))) {
                                 using (var clstream = new PWDataReader(inmemstream, true)) {
-                                    string nodetype = "", capt = "", prgid = "", name = "", tagname = "", vendor = "";
+                                    string nodetype = "", capt = "", prgid = "", name = "", tagname = "", clsid = "";
 
                                     // A missing type defaults to NODE. Every other value is
                                     // normalised to CHANNEL.
@@ -1754,9 +1754,9 @@ namespace PWDO_FDT.Classes {
                                     // The class name is resolved through the registry (ProgID,
                                     // then CLSID, then VersionIndependentProgID). If either lookup
                                     // is empty, the stored class name is kept.
-                                    vendor = Convert.ToString(clsRegistry.GetRegValue(Registry.ClassesRoot, prgid, "Clsid", "", ""));
-                                    if (!string.IsNullOrEmpty(vendor)) {
-                                        var tmp = Convert.ToString(clsRegistry.GetRegValue(Registry.ClassesRoot, @"CLSID\" + vendor, "VersionIndependentProgID", "", ""));
+                                    clsid = Convert.ToString(clsRegistry.GetRegValue(Registry.ClassesRoot, prgid, "Clsid", "", ""));
+                                    if (!string.IsNullOrEmpty(clsid)) {
+                                        var tmp = Convert.ToString(clsRegistry.GetRegValue(Registry.ClassesRoot, @"CLSID\" + clsid, "VersionIndependentProgID", "", ""));
 
                                         if (!string.IsNullOrEmpty(tmp)) {
                                             prgid = tmp;
@@ -1766,7 +1766,7 @@ namespace PWDO_FDT.Classes {
                                     clstream.GetValue(CPROJNODE_PW4_TAGNAME, out tagname, "");
                                     if (nodetype == CNODETYPE_PW4_NODE) {
                                         byte[] dtmdatasream = null;
-                                        string tm = param.Result2;
+                                        string dtmid = param.Result2;
 
                                         PWID.Interfaces.IQuaneVelPersistentDataItem dtmitem1 = null, dtmitem2, dtmitem3;
                                         DtmEngineeringData dtmengdata = new DtmEngineeringData();
@@ -1779,14 +1779,14 @@ namespace PWDO_FDT.Classes {
                                         // Writes the DTM instance data under the same item names
                                         // that CreateNode reads for an FDT 1.2 paste: "DTM_<id>"
                                         // then "DTMINSTANCEDATA_DTM_<id>".
-                                        dtmitem2 = dtmitem1.AddItem("DTM_" + tm, null);
-                                        dtmitem3 = dtmitem2.AddItem("DTMINSTANCEDATA_DTM_" + tm, null);
+                                        dtmitem2 = dtmitem1.AddItem("DTM_" + dtmid, null);
+                                        dtmitem3 = dtmitem2.AddItem("DTMINSTANCEDATA_DTM_" + dtmid, null);
                                         dtmitem3.AddItem("FORMATID", "00000000-0000-0000-0000-000000000000");
                                         clstream.GetValue(CPROJNODE_PW4_DTM_DATASTREAM, out dtmdatasream);
                                         dtmitem3.AddItem("DATA_51CEA9DB-B5F5-4BE0-9B38-87E728EF7D88", dtmdatasream);
                                         dtmitem3.AddItem("DESCRIPTOR_51CEA9DB-B5F5-4BE0-9B38-87E728EF7D88", "");
 
-                                        dtmengdata.DtmId = tm;
+                                        dtmengdata.DtmId = dtmid;
                                         // Needs an exact name and resolved-ProgId match. Without
                                         // one, empty engineering data is stored.
                                         foreach (IQuaneVelCatalogueNode catnode1 in m_PWBO.Catalogue.Collection) {
@@ -1811,13 +1811,13 @@ namespace PWDO_FDT.Classes {
                                         // The topology record holds the parent DTM and channel,
                                         // when given, and every child DTM id, so the topology can
                                         // be rebuilt when the frame project opens.
-                                        TopologyNodeEngineeringData topnodedata = new TopologyNodeEngineeringData(tm);
+                                        TopologyNodeEngineeringData topnodedata = new TopologyNodeEngineeringData(dtmid);
 
                                         dtmitem4 = m_PersistentDataItem.GetItem("TopologyTable");
                                         if (dtmitem4 == null) {
                                             dtmitem4 = m_PersistentDataItem.AddItem("TopologyTable", null);
                                         }
-                                        dtmitem2 = dtmitem4.AddItem("TOPOLOGY_" + tm, null);
+                                        dtmitem2 = dtmitem4.AddItem("TOPOLOGY_" + dtmid, null);
                                         topnodedata.Type = TopologyNodeType.Default;
                                         if (!string.IsNullOrEmpty(param.Result4)) {
                                             topnodedata.ParentNodes.Add(param.Result4);
@@ -1834,17 +1834,17 @@ namespace PWDO_FDT.Classes {
 
                                     using (var outmemstream = new MemoryStream()) {
                                         using (var dbase2 = new PWDataWriter(outmemstream, nodetype, "50")) {
-                                            DateTime tmlogin = System.DateTime.MinValue;
+                                            DateTime date = System.DateTime.MinValue;
                                             string vl = "";
                                             bool blsglchn = false;
-                                            int chncount = 1;
+                                            int pairindex = 1;
 
                                             // Missing dates default to the time of import.
-                                            clstream.GetValue(CPROJNODE_PW4_CREATIONDATE, out tmlogin, System.DateTime.Now);
-                                            dbase2.AddData(CPROJNODE_PW4_CREATIONDATE, tmlogin);
+                                            clstream.GetValue(CPROJNODE_PW4_CREATIONDATE, out date, System.DateTime.Now);
+                                            dbase2.AddData(CPROJNODE_PW4_CREATIONDATE, date);
 
-                                            clstream.GetValue(CPROJNODE_PW4_CHANGEDATE, out tmlogin, System.DateTime.Now);
-                                            dbase2.AddData(CPROJNODE_PW4_CHANGEDATE, tmlogin);
+                                            clstream.GetValue(CPROJNODE_PW4_CHANGEDATE, out date, System.DateTime.Now);
+                                            dbase2.AddData(CPROJNODE_PW4_CHANGEDATE, date);
 
                                             if (nodetype == CNODETYPE_PW4_NODE) {
                                                 clstream.GetValue(CPROJNODE_PW4_CAPTION, out vl, "");
@@ -1870,16 +1870,16 @@ namespace PWDO_FDT.Classes {
                                             // Example: DataId1 and DataId2 present and DataId3
                                             // empty copies two pairs.
                                             while (true) {
-                                                clstream.GetValue(CPROJNODE_PW4_DATAID + chncount.ToString(), out vl, "");
+                                                clstream.GetValue(CPROJNODE_PW4_DATAID + pairindex.ToString(), out vl, "");
                                                 if (string.IsNullOrEmpty(vl)) {
                                                     break;
                                                 }
-                                                dbase2.AddData(CPROJNODE_PW4_DATAID + chncount.ToString(), vl);
+                                                dbase2.AddData(CPROJNODE_PW4_DATAID + pairindex.ToString(), vl);
 
-                                                clstream.GetValue(CPROJNODE_PW4_DATA + chncount.ToString(), out vl, "");
-                                                dbase2.AddData(CPROJNODE_PW4_DATA + chncount.ToString(), vl);
+                                                clstream.GetValue(CPROJNODE_PW4_DATA + pairindex.ToString(), out vl, "");
+                                                dbase2.AddData(CPROJNODE_PW4_DATA + pairindex.ToString(), vl);
 
-                                                chncount++;
+                                                pairindex++;
                                             }
 
                                             // This Value is what ActionCreateNodeFromBlob tests to
@@ -2106,7 +2106,7 @@ namespace PWDO_FDT.Classes {
                                 devicenode.PrepareDeleteNode();
                             }
                         } catch (System.Exception e) {
-                            PWDebug.ShowData((IQuaneVelDescriptor)this, 1, "Error on preparing removing project nodes: " + e.Message);
+                            PWDebug.ShowData(this, 1, "Error on preparing removing project nodes: " + e.Message);
                         }
                         if (m_CCFrameProject != null) {
                             try {
@@ -2138,7 +2138,7 @@ namespace PWDO_FDT.Classes {
                                 }
                             }
                         } catch (System.Exception e) {
-                            PWDebug.ShowData((IQuaneVelDescriptor)this, 1, "Error on removing project nodes: " + e.Message);
+                            PWDebug.ShowData(this, 1, "Error on removing project nodes: " + e.Message);
                         }
                     } catch (System.Exception e) {
                         exception = e;
@@ -2249,7 +2249,7 @@ namespace PWDO_FDT.Classes {
                     exception = e;
                 }
                 if (exception != null) {
-                    ((AsyncResultNoResult)result).SetAsCompleted(exception, false);
+                    result.SetAsCompleted(exception, false);
                 } else if (!success) {
                     result.SetAsCompleted(null, false);
                 }
@@ -2878,9 +2878,7 @@ namespace PWDO_FDT.Classes {
         /// Always returns the DTM's default caption unchanged.
         /// </summary>
         string IEnvironmentGui.GetWindowCaption(string dtmId, string defaultCaption, bool defaultCaptionIsApplicationId) {
-            string caption =  defaultCaption;
-
-            return caption;
+            return defaultCaption;
         }
 
         /// <summary>
@@ -2943,7 +2941,7 @@ namespace PWDO_FDT.Classes {
         }
 
         DTMDialog.ResultMessageEnum IEnvironmentGui.ShowDialog(string dtmId, string text, string caption, DTMDialog.MessageButtonsEnum buttons, DTMDialog.MessageTypeEnum typ, DTMDialog.DefaultMessageButtonsEnum defaultButton, string helpFile, string helpContext) {
-            DTMDialog.ResultMessageEnum result = 0;
+            DTMDialog.ResultMessageEnum result = DTMDialog.ResultMessageEnum.None;
 
             try {
                 PWDebug.TraceIn();
@@ -2965,7 +2963,7 @@ namespace PWDO_FDT.Classes {
                         result = (DTMDialog.ResultMessageEnum)((int)defaultButton + 1);
                         break;
                     default:
-                        result = 0;
+                        result = DTMDialog.ResultMessageEnum.None;
                         break;
                 }
                 if (projnode != null) {
@@ -3296,7 +3294,7 @@ namespace PWDO_FDT.Classes {
             if (groupitem == null) {
                 groupitem = this;
             }
-            PWDebug.ShowData((IQuaneVelDescriptor)this, groupitem, 2, "CC " + eventData.Source + " " + eventData.Type.ToString() + ": " + eventData.Message);
+            PWDebug.ShowData(this, groupitem, 2, "CC " + eventData.Source + " " + eventData.Type.ToString() + ": " + eventData.Message);
         }
         #endregion
 

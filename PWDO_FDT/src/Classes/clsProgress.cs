@@ -11,16 +11,16 @@ namespace PWDO_FDT.Classes
 		private clsPWDO m_PWDO;
 		internal clsProgress(clsPWDO pwdo, String dtmId,String caption, CancelEventHandler cancelCallback)
 		{
-			IQuaneVelDescriptor node2 = null;
+			IQuaneVelDescriptor descriptor = null;
 			
 			m_PWDO = pwdo;
 			// Falls back to this device object when no project node matches dtmId.
-			node2 = pwdo.PWPOUiKernel.QuaneVelKernel.Project.GetProjectNode(dtmId);
-			if (node2 == null)
+			descriptor = pwdo.PWPOUiKernel.QuaneVelKernel.Project.GetProjectNode(dtmId);
+			if (descriptor == null)
 			{
-				node2 = pwdo;
+				descriptor = pwdo;
 			}
-			IAsyncResult result = pwdo.PWPOUiKernel.BeginShowNonModalProgressWindow(clsGuid.GetGuid(false), node2, caption, null, null);
+			IAsyncResult result = pwdo.PWPOUiKernel.BeginShowNonModalProgressWindow(clsGuid.GetGuid(false), descriptor, caption, null, null);
 			// With a null result no window is kept, so updates and Dispose do nothing.
 			if (result != null)
 			{

@@ -72,7 +72,7 @@ namespace PWDO_FDT.Classes
             {
                 List<Fdt.ApplicationId> appids = null;
                 appids = new List<Fdt.ApplicationId>();
-                //RFC#2947 Use defaultFunction for order
+                // Use defaultFunction for order
                 if (m_OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Online ||
                     m_OnlineState == PWID.Enumerations.QuaneVelEnumNodeOnlineState.Partial)
                 {
@@ -96,18 +96,18 @@ namespace PWDO_FDT.Classes
                         {
                             // A command function whose application id differs moves on to the next
                             // item. Items of other kinds fall through to the UI function test.
-                            CommandFunction c1 = f as CommandFunction;
-                            if (c1 != null)
+                            CommandFunction cmdfunc = f as CommandFunction;
+                            if (cmdfunc != null)
                             {
-                                if (c1.ApplicationId != appId)
+                                if (cmdfunc.ApplicationId != appId)
                                     continue;
                                 result = f;
                                 break;
                             }
-                            UiFunction c2 = f as UiFunction;
-                            if (c2 != null)
+                            UiFunction uifunc = f as UiFunction;
+                            if (uifunc != null)
                             {
-                                if (c2.ApplicationId == appId)
+                                if (uifunc.ApplicationId == appId)
                                 {
                                     result = f;
                                     break;
@@ -138,14 +138,14 @@ namespace PWDO_FDT.Classes
                                         if (f2.Hidden == false &&
                                             f2.Enabled == true)
                                         {
-                                            CommandFunction c1 = f2 as CommandFunction;
-                                            if (c1 != null)
+                                            CommandFunction cmdfunc = f2 as CommandFunction;
+                                            if (cmdfunc != null)
                                             {
                                                 result = f2;
                                                 break;
                                             }
-                                            UiFunction c2 = f2 as UiFunction;
-                                            if (c2 != null)
+                                            UiFunction uifunc = f2 as UiFunction;
+                                            if (uifunc != null)
                                             {
                                                 result = f2;
                                                 break;
@@ -203,7 +203,6 @@ namespace PWDO_FDT.Classes
             return retVal;
         }
 
-		//RFC#2540
         private bool ShowDTMUi(AsyncResult<string> result, PWID.Enumerations.QuaneVelEnumUserinterfaceType uityp, string uiinfo)
         {
             bool retVal = false;
@@ -292,18 +291,18 @@ namespace PWDO_FDT.Classes
                                 {
                                     foreach (FunctionItem f in fIfo.FunctionItems)
                                     {
-                                        CommandFunction c1 = f as CommandFunction;
-                                        if (c1 != null)
+                                        CommandFunction cmdfunc = f as CommandFunction;
+                                        if (cmdfunc != null)
                                         {
-                                            if (c1.ApplicationId != appId)
+                                            if (cmdfunc.ApplicationId != appId)
                                                 continue;
                                             functionItem = f;
                                             break;
                                         }
-                                        UiFunction c2 = f as UiFunction;
-                                        if (c2 != null)
+                                        UiFunction uifunc = f as UiFunction;
+                                        if (uifunc != null)
                                         {
-                                            if (c2.ApplicationId == appId)
+                                            if (uifunc.ApplicationId == appId)
                                             {
                                                 functionItem = f;
                                                 break;
@@ -346,7 +345,7 @@ namespace PWDO_FDT.Classes
                                     if (uiinfo1 == fIdStr)
                                     {
                                         System.IAsyncResult res = window.BeginShow(PWUtil5.clsGuid.GetGuid(false), null, null);
-                                        System.Exception exp3 = null;
+                                        System.Exception showexception = null;
                                         if (res != null)
                                         {
                                             try
@@ -355,13 +354,13 @@ namespace PWDO_FDT.Classes
                                             }
                                             catch (System.Exception ex)
                                             {
-                                                exp3 = ex;
+                                                showexception = ex;
                                             }
                                         }
-                                        if (exp3 != null)
-                                            result.SetAsCompleted(exp3, false);
+                                        if (showexception != null)
+                                            result.SetAsCompleted(showexception, false);
                                         else
-                                            result.SetAsCompleted(((PWID.Interfaces.IQuaneVelDescriptor)window).Id, false);
+                                            result.SetAsCompleted(window.Id, false);
                                         // Clearing result marks the request as answered by an
                                         // already open window, so the block below neither claims
                                         // the pending slot nor runs the function again.
@@ -673,7 +672,7 @@ namespace PWDO_FDT.Classes
                                     }
                                     catch (OEMFDTContainer.Runtime.Exceptions.DTMFunctionNotSupportedException)
                                     {
-                                        //RFC#2619// Auto-upload failes if not supported
+                                        // Auto-upload failes if not supported
                                         retVal = true;
                                         error = true;
                                     }
@@ -799,7 +798,7 @@ namespace PWDO_FDT.Classes
 				m_PersistentDataItem.AddItem("DtmRootPath", m_CatalogueNode.DtmRootPath);
 				m_PersistentDataItem.AddItem("Name", m_CatalogueNode.Name);
 				m_PersistentDataItem.AddItem("Vendor", m_CatalogueNode.Vendor);
-				m_PersistentDataItem.AddItem("DtmId", ((PWID.Interfaces.IQuaneVelDescriptor)m_CatalogueNode).Id);
+				m_PersistentDataItem.AddItem("DtmId", m_CatalogueNode.Id);
 
 				m_PersistentDataItem.AddItem("Data", null);
 				PWDebug.TraceOut();
@@ -820,7 +819,7 @@ namespace PWDO_FDT.Classes
 				{
 					// Projects stored without a DtmId get it added before saving.
 					if(item.GetItem("DtmId") == null)
-						m_PersistentDataItem.AddItem("DtmId", ((PWID.Interfaces.IQuaneVelDescriptor)m_CatalogueNode).Id);
+						m_PersistentDataItem.AddItem("DtmId", m_CatalogueNode.Id);
 
 					using(System.IO.MemoryStream strm = new System.IO.MemoryStream())
 					{
@@ -838,10 +837,10 @@ namespace PWDO_FDT.Classes
 							pwwr.AddData("Address", m_Address);
 							lock(m_PersDataCol)
 							{
-								foreach(KeyValuePair<string,string> var in m_PersDataCol)
+								foreach(KeyValuePair<string,string> entry in m_PersDataCol)
 								{
-									pwwr.AddData("DataId" + (i + 1).ToString(), var.Key);
-									pwwr.AddData("Data" + (i + 1).ToString(), var.Value);
+									pwwr.AddData("DataId" + (i + 1).ToString(), entry.Key);
+									pwwr.AddData("Data" + (i + 1).ToString(), entry.Value);
 									i++;
 								}
 							}
@@ -918,7 +917,7 @@ namespace PWDO_FDT.Classes
 		{
 			// The icon changed event is raised only when the device icon is a different object
 			// reference from the current one.
-			if ((System.Object)m_CCDtmListItem.DeviceIcon != (System.Object)m_Icon)
+			if (m_CCDtmListItem.DeviceIcon != m_Icon)
 			{
 				m_Icon = m_CCDtmListItem.DeviceIcon;
 				EventHandler<PWID.EventArgs.QuaneVelEventBaseArgs> iconEvent = m_IconEvent;

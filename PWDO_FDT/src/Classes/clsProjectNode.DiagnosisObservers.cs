@@ -409,7 +409,7 @@ namespace PWDO_FDT.Classes
                     // Copy list to syncronisize fast
                     lock (m_ChildrenCol)
                     {
-                        list = new List<IQuaneVelProjectNode>((IEnumerable<IQuaneVelProjectNode>)m_ChildrenCol);
+                        list = new List<IQuaneVelProjectNode>(m_ChildrenCol);
                     }
                 }
                 else
@@ -636,7 +636,7 @@ namespace PWDO_FDT.Classes
             string serializeditem;
             int? functionid;
             bool used = false;
-            bool returnvalue = false;
+            bool ischecked = false;
 
             if (!item.Hidden)
             {
@@ -665,18 +665,18 @@ namespace PWDO_FDT.Classes
                 else if (item is CommandFunction)
                 {
                     CommandFunction functionitem = item as CommandFunction;
-                    returnvalue = GetFunctionStatusChecked(dtmproxy, functionitem.FunctionId);
+                    ischecked = GetFunctionStatusChecked(dtmproxy, functionitem.FunctionId);
                     // A function with an ApplicationId gets a localized label and no identifier
                     // string. Otherwise the identifier is CFUNCTIONIDPREFIX followed by the
                     // function id, and the UI type is None.
                     if (functionitem.ApplicationId != null)
                     {
-                        list.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("fdt" + functionitem.ApplicationId.ToString(), false, ""), returnvalue, item.Enabled,
+                        list.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("fdt" + functionitem.ApplicationId.ToString(), false, ""), ischecked, item.Enabled,
                             null, parent, clsFdtHelpers.GetUserInterfaceType(functionitem.ApplicationId), null, functionitem.FunctionId));
                     }
                     else
                     {
-                        list.Add(new clsFunctionMenuItem(false, functionitem.Label, returnvalue, item.Enabled,
+                        list.Add(new clsFunctionMenuItem(false, functionitem.Label, ischecked, item.Enabled,
                             null, parent, QuaneVelEnumUserinterfaceType.None, CFUNCTIONIDPREFIX + functionitem.FunctionId.ToString(), functionitem.FunctionId));
                     }
                     used = true;
@@ -684,15 +684,15 @@ namespace PWDO_FDT.Classes
                 else if (item is UiFunction)
                 {
                     UiFunction functionitem = item as UiFunction;
-                    returnvalue = GetFunctionStatusChecked(dtmproxy, functionitem.FunctionId);
+                    ischecked = GetFunctionStatusChecked(dtmproxy, functionitem.FunctionId);
                     if (functionitem.ApplicationId != null)
                     {
-                        list.Add(new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("fdt" + functionitem.ApplicationId.ToString(), false, ""), returnvalue, item.Enabled,
+                        list.Add(new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("fdt" + functionitem.ApplicationId.ToString(), false, ""), ischecked, item.Enabled,
                             null, parent, clsFdtHelpers.GetUserInterfaceType(functionitem.ApplicationId), null, functionitem.FunctionId));
                     }
                     else
                     {
-                        list.Add(new clsFunctionMenuItem(true, functionitem.Label, returnvalue, item.Enabled,
+                        list.Add(new clsFunctionMenuItem(true, functionitem.Label, ischecked, item.Enabled,
                             null, parent, QuaneVelEnumUserinterfaceType.None, CFUNCTIONIDPREFIX + functionitem.FunctionId.ToString(), functionitem.FunctionId));
                     }
 
@@ -704,18 +704,18 @@ namespace PWDO_FDT.Classes
                 if (!used)
                 {
                     serializeditem = clsFdtHelpers.Serialize(item);
-                    ExecutableFunction ex = item as ExecutableFunction;
-                    if (ex != null)
+                    ExecutableFunction execfunction = item as ExecutableFunction;
+                    if (execfunction != null)
                     {
-                        returnvalue = GetFunctionStatusChecked(dtmproxy, ex.FunctionId);
-                        functionid = ex.FunctionId;
+                        ischecked = GetFunctionStatusChecked(dtmproxy, execfunction.FunctionId);
+                        functionid = execfunction.FunctionId;
                     }
                     else
                     {
-                        returnvalue = false; 
+                        ischecked = false; 
                         functionid = null;
                     }
-                    list.Add(new clsFunctionMenuItem(false, item.Label, returnvalue, item.Enabled, null, parent, QuaneVelEnumUserinterfaceType.None, serializeditem, functionid));
+                    list.Add(new clsFunctionMenuItem(false, item.Label, ischecked, item.Enabled, null, parent, QuaneVelEnumUserinterfaceType.None, serializeditem, functionid));
                 }
             }
         }
@@ -730,7 +730,7 @@ namespace PWDO_FDT.Classes
         {
             QuaneVelMenuItem item;
             bool isempty;
-            bool returnvalue;
+            bool ischecked;
             
             foreach (ApplicationId ai in appidlist)
             {
@@ -739,7 +739,7 @@ namespace PWDO_FDT.Classes
                 // matching group gets a disabled placeholder entry. A matching group clears
                 // isempty, so no placeholder is added for it.
                 isempty = addnotavailablemenu;
-                returnvalue = false;
+                ischecked = false;
                 foreach (FunctionItem fi in funcs.FunctionItems)
                 {
                     if (!fi.Hidden)
@@ -751,8 +751,8 @@ namespace PWDO_FDT.Classes
                             // different id is skipped, and the loop keeps searching.
                             if (cf.ApplicationId != ai)
                                 continue;
-                            returnvalue = GetFunctionStatusChecked(dtmproxy, cf.FunctionId);
-                            item = new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("fdt" + ai.ToString(), false, ""), returnvalue, fi.Enabled,
+                            ischecked = GetFunctionStatusChecked(dtmproxy, cf.FunctionId);
+                            item = new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("fdt" + ai.ToString(), false, ""), ischecked, fi.Enabled,
                                 null, null, clsFdtHelpers.GetUserInterfaceType(ai), cf.FunctionId.ToString(), cf.FunctionId);
                             // Only the first matching function is used for each id; later matches
                             // are ignored.
@@ -763,8 +763,8 @@ namespace PWDO_FDT.Classes
                         {
                             if ((uif.ApplicationId != ai))
                                 continue;
-                            returnvalue = GetFunctionStatusChecked(dtmproxy, uif.FunctionId);
-                            item = new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("fdt" + ai.ToString(), false, ""), returnvalue, fi.Enabled,
+                            ischecked = GetFunctionStatusChecked(dtmproxy, uif.FunctionId);
+                            item = new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("fdt" + ai.ToString(), false, ""), ischecked, fi.Enabled,
                                 null, null, clsFdtHelpers.GetUserInterfaceType(ai), uif.FunctionId.ToString(), uif.FunctionId);
                             break;
                         }

@@ -61,11 +61,11 @@ namespace PWDO_FDT.Classes
          {
             PWDebug.TraceIn();
 
-            // Result1 is the verbose flag handed to GoOffline, and Result2 is the force flag.
+            // Result1 is the force flag handed to GoOffline, and Result2 is the verbose flag.
             ActionParameterResult2<bool, bool> param = (ActionParameterResult2<bool, bool>)state;
             AsyncResult<bool> asyncResult = (AsyncResult<bool>)param.AsyncResult;
 
-            bool force = param.Result2;
+            bool verbose = param.Result2;
             Exception asyncException = null;
             bool bSuccess = false;
 
@@ -78,10 +78,10 @@ namespace PWDO_FDT.Classes
                   using (clsCCProxyWrapper wrapper = GetProxyWrapper())
                   {
                      Exception exInfo = null;
-                     // The force flag is passed to the wrapper, so the proxy lookup can behave
-                     // differently for a forced disconnect; exInfo holds the reason when no proxy
-                     // comes back.
-                     IDTMProxy proxy = wrapper.GetProxy(force, out exInfo);
+                     // The verbose flag is passed to the wrapper: with it a failed proxy lookup is
+                     // reported to the error handler, without it exInfo holds the reason when no
+                     // proxy comes back.
+                     IDTMProxy proxy = wrapper.GetProxy(verbose, out exInfo);
                      if (proxy != null)
                      {
                         try
@@ -122,9 +122,9 @@ namespace PWDO_FDT.Classes
                      }
                      else
                      {
-                        // With force set, a missing proxy is not an error: the action completes
-                        // with false and no exception.
-                        if (!force)
+                        // With verbose set, the failure was already reported by GetProxy: the action
+                        // completes with false and no exception.
+                        if (!verbose)
                         {
                            asyncException = exInfo;
                         }

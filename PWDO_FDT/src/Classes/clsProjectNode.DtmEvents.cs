@@ -299,12 +299,12 @@ namespace PWDO_FDT.Classes {
             ctrlPWPrint control;
             // The parameter takes the form "<default UI type as int>|REPORTID=<functionId>"; with
             // a default of 0 and id "7" it gives "0|REPORTID=7".
-            strParam = Convert.ToInt32(default(QuaneVelEnumUserinterfaceType)).ToString() + "|REPORTID=" + functionId.ToString();
+            strParam = ((int)QuaneVelEnumUserinterfaceType.None).ToString() + "|REPORTID=" + functionId.ToString();
             control = new ctrlPWPrint(this, QuaneVelEnumUserinterfaceType.PWID_UI_PRINTING, strParam);
             // The print control is hosted in an existing external host when the kernel accepts it;
             // if not, a separate printing window is opened with the same parameter.
-            if (!((IQuaneVelUIKernelInt)(object)this.PWDO.PWPOUiKernel).SetExternalControl(this, control)) {
-                m_PWDOInt.PWPOUiKernel.BeginShowWindow(clsGuid.GetGuid(false), this, QuaneVelEnumUserinterfaceType.PWID_UI_PRINTING, Convert.ToInt32(default(QuaneVelEnumUserinterfaceType)).ToString() + "|REPORTID=" + functionId.ToString(), null, null);
+            if (!((IQuaneVelUIKernelInt)this.PWDO.PWPOUiKernel).SetExternalControl(this, control)) {
+                m_PWDOInt.PWPOUiKernel.BeginShowWindow(clsGuid.GetGuid(false), this, QuaneVelEnumUserinterfaceType.PWID_UI_PRINTING, ((int)QuaneVelEnumUserinterfaceType.None).ToString() + "|REPORTID=" + functionId.ToString(), null, null);
             }
         }
 

@@ -567,13 +567,13 @@ namespace PWDO_FDT.Classes
                 PWUtil5.PWDebug.TraceIn();
                 // The state must be the two-value parameter built in BeginGetUserInterfaceInfo.
                 // Any other state object fails here and reaches only the outer catch.
-                var state12 = state as ActionParameterResult2<PWID.Enumerations.QuaneVelEnumUserinterfaceType, string>;
+                var param = state as ActionParameterResult2<PWID.Enumerations.QuaneVelEnumUserinterfaceType, string>;
 
-                var ar = state12.AsyncResult as AsyncResult<PWID.Classes.QuaneVelUserInterfaceInformation>;
+                var ar = param.AsyncResult as AsyncResult<PWID.Classes.QuaneVelUserInterfaceInformation>;
                 Exception exception = null;
                 PWID.Classes.QuaneVelUserInterfaceInformation ret = null;
-                PWID.Enumerations.QuaneVelEnumUserinterfaceType typ = state12.Result1;
-                string typinfo = state12.Result2;
+                PWID.Enumerations.QuaneVelEnumUserinterfaceType typ = param.Result1;
+                string typinfo = param.Result2;
                 try
                 {
 
@@ -598,7 +598,7 @@ namespace PWDO_FDT.Classes
                         case PWID.Enumerations.QuaneVelEnumUserinterfaceType.FDTScanList:
                             // A scan list is returned only for the CSCANLIST info. Any other info
                             // completes with a null result.
-                            if (state12.Result2 == CSCANLIST)
+                            if (param.Result2 == CSCANLIST)
                             {
                                 ret = new PWID.Classes.QuaneVelUserInterfaceInformation(typeof(Controls.ctrlScanList).FullName, PWID.Enumerations.QuaneVelEnumWindowDisplayTyp.Docked, PWID.Enumerations.QuaneVelEnumUserinterfaceType.FDTScanList, CSCANLIST);
                             }
@@ -646,9 +646,9 @@ namespace PWDO_FDT.Classes
             try
             {
                 PWUtil5.PWDebug.TraceIn();
-                var state1 = state as ActionParameter;
+                var param = state as ActionParameter;
 
-                var ar = state1.AsyncResult as AsyncResult<PWID.Classes.QuaneVelUserInterfaceInformation>;
+                var ar = param.AsyncResult as AsyncResult<PWID.Classes.QuaneVelUserInterfaceInformation>;
                 Exception exception = null;
                 PWID.Classes.QuaneVelUserInterfaceInformation ret = null;
                 try
@@ -891,7 +891,7 @@ namespace PWDO_FDT.Classes
                 // there is no owner, or the disconnect cannot be started, the update is finished
                 // directly instead.
                 if (ownerpnode != null &&
-                    m_PWDOInt.PWBO.Project.BeginDisconnectNode(clsGuid.GetGuid(false), ((IQuaneVelDescriptor)ownerpnode).Id, false,
+                    m_PWDOInt.PWBO.Project.BeginDisconnectNode(clsGuid.GetGuid(false), ownerpnode.Id, false,
                         new AsyncCallback(Disconnect_DiagnosisUpdateFinished),
                         disconnectvalue) == null)
                 {

@@ -31,7 +31,7 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
     /// </summary>
     private List<QuaneVelMenuItem> GetMenuDevice()
     {
-        List<QuaneVelMenuItem> __result1 = new List<QuaneVelMenuItem>();
+        List<QuaneVelMenuItem> result = new List<QuaneVelMenuItem>();
         using (clsCCProxyWrapper CCProxyWrapper = GetProxyWrapper())
         {
             IDTMProxy proxy = CCProxyWrapper.GetProxy();
@@ -66,7 +66,7 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                         // Its parent is dropped, so no group node is created.
                         if (AppItems.Count == 1)
                         {
-                            __result1.Add(new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("pwParameter"),
+                            result.Add(new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("pwParameter"),
                                 AppItems[0].Checked
 								, AppItems[0].Enabled
 								, AppItems[0].Icon
@@ -83,22 +83,22 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                             // have a parent keep it.
                             if (AppItems.Count > 1)
                             {
-								clsFunctionMenuItem __node = new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("pwParameter"), false, true, null, null
+								clsFunctionMenuItem node = new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("pwParameter"), false, true, null, null
 									, QuaneVelEnumUserinterfaceType.Dtm);
-								__result1.Add(__node);
-                                foreach (QuaneVelMenuItem __item in AppItems)
+								result.Add(node);
+                                foreach (QuaneVelMenuItem item in AppItems)
                                 {
-									if (__item.Parent == null)
-										__item.Parent = __node; 
+									if (item.Parent == null)
+										item.Parent = node; 
 
-									__result1.Add(__item);
+									result.Add(item);
                                 }
 							}
 							else
 							{
 								// No entries: a disabled "pwParameter" placeholder keeps the menu
 								// layout the same.
-								__result1.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("pwParameter"), false, false, null, null
+								result.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("pwParameter"), false, false, null, null
 									, QuaneVelEnumUserinterfaceType.Dtm));
 							}
 						}
@@ -109,65 +109,65 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
 		                AppSequence.Add(ApplicationId.Diagnosis);
 		                AppItems = new List<QuaneVelMenuItem>();
 		                AddStdMenuEntries(AppItems, AppSequence, dtmFunctions, proxy as IFDT12xDTMProxy, true);
-	                    foreach (QuaneVelMenuItem __item in AppItems)
+	                    foreach (QuaneVelMenuItem item in AppItems)
 	                    {
-	                        __result1.Add(__item);
+	                        result.Add(item);
 	                    }
 	                }
                 }
 
                 {
-                    ReadOnlyCollection<IQuaneVelProjectNode> __children = ((IQuaneVelProjectNode)this).Children;
-                    if (__children != null && __children.Count > 0)
+                    ReadOnlyCollection<IQuaneVelProjectNode> children = ((IQuaneVelProjectNode)this).Children;
+                    if (children != null && children.Count > 0)
                     {
                         QuaneVelMenuItem newChannelItem = null;
 
                         //Trick to add a seperation line above the Channels tree
-                        if (__result1.Count > 0)
-                        { __result1.Add(new clsFunctionMenuItem(false, "-")); }
+                        if (result.Count > 0)
+                        { result.Add(new clsFunctionMenuItem(false, "-")); }
 
                         // The toggle is disabled when the catalogue sets initial channel
                         // visibility to Dynamic. The cast assumes m_CatalogueNode is a
                         // clsCatalogueNode.
-                        bool __channelToggleEnabled = !(((clsCatalogueNode)m_CatalogueNode).DtmBehavior.ChannelInitialVisible == enumYesNoDynamic.Dynamic);
+                        bool channelToggleEnabled = !(((clsCatalogueNode)m_CatalogueNode).DtmBehavior.ChannelInitialVisible == enumYesNoDynamic.Dynamic);
                         // Only the first child's visibility decides whether "Hide" or "Show" is
                         // offered; the children are assumed to be all visible or all hidden.
-                        if (__children[0].Visible)
-                            __result1.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("HideChannels"), 
-                                                    false, __channelToggleEnabled, null, 
+                        if (children[0].Visible)
+                            result.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("HideChannels"), 
+                                                    false, channelToggleEnabled, null, 
                                                     null, QuaneVelEnumUserinterfaceType.None, 
                                                     CCHANNEL_HIDE, 
                                                     null));
                         else
-                            __result1.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("ShowChannels"), 
-                                                    false, __channelToggleEnabled, null, 
+                            result.Add(new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("ShowChannels"), 
+                                                    false, channelToggleEnabled, null, 
                                                     null, QuaneVelEnumUserinterfaceType.None, 
                                                     CCHANNEL_SHOW, 
                                                     null));
                         // The scan list window of a DTM whose channel scans its bus.
                         if (ChannelScans(proxy))
-                            __result1.Add(new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("ScanMenue"), false, true, null, null,
+                            result.Add(new clsFunctionMenuItem(true, m_PWDOInt.GetLabel("ScanMenue"), false, true, null, null,
                                                     QuaneVelEnumUserinterfaceType.None, CSCANLIST, null));
 
                         newChannelItem = new clsFunctionMenuItem(false, m_PWDOInt.GetLabel("Channels"), 
                                                     false, true, null, 
                                                     null, QuaneVelEnumUserinterfaceType.None);
-                        __result1.Add(newChannelItem);     
+                        result.Add(newChannelItem);     
 
                         //Add a seperation line before the tree of channels
-                        __result1.Add(new clsFunctionMenuItem(false, "-")); 
-                        foreach (IQuaneVelProjectNode __item in __children)
+                        result.Add(new clsFunctionMenuItem(false, "-")); 
+                        foreach (IQuaneVelProjectNode item in children)
                         {
                             // Channel entries are disabled, informational items parented to the
                             // "Channels" node.
-                            __result1.Add(new clsFunctionMenuItem(false, __item.DeviceName, false, false, null
+                            result.Add(new clsFunctionMenuItem(false, item.DeviceName, false, false, null
                                 , newChannelItem, QuaneVelEnumUserinterfaceType.None));
                         }   
                     }
                 }
             }
         }
-        return __result1;
+        return result;
     }
 
     /// <summary>
@@ -240,7 +240,7 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
     /// </summary>
     private List<QuaneVelMenuItem> GetMenuPrint()
     {
-        List<QuaneVelMenuItem> __print = new List<QuaneVelMenuItem>(); 
+        List<QuaneVelMenuItem> print = new List<QuaneVelMenuItem>(); 
         using (clsCCProxyWrapper CCProxyWrapper = GetProxyWrapper())
         {
             IDTMProxy proxy = CCProxyWrapper.GetProxy();
@@ -261,13 +261,13 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                     {
                         foreach (ReportItem item in reportInfo.AvailableReports)
                         {
-                            AddReport(__print, null, item, proxy as IFDT12xDTMProxy);
+                            AddReport(print, null, item, proxy as IFDT12xDTMProxy);
                         }
                     }
                 }
             }
         }
-        return __print;
+        return print;
     }
 
     /// <summary>
@@ -276,7 +276,7 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
     /// </summary>
     private List<QuaneVelMenuItem> GetMenuDeviceAdditional()
     {
-        List<QuaneVelMenuItem> __result = new List<QuaneVelMenuItem>();
+        List<QuaneVelMenuItem> result = new List<QuaneVelMenuItem>();
         using (clsCCProxyWrapper CCProxyWrapper = GetProxyWrapper())
         {
             IDTMProxy proxy = CCProxyWrapper.GetProxy();
@@ -295,11 +295,11 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                 foreach (Fdt.Dtm.Functions.FunctionItem item in dtmFunctions.FunctionItems)
                 {
                     if (!item.Hidden && GetApplicationId(item) == null)
-                        AddMenu(__result, null, item, proxy as IFDT12xDTMProxy);
+                        AddMenu(result, null, item, proxy as IFDT12xDTMProxy);
                 }
             }
         }
-        return __result;
+        return result;
     }
 
     private static ApplicationId? GetApplicationId(Fdt.Dtm.Functions.FunctionItem item)
@@ -320,39 +320,39 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
         try
         {
             PWDebug.TraceIn();
-            ActionParameterResult1<QuaneVelEnumMenuTyp> __actionParameter = (ActionParameterResult1<QuaneVelEnumMenuTyp>)state;
-            AsyncResult<ReadOnlyCollection<QuaneVelMenuItem>> __asyncResult = (AsyncResult<ReadOnlyCollection<QuaneVelMenuItem>>)__actionParameter.AsyncResult;
-            Exception __exception = null;
-            List<QuaneVelMenuItem> __result = null;
+            ActionParameterResult1<QuaneVelEnumMenuTyp> actionParameter = (ActionParameterResult1<QuaneVelEnumMenuTyp>)state;
+            AsyncResult<ReadOnlyCollection<QuaneVelMenuItem>> asyncResult = (AsyncResult<ReadOnlyCollection<QuaneVelMenuItem>>)actionParameter.AsyncResult;
+            Exception exception = null;
+            List<QuaneVelMenuItem> result = null;
             try
             {
                 if (m_CCDtmListItem != null)
                 {
-                    switch(__actionParameter.Result1)
+                    switch(actionParameter.Result1)
                     {
                     case QuaneVelEnumMenuTyp.Device:
-                        __result = GetMenuDevice();
+                        result = GetMenuDevice();
                         break;
                     case QuaneVelEnumMenuTyp.DeviceAdditional:
-                        __result = GetMenuDeviceAdditional();
+                        result = GetMenuDeviceAdditional();
                         break;
                     case QuaneVelEnumMenuTyp.Print:
-                        __result = GetMenuPrint();
+                        result = GetMenuPrint();
                         break;
                     }
                 }
             }
             catch (Exception ex)
             {
-                __exception = ex;
+                exception = ex;
             }
 
-            if (__exception != null)
-                __asyncResult.SetAsCompleted(__exception, false);
-            else if (__result != null)
-                __asyncResult.SetAsCompleted(__result.AsReadOnly(), false);
+            if (exception != null)
+                asyncResult.SetAsCompleted(exception, false);
+            else if (result != null)
+                asyncResult.SetAsCompleted(result.AsReadOnly(), false);
             else
-                __asyncResult.SetAsCompleted((ReadOnlyCollection<QuaneVelMenuItem>)null, false);
+                asyncResult.SetAsCompleted(null, false);
 
             PWDebug.TraceOut();
         }
@@ -364,10 +364,10 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
     
     IAsyncResult IQuaneVelProjectNode.BeginGetMenu(QuaneVelEnumMenuTyp type, AsyncCallback callback, object state)
     {
-        ActionParameterResult1<QuaneVelEnumMenuTyp> __actionParameter = new ActionParameterResult1<QuaneVelEnumMenuTyp>(
+        ActionParameterResult1<QuaneVelEnumMenuTyp> actionParameter = new ActionParameterResult1<QuaneVelEnumMenuTyp>(
                     new AsyncResult<ReadOnlyCollection<QuaneVelMenuItem>>(callback, state), "", type   
                     );
-        return AsyncResultFactory.StartAction(__actionParameter, new WaitCallback(ActionGetMenu));
+        return AsyncResultFactory.StartAction(actionParameter, new WaitCallback(ActionGetMenu));
     }
     
     ReadOnlyCollection<QuaneVelMenuItem> IQuaneVelProjectNode.EndGetMenu(IAsyncResult asyncResult)
@@ -403,10 +403,10 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
         try
         {
             PWDebug.TraceIn();
-            ActionParameter __actionParameter = (ActionParameter)state;
-            AsyncResult<object> __asyncResult = (AsyncResult<object>)__actionParameter.AsyncResult;
-            Exception __exception = null;
-            object __result = null;
+            ActionParameter actionParameter = (ActionParameter)state;
+            AsyncResult<object> asyncResult = (AsyncResult<object>)actionParameter.AsyncResult;
+            Exception exception = null;
+            object result = null;
             try
             {
                 if (m_CCDtmListItem != null)
@@ -417,16 +417,16 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                     if( AnyProxy != null )
                     {
                         if (AnyProxy is IFDT12xDTMProxy)
-                            __result = ((IFDT12xDTMProxy)AnyProxy).FDTDTM;
+                            result = ((IFDT12xDTMProxy)AnyProxy).FDTDTM;
                         else if (AnyProxy is IFDT2DTMProxy)
-                            __result = ((IFDT2DTMProxy)AnyProxy).FDTDTM;
+                            result = ((IFDT2DTMProxy)AnyProxy).FDTDTM;
                         
                         // Reference counting: each successful hand-out raises
                         // m_ObjectPointerReferenceCount, and ActionReleaseObjectPointer lowers it.
                         // When nothing was obtained and no earlier hand-out is still open, the
                         // wrapper is disposed at once, because no release call will follow for
                         // this request.
-                        if (__result == null)
+                        if (result == null)
                         {
                             if (m_ObjectPointerReferenceCount == 0)
                                 m_CCProxyWrapper.Dispose();
@@ -438,23 +438,23 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
             }
             catch (Exception ex)
             {
-                __exception = ex;
+                exception = ex;
             }
 
             // The handler is copied into a local so a concurrent unsubscribe cannot set it to null
             // between the check and the call. The event reports success only when a driver object
             // was obtained.
-            EventHandler<QuaneVelEventActionObjectArgs> __getObjectPointerEvent = m_GetObjectPointerEvent;
-            if (__getObjectPointerEvent != null)
-                __getObjectPointerEvent(this, new QuaneVelEventActionObjectArgs(__actionParameter.InvokeId, (__result != null), __exception, __result));
+            EventHandler<QuaneVelEventActionObjectArgs> getObjectPointerEvent = m_GetObjectPointerEvent;
+            if (getObjectPointerEvent != null)
+                getObjectPointerEvent(this, new QuaneVelEventActionObjectArgs(actionParameter.InvokeId, (result != null), exception, result));
 
             // The exception overload is reached through the AsyncResultNoResult cast, so it is not
             // confused with SetAsCompleted(object) on AsyncResult<object>; otherwise the exception
             // would be delivered as the result value.
-            if (__exception != null)
-                ((AsyncResultNoResult)__asyncResult).SetAsCompleted(__exception, false);
+            if (exception != null)
+                ((AsyncResultNoResult)asyncResult).SetAsCompleted(exception, false);
             else
-                __asyncResult.SetAsCompleted(__result, false);
+                asyncResult.SetAsCompleted(result, false);
 
             PWDebug.TraceOut();
         }
@@ -505,30 +505,30 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
         try
         {
             PWDebug.TraceIn();
-            ActionParameterResult1<IQuaneVelDescriptor> __actionParameter = (ActionParameterResult1<IQuaneVelDescriptor>)state;
-            AsyncResult<string> __asyncResult = (AsyncResult<string>)__actionParameter.AsyncResult;
-            Exception __exception = null;
-            string __result = "";
+            ActionParameterResult1<IQuaneVelDescriptor> actionParameter = (ActionParameterResult1<IQuaneVelDescriptor>)state;
+            AsyncResult<string> asyncResult = (AsyncResult<string>)actionParameter.AsyncResult;
+            Exception exception = null;
+            string result = "";
             try
             {
                 // An unknown descriptor id yields an empty string, not an error. The event reports
                 // success only for non-empty data.
-                if (!m_PersDataCol.TryGetValue(__actionParameter.Result1.Id, out __result))
-                    __result = "";
+                if (!m_PersDataCol.TryGetValue(actionParameter.Result1.Id, out result))
+                    result = "";
             }
             catch (Exception ex)
             {
-                __exception = ex;
+                exception = ex;
             }
 
-            EventHandler<QuaneVelEventActionPersistentDataArgs> __getPersistentDataEvent = m_GetPersistentDataEvent;
-            if (__getPersistentDataEvent != null)
-                __getPersistentDataEvent(this, new QuaneVelEventActionPersistentDataArgs(__actionParameter.InvokeId, (String.IsNullOrEmpty(__result) == false), __exception, __result));
+            EventHandler<QuaneVelEventActionPersistentDataArgs> getPersistentDataEvent = m_GetPersistentDataEvent;
+            if (getPersistentDataEvent != null)
+                getPersistentDataEvent(this, new QuaneVelEventActionPersistentDataArgs(actionParameter.InvokeId, (String.IsNullOrEmpty(result) == false), exception, result));
 
-            if (__exception != null)
-                __asyncResult.SetAsCompleted(__exception, false);
+            if (exception != null)
+                asyncResult.SetAsCompleted(exception, false);
             else
-                __asyncResult.SetAsCompleted(__result, false);
+                asyncResult.SetAsCompleted(result, false);
 
             PWDebug.TraceOut();
         }
@@ -584,20 +584,20 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
         try
         {
             PWDebug.TraceIn();
-            ActionParameterResult2<QuaneVelEnumUserinterfaceType, string> __actionParameter = 
+            ActionParameterResult2<QuaneVelEnumUserinterfaceType, string> actionParameter = 
                 (ActionParameterResult2<QuaneVelEnumUserinterfaceType, string>)state;
-            AsyncResult<string> __asyncResult = (AsyncResult<string>)__actionParameter.AsyncResult;
-            Exception __exception = null;
-            string __result = "";
+            AsyncResult<string> asyncResult = (AsyncResult<string>)actionParameter.AsyncResult;
+            Exception exception = null;
+            string result = "";
  
             try
             {
                 string path = "";
 
-                switch (__actionParameter.Result1)
+                switch (actionParameter.Result1)
                 {
                     case QuaneVelEnumUserinterfaceType.None:
-                        string typinfo = __actionParameter.Result2;
+                        string typinfo = actionParameter.Result2;
                         if (typinfo.StartsWith(CREPORTIDPREFIX))
                         {
                             // Strips CREPORTIDPREFIX so typinfo holds the report id alone.
@@ -615,15 +615,15 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                                         if (proxy is IFDT12xDTMProxy)
                                         {
 
-                                            IDtmDocumentation @dtmdocu = ((IFDT12xDTMProxy)proxy).FDTDTM as IDtmDocumentation;
-                                            if (@dtmdocu != null)
+                                            IDtmDocumentation dtmdocu = ((IFDT12xDTMProxy)proxy).FDTDTM as IDtmDocumentation;
+                                            if (dtmdocu != null)
                                             {
                                                 string xmlcall = "<?xml version=\"1.0\"?>\n<FDT xmlns=\"x-schema:DTMFunctionCallSchema.xml\" xmlns:func=\"x-schema:DTMFunctionsSchema.xml\" xmlns:appId=\"x-schema:FDTApplicationIdSchema.xml\" xmlns:ops=\"x-schema:FDTOperationPhaseSchema.xml\" >\n  <FDTFunctionCall func:functionId=\"" + typinfo + "\"/>\n</FDT>";
-                                                __result = @dtmdocu.GetDocumentation(xmlcall);
-                                                if (!string.IsNullOrEmpty(__result))
+                                                result = dtmdocu.GetDocumentation(xmlcall);
+                                                if (!string.IsNullOrEmpty(result))
                                                 {
-                                                    __result = 
-                                                        m_PWDOInt.XmlTransformer.TransformPrintDoc(this, __result);
+                                                    result = 
+                                                        m_PWDOInt.XmlTransformer.TransformPrintDoc(this, result);
                                                 }
                                             }
                                         }
@@ -637,7 +637,7 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                                             if (path != "")
                                             {
                                                 path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), path);
-                                                __result = System.IO.File.ReadAllText(path);
+                                                result = System.IO.File.ReadAllText(path);
                                                 System.IO.File.Delete(path);
                                             }
 
@@ -652,18 +652,18 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
             }
             catch (Exception ex)
             {
-                __exception = ex;
+                exception = ex;
             }
 
-            EventHandler<QuaneVelEventActionPrintStreamArgs> __getPrintStreamEvent = m_GetPrintStreamEvent;
-            if (__getPrintStreamEvent != null)
-                __getPrintStreamEvent(this, new QuaneVelEventActionPrintStreamArgs(__actionParameter.InvokeId,
-                    (String.IsNullOrEmpty(__result) == false), __exception, __result));
+            EventHandler<QuaneVelEventActionPrintStreamArgs> getPrintStreamEvent = m_GetPrintStreamEvent;
+            if (getPrintStreamEvent != null)
+                getPrintStreamEvent(this, new QuaneVelEventActionPrintStreamArgs(actionParameter.InvokeId,
+                    (String.IsNullOrEmpty(result) == false), exception, result));
 
-            if (__exception != null)
-                __asyncResult.SetAsCompleted(__exception, false);
+            if (exception != null)
+                asyncResult.SetAsCompleted(exception, false);
             else
-                __asyncResult.SetAsCompleted(__result, false);
+                asyncResult.SetAsCompleted(result, false);
 
             PWDebug.TraceOut();
         }
@@ -716,13 +716,13 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
     {
         get
         {
-            Icon __result = null;
+            Icon result = null;
             if (m_Icon != null)
-                __result = m_Icon;
+                result = m_Icon;
             else
                 if (m_CatalogueNode != null)   //catalogue
-                    __result = m_CatalogueNode.Icon;
-            return __result;
+                    result = m_CatalogueNode.Icon;
+            return result;
         }
     }
     
@@ -806,12 +806,12 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
     {
         get 
         {
-            List<IQuaneVelProjectNode> __list = null;
+            List<IQuaneVelProjectNode> list = null;
             if (m_ParentCol != null)
-                __list = new List<IQuaneVelProjectNode>(m_ParentCol);
+                list = new List<IQuaneVelProjectNode>(m_ParentCol);
             else
-                __list = new List<IQuaneVelProjectNode>();
-            return __list.AsReadOnly();
+                list = new List<IQuaneVelProjectNode>();
+            return list.AsReadOnly();
         }
     }
     
@@ -820,8 +820,7 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
         get 
         { 
             // Always the default enum value; no state is tracked here.
-            QuaneVelEnumProjectNodeState __state = new QuaneVelEnumProjectNodeState();
-            return __state; 
+            return QuaneVelEnumProjectNodeState.HasNone;
         }
     }
     
@@ -849,10 +848,10 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
         try
         {
             PWDebug.TraceIn();
-            ActionParameter __actionParameter = (ActionParameter)state;
-            AsyncResult<bool> __asyncResult = (AsyncResult<bool>)__actionParameter.AsyncResult;
-            Exception __exception = null;
-            bool __result = false;
+            ActionParameter actionParameter = (ActionParameter)state;
+            AsyncResult<bool> asyncResult = (AsyncResult<bool>)actionParameter.AsyncResult;
+            Exception exception = null;
+            bool result = false;
 
             try
             {
@@ -864,7 +863,7 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                     if (m_ObjectPointerReferenceCount > 0)
                     {
                         m_ObjectPointerReferenceCount--;
-                        __result = true;
+                        result = true;
                     }
                 }
                 
@@ -875,17 +874,17 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
             }
             catch (Exception ex)
             {
-                __exception = ex;
+                exception = ex;
             }
 
-            EventHandler<QuaneVelEventActionBaseArgs> __releaseObjectPointerEvent = m_ReleaseObjectPointerEvent;
-            if (__releaseObjectPointerEvent != null)
-                __releaseObjectPointerEvent(this, new QuaneVelEventActionBaseArgs(__actionParameter.InvokeId, __result, __exception));
+            EventHandler<QuaneVelEventActionBaseArgs> releaseObjectPointerEvent = m_ReleaseObjectPointerEvent;
+            if (releaseObjectPointerEvent != null)
+                releaseObjectPointerEvent(this, new QuaneVelEventActionBaseArgs(actionParameter.InvokeId, result, exception));
 
-            if (__exception != null)
-                __asyncResult.SetAsCompleted(__exception, false);
+            if (exception != null)
+                asyncResult.SetAsCompleted(exception, false);
             else
-                __asyncResult.SetAsCompleted(__result, false);
+                asyncResult.SetAsCompleted(result, false);
 
             PWDebug.TraceOut();
         }

@@ -106,8 +106,8 @@ namespace PWDO_FDT.Classes
                 PWDebug.TraceIn();
                 // state is always the parameter object built by the matching Begin method; any
                 // other type throws here and only reaches the outer catch.
-                ActionParameterResult1<object> result1 = (ActionParameterResult1<object>)state;
-                AsyncResult<bool> asyncResult = (AsyncResult<bool>)result1.AsyncResult;
+                ActionParameterResult1<object> param = (ActionParameterResult1<object>)state;
+                AsyncResult<bool> asyncResult = (AsyncResult<bool>)param.AsyncResult;
 
                 Exception exc = null;
                 bool bResult = false;
@@ -117,7 +117,7 @@ namespace PWDO_FDT.Classes
                     // as successful.
                     if (m_PWDOInt != null)
                     {
-                        bResult = m_PWDOInt.DeleteObserver(m_SystemTag, result1.Result1);
+                        bResult = m_PWDOInt.DeleteObserver(m_SystemTag, param.Result1);
                     }
                     else
                     {
@@ -136,7 +136,7 @@ namespace PWDO_FDT.Classes
                 {
                     // Handlers are raised before the async result completes, so they run before
                     // the End call can return the result.
-                    handler(this, new QuaneVelEventActionBaseArgs(result1.InvokeId, bResult, exc));
+                    handler(this, new QuaneVelEventActionBaseArgs(param.InvokeId, bResult, exc));
                 }
                 if (exc != null)
                 {
@@ -221,8 +221,8 @@ namespace PWDO_FDT.Classes
             {
                 PWDebug.TraceIn();
                 bool bResult = false;
-                ActionParameterResult2<IQuaneVelDescriptor, string> result2 = (ActionParameterResult2<IQuaneVelDescriptor, string>)state;
-                AsyncResult<bool> asyncResult = (AsyncResult<bool>)result2.AsyncResult;
+                ActionParameterResult2<IQuaneVelDescriptor, string> param = (ActionParameterResult2<IQuaneVelDescriptor, string>)state;
+                AsyncResult<bool> asyncResult = (AsyncResult<bool>)param.AsyncResult;
 
                 Exception exc = null;
                 try
@@ -231,11 +231,11 @@ namespace PWDO_FDT.Classes
                     {
                         // The descriptor Id is the key, so a second call with the same Id replaces
                         // the stored string. Dictionary.Add would throw on a duplicate key.
-                        if (m_PersDataCol.ContainsKey(result2.Result1.Id))
+                        if (m_PersDataCol.ContainsKey(param.Result1.Id))
                         {
-                            m_PersDataCol.Remove(result2.Result1.Id);
+                            m_PersDataCol.Remove(param.Result1.Id);
                         }
-                        m_PersDataCol.Add(result2.Result1.Id, result2.Result2);
+                        m_PersDataCol.Add(param.Result1.Id, param.Result2);
                     }
 
                     // The project change is triggered outside the lock and without waiting. A
@@ -252,7 +252,7 @@ namespace PWDO_FDT.Classes
                 EventHandler<QuaneVelEventActionBaseArgs> handler = m_SetPersistentDataEvent;
                 if (handler != null)
                 {
-                    handler(this, new QuaneVelEventActionBaseArgs(result2.InvokeId, bResult, exc));
+                    handler(this, new QuaneVelEventActionBaseArgs(param.InvokeId, bResult, exc));
                 }
                 if (exc != null)
                 {
@@ -313,8 +313,8 @@ namespace PWDO_FDT.Classes
             {
                 PWDebug.TraceIn();
                 bool bResult = false;
-                ActionParameterResult2<string, object> result2 = (ActionParameterResult2<string, object>)state;
-                AsyncResult<bool> asyncResult = (AsyncResult<bool>)result2.AsyncResult;
+                ActionParameterResult2<string, object> param = (ActionParameterResult2<string, object>)state;
+                AsyncResult<bool> asyncResult = (AsyncResult<bool>)param.AsyncResult;
 
                 Exception exc = null;
                 try
@@ -328,7 +328,7 @@ namespace PWDO_FDT.Classes
                         if ((dtmProxy != null) && (dtmProxy is IFDT2DTMProxy))
                         {
                             IFDT2DTMProxy ccproxy = (IFDT2DTMProxy)dtmProxy;
-                            FdtList<DeviceAddressInfo> adrinfo = result2.Result2 as FdtList<DeviceAddressInfo>;
+                            FdtList<DeviceAddressInfo> adrinfo = param.Result2 as FdtList<DeviceAddressInfo>;
                             if (adrinfo != null)
                             {
                                 // The addresses are set with the Offline method, so nothing is
@@ -350,7 +350,7 @@ namespace PWDO_FDT.Classes
                 EventHandler<QuaneVelEventActionBaseArgs> handler = m_SetPersistentDataEvent;
                 if (handler != null)
                 {
-                    handler(this, new QuaneVelEventActionBaseArgs(result2.InvokeId, bResult, exc));
+                    handler(this, new QuaneVelEventActionBaseArgs(param.InvokeId, bResult, exc));
                 }
                 if (exc != null)
                 {
@@ -404,8 +404,8 @@ namespace PWDO_FDT.Classes
             {
                 PWDebug.TraceIn();
                 bool bResult = false;
-                ActionParameterResult1<string> result1 = (ActionParameterResult1<string>)state;
-                AsyncResult<bool> asyncResult = (AsyncResult<bool>)result1.AsyncResult;
+                ActionParameterResult1<string> param = (ActionParameterResult1<string>)state;
+                AsyncResult<bool> asyncResult = (AsyncResult<bool>)param.AsyncResult;
 
                 Exception exc = null;
 
@@ -414,7 +414,7 @@ namespace PWDO_FDT.Classes
                 EventHandler<QuaneVelEventActionBaseArgs> handler = m_SetSortKeyEvent;
                 if (handler != null)
                 {
-                    handler(this, new QuaneVelEventActionBaseArgs(result1.InvokeId, bResult, exc));
+                    handler(this, new QuaneVelEventActionBaseArgs(param.InvokeId, bResult, exc));
                 }
                 if (exc != null)
                 {
@@ -479,15 +479,15 @@ namespace PWDO_FDT.Classes
             {
                 PWDebug.TraceIn();
                 bool bResult = false;
-                ActionParameterResult1<string> result1 = (ActionParameterResult1<string>)state;
-                AsyncResult<bool> asyncResult = (AsyncResult<bool>)result1.AsyncResult;
+                ActionParameterResult1<string> param = (ActionParameterResult1<string>)state;
+                AsyncResult<bool> asyncResult = (AsyncResult<bool>)param.AsyncResult;
 
                 Exception exc = null;
                 try
                 {
-                    // The second argument is always true here; what SetTagname does with it is not
-                    // shown in this file.
-                    SetTagname(result1.Result1, true);
+                    // The second argument is always true here: SetTagname (clsProjectNode.Internal.cs)
+                    // then also writes a changed tag to the DTM.
+                    SetTagname(param.Result1, true);
                     bResult = true;
                 }
                 catch (Exception exc1)
@@ -498,7 +498,7 @@ namespace PWDO_FDT.Classes
                 EventHandler<QuaneVelEventActionBaseArgs> handler = m_SetTagnameEvent;
                 if (handler != null)
                 {
-                    handler(this, new QuaneVelEventActionBaseArgs(result1.InvokeId, bResult, exc));
+                    handler(this, new QuaneVelEventActionBaseArgs(param.InvokeId, bResult, exc));
                 }
                 if (exc != null)
                 {
@@ -563,8 +563,8 @@ namespace PWDO_FDT.Classes
             {
                 PWDebug.TraceIn();
                 bool bResult = false;
-                ActionParameterResult1<bool> result1 = (ActionParameterResult1<bool>)state;
-                AsyncResult<bool> asyncResult = (AsyncResult<bool>)result1.AsyncResult;
+                ActionParameterResult1<bool> param = (ActionParameterResult1<bool>)state;
+                AsyncResult<bool> asyncResult = (AsyncResult<bool>)param.AsyncResult;
 
                 Exception exc = null;
 
@@ -573,7 +573,7 @@ namespace PWDO_FDT.Classes
                 EventHandler<QuaneVelEventActionBaseArgs> handler = m_SetVisibleEvent;
                 if (handler != null)
                 {
-                    handler(this, new QuaneVelEventActionBaseArgs(result1.InvokeId, bResult, exc));
+                    handler(this, new QuaneVelEventActionBaseArgs(param.InvokeId, bResult, exc));
                 }
                 if (exc != null)
                 {
@@ -734,8 +734,8 @@ namespace PWDO_FDT.Classes
             try
             {
                 PWDebug.TraceIn();
-                ActionParameterResult1<IQuaneVelCatalogueNode> result1 = (ActionParameterResult1<IQuaneVelCatalogueNode>)state;
-                AsyncResult<bool> asyncResult = (AsyncResult<bool>)result1.AsyncResult;
+                ActionParameterResult1<IQuaneVelCatalogueNode> param = (ActionParameterResult1<IQuaneVelCatalogueNode>)state;
+                AsyncResult<bool> asyncResult = (AsyncResult<bool>)param.AsyncResult;
 
                 Exception exc = null;
                 bool bResult = false;
@@ -930,12 +930,12 @@ namespace PWDO_FDT.Classes
             try
             {
                 PWDebug.TraceIn();
-                ActionParameterResult1<bool> result1 = (ActionParameterResult1<bool>)state;
-                AsyncResult<bool> asyncResult = (AsyncResult<bool>)result1.AsyncResult;
+                ActionParameterResult1<bool> param = (ActionParameterResult1<bool>)state;
+                AsyncResult<bool> asyncResult = (AsyncResult<bool>)param.AsyncResult;
 
                 Exception exc = null;
                 bool bResult = false;
-                bool fVerbose = result1.Result1;
+                bool fVerbose = param.Result1;
                 try
                 {
                     // With no list item the request completes with false and no exception.

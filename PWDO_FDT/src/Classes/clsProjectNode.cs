@@ -477,7 +477,7 @@ namespace PWDO_FDT.Classes
             DiagnosisScanComponentBase result = null;
 
             // The registry key is opened once and shared by all nodes through a static field. It
-            // is never closed in this file.
+            // is never closed.
             if (m_RegDiagnosisUpdate == null)
             {
                 m_RegDiagnosisUpdate = Registry.LocalMachine.OpenSubKey

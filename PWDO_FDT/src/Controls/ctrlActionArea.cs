@@ -347,11 +347,11 @@ namespace PWDO_FDT.Controls
             int standardButtonNumber = 0;
             bool bHaveHelpButton = false;
             bool bHaveCancelButton = false;
-            bool bHaveOKButton = false;
-            bool bHaveApplyButton = false;
+            bool bShowCancel = false;
+            bool bHaveOkItem = false;
             bool bSwitchCancelAndApply = false;
-            StandardActionItem s_OK = null;
-            StandardActionItem s_Apply = null;
+            StandardActionItem cancelItem = null;
+            StandardActionItem okItem = null;
             int tabindex = 1;
 
             // Both lists are rebuilt below. The standard one is filled during the width pass and
@@ -387,14 +387,12 @@ namespace PWDO_FDT.Controls
                         case StandardActionId.Cancel:
                             standardButtonNumber++;
                             bHaveCancelButton = true;
-                            // The names are crossed: s_OK holds the Cancel item and s_Apply holds
-                            // the Ok item. Every SetButton below reads them in that crossed sense.
-                            s_OK = it;
+                            cancelItem = it;
                             break;
                         case StandardActionId.Ok:
                             standardButtonNumber++;
-                            bHaveApplyButton = true;
-                            s_Apply = it;
+                            bHaveOkItem = true;
+                            okItem = it;
                             break;
                     }
                 }
@@ -404,12 +402,12 @@ namespace PWDO_FDT.Controls
                 {
                     // When both Ok and Cancel exist, three buttons are shown: OK, Cancel and
                     // Apply. The OK button adds one more width slot.
-                    if (bHaveApplyButton)
+                    if (bHaveOkItem)
                     {
                         //If the DTM has an OK and an Apply button, the Cancel button is displayed as Close
                         bHaveCancelButton = false;
                         bSwitchCancelAndApply = true;
-                        bHaveOKButton = true;
+                        bShowCancel = true;
                         w += CBUTTONWIDTH + CBUTTONDISTANCE;
                     }
                 }
@@ -462,27 +460,27 @@ namespace PWDO_FDT.Controls
                 //wieder erhöhen
                 buttonposleft += CBUTTONWIDTH + CBUTTONDISTANCE;
                 //jetzt wieder den Text und Aktivierung zuweisen
-                SetButton(button, m_OkStr, s_Apply.Enabled && s_OK.Enabled, StandardButtonType.Ok);
+                SetButton(button, m_OkStr, okItem.Enabled && cancelItem.Enabled, StandardButtonType.Ok);
                 this.buttonBar.Controls.Add(button);
             }
 
-            if (bHaveOKButton)
+            if (bShowCancel)
             {
                 Button button = CreateButton(buttonposleft, true, tabindex++);
                 //wieder erhöhen
                 buttonposleft += CBUTTONWIDTH + CBUTTONDISTANCE;
                 //jetzt wieder den Text und Aktivierung zuweisen
-                SetButton(button, m_CancelStr, s_OK.Enabled, StandardButtonType.Cancel);
+                SetButton(button, m_CancelStr, cancelItem.Enabled, StandardButtonType.Cancel);
                 this.buttonBar.Controls.Add(button);
             }
 
-            if (bHaveApplyButton)
+            if (bHaveOkItem)
             {
                 Button button = CreateButton(buttonposleft, true, tabindex++);
                 //wieder erhöhen
                 buttonposleft += CBUTTONWIDTH + CBUTTONDISTANCE;
                 //jetzt wieder den Text und Aktivierung zuweisen
-                SetButton(button, m_ApplyStr, s_Apply.Enabled, StandardButtonType.Apply);
+                SetButton(button, m_ApplyStr, okItem.Enabled, StandardButtonType.Apply);
                 this.buttonBar.Controls.Add(button);
             }
 
@@ -492,7 +490,7 @@ namespace PWDO_FDT.Controls
                 //wieder erhöhen
                 buttonposleft += CBUTTONWIDTH + CBUTTONDISTANCE;
                 //jetzt wieder den Text und Aktivierung zuweisen
-                SetButton(button, m_CloseStr, s_OK.Enabled, StandardButtonType.Close);
+                SetButton(button, m_CloseStr, cancelItem.Enabled, StandardButtonType.Close);
                 this.buttonBar.Controls.Add(button);
             }
 

@@ -43,7 +43,7 @@ namespace PWDO_FDT.Controls {
         internal ctrlFDTUserControl(clsProjectNode node, IEnvironmentWindowCallback callback, bool sizeable, string functionid)
             : base() {
             InitializeComponent();
-            m_SystemTag = ((IQuaneVelDescriptor)node).Id;
+            m_SystemTag = node.Id;
             m_FunctionId = functionid;
             m_PWDO = node.PWDO;
             m_PWBO = m_PWDO.PWBO;

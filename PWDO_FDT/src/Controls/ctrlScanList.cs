@@ -249,11 +249,11 @@ namespace PWDO_FDT.Controls
 			{
 				if (modMessage.ShowMessage(m_MainLanguage, m_PWPO, enumMessage.NoConnection, PWID.Enumerations.QuaneVelEnumMessageTypes.Question | PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo, m_Source.Caption) == PWID.Enumerations.QuaneVelEnumMessageReturn.Yes)
 				{
-					IAsyncResult n = m_PWPO.QuaneVelKernel.Project.BeginConnectNode(PWUtil5.clsGuid.GetGuid(), m_Source.Id, false, true, null, null);
-					if (n != null)
+					IAsyncResult ar = m_PWPO.QuaneVelKernel.Project.BeginConnectNode(PWUtil5.clsGuid.GetGuid(), m_Source.Id, false, true, null, null);
+					if (ar != null)
 					{
-						PWUtil5.AsyncActionHelper.Wait(n);
-						m_PWPO.QuaneVelKernel.Project.EndConnectNode(n);
+						PWUtil5.AsyncActionHelper.Wait(ar);
+						m_PWPO.QuaneVelKernel.Project.EndConnectNode(ar);
 					}
 				}
 			}
@@ -382,10 +382,10 @@ namespace PWDO_FDT.Controls
 											// Each protocol gets its own invoke id. OnScanResponse
 											// uses it to find which protocol a response belongs
 											// to.
-											string protid = PWUtil5.clsGuid.GetGuid(true);
-											m_Fdt121ResultList.Add(prot, protid);
+											string invokeid = PWUtil5.clsGuid.GetGuid(true);
+											m_Fdt121ResultList.Add(prot, invokeid);
 
-											if (!Classes.modFdtCall.ScanRequest(m_Source, ics, protid, request))
+											if (!Classes.modFdtCall.ScanRequest(m_Source, ics, invokeid, request))
 											{
 												// A protocol whose request was rejected is removed,
 												// so completion is not waited on for it. The scan
@@ -448,7 +448,7 @@ namespace PWDO_FDT.Controls
 					{
 						if (channelname == kv.Key)
 						{
-							cc = kv.Value as Fdt.Communication.ICommunicationChannel;
+							cc = kv.Value;
 							break;
 						}
 					}

@@ -454,8 +454,8 @@ namespace PWDO_FDT.Controls
 				{
 					// With no diagnosis item, state value 255 is passed to DiagnosisInfo for both
 					// icon and text.
-					image = PWUtil5.DiagnosisInfo.GetIcon((PWID.Enumerations.QuaneVelEnumProjectNodeDiagnosisState)255).ToBitmap();
-					tooltiptext = PWUtil5.DiagnosisInfo.GetText((PWID.Enumerations.QuaneVelEnumProjectNodeDiagnosisState)255);
+					image = PWUtil5.DiagnosisInfo.GetIcon(PWID.Enumerations.QuaneVelEnumProjectNodeDiagnosisState.Unknown).ToBitmap();
+					tooltiptext = PWUtil5.DiagnosisInfo.GetText(PWID.Enumerations.QuaneVelEnumProjectNodeDiagnosisState.Unknown);
 				}
 
 				// The empty key finds no localized text, so the explicit tooltip and image are the

@@ -69,7 +69,7 @@ namespace PWDO_FDT.Classes.Helpers
                 {
                     AsyncActionHelper.ShowModalWindow(
                         m_PWDO.PWPOUiKernel,
-                        this as IQuaneVelDescriptor,
+                        this,
                         QuaneVelEnumUserinterfaceType.UIT_GETTEXT,
                         CSELECTCHANNEL,
                         null);

@@ -205,7 +205,7 @@ namespace PWDO_FDT.Classes.Helpers
                     // Only the text "yes", in any letter case, counts as true. Missing, empty or
                     // any other text gives false, and the result is cached for the life of this
                     // object.
-                    if (GetBehavior("PrivateNode", "no").ToString().ToLower(CultureInfo.InvariantCulture) == "yes")
+                    if (GetBehavior("PrivateNode", "no").ToLower(CultureInfo.InvariantCulture) == "yes")
                     {
                         m_PrivateNode = enumYesNo.Yes;
                     }
@@ -229,7 +229,7 @@ namespace PWDO_FDT.Classes.Helpers
             {
                 if (enumYesNo.NotInitialized == m_UploadAfterTopologyScanAdd)
                 {
-                    if (GetBehavior("UploadAfterTopologyScanAdd", "no").ToString().ToLower(CultureInfo.InvariantCulture) == "yes")
+                    if (GetBehavior("UploadAfterTopologyScanAdd", "no").ToLower(CultureInfo.InvariantCulture) == "yes")
                     {
                         m_UploadAfterTopologyScanAdd = enumYesNo.Yes;
                     }
@@ -253,7 +253,7 @@ namespace PWDO_FDT.Classes.Helpers
             {
                 if (enumYesNo.NotInitialized == m_IsGeneric)
                 {
-                    if (GetBehavior("IsGeneric", "no").ToString().ToLower(CultureInfo.InvariantCulture) == "yes")
+                    if (GetBehavior("IsGeneric", "no").ToLower(CultureInfo.InvariantCulture) == "yes")
                     {
                         m_IsGeneric = enumYesNo.Yes;
                     }
@@ -277,7 +277,7 @@ namespace PWDO_FDT.Classes.Helpers
             {
                 if (enumYesNo.NotInitialized == m_ClipboardValidateAdd)
                 {
-                    if (GetBehavior("ClipboardValidateAdd", "no").ToString().ToLower(CultureInfo.InvariantCulture) == "yes")
+                    if (GetBehavior("ClipboardValidateAdd", "no").ToLower(CultureInfo.InvariantCulture) == "yes")
                     {
                         m_ClipboardValidateAdd = enumYesNo.Yes;
                     }
@@ -304,7 +304,7 @@ namespace PWDO_FDT.Classes.Helpers
                 {
                     // Inverted default: only "no" disables the setting, and any other value,
                     // including unknown text, enables it.
-                    if (GetBehavior("ScanList", "yes").ToString().ToLower(CultureInfo.InvariantCulture) == "no")
+                    if (GetBehavior("ScanList", "yes").ToLower(CultureInfo.InvariantCulture) == "no")
                     {
                         m_ScanList = enumYesNo.No;
                     }
@@ -328,13 +328,13 @@ namespace PWDO_FDT.Classes.Helpers
             {
                 if (enumYesNo.NotInitialized == m_FrameCommunication)
                 {
-                    if (GetBehavior("FrameCommunication", "no").ToString().ToLower(CultureInfo.InvariantCulture) == "yes")
+                    if (GetBehavior("FrameCommunication", "no").ToLower(CultureInfo.InvariantCulture) == "yes")
                     {
                         // Mindest-Version des DTMs
                         String minver = null;
                         // An empty or missing minimum version means the setting is enabled without
                         // any version check.
-                        minver = GetBehavior("FrameCommunicationMinVersion", "").ToString();
+                        minver = GetBehavior("FrameCommunicationMinVersion", "");
                         if (!String.IsNullOrEmpty(minver))
                         {
                             // erst mal auf nicht unterstützt setzen und dann prüfen, ob die Mindest-Version erreicht wird
@@ -449,7 +449,7 @@ namespace PWDO_FDT.Classes.Helpers
                 {
                     // A missing or empty entry gives NotSet. Any text other than "yes", "dynamic"
                     // or empty counts as No.
-                    switch (GetBehavior("ChannelInitialVisible", "").ToString().ToLower(CultureInfo.InvariantCulture))
+                    switch (GetBehavior("ChannelInitialVisible", "").ToLower(CultureInfo.InvariantCulture))
                     {
                         case "yes": m_ChannelInitialVisible = enumYesNoDynamicInt.Yes; break;
                         case "dynamic": m_ChannelInitialVisible = enumYesNoDynamicInt.Dynamic; break;
@@ -482,7 +482,7 @@ namespace PWDO_FDT.Classes.Helpers
                     // Marked as done before the read, so a null result, meaning no restriction, is
                     // cached as well.
                     m_SupportedScanProtocolsInitialized = true;
-                    String list = GetBehavior("SupportedTopologyScanProtocols", "").ToString().ToLower(CultureInfo.InvariantCulture);
+                    String list = GetBehavior("SupportedTopologyScanProtocols", "").ToLower(CultureInfo.InvariantCulture);
                     if (list != "")
                     {
                         // Sonderbehandlung 'onlyfirst': leere Liste

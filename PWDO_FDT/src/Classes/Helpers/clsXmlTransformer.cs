@@ -82,7 +82,7 @@ namespace PWDO_FDT.Classes.Helpers
         public string TransformPrintDoc(IQuaneVelProjectNode projnod, string printXML)
         {
             string ret = "";
-			string outStrig = "";
+			string errortext = "";
             clsXml pdoxml = new clsXml();
             string xsl = "";
             // The processing instruction that points at an external stylesheet is removed so that
@@ -146,7 +146,7 @@ namespace PWDO_FDT.Classes.Helpers
             ret = this.TransformXml(
                 xsl,
                 printXML,
-                out outStrig);
+                out errortext);
             return ret;
         }
         private string TransformXml(string xslstream, string srcxml, out string errortext)
