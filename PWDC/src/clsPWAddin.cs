@@ -114,7 +114,6 @@ namespace PWDC
                         // Host parameter document that hides the status bar, menu bar and three
                         // toolbars, opens parameter windows maximized and sets the language read
                         // by clsConfiguration.
-                        strParameter = "";
                         strParameter += @"<?xml version=""1.0""?>" + Environment.NewLine;
                         strParameter += @"<QuaneVel xmlns=""x-schema:QuaneVelProgramParameterSchema.xml"">" + Environment.NewLine;
                         strParameter += @"<Parameters>" + Environment.NewLine;

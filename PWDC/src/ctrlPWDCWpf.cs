@@ -60,7 +60,7 @@ namespace PWDC
         {
             // Does nothing when no help process was started. The reference is dropped whether or
             // not the kill succeeded, so the next ShowHelp starts fresh.
-            if (m_HelpProcess != (Process)null)
+            if (m_HelpProcess != null)
             {
                 if (!m_HelpProcess.HasExited)
                 {
@@ -74,7 +74,7 @@ namespace PWDC
                         //check for HasExited..
                     }
                 }
-                m_HelpProcess = (Process)null;
+                m_HelpProcess = null;
             }
         }
 
@@ -114,7 +114,6 @@ namespace PWDC
                 {
                     // Reset the parameter, so the next call open the module with the default position
                     string strParameter = "";
-                    strParameter = "";
 
                     strParameter = strParameter + "<?xml version=\"1.0\"?>" + Environment.NewLine;
                     strParameter = strParameter + "<QuaneVel xmlns=\"x-schema:QuaneVelProgramParameterSchema.xml\">" + Environment.NewLine;
@@ -126,8 +125,8 @@ namespace PWDC
 
                     // Begin and End are called back to back, so the write completes before loading
                     // continues. A null result skips the wait.
-                    IAsyncResult asyncResult = this.m_Addin.UIKernel.ProgramParameter.BeginSetParameter(Guid.Empty.ToString(), strParameter, (AsyncCallback)null, null);
-                    if (asyncResult != (IAsyncResult)null)
+                    IAsyncResult asyncResult = this.m_Addin.UIKernel.ProgramParameter.BeginSetParameter(Guid.Empty.ToString(), strParameter, null, null);
+                    if (asyncResult != null)
                     {
                         m_Addin.UIKernel.ProgramParameter.EndSetParameter(asyncResult);
                     }
@@ -183,7 +182,6 @@ namespace PWDC
             if ((this.m_RestoreProjectLayout || this.m_AutoConnectOnLoad) == true)
             {
                 string strParameter = "";
-                strParameter = "";
                 strParameter = strParameter + "<?xml version=\"1.0\"?>" + Environment.NewLine;
                 strParameter = strParameter + "<QuaneVel xmlns=\"x-schema:QuaneVelProgramParameterSchema.xml\">" + Environment.NewLine;
                 strParameter = strParameter + "<Parameters>" + Environment.NewLine;
@@ -191,8 +189,8 @@ namespace PWDC
                 strParameter = strParameter + "<AutomaticConnectOnProjectLoad automaticConnectOnProjectLoad=\"" + (this.m_AutoConnectOnLoad ? "1" : "0") + "\"/>" + Environment.NewLine;
                 strParameter = strParameter + "</Parameters>" + Environment.NewLine;
                 strParameter = strParameter + "</QuaneVel>" + Environment.NewLine;
-                IAsyncResult asyncResult = oAddin.UIKernel.ProgramParameter.BeginSetParameter(Guid.Empty.ToString(), strParameter, (AsyncCallback)null, null);
-                if (asyncResult != (IAsyncResult)null)
+                IAsyncResult asyncResult = oAddin.UIKernel.ProgramParameter.BeginSetParameter(Guid.Empty.ToString(), strParameter, null, null);
+                if (asyncResult != null)
                 {
                     oAddin.UIKernel.ProgramParameter.EndSetParameter(asyncResult);
                 }
@@ -300,7 +298,7 @@ namespace PWDC
 
         DialogResult IDCUiWrapper.ShowDialog(CommonDialog dlg)
         {
-            return m_MainUi.ShowDialog((IWin32Window)this, dlg);
+            return m_MainUi.ShowDialog(this, dlg);
         }
 
         Boolean IDCUiWrapper.ShowDeviceDtmUi(PWID.Enumerations.QuaneVelEnumUserinterfaceType uitype, String uiinfo)
@@ -358,7 +356,7 @@ namespace PWDC
 
         private void UIKernel_PrepareUIKernelUnload(object sender, QuaneVelEventCancelBaseArgs e)
         {
-            //User or windows closes the host (W10-CU1/Prep) => close the programm is possible
+            //User or windows closes the host => close the programm is possible
             e.Cancel = true;
             this.m_StateMachine.Addin.UIKernel.GUIThreadInvoker.BeginInvoke(new Action(Shutdown));
         }

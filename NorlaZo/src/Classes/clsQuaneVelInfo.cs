@@ -30,7 +30,7 @@ public static class clsQuaneVelInfo
     static clsQuaneVelInfo()
     {
         m_PW4Installed = clsRegistry.GetValue(Registry.LocalMachine, RegPW4, "", "SETUPVERSION", "") != "";
-        m_PW4Executable = Convert.ToString(clsRegistry.GetValue(Registry.LocalMachine, RegPW4, "", "SETUPPATH", ""));
+        m_PW4Executable = clsRegistry.GetValue(Registry.LocalMachine, RegPW4, "", "SETUPPATH", "");
 
         if (m_PW4Executable != "")
         {
@@ -46,7 +46,7 @@ public static class clsQuaneVelInfo
         }
 
         m_PW5Installed = clsRegistry.GetValue(Registry.LocalMachine, RegPW5, "", "SETUPVERSION", "") != "";
-        m_PW5Executable = Convert.ToString(clsRegistry.GetValue(Registry.LocalMachine, RegPW5, "", "SETUPPATH", ""));
+        m_PW5Executable = clsRegistry.GetValue(Registry.LocalMachine, RegPW5, "", "SETUPPATH", "");
 
         if (m_PW5Executable != "")
         {

@@ -42,7 +42,7 @@ namespace PWDC.Classes
                 // new Guid() is the all-zero Guid, so every message is added with the same id
                 // string.
                 Guid g = new Guid();
-                errorHandler.BeginAdd(g.ToString(), (IQuaneVelDescriptor)addin, msg, null, null);
+                errorHandler.BeginAdd(g.ToString(), addin, msg, null, null);
             }
             catch
             {

@@ -122,9 +122,9 @@ namespace PWDC.Classes {
                 var res = (AsyncResultNoResult) par.AsyncResult;
                 Exception e = null;
                 try {
-                    var state1 = m_StateMachine.CurrentState as IDCState;
-                    if (state1 != null) {
-                        state1.StateText = par.Result2;
+                    var dcState = m_StateMachine.CurrentState as IDCState;
+                    if (dcState != null) {
+                        dcState.StateText = par.Result2;
                         m_UIWrapper.SetProgress(par.Result1);
                     }
                 }
@@ -187,15 +187,15 @@ namespace PWDC.Classes {
                 }
 
                 // ShowEvent and LoadedEvent share one args object and are raised in that order.
-                var hdlinv = new QuaneVelEventActionBaseArgs(par.InvokeId, bResult, e);
+                var args = new QuaneVelEventActionBaseArgs(par.InvokeId, bResult, e);
 
-                var hdl2 = ShowEvent;
-                if (hdl2 != null) {
-                    hdl2(this, hdlinv);
+                var showHandler = ShowEvent;
+                if (showHandler != null) {
+                    showHandler(this, args);
                 }
-                var hdl1 = LoadedEvent;
-                if (hdl1 != null) {
-                    hdl1(this, hdlinv);
+                var loadedHandler = LoadedEvent;
+                if (loadedHandler != null) {
+                    loadedHandler(this, args);
                 }
                 if (e != null) {
                     res.SetAsCompleted(e, false);
@@ -254,11 +254,11 @@ namespace PWDC.Classes {
 
                     var hdlvalid = UnloadValidEvent;
                     if (hdlvalid != null) {
-                        var hdlinv = new QuaneVelEventCancelBaseArgs(par.InvokeId);
-                        hdlvalid(this, hdlinv);
+                        var args = new QuaneVelEventCancelBaseArgs(par.InvokeId);
+                        hdlvalid(this, args);
                         // All subscribers share one args object, so the Cancel value left after
                         // the last subscriber decides the result.
-                        bResult = !hdlinv.Cancel;
+                        bResult = !args.Cancel;
                     }
                 }
                 catch (Exception er) {

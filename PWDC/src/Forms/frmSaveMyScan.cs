@@ -40,8 +40,8 @@ namespace PWDC.Forms
 
         private void btOK_Click(object sender, EventArgs e)
         {
-            var deleteOnly = false;
-            var connectToViewModel = true;
+            var keepDialogOpen = false;
+            var saveConfirmed = true;
 
             string description = txtDescription.Text;
 
@@ -60,7 +60,7 @@ namespace PWDC.Forms
                     // Cancel leaves the dialog open so the user can edit the description.
                     if (res == DialogResult.Cancel)
                     {
-                        deleteOnly = true;
+                        keepDialogOpen = true;
                         break;
                     }
 
@@ -68,7 +68,7 @@ namespace PWDC.Forms
                     // saved.
                     if (res == DialogResult.No)
                     {
-                        connectToViewModel = false;
+                        saveConfirmed = false;
                         break;
                     }
 
@@ -81,9 +81,9 @@ namespace PWDC.Forms
                 }
             }
 
-            if (!deleteOnly)
+            if (!keepDialogOpen)
             {
-                if (connectToViewModel)
+                if (saveConfirmed)
                 {
                     DialogResult = DialogResult.OK;
                 }

@@ -256,23 +256,23 @@ namespace PWDC.Forms
                     // empty when the action has no node.
                     if (m_ActionList[this.m_CurrentActionIndex] is clsActionAddDevice)
                     {
-                        String parentname = "";
-                        var node = (clsActionAddDevice)m_ActionList[this.m_CurrentActionIndex];
-                        if (node.CatalogueNode != null)
+                        String dtmName = "";
+                        var action = (clsActionAddDevice)m_ActionList[this.m_CurrentActionIndex];
+                        if (action.CatalogueNode != null)
                         {
-                            parentname = node.CatalogueNode.Name;
+                            dtmName = action.CatalogueNode.Name;
                         }
-                        errmsg = m_Addin.GetText(enumTextItem.MsgErrorAddDevice, parentname);
+                        errmsg = m_Addin.GetText(enumTextItem.MsgErrorAddDevice, dtmName);
                     }
                     else if (m_ActionList[m_CurrentActionIndex] is clsActionAddDeviceWithParameter)
                     {
-                        String parentname = "";
-                        var node = (clsActionAddDeviceWithParameter)m_ActionList[this.m_CurrentActionIndex];
-                        if (node.CatalogueNode != null)
+                        String dtmName = "";
+                        var action = (clsActionAddDeviceWithParameter)m_ActionList[this.m_CurrentActionIndex];
+                        if (action.CatalogueNode != null)
                         {
-                            parentname = node.CatalogueNode.Name;
+                            dtmName = action.CatalogueNode.Name;
                         }
-                        errmsg = m_Addin.GetText(enumTextItem.MsgErrorAddDevice, parentname);
+                        errmsg = m_Addin.GetText(enumTextItem.MsgErrorAddDevice, dtmName);
                     }
                     else if (m_ActionList[m_CurrentActionIndex] is clsActionLoadProject)
                     {
@@ -280,41 +280,41 @@ namespace PWDC.Forms
                     }
                     else if (m_ActionList[m_CurrentActionIndex] is clsActionConnectNode)
                     {
-                        var node = (clsActionConnectNode)m_ActionList[this.m_CurrentActionIndex];
+                        var action = (clsActionConnectNode)m_ActionList[this.m_CurrentActionIndex];
                         String nodename = "";
-                        if (node.ProjectNode != null)
+                        if (action.ProjectNode != null)
                         {
-                            nodename = node.ProjectNode.Caption;
+                            nodename = action.ProjectNode.Caption;
                         }
                         errmsg = m_Addin.GetText(enumTextItem.MsgErrorConnectNode, nodename);
                     }
                     else if (m_ActionList[m_CurrentActionIndex] is clsActionDisconnectNode)
                     {
-                        var node = (clsActionDisconnectNode)m_ActionList[this.m_CurrentActionIndex];
+                        var action = (clsActionDisconnectNode)m_ActionList[this.m_CurrentActionIndex];
                         String nodename = "";
-                        if (node.ProjectNode != null)
+                        if (action.ProjectNode != null)
                         {
-                            nodename = node.ProjectNode.Caption;
+                            nodename = action.ProjectNode.Caption;
                         }
                         errmsg = m_Addin.GetText(enumTextItem.MsgErrorDisconnectNode, nodename);
                     }
                     else if (m_ActionList[m_CurrentActionIndex] is clsActionDownloadNode)
                     {
-                        var node = (clsActionDownloadNode)m_ActionList[this.m_CurrentActionIndex];
+                        var action = (clsActionDownloadNode)m_ActionList[this.m_CurrentActionIndex];
                         String nodename = "";
-                        if (node.ProjectNode != null)
+                        if (action.ProjectNode != null)
                         {
-                            nodename = node.ProjectNode.Caption;
+                            nodename = action.ProjectNode.Caption;
                         }
                         errmsg = m_Addin.GetText(enumTextItem.MsgErrorDownloadNode, nodename);
                     }
                     else if (m_ActionList[m_CurrentActionIndex] is clsActionUploadNode)
                     {
-                        var node = (clsActionUploadNode)m_ActionList[this.m_CurrentActionIndex];
+                        var action = (clsActionUploadNode)m_ActionList[this.m_CurrentActionIndex];
                         String nodename = "";
-                        if (node.ProjectNode != null)
+                        if (action.ProjectNode != null)
                         {
-                            nodename = node.ProjectNode.Caption;
+                            nodename = action.ProjectNode.Caption;
                         }
                         errmsg = m_Addin.GetText(enumTextItem.MsgErrorUploadNode, nodename);
                     }

@@ -194,7 +194,6 @@ public class clsRegistry
         bool rBool = false;
 
 
-        rBool = false;
 
 
         try

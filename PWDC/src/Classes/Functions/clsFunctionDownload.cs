@@ -28,7 +28,7 @@ namespace PWDC.Classes.Functions
         {
             List<clsBaseAction> actions = new List<clsBaseAction>();
 
-            actions.Add(new clsActionDownloadNode((clsPWBaseAddin)this.StateMachine.Addin, this.StateMachine.Model.SelectedDeviceNode, false));
+            actions.Add(new clsActionDownloadNode(this.StateMachine.Addin, this.StateMachine.Model.SelectedDeviceNode, false));
 
             StateMachine.Model.StartAction(this.Caption, actions);
 

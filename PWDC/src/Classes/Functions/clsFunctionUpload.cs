@@ -40,7 +40,7 @@ namespace PWDC.Classes.Functions
             List<clsBaseAction> actions = new List<clsBaseAction>();
 
             // Uploads the currently selected device node as a single action.
-            actions.Add(new clsActionUploadNode((clsPWBaseAddin)this.StateMachine.Addin, this.StateMachine.Model.SelectedDeviceNode, false));
+            actions.Add(new clsActionUploadNode(this.StateMachine.Addin, this.StateMachine.Model.SelectedDeviceNode, false));
 
             // Start is asynchronous from the function's view; true only says that starting
             // succeeded. Because AutoResetFunction is set, the previous function is selected again

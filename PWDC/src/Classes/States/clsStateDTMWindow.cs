@@ -58,21 +58,21 @@ namespace PWDC.Classes.States
     /// </summary>
     public override int GetHashCode()
     {
-      int in_Source, in_Ctrl;
-      in_Source = 0;
-      in_Ctrl = 0;
+      int sourceHash, ctrlHash;
+      sourceHash = 0;
+      ctrlHash = 0;
 
       if (m_Source != null)
       {
-        in_Source = m_Source.GetHashCode();
+        sourceHash = m_Source.GetHashCode();
       }
 
       if (m_Ctrl != null)
       {
-        in_Ctrl = m_Ctrl.GetHashCode();
+        ctrlHash = m_Ctrl.GetHashCode();
       }
 
-      return CombineHashCodes(base.GetHashCode(), in_Source, in_Ctrl);
+      return CombineHashCodes(base.GetHashCode(), sourceHash, ctrlHash);
     }
 
 

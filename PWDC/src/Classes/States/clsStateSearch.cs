@@ -86,8 +86,8 @@ namespace PWDC.Classes.States
 						// SelectDtm.
 						if (!this.StateMachine.Configuration.AlwaysShowDeviceSelect && this.Model.DeviceTopologyNodeList.Count == 1)
 						{
-							int itemsDisabledCount = 0;
-							clsCatalogueMatch match = this.Model.GetCatalogueMatch(false, null, out itemsDisabledCount);
+							int fullMatchCount = 0;
+							clsCatalogueMatch match = this.Model.GetCatalogueMatch(false, null, out fullMatchCount);
 							if (match != null)
 							{
 								clsCatalogueItemCommunication gatewayItem = this.Model.GetGatewayItem(match.CatalogueNode.DTMId, match.CatalogueNode.Name);
@@ -117,11 +117,11 @@ namespace PWDC.Classes.States
 							// With several devices, one bridge-requiring match is enough to route
 							// to SelectBridgeDevice.
 							bool bridgeRequired = false;
-							int itemsDisabledCount;
+							int fullMatchCount;
 							foreach (clsTopologyNodeItem item in nodeList)
 							{
-								itemsDisabledCount = 0;
-								clsCatalogueMatch match = this.Model.GetCatalogueMatch(false, item, out itemsDisabledCount);
+								fullMatchCount = 0;
+								clsCatalogueMatch match = this.Model.GetCatalogueMatch(false, item, out fullMatchCount);
 								if (match != null)
 								{
 									clsCatalogueItemCommunication gatewayItem = this.Model.GetGatewayItem(match.CatalogueNode.DTMId, match.CatalogueNode.Name);

@@ -24,13 +24,13 @@ namespace PWDC.Classes.States
 
     public override void HandleState()
     {
-      int nodeIndex;
+      int fullMatchCount;
       clsCatalogueMatch selectedCatalogueMatch;
       clsCatalogueItemCommunication gatewayItem;
 
       // Null means no catalogue match for the selected node. The flow then goes back to DTM
       // selection.
-      selectedCatalogueMatch = Model.GetCatalogueMatch(false, null, out nodeIndex);
+      selectedCatalogueMatch = Model.GetCatalogueMatch(false, null, out fullMatchCount);
 
       if (selectedCatalogueMatch != null)
       {

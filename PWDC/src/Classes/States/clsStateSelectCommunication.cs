@@ -110,17 +110,17 @@ namespace PWDC.Classes.States
 													// protocols shows up in two groups.
 													foreach (QuaneVelProtocol protocol in catalogueItem.CatalogueNode.SupportedProtocols)
 													{                       
-														clsSortValue protocol2 = null;
+														clsSortValue protocolGroup = null;
 														if (!list.ContainsKey(protocol.Name))
 														{
-															protocol2 = new clsSortValue(protocol.Name);
-																list.Add(protocol2.Caption, protocol2);
+															protocolGroup = new clsSortValue(protocol.Name);
+																list.Add(protocolGroup.Caption, protocolGroup);
 														}
 														else
 														{
-															protocol2 = list[protocol.Name];
+															protocolGroup = list[protocol.Name];
 														}
-														protocol2.CatalogueList.Add(catalogueItem);    
+														protocolGroup.CatalogueList.Add(catalogueItem);    
 													}                                                           
 												}
 

@@ -87,13 +87,13 @@ namespace PWDC.Classes.States
 				// do a match if communication scanable
 				if (this.Model.CommunicationItem.Scanable)
 				{
-					int itemsDisabledCount = 0;
-					clsCatalogueMatch match = this.Model.GetCatalogueMatch(true, null, out itemsDisabledCount);
+					int fullMatchCount = 0;
+					clsCatalogueMatch match = this.Model.GetCatalogueMatch(true, null, out fullMatchCount);
 					if (match != null)
 					{
-						// The state is marked pass-through only when exactly one item was
-						// disabled.
-						this.IntermediateState = itemsDisabledCount == 1;
+						// The state is marked pass-through only when there is exactly one
+						// full match.
+						this.IntermediateState = fullMatchCount == 1;
 						this.Model.SetSelectedDeviceCatalogMatchItem(new clsCatalogueMatchItem(match));
 						this.StateMachine.SetState(enumState.DeviceParameter);
 						returnValue = enumInitializeSuccess.SuccessStateChanged;

@@ -548,7 +548,7 @@ namespace PWDC.Classes.ViewModel
             ModalActionActive = true;
             try
             {
-                IAsyncResult result = (IAsyncResult)m_StateMachine.Addin.UIKernel.BeginShowModalWindow(
+                IAsyncResult result = m_StateMachine.Addin.UIKernel.BeginShowModalWindow(
             clsGuid.GetGuid(false), 
             (IQuaneVelDescriptor)m_StateMachine.Addin.UIKernel, 
             QuaneVelEnumUserinterfaceType.ShowHelp, 

@@ -66,8 +66,7 @@ namespace PWDC.Classes.ViewModel
         public static List<string> GetButtonStrings(Language language, enumDialogButtons buttons)
         {
             List<string> result = new List<string>();
-            enumDialogButtons standardbuttons = buttons;
-            switch (standardbuttons)
+            switch (buttons)
             {
                 case enumDialogButtons.Ok:
                     result.Add(language.GetString("MessageBox", "btOk", "OK"));

@@ -32,9 +32,7 @@ namespace PWDC.Classes.Data.DataItem
             }
             else
             {
-                // Direct cast: a node that does not also implement IQuaneVelDescriptor throws
-                // InvalidCastException here.
-                m_DtmId = ((PWID.Interfaces.IQuaneVelDescriptor)node).Id;
+                m_DtmId = node.Id;
                 m_DtmName = node.Name;
             }
         }
