@@ -153,9 +153,9 @@ Public Class clsPWBO
         m_LoadActionCol = New List(Of IQuaneVelAsyncActionProvider)
         m_LogCol = New List(Of QuaneVelLogDescriptor)
         PWBO = Me
-        PWBOError = CType(Me, IQuaneVelErrorHandler)
-        PWBOInt = CType(Me, IQuaneVelKernelInt)
-        PWBOAction = CType(Me, IQuaneVelAction)
+        PWBOError = Me
+        PWBOInt = Me
+        PWBOAction = Me
         PWBOPriv = Me
 
         m_DOCol = New List(Of IQuaneVelDeviceInt)
@@ -272,7 +272,7 @@ Public Class clsPWBO
         Dim xmlAttribut As Xml.XmlAttribute
         Dim descriptor As IQuaneVelDescriptor
         Dim DeviceObject As IQuaneVelDevice
-        Dim m_CatalogueNode As IQuaneVelCatalogueNodeInt
+        Dim catNodeInt As IQuaneVelCatalogueNodeInt
         Dim data As String
         Dim i As Integer
         Dim xmlList_Nodes As Xml.XmlElement, xmlDiagNode As Xml.XmlElement
@@ -343,11 +343,11 @@ Public Class clsPWBO
                 xmlAttribut.Value = descriptor.Id
                 MainNode.Attributes.Append(xmlAttribut)
 
-                m_CatalogueNode = CType(catnode, IQuaneVelCatalogueNodeInt)
-                invokeResult = m_CatalogueNode.BeginGetPersistentData(Nothing, Nothing)
+                catNodeInt = CType(catnode, IQuaneVelCatalogueNodeInt)
+                invokeResult = catNodeInt.BeginGetPersistentData(Nothing, Nothing)
                 ' A node that returns no async result is written without NodeData.
                 If Not (invokeResult Is Nothing) Then
-                    data = m_CatalogueNode.EndGetPersistentData(invokeResult)
+                    data = catNodeInt.EndGetPersistentData(invokeResult)
                     NodeData = xmlDoc.CreateElement("NodeData")
                     xmlAttribut = xmlDoc.CreateAttribute("Data")
                     xmlAttribut.Value = data
@@ -399,7 +399,7 @@ Public Class clsPWBO
                 deviceobjectid = devcatxml.GetInformationByElement(xmlList_Node, CXML_DEVICEOBJECTID, "")
                 deviceobject = Nothing
                 For i = 0 To m_DOCol.Count - 1
-                    If CType(m_DOCol.Item(i), IQuaneVelDescriptor).Id = deviceobjectid Then
+                    If m_DOCol.Item(i).Id = deviceobjectid Then
                         deviceobject = m_DOCol.Item(i)
                         Exit For
                     End If
@@ -468,7 +468,7 @@ Public Class clsPWBO
             For Each wnd As IQuaneVelWindow In nodeWindows
                 If TypeOf (wnd.Source) Is IQuaneVelProjectNode Then
                     If Not (AsyncActionHelper.UnloadWindow(wnd)) Then
-                        ShowMessage(217, QuaneVelEnumMessageTypes.Information, CLng(0), wnd.Caption)
+                        ShowMessage(MSG_CLOSE_WINDOW_NOT_POSSIBLE, QuaneVelEnumMessageTypes.Information, CLng(0), wnd.Caption)
                         result = False
                         Exit For
                     End If
@@ -493,14 +493,14 @@ Public Class clsPWBO
                         ' The save dialog writes its answer through AskChangedState. Resetting
                         ' to 0 first makes a dialog closed without an answer count as cancel.
                         ' Any value other than 0, 1 or 2 leaves result True.
-                        m_AskChangeState = 0
+                        m_AskChangeState = CSAVE_CANCEL
                         AsyncActionHelper.ShowModalWindow(PWPOUiKernel, Me, QuaneVelEnumUserinterfaceType.Information, "######SAVEDIALOG#######", Nothing)
                         Select Case m_AskChangeState
-                            Case 0  ' Cancel
+                            Case CSAVE_CANCEL
                                 result = False
-                            Case 1  ' No
+                            Case CSAVE_NO
                                 result = True
-                            Case 2  ' Yes
+                            Case CSAVE_YES
                                 Dim projectname As String
                                 ' In the ProjectImport role the save gets an empty name
                                 ' instead of the project name.
@@ -861,7 +861,7 @@ Public Class clsPWBO
                                                 Else
                                                     reason = ex.Message
                                                 End If
-                                                If ShowMessage(222, QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Information, CLng(0), reason) <> QuaneVelEnumMessageReturn.Yes Then
+                                                If ShowMessage(MSG_CLOSE_PROJECT_NOT_POSSIBLE, QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Information, CLng(0), reason) <> QuaneVelEnumMessageReturn.Yes Then
                                                     Exit Do
                                                 End If
                                                 destroyproject = True
@@ -1029,7 +1029,7 @@ Public Class clsPWBO
     Public Event BeforeOpenProjectEvent As EventHandler(Of QuaneVelEventBeforeActionProjectArgs) Implements IQuaneVelAction.BeforeOpenProjectEvent
 
     Public Function BeginOpenProject(ByVal invokeid As String, ByVal name As String, ByVal mode As QuaneVelEnumSaveMode, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult Implements IQuaneVelAction.BeginOpenProject
-        Return AsyncResultFactory.StartAction(New ActionParameterResult4(Of String, QuaneVelEnumSaveMode, QuaneVelEnumErrorMode, enumProjectActionType)(New AsyncResult(Of Boolean)(callback, state), invokeid, name, mode, CType(0, QuaneVelEnumErrorMode), enumProjectActionType.OpenProject), AddressOf ActionProject)
+        Return AsyncResultFactory.StartAction(New ActionParameterResult4(Of String, QuaneVelEnumSaveMode, QuaneVelEnumErrorMode, enumProjectActionType)(New AsyncResult(Of Boolean)(callback, state), invokeid, name, mode, QuaneVelEnumErrorMode.[continue], enumProjectActionType.OpenProject), AddressOf ActionProject)
     End Function
 
     Public Function BeginOpenProject(ByVal invokeid As String, ByVal name As String, ByVal mode As QuaneVelEnumSaveMode, ByVal errormode As QuaneVelEnumErrorMode, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult Implements IQuaneVelAction.BeginOpenProject
@@ -1043,7 +1043,7 @@ Public Class clsPWBO
     Public Event BeforeSaveProjectEvent As EventHandler(Of QuaneVelEventBeforeActionProjectSaveArgs) Implements IQuaneVelAction.BeforeSaveProjectEvent
 
     Public Function BeginOpenTemplate(ByVal invokeid As String, ByVal name As String, ByVal mode As QuaneVelEnumSaveMode, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult Implements IQuaneVelAction.BeginOpenTemplate
-        Return AsyncResultFactory.StartAction(New ActionParameterResult4(Of String, QuaneVelEnumSaveMode, QuaneVelEnumErrorMode, enumProjectActionType)(New AsyncResult(Of Boolean)(callback, state), invokeid, name, mode, CType(0, QuaneVelEnumErrorMode), enumProjectActionType.OpenTemplate), AddressOf ActionProject)
+        Return AsyncResultFactory.StartAction(New ActionParameterResult4(Of String, QuaneVelEnumSaveMode, QuaneVelEnumErrorMode, enumProjectActionType)(New AsyncResult(Of Boolean)(callback, state), invokeid, name, mode, QuaneVelEnumErrorMode.[continue], enumProjectActionType.OpenTemplate), AddressOf ActionProject)
     End Function
 
     Public Function EndOpenTemplate(ByVal asyncResult As IAsyncResult) As Boolean Implements IQuaneVelAction.EndOpenTemplate
@@ -1054,7 +1054,7 @@ Public Class clsPWBO
     Public Event BeforeNewProjectEvent As EventHandler(Of QuaneVelEventBeforeActionProjectArgs) Implements IQuaneVelAction.BeforeNewProjectEvent
 
     Public Function BeginNewProject(ByVal invokeid As String, ByVal name As String, ByVal mode As QuaneVelEnumSaveMode, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult Implements IQuaneVelAction.BeginNewProject
-        Return AsyncResultFactory.StartAction(New ActionParameterResult4(Of String, QuaneVelEnumSaveMode, QuaneVelEnumErrorMode, enumProjectActionType)(New AsyncResult(Of Boolean)(callback, state), invokeid, name, mode, CType(0, QuaneVelEnumErrorMode), enumProjectActionType.NewProject), AddressOf ActionProject)
+        Return AsyncResultFactory.StartAction(New ActionParameterResult4(Of String, QuaneVelEnumSaveMode, QuaneVelEnumErrorMode, enumProjectActionType)(New AsyncResult(Of Boolean)(callback, state), invokeid, name, mode, QuaneVelEnumErrorMode.[continue], enumProjectActionType.NewProject), AddressOf ActionProject)
     End Function
 
     Public Function BeginNewProject(ByVal invokeid As String, ByVal name As String, ByVal mode As QuaneVelEnumSaveMode, ByVal errormode As QuaneVelEnumErrorMode, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult Implements IQuaneVelAction.BeginNewProject
@@ -1288,7 +1288,7 @@ Public Class clsPWBO
                     End If
                     If cancel Then
                         ' Catalogue file is blocked -> Show message
-                        ShowMessage(216, QuaneVelEnumMessageTypes.Information, CLng(0), "")
+                        ShowMessage(MSG_UPDATE_DEVICECATALOG_NOTPOSSIBLE, QuaneVelEnumMessageTypes.Information, CLng(0), "")
                     Else
                         RaiseEvent BeforeScanDeviceCatalogueEvent(Me, New QuaneVelEventBeforeActionBaseArgs(paramresult.InvokeId))
 
@@ -1369,7 +1369,7 @@ Public Class clsPWBO
         Dim ex As Exception
         Dim paramresult As ActionParameterResult2(Of QuaneVelEnumUserinterfaceType, String)
         Dim result As AsyncResult(Of QuaneVelUserInterfaceInformation)
-        Dim intCtrl As QuaneVelUserInterfaceInformation
+        Dim uiInfo As QuaneVelUserInterfaceInformation
         Dim strCtrl, typinfo As String
 
         Try
@@ -1380,13 +1380,13 @@ Public Class clsPWBO
             result = CType(paramresult.AsyncResult, AsyncResult(Of QuaneVelUserInterfaceInformation))
             ex = Nothing
 
-            intCtrl = Nothing
+            uiInfo = Nothing
             Try
                 typinfo = ""
                 strCtrl = ""
 
                 If TypeOf (paramresult.Result2) Is String Then
-                    typinfo = CType(paramresult.Result2, String)
+                    typinfo = paramresult.Result2
                 End If
 
                 Select Case paramresult.Result1
@@ -1400,7 +1400,7 @@ Public Class clsPWBO
                 End Select
 
                 If strCtrl <> "" Then
-                    intCtrl = New QuaneVelUserInterfaceInformation(strCtrl)
+                    uiInfo = New QuaneVelUserInterfaceInformation(strCtrl)
                 End If
 
             Catch ex2 As Exception
@@ -1410,7 +1410,7 @@ Public Class clsPWBO
             If Not (ex Is Nothing) Then
                 result.SetAsCompleted(ex, False)
             Else
-                result.SetAsCompleted(intCtrl, False)
+                result.SetAsCompleted(uiInfo, False)
             End If
             PWDebug.TraceOut(Nothing)
         Catch ex3 As Exception
@@ -2390,7 +2390,7 @@ Public Class clsPWBO
 
                 QuaneVelSystemInformation = PWPOUiKernel.SystemInformation
 
-                MainLanguage = New clsLanguage(QuaneVelSystemInformation, LANGDESFILE, "PWHLPGER.CHM", "GER", "Deutsch", 1031)
+                MainLanguage = New clsLanguage(QuaneVelSystemInformation, LANGDESFILE, "PWHLPGER.CHM", "GER", "Deutsch", CDEFLANGUAGEID)
                 MainLanguage.SetLanguageLcid(PWPOUiKernel.Language, False)
 
                 ' Create "common application data\quanevel 4 folder
@@ -2417,7 +2417,7 @@ Public Class clsPWBO
                 ' The update manager is created only when the registry value reads YES in any
                 ' letter case. The default is NO.
                 If clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, QuaneVelSystemInformation.LocalMachineRegistryPath, "PWBO", "UpdateManager", "NO").ToString.ToUpper = "YES" Then
-                    m_UpdateManager = New Global.PWBO.UpdateManager.clsPWUpdateManager(CType(Me, IQuaneVelKernel))
+                    m_UpdateManager = New Global.PWBO.UpdateManager.clsPWUpdateManager(Me)
                 End If
 
                 PWDB = CType(LoadObject("PWDB", "PWID.IQuaneVelDatabase"), IQuaneVelDatabase)
@@ -2461,9 +2461,9 @@ Public Class clsPWBO
                     End If
                 End If
 
-                ' catributevalid True means a full catalogue scan follows instead of loading
+                ' rescanCatalogue True means a full catalogue scan follows instead of loading
                 ' the file.
-                Dim catributevalid As Boolean = False
+                Dim rescanCatalogue As Boolean = False
 
                 ' Load Catalogue Attributes correctness information ...
                 If System.IO.File.Exists(QuaneVelSystemInformation.CommonAppSettingsPath & "QUANEVEL.CAT") Then
@@ -2501,15 +2501,15 @@ Public Class clsPWBO
                         End While
                     End SyncLock
                 Else
-                    catributevalid = True
+                    rescanCatalogue = True
                 End If
 
                 If ok Then
                     ' The /INITDB switch, matched in any letter case, forces a scan even when
                     ' a valid file exists.
-                    If Not (catributevalid) _
+                    If Not (rescanCatalogue) _
                             AndAlso InStr(UCase(System.Environment.CommandLine), "/INITDB") > 0 Then
-                        catributevalid = True
+                        rescanCatalogue = True
                     End If
 
                 End If
@@ -2527,7 +2527,7 @@ Public Class clsPWBO
                     deviceobjects = clsRegistry.EnumerateSections(Microsoft.Win32.Registry.LocalMachine, QuaneVelSystemInformation.LocalMachineRegistryPath & "\PWDO")
                     If deviceobjects Is Nothing Then deviceobjects = New Microsoft.VisualBasic.Collection()
                     If deviceobjects.Count = 0 Then
-                        ShowMessage(208, QuaneVelEnumMessageTypes.Information, CLng(0), "")
+                        ShowMessage(ERR_NO_PWDO_FOUND, QuaneVelEnumMessageTypes.Information, CLng(0), "")
                     End If
 
                     For i = 1 To deviceobjects.Count
@@ -2543,11 +2543,11 @@ Public Class clsPWBO
                                     ' The first device object that needs a catalogue update
                                     ' asks with message 223. Once the user accepts, no later
                                     ' device asks.
-                                    If Not (catributevalid) Then
+                                    If Not (rescanCatalogue) Then
                                         If DeviceObject.CatalogueUpdateRequired Then
-                                            If ShowMessage(223, QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Question, CLng(0), "") = QuaneVelEnumMessageReturn.Yes Then
+                                            If ShowMessage(MSG_DEVICECAT_CHANGED_START_SCAN, QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Question, CLng(0), "") = QuaneVelEnumMessageReturn.Yes Then
                                                 ' Device requires cat generation and admin accepts catalogue update ...
-                                                catributevalid = True
+                                                rescanCatalogue = True
                                             End If
                                         End If
                                     End If
@@ -2567,7 +2567,7 @@ Public Class clsPWBO
                 End If
 
 
-                If Not catributevalid Then
+                If Not rescanCatalogue Then
 
                     ' All project node objects have to retrieve new data from
                     ' their representative devices. ReCreation of the ProjectTree

@@ -264,7 +264,7 @@ Public Class clsPlant
             Dim id As String
             Dim cancelargs As QuaneVelEventRemovePlantNodeValidArgs
 
-            id = CType(node, IQuaneVelDescriptor).Id
+            id = node.Id
 
             result = True
 
@@ -295,7 +295,7 @@ Public Class clsPlant
                 SetChangeFlag(True)
             Else
                 'should never happen in old actions (since checked by SignaleBO)
-                ShowMessage(220, _
+                ShowMessage(MSG_DELETE_PLANTNODE_NOT_POSSIBLE, _
                             QuaneVelEnumMessageTypes.vbCritical, _
                             0, _
                             node.Caption)

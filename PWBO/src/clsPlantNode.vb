@@ -160,7 +160,7 @@ Public Class clsPlantNode
             If Not m_Parent Is Nothing Then                          'PlantNodes without a parent
                 For i = 0 To m_Parent.Children.Count - 1            'must be searched completly
                     ' Siblings are matched by Id, not by reference. The first child gets Nothing.
-                    If m_Id = DirectCast(m_Parent.Children(i), PWID.Interfaces.IQuaneVelDescriptor).Id Then 'search this node in child collection of parentnode
+                    If m_Id = m_Parent.Children(i).Id Then 'search this node in child collection of parentnode
                         If i > 0 Then                               'a previous node exists
                             prevnode = m_Parent.Children(i - 1)
                         End If
@@ -173,7 +173,7 @@ Public Class clsPlantNode
                 ' not found, the last root in the collection is returned.
                 Dim node As IQuaneVelPlantNode
                 For Each node In PWBO.Plant.Collection
-                    If DirectCast(node, PWID.Interfaces.IQuaneVelDescriptor).Id = m_Id Then
+                    If node.Id = m_Id Then
                         Exit For
                     ElseIf node.Parent Is Nothing Then
                         prevnode = node
@@ -843,7 +843,7 @@ Public Class clsPlantNode
                 ' upgraded here.
                 m_DataVersion = CAKTVERSION
                 writer.AddData(CNODE_VERSION, CAKTVERSION)
-                writer.AddData(CNODE_ID, DirectCast(Me, PWID.Interfaces.IQuaneVelDescriptor).Id)
+                writer.AddData(CNODE_ID, Id)
                 writer.AddData(CNODE_CHANGEDATE, m_ChangeDate)
                 writer.AddData(CNODE_CREATIONDATE, m_CreationDate)
                 writer.AddData(CNODE_CAPTION, m_Caption)
@@ -851,13 +851,13 @@ Public Class clsPlantNode
                 If m_ProjectNode Is Nothing Then
                     writer.AddData(CNODE_PROJECTNODE, "")
                 Else
-                    writer.AddData(CNODE_PROJECTNODE, DirectCast(m_ProjectNode, PWID.Interfaces.IQuaneVelDescriptor).Id)
+                    writer.AddData(CNODE_PROJECTNODE, m_ProjectNode.Id)
                 End If
                 If m_Parent Is Nothing Then
                     writer.AddData(CNODE_PARENT, "")
                 Else
                     ' The parent is stored only by its Id.
-                    writer.AddData(CNODE_PARENT, DirectCast(m_Parent, PWID.Interfaces.IQuaneVelDescriptor).Id)
+                    writer.AddData(CNODE_PARENT, m_Parent.Id)
                 End If
                 Dim i As Long
                 Dim dataset As clsDataSet

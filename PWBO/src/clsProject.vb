@@ -261,7 +261,7 @@ Public Class clsProject
     Next
 
     For i = 0 To clipboardnode.Children.Count - 1
-      AddToClipCol(clipcol, CType(clipboardnode.Children.Item(i), IQuaneVelClipboardNode))
+      AddToClipCol(clipcol, clipboardnode.Children.Item(i))
     Next
   End Sub
 
@@ -556,7 +556,7 @@ Public Class clsProject
               Else
                 DeviceTypeName = CatalogueNode.Name
               End If
-              ShowMessage(201, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, DeviceTypeName)
+              ShowMessage(MSG_ADD_NOTPOSSIBLE, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, DeviceTypeName)
             ElseIf (TypeOf (exc) Is QuaneVelExceptionUserMessage) Then
               PWDebug.ShowError(CatalogueNode, exc.Message)
               exc = Nothing
@@ -640,8 +640,8 @@ Public Class clsProject
     Dim _parentprojectnode As IQuaneVelProjectNode = Nothing
     Dim _clipboardnode As IQuaneVelClipboardNode = Nothing
     Dim _cataloguenode As IQuaneVelCatalogueNode = Nothing
-    Dim _FkCounter As Integer
-    Dim _SkCoutner As Integer
+    Dim _requiredIndex As Integer
+    Dim _supportedIndex As Integer
     Dim _requiredprotocol As ReadOnlyCollection(Of QuaneVelProtocol) = Nothing
     Dim _supportedprotocol As ReadOnlyCollection(Of QuaneVelProtocol) = Nothing
     Dim idx As Hashtable
@@ -693,10 +693,10 @@ Public Class clsProject
             _supportedprotocol = _parentprojectnode.CatalogueObject.SupportedProtocols
 
             fres = False
-            For _SkCoutner = 0 To _supportedprotocol.Count - 1
-              For _FkCounter = 0 To _requiredprotocol.Count - 1
+            For _supportedIndex = 0 To _supportedprotocol.Count - 1
+              For _requiredIndex = 0 To _requiredprotocol.Count - 1
                 ' if the supported protocol not equal the reqiured return
-                If _supportedprotocol.Item(_SkCoutner).Id = _requiredprotocol.Item(_FkCounter).Id Then
+                If _supportedprotocol.Item(_supportedIndex).Id = _requiredprotocol.Item(_requiredIndex).Id Then
                   fres = True 'link successful 
                   Exit For
                 End If
@@ -787,7 +787,7 @@ Public Class clsProject
         ' node stays silent. There is no verbose switch on this path.
         If Not fres AndAlso _devicetypename <> "" Then
           'error create node
-          ShowMessage(201, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, _devicetypename)
+          ShowMessage(MSG_ADD_NOTPOSSIBLE, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, _devicetypename)
         End If
 
         Exit Do
@@ -1380,7 +1380,7 @@ Public Class clsProject
         End SyncLock
         If asyncres IsNot Nothing Then
           If Not success Then
-            ShowMessage(203, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, "")
+            ShowMessage(MSG_DELETE_NOT_POSSIBLE, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, "")
           Else
             SetChangeFlag(True)
             m_ProjectChanged = True

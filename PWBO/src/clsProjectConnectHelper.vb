@@ -65,8 +65,7 @@ Friend Class clsProjectConnectHelper
 
                 ToRet = True
             Catch ex As Exception
-                Dim LogEntry As System.Exception = ex
-                PWDebug.ShowException(LogEntry)
+                PWDebug.ShowException(ex)
             End Try
         Else
             ToRet = True
@@ -98,11 +97,10 @@ Friend Class clsProjectConnectHelper
         Try
             NewConnect.Connect()
         Catch ex As Exception
-            Dim LogEntry As System.Exception = ex
             SyncLock m_ConnectCol
                 m_ConnectCol.Remove(NewConnect)
             End SyncLock
-            Throw LogEntry
+            Throw ex
         End Try
 
     End Sub
@@ -238,7 +236,7 @@ Friend Class clsProjectConnectHelper
     ''' </summary>
     Private Function ConnectCallbackStopValid() As Boolean
         Dim ToRet As Boolean = False
-        If ShowMessage(204, QuaneVelEnumMessageTypes.Question Or QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Default2, 0, "") = QuaneVelEnumMessageReturn.Yes Then
+        If ShowMessage(MSG_STOP_CONNECT, QuaneVelEnumMessageTypes.Question Or QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Default2, 0, "") = QuaneVelEnumMessageReturn.Yes Then
             ToRet = True
         End If
         If ToRet = True Then
@@ -283,7 +281,7 @@ Friend Class clsProjectConnectHelper
     Private Sub ConnectNextNode(ByVal success As Boolean, ByVal exception As System.Exception)
         ' After a cancel has disposed this helper, a late call does nothing.
         If IsDisposed = False Then
-            Dim AllOk As Boolean = True
+            Dim Finished As Boolean = True
             ' When the previous node failed, the remaining nodes are not tried. The block below
             ' reports them as not connected.
             If success = True Then
@@ -313,34 +311,34 @@ Friend Class clsProjectConnectHelper
                             success = False
                         Else
                             ' The connection is pending. ProjectNode_Connect continues the chain.
-                            AllOk = False
+                            Finished = False
                         End If
                     End SyncLock
                 End If
             End If
             ' Reached when the list is used up or a node failed. Completes the request, reports
             ' the unconnected remainder, and closes the progress window.
-            If AllOk = True Then
+            If Finished = True Then
                 Dim ColNodes As List(Of IQuaneVelProjectNode) = Nothing
-                Dim ToCancel As AsyncResult(Of Boolean) = Nothing
+                Dim ToComplete As AsyncResult(Of Boolean) = Nothing
                 SyncLock m_LockObject
                     ColNodes = m_Col
                     m_Col = Nothing
-                    ToCancel = m_Result
+                    ToComplete = m_Result
                     m_Result = Nothing
                 End SyncLock
-                If ToCancel IsNot Nothing Then
+                If ToComplete IsNot Nothing Then
                     ' The window is closed before the caller learns of the end, so its next modal window is not opened inside this one.
                     If IsDisposed = False Then m_Progress.UnloadWindow()
                     If exception Is Nothing Then
-                        ToCancel.SetAsCompleted(success, False)
+                        ToComplete.SetAsCompleted(success, False)
                     Else
                         ' Shown only in verbose mode, and never for a user cancel or a user
                         ' message.
                         If m_Verbose = True And TypeOf exception Is QuaneVelExceptionUserCancel = False And TypeOf exception Is QuaneVelExceptionUserMessage = False Then
                             PWDebug.ShowException(exception)
                         End If
-                        ToCancel.SetAsCompleted(exception, False)
+                        ToComplete.SetAsCompleted(exception, False)
                     End If
                     If ColNodes IsNot Nothing Then
                         For Each CurrentNode As IQuaneVelProjectNode In ColNodes
@@ -377,8 +375,7 @@ Friend Class clsProjectConnectHelper
                     Try
                         success = ConnectNode.EndConnect(result)
                     Catch ex As Exception
-                        Dim LogEntry As System.Exception = ex
-                        exception = LogEntry
+                        exception = ex
                         success = False
                     End Try
                     m_Project.OnConnectNode(m_Invokeid, ConnectNode, success, exception)

@@ -264,7 +264,7 @@ Friend Class clsProjectDisconnectHelper
 
         ' Answering yes cancels the whole action through CancelAction. On no, stopping is still
         ' allowed once m_Result is Nothing, meaning the action has already completed.
-        If (ShowMessage(215, PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo Or PWID.Enumerations.QuaneVelEnumMessageTypes.Question, 0, "") = PWID.Enumerations.QuaneVelEnumMessageReturn.Yes) Then
+        If (ShowMessage(MSG_STOP_DISCONNECT, PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo Or PWID.Enumerations.QuaneVelEnumMessageTypes.Question, 0, "") = PWID.Enumerations.QuaneVelEnumMessageReturn.Yes) Then
             ret = True
         End If
         If ret = True Then
@@ -315,7 +315,7 @@ Friend Class clsProjectDisconnectHelper
 #Region "Disconnect next node"
     Private Sub DisconnectNextNode(ByVal success As Boolean, ByVal retry As Boolean, ByVal [exception] As Exception)
         If Not IsDisposed Then
-            Dim showerror As Boolean = True
+            Dim finished As Boolean = True
             'Next Node
             If success = True Then
                 'OK Next node can be disconnected
@@ -358,14 +358,14 @@ Friend Class clsProjectDisconnectHelper
                             success = False
                             GoTo CompleteAction
                         End If
-                        showerror = False
+                        finished = False
                     End SyncLock
                 End If
             End If
 ' Reached when the list is empty (success), when BeginDisconnect failed, or when a failed node was
 ' not retried. Every node still queued is then reported to the project as not disconnected.
 CompleteAction:
-            If showerror = True Then
+            If finished = True Then
                 'Not started or completed without error
                 Dim col As List(Of PWID.Interfaces.IQuaneVelProjectNode) = Nothing
                 Dim result As PWUtil5.AsyncResult(Of Boolean) = Nothing
@@ -432,7 +432,7 @@ CompleteAction:
 
                 If node IsNot Nothing Then
                     Try
-                        success = CType(node, PWID.Intern.Interfaces.IQuaneVelProjectNodeInt).EndDisconnect(result)
+                        success = node.EndDisconnect(result)
                     Catch ex As Exception
                         [exception] = ex
                         success = False
@@ -450,7 +450,7 @@ CompleteAction:
                         ' Answering yes keeps the same node and marks success, so
                         ' DisconnectNextNode takes its retry path. The project is told about the
                         ' node only once it finally succeeds or the operator gives up.
-                        If (ShowMessage(221, PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo Or PWID.Enumerations.QuaneVelEnumMessageTypes.Question, 0, message) = PWID.Enumerations.QuaneVelEnumMessageReturn.Yes) Then
+                        If (ShowMessage(MSG_DISCONNECT_NOT_POSSIBLE, PWID.Enumerations.QuaneVelEnumMessageTypes.YesNo Or PWID.Enumerations.QuaneVelEnumMessageTypes.Question, 0, message) = PWID.Enumerations.QuaneVelEnumMessageReturn.Yes) Then
                             retry = True
                             success = True
 

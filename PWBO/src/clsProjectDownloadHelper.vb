@@ -100,24 +100,24 @@ Friend Class clsProjectDownloadHelper
     ' The helper must be added to the anchor list before Download runs. Download can call Dispose
     ' synchronously, for example when there is nothing to download, and Dispose removes the entry;
     ' adding afterwards would leave it anchored for good.
-    Dim importtool As clsProjectDownloadHelper = Nothing
+    Dim helper As clsProjectDownloadHelper = Nothing
 
     'First we create the download helper object
-    importtool = New clsProjectDownloadHelper(project, invokeid, nodeid, childflag, verbose, result)
+    helper = New clsProjectDownloadHelper(project, invokeid, nodeid, childflag, verbose, result)
 
     'Now, add this object to the anchor collection to protect from premature termination
     SyncLock m_DownloadCol
-      m_DownloadCol.Add(importtool)
+      m_DownloadCol.Add(helper)
     End SyncLock
 
     Try
       'Now start the download process
-      importtool.Download()
+      helper.Download()
 
     Catch ex As Exception
       'Remove from anchor collection
       SyncLock m_DownloadCol
-        m_DownloadCol.Remove(importtool)
+        m_DownloadCol.Remove(helper)
       End SyncLock
       Throw ex
 
@@ -136,10 +136,10 @@ Friend Class clsProjectDownloadHelper
       col = New List(Of clsProjectDownloadHelper)(m_DownloadCol)
     End SyncLock
 
-    For Each tool As clsProjectDownloadHelper In col
+    For Each helper As clsProjectDownloadHelper In col
       ' Only the helper whose m_Result is ar handles the cancel, so the search stops at the first
       ' match.
-      If tool.StartCancelAction(ar) Then
+      If helper.StartCancelAction(ar) Then
         Exit For
       End If
     Next
@@ -315,7 +315,7 @@ Friend Class clsProjectDownloadHelper
     ' cleared.
     Dim ret As Boolean = False
 
-    If ShowMessage(206, QuaneVelEnumMessageTypes.YESNO Or QuaneVelEnumMessageTypes.QUESTION Or QuaneVelEnumMessageTypes.Default2, 0, "") = QuaneVelEnumMessageReturn.Yes Then
+    If ShowMessage(MSG_STOP_DOWNLOAD, QuaneVelEnumMessageTypes.YESNO Or QuaneVelEnumMessageTypes.QUESTION Or QuaneVelEnumMessageTypes.Default2, 0, "") = QuaneVelEnumMessageReturn.Yes Then
       ret = True
     End If
 
@@ -407,7 +407,7 @@ Friend Class clsProjectDownloadHelper
         If node.OnlineState <> QuaneVelEnumNodeOnlineState.Online _
           And node.OnlineState <> QuaneVelEnumNodeOnlineState.Partial Then
           'We must open the object
-          If ShowMessage(205, QuaneVelEnumMessageTypes.YESNO Or QuaneVelEnumMessageTypes.QUESTION, 0, node.Caption) = QuaneVelEnumMessageReturn.Yes Then
+          If ShowMessage(MSG_NO_CONNECTION, QuaneVelEnumMessageTypes.YESNO Or QuaneVelEnumMessageTypes.QUESTION, 0, node.Caption) = QuaneVelEnumMessageReturn.Yes Then
             'Open the node
             Dim result As IAsyncResult = modGlobalVariables.PWBO.Project.BeginConnectNode(clsGuid.GetGuid(False), node.Id, m_ChildFlag, True, Nothing, Nothing)
             ' If BeginConnectNode returns Nothing, success stays True and the download is still

@@ -104,7 +104,7 @@ Friend Class clsProjectRemoveNodeHelper
       If verbose And Not success Then
         ' After a failed device deletion the user may treat it as done. YES continues as on
         ' success.
-        If ShowMessage(200, QuaneVelEnumMessageTypes.YesNo + QuaneVelEnumMessageTypes.Question, 0, m_CurrentNode.Caption) = QuaneVelEnumMessageReturn.YES Then
+        If ShowMessage(MSG_IGNORE_CLOSE_DTM_ERR, QuaneVelEnumMessageTypes.YesNo + QuaneVelEnumMessageTypes.Question, 0, m_CurrentNode.Caption) = QuaneVelEnumMessageReturn.YES Then
           success = True
         End If
       End If
@@ -146,7 +146,7 @@ Friend Class clsProjectRemoveNodeHelper
       If state = clsProgressAction.CALLBACK_TYPE.STOPVALID Then
 
         If m_Active Then
-          Select Case ShowMessage(207, QuaneVelEnumMessageTypes.YesNoCancel + QuaneVelEnumMessageTypes.Default2 + QuaneVelEnumMessageTypes.Question, 0, "")
+          Select Case ShowMessage(MSG_KILL_NODE, QuaneVelEnumMessageTypes.YesNoCancel + QuaneVelEnumMessageTypes.Default2 + QuaneVelEnumMessageTypes.Question, 0, "")
             ' NO accepts the stop. The current deletion still finishes, then m_Cancel ends the
             ' chain in NodeDestroyed.
             Case QuaneVelEnumMessageReturn.NO

@@ -176,7 +176,7 @@ Friend Class clsProjectUploadHelper
   Private Sub Upload()
 
     Dim retvalid As Boolean = False
-    Dim success As Exception = Nothing
+    Dim ex As Exception = Nothing
     Dim i1 As Integer
     Dim nodeold As IQuaneVelProjectNode
     Dim node As IQuaneVelProjectNode
@@ -252,10 +252,10 @@ Friend Class clsProjectUploadHelper
       End SyncLock
 
       If Not asyres Is Nothing Then
-        If success Is Nothing Then
+        If ex Is Nothing Then
           asyres.SetAsCompleted(True, False)
         Else
-          asyres.SetAsCompleted(success, False)
+          asyres.SetAsCompleted(ex, False)
         End If
       End If
       Me.Dispose()
@@ -271,7 +271,7 @@ Friend Class clsProjectUploadHelper
 
     Dim ret As Boolean = Nothing
 
-    If ShowMessage(214, QuaneVelEnumMessageTypes.YesNo, 0, "") = QuaneVelEnumMessageReturn.YES Then
+    If ShowMessage(MSG_STOP_UPLOAD, QuaneVelEnumMessageTypes.YesNo, 0, "") = QuaneVelEnumMessageReturn.YES Then
       ret = True
     End If
     If ret Then
@@ -358,7 +358,7 @@ Friend Class clsProjectUploadHelper
           If Not node.OnlineState = QuaneVelEnumNodeOnlineState.Online And Not node.OnlineState = QuaneVelEnumNodeOnlineState.Partial Then
             ' Declining to connect sets success to False, which ends the whole run. The remaining
             ' nodes are reported as failed and the result completes with False.
-            If ShowMessage(205, QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Question, 0, node.Caption) = QuaneVelEnumMessageReturn.YES Then
+            If ShowMessage(MSG_NO_CONNECTION, QuaneVelEnumMessageTypes.YesNo Or QuaneVelEnumMessageTypes.Question, 0, node.Caption) = QuaneVelEnumMessageReturn.YES Then
               res = PWBO.Project.BeginConnectNode(clsGuid.GetGuid(False), node.Id, m_ChildFlag, True, Nothing, Nothing)
               If Not res Is Nothing Then
                 Try

@@ -96,7 +96,7 @@ Public Class clsAddin
             Dim ret As PWID.Classes.QuaneVelUserInterfaceInformation = Nothing
             Dim typinfo As String = ""
             If TypeOf actionParam.Result2 Is String Then
-                typinfo = CType(actionParam.Result2, String)
+                typinfo = actionParam.Result2
             End If
 
             Try
@@ -137,11 +137,11 @@ Public Class clsAddin
     ''' method. The End method reads the result back out.
     ''' </summary>
     Private Function BeginGetUserInterfaceInfo(ByVal typ As PWID.Enumerations.QuaneVelEnumUserinterfaceType, ByVal typinfo As String, ByVal callback As System.AsyncCallback, ByVal state As Object) As System.IAsyncResult Implements IQuaneVelControlInformation.BeginGetUserInterfaceInfo
-        Dim actionParam As New ActionParameterResult2(Of PWID.Enumerations.QuaneVelEnumUserinterfaceType, String)(New AsyncResult(Of PWID.Classes.QuaneVelUserInterfaceInformation)(CType(callback, Global.System.AsyncCallback), CType(state, Object)), "", typ, typinfo)
+        Dim actionParam As New ActionParameterResult2(Of PWID.Enumerations.QuaneVelEnumUserinterfaceType, String)(New AsyncResult(Of PWID.Classes.QuaneVelUserInterfaceInformation)(callback, state), "", typ, typinfo)
         Return AsyncResultFactory.StartAction(actionParam, AddressOf ActionGetUserInterfaceInfo)
     End Function
 
-    Private Function PWID_Interfaces_IQuaneVelControlInformation_EndGetUserInterfaceInfo(ByVal asyncResult As System.IAsyncResult) As PWID.Classes.QuaneVelUserInterfaceInformation Implements IQuaneVelControlInformation.EndGetUserInterfaceInfo
+    Private Function EndGetUserInterfaceInfo(ByVal asyncResult As System.IAsyncResult) As PWID.Classes.QuaneVelUserInterfaceInformation Implements IQuaneVelControlInformation.EndGetUserInterfaceInfo
         Return AsyncResultFactory.EndAction(Of PWID.Classes.QuaneVelUserInterfaceInformation)(asyncResult)
     End Function
 
@@ -223,7 +223,7 @@ Public Class clsAddin
     End Sub
 
     Public Function BeginGetMenu(ByVal typ As PWID.Enumerations.QuaneVelEnumMenuTyp, ByVal node As PWID.Interfaces.IQuaneVelProjectNode, ByVal callback As System.AsyncCallback, ByVal state As Object) As System.IAsyncResult Implements IQuaneVelAddinKernel.BeginGetMenu
-        Dim actionParam As New ActionParameterResult2(Of PWID.Enumerations.QuaneVelEnumMenuTyp, PWID.Interfaces.IQuaneVelProjectNode)(New AsyncResult(Of System.Collections.ObjectModel.ReadOnlyCollection(Of PWID.Classes.QuaneVelMenuItem))(CType(callback, Global.System.AsyncCallback), CType(state, Object)), "", typ, node)
+        Dim actionParam As New ActionParameterResult2(Of PWID.Enumerations.QuaneVelEnumMenuTyp, PWID.Interfaces.IQuaneVelProjectNode)(New AsyncResult(Of System.Collections.ObjectModel.ReadOnlyCollection(Of PWID.Classes.QuaneVelMenuItem))(callback, state), "", typ, node)
         Return AsyncResultFactory.StartAction(actionParam, AddressOf ActionGetMenu)
     End Function
 
@@ -271,7 +271,7 @@ Public Class clsAddin
     End Sub
 
     Public Function BeginInitialise(ByVal kernel As PWID.Interfaces.IQuaneVelUIKernel, ByVal callback As System.AsyncCallback, ByVal state As Object) As System.IAsyncResult Implements IQuaneVelAddinKernel.BeginInitialise
-        Dim actionParam As New ActionParameterResult1(Of PWID.Interfaces.IQuaneVelUIKernel)(New AsyncResult(Of Boolean)(CType(callback, AsyncCallback), CType(state, Object)), "", kernel)
+        Dim actionParam As New ActionParameterResult1(Of PWID.Interfaces.IQuaneVelUIKernel)(New AsyncResult(Of Boolean)(callback, state), "", kernel)
         Return AsyncResultFactory.StartAction(actionParam, AddressOf ActionInitialise)
     End Function
 
@@ -322,7 +322,7 @@ Public Class clsAddin
     End Sub
 
     Public Function BeginSetLanguage(ByVal languageid As Integer, ByVal callback As System.AsyncCallback, ByVal state As Object) As System.IAsyncResult Implements IQuaneVelAddinKernel.BeginSetLanguage
-        Dim actionParam As New ActionParameterResult1(Of Integer)(New AsyncResult(Of Boolean)(CType(callback, Global.System.AsyncCallback), CType(state, Object)), "", CType(languageid, Global.System.Int32))
+        Dim actionParam As New ActionParameterResult1(Of Integer)(New AsyncResult(Of Boolean)(callback, state), "", languageid)
         Return AsyncResultFactory.StartAction(actionParam, AddressOf ActionSetLanguage)
     End Function
 
@@ -342,7 +342,7 @@ Public Class clsAddin
             Try
                 Dim typinfo As String = ""
                 If TypeOf actionParam.Result2 Is String Then
-                    typinfo = CType(actionParam.Result2, String)
+                    typinfo = actionParam.Result2
                 End If
                 Select Case actionParam.Result1
                 Case QuaneVelEnumUserinterfaceType.normal
@@ -381,20 +381,20 @@ Public Class clsAddin
     End Sub
 
 
-    Private Function PWID_Interfaces_IQuaneVelAddinKernel_BeginStartApplication(ByVal typ As PWID.Enumerations.QuaneVelEnumUserinterfaceType, ByVal typinfo As String, ByVal callback As System.AsyncCallback, ByVal state As Object) As System.IAsyncResult Implements IQuaneVelAddinKernel.BeginStartApplication
-        Dim actionParam As New ActionParameterResult2(Of PWID.Enumerations.QuaneVelEnumUserinterfaceType, String)(New AsyncResult(Of String)(CType(callback, Global.System.AsyncCallback), CType(state, Object)), "", typ, typinfo)
+    Private Function BeginStartApplication(ByVal typ As PWID.Enumerations.QuaneVelEnumUserinterfaceType, ByVal typinfo As String, ByVal callback As System.AsyncCallback, ByVal state As Object) As System.IAsyncResult Implements IQuaneVelAddinKernel.BeginStartApplication
+        Dim actionParam As New ActionParameterResult2(Of PWID.Enumerations.QuaneVelEnumUserinterfaceType, String)(New AsyncResult(Of String)(callback, state), "", typ, typinfo)
         Return AsyncResultFactory.StartAction(actionParam, AddressOf ActionStartApplication)
     End Function
 
-    Private Function PWID_Interfaces_IQuaneVelAddinKernel_EndStartApplication(ByVal asyncResult As System.IAsyncResult) As String Implements IQuaneVelAddinKernel.EndStartApplication
+    Private Function EndStartApplication(ByVal asyncResult As System.IAsyncResult) As String Implements IQuaneVelAddinKernel.EndStartApplication
         Return AsyncResultFactory.EndActionString(asyncResult)
     End Function
 
-    Private Function PWID_Interfaces_IQuaneVelAddinKernel_BeginTerminateApplication(ByVal refid As String, ByVal callback As System.AsyncCallback, ByVal state As Object) As System.IAsyncResult Implements IQuaneVelAddinKernel.BeginTerminateApplication
+    Private Function BeginTerminateApplication(ByVal refid As String, ByVal callback As System.AsyncCallback, ByVal state As Object) As System.IAsyncResult Implements IQuaneVelAddinKernel.BeginTerminateApplication
         Return Nothing
     End Function
 
-    Private Function PWID_Interfaces_IQuaneVelAddinKernel_EndTerminateApplication(ByVal asyncResult As System.IAsyncResult) As Boolean Implements IQuaneVelAddinKernel.EndTerminateApplication
+    Private Function EndTerminateApplication(ByVal asyncResult As System.IAsyncResult) As Boolean Implements IQuaneVelAddinKernel.EndTerminateApplication
         Return False
     End Function
 
@@ -460,7 +460,7 @@ Public Class clsAddin
     End Sub
 
     Public Function BeginUnload(ByVal callback As System.AsyncCallback, ByVal state As Object) As System.IAsyncResult Implements IQuaneVelAddinKernel.BeginUnload
-        Return AsyncResultFactory.StartAction(New ActionParameter(New AsyncResult(Of Boolean)(CType(callback, Global.System.AsyncCallback), CType(state, Object)), ""), AddressOf ActionUnload)
+        Return AsyncResultFactory.StartAction(New ActionParameter(New AsyncResult(Of Boolean)(callback, state), ""), AddressOf ActionUnload)
     End Function
 
     Public Function EndUnload(ByVal asyncResult As System.IAsyncResult) As Boolean Implements IQuaneVelAddinKernel.EndUnload

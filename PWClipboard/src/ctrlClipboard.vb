@@ -96,7 +96,7 @@ Partial Public Class ctrlClipboard
         Try
             TraceIn()
             ' --- lib debug
-            If m_PWBO.UserRole < 3 Then Return
+            If m_PWBO.UserRole < QuaneVelEnumUserRole.Maintenance Then Return
             ' --- lib process
             If Not m_PWBO.SelectedClipboardNode Is Nothing Then
                 m_PWBO.UserInterface.Action.ProjectAddClipboardNode( _
@@ -269,7 +269,7 @@ Partial Public Class ctrlClipboard
 
                     ' The paste button needs a role above 3, while AddNode and Ctrl+V accept role
                     ' 3.
-                    btPaste.Enabled = m_PWBO.UserRole > 3
+                    btPaste.Enabled = m_PWBO.UserRole > QuaneVelEnumUserRole.Maintenance
                 End If
             End If
 
@@ -427,11 +427,11 @@ Partial Public Class ctrlClipboard
             ' Flag k is set when the role is at least k+1. Flag 2 (role 3 or more) allows
             ' dropping, and flag 3 (role 4 or more) allows starting a drag. Flag 5 is never set
             ' here.
-            m_UserFlags(0) = m_PWBO.UserRole >= 1
-            m_UserFlags(1) = m_PWBO.UserRole >= 2
-            m_UserFlags(2) = m_PWBO.UserRole >= 3
-            m_UserFlags(3) = m_PWBO.UserRole >= 4
-            m_UserFlags(4) = m_PWBO.UserRole >= 5
+            m_UserFlags(0) = m_PWBO.UserRole >= QuaneVelEnumUserRole.Observer
+            m_UserFlags(1) = m_PWBO.UserRole >= QuaneVelEnumUserRole.Operator
+            m_UserFlags(2) = m_PWBO.UserRole >= QuaneVelEnumUserRole.Maintenance
+            m_UserFlags(3) = m_PWBO.UserRole >= QuaneVelEnumUserRole.Engineer
+            m_UserFlags(4) = m_PWBO.UserRole >= QuaneVelEnumUserRole.Administrator
 
             SetLanguage()
 
@@ -531,7 +531,7 @@ Partial Public Class ctrlClipboard
             If ctrl Then
                 Select Case e.KeyCode
                     Case Keys.V
-                        If m_PWBO.UserRole >= 3 Then
+                        If m_PWBO.UserRole >= QuaneVelEnumUserRole.Maintenance Then
                             AddNode()
                             ' Handled is set only when the paste ran; otherwise the key passes on.
                             e.Handled = True
@@ -578,13 +578,13 @@ Partial Public Class ctrlClipboard
         If (e.Button = MouseButtons.Left AndAlso m_DragBox <> Rectangle.Empty And Not m_DragBox.Contains(e.X, e.Y)) Then
 
             ' Proceed with the drag-and-drop, passing in the list item.
-            Dim ctrl As TreeNode = treeProject.GetNodeAt(New Point(e.X, e.Y))
+            Dim node As TreeNode = treeProject.GetNodeAt(New Point(e.X, e.Y))
 
-            If Not ctrl Is Nothing Then
+            If Not node Is Nothing Then
 
                 ' The payload is the node's Tag, the clipboard id string, which is offered as
                 ' text.
-                treeProject.DoDragDrop(ctrl.Tag, DragDropEffects.Move)
+                treeProject.DoDragDrop(node.Tag, DragDropEffects.Move)
 
             End If
         End If

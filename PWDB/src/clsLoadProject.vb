@@ -85,8 +85,8 @@ End Class
 
             Try
                 Dim xml As New clsXml
-                Dim xmlcol As New clsCollection
-                Dim handler As New clsCollection
+                Dim loadedcol As New clsCollection
+                Dim failedcol As New clsCollection
                 Dim xe As XmlElement = Nothing
                 Dim i As Integer
                 Dim count As Integer
@@ -143,7 +143,7 @@ End Class
                     Dim h As String = xml.GetInformation(CPROJ_HEAD & "/" & CPROJ_MAIN & "/" & CPROJ_VERSION)
                     ' Only format version "3" is accepted. Any other value gives user message 700.
                     ok = h = "3"
-                    If Not ok Then exception = New QuaneVelExceptionUserMessage(GetMessage(700, ""))
+                    If Not ok Then exception = New QuaneVelExceptionUserMessage(GetMessage(MSG_INV_PW4VERSION, ""))
                 End If
                 If ok Then
                     xe = xml.GetFirstElement(CPROJ_HEAD & "/" & CPROJ_NODES)
@@ -255,7 +255,7 @@ End Class
                             ok = OnProgress(prg, msg, exception)
                             If Not ok Then Exit For
 
-                            ok = LoadDataNode(nd, item, loaded, xmlcol, handler, exception)
+                            ok = LoadDataNode(nd, item, loaded, loadedcol, failedcol, exception)
                             If Not ok Then
                                 Exit For
                             End If

@@ -95,7 +95,7 @@ Public Class clsPWDB
 
 	Private Sub SetLanguage()
 		Dim strClassName As String
-		strClassName = CStr(TypeName(Me))
+		strClassName = TypeName(Me)
 	End Sub
 
 #End Region
@@ -805,9 +805,9 @@ Public Class clsPWDB
 							strFilename = strFilename + ".PW5"
 						End If
 						'Check for Savflag
-						If (CInt(PWBO.UserRole) <= 3) AndAlso (clsFile.FileExist(strFilename)) Then
+						If (PWBO.UserRole <= QuaneVelEnumUserRole.Maintenance) AndAlso (clsFile.FileExist(strFilename)) Then
 							'Den Bediener um sein OK bitten zum Überschreiben der Datei
-							ShowMessage(704, QuaneVelEnumMessageTypes.Question, 0, "")
+							ShowMessage(MSG_NO_OVERWRITE, QuaneVelEnumMessageTypes.Question, 0, "")
 							ret = False
 						End If
 					End If
@@ -893,9 +893,9 @@ Public Class clsPWDB
 
 
 				'Check for Savflag
-				If (ret = True) AndAlso (CInt(PWBO.UserRole) <= 3) AndAlso (clsFile.FileExist(strFilename)) Then
+				If (ret = True) AndAlso (PWBO.UserRole <= QuaneVelEnumUserRole.Maintenance) AndAlso (clsFile.FileExist(strFilename)) Then
 					'Den Bediener um sein OK bitten zum Überschreiben der Datei
-					ShowMessage(704, QuaneVelEnumMessageTypes.Question, 0, "")
+					ShowMessage(MSG_NO_OVERWRITE, QuaneVelEnumMessageTypes.Question, 0, "")
 					ret = False
 				End If
 

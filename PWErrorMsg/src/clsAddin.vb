@@ -41,7 +41,7 @@ Public Class clsAddin
     ''' Further errors of this source open no window until the add-in is unloaded.
     ''' </summary>
     Friend Sub AddIgnoreSource(ByVal id As String)
-        If Not m_IgnoreSources.Contains(CStr(id)) Then m_IgnoreSources.Add(CStr(id))
+        If Not m_IgnoreSources.Contains(id) Then m_IgnoreSources.Add(id)
     End Sub
 
 #End Region 'Friend Methods...
@@ -67,7 +67,7 @@ Public Class clsAddin
             Dim ex As Exception = Nothing
             Dim ret As PWID.Classes.QuaneVelUserInterfaceInformation = Nothing
             Try
-                Dim typinfo As String = CStr(actionParam.Result2)
+                Dim typinfo As String = actionParam.Result2
                 ' Only "####ERRORMESSAGE####|<id>" under normal gives the error control.
                 If actionParam.Result1 = QuaneVelEnumUserinterfaceType.normal AndAlso clsStringUtil.NextString(typinfo, "|") = CUIERRORMESSAGE Then
                     ret = New QuaneVelUserInterfaceInformation("ctrlErrorMsg")

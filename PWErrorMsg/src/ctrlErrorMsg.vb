@@ -113,7 +113,7 @@ Partial Public Class ctrlErrorMsg
                         Dim infoSystem As PWID.Interfaces.IQuaneVelInfomation
                         infoSystem = CType(pwbError.Source, PWID.Interfaces.IQuaneVelInfomation)
 
-                        lblSource.Text = CStr(infoSystem.Name)
+                        lblSource.Text = infoSystem.Name
                         If (Not infoSystem.Icon Is Nothing) Then
                             Me.imgListTemp.Images.Add(infoSystem.Icon)
                             imgSource.Image = Me.imgListTemp.Images(0)
@@ -123,7 +123,7 @@ Partial Public Class ctrlErrorMsg
                         ' Other source types show only their type name, and the designer's default
                         ' icon stays.
                         If (Not pwbError.Source Is Nothing) Then
-                            lblSource.Text = CStr(TypeName(pwbError.Source))
+                            lblSource.Text = TypeName(pwbError.Source)
                         End If
                     End If
                 Else

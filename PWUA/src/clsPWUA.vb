@@ -138,13 +138,13 @@ Public Class clsPWUA
                 Next
                 '//Passworte abholen
                 Dim pwd As String = CStr(clsRegistry.GetRegValue(Registry.LocalMachine, QuaneVel.LocalMachineRegistryPath, "Users", "Password4", ""))
-                Dim havepwd As Boolean
-                ' Only the flag returned in havepwd matters here; the decrypted text is not
+                Dim decryptFailed As Boolean
+                ' Only the flag returned in decryptFailed matters here; the decrypted text is not
                 ' kept.
-                Decrypt(pwd, havepwd)
+                Decrypt(pwd, decryptFailed)
                 ' Without a password, slot 4 is enabled and counted, so cntm is at least 1 in
                 ' that case.
-                If havepwd = False Then
+                If decryptFailed = False Then
                     cntm = cntm + 1
                     m_UserAvailable(4) = True
                 Else
@@ -155,7 +155,7 @@ Public Class clsPWUA
                 ' EndInitialise then gets False rather than an exception.
                 If cntm = 0 Then
                     '//Meldung ausgeben 
-                    ShowMessage(1000, QuaneVelEnumMessageTypes.vbCritical, 0, "")
+                    ShowMessage(MSG_NO_USERINFO, QuaneVelEnumMessageTypes.vbCritical, 0, "")
                     Exit Try
                 End If
 
@@ -194,31 +194,31 @@ Public Class clsPWUA
             Dim ok As Boolean = False
             Dim ar As ActionParameter = CType(state, ActionParameter)
             Dim result As AsyncResult(Of Boolean) = ar.AsyncResult
-            Dim isEncrypted As Boolean
+            Dim decryptFailed As Boolean
             Dim ex As Exception = Nothing
             Try
 
                 '//gehe ich davon aus, dass Anmeldung erfolgreich
-                Dim hidden As Boolean = True
+                Dim showLoginPage As Boolean = True
                 ' ok is set before anything is decided, so EndLogin reports success whether or
                 ' not the page is shown. The chosen role is read later through UserRole.
                 ok = True
                 '//wenn kein Passwort vergeben oder verschl³sselt, Automatischer Benutzer-Wechsel
                 Dim pwd As String = CStr(clsRegistry.GetRegValue(Registry.LocalMachine, QuaneVel.LocalMachineRegistryPath, "Users", "Password4", ""))
                 ' Only a non-empty stored password is checked. An empty registry value leaves
-                ' hidden True, so the login page is shown.
+                ' showLoginPage True, so the login page is shown.
                 If pwd <> "" Then
-                    pwd = Decrypt(pwd, isEncrypted)
-                    ' Auto sign-in needs both an empty decrypted text and isEncrypted False.
+                    pwd = Decrypt(pwd, decryptFailed)
+                    ' Auto sign-in needs both an empty decrypted text and decryptFailed False.
                     ' Any other outcome falls through to the login page.
-                    If pwd = "" And isEncrypted = False Then
+                    If pwd = "" And decryptFailed = False Then
                         '//der Administrator ist es, der automatisch angemeldet wird !
                         m_UserRole = QuaneVelEnumUserRole.Administrator
-                        hidden = False
+                        showLoginPage = False
                     End If
                 End If
                 '//Dialog aufrufen, wenn es sein sollte
-                If hidden Then
+                If showLoginPage Then
                     ' "USERLOGIN" must match the page id handled in
                     ' ActionGetUserInterfaceInfo, which maps it to ctrlUserLogin.
                     AsyncActionHelper.ShowModalWindow(PWPOUiKernel, Me, QuaneVelEnumUserinterfaceType.page, "USERLOGIN", Nothing)
@@ -387,7 +387,7 @@ Public Class clsPWUA
             Dim ex As Exception = Nothing
             ' An unknown interface type or page id completes with Nothing rather than an
             ' error.
-            Dim ok As QuaneVelUserInterfaceInformation = Nothing
+            Dim info As QuaneVelUserInterfaceInformation = Nothing
             Try
 
                 '//initialisieren des Interface-Zeigers
@@ -403,11 +403,11 @@ Public Class clsPWUA
                         Select Case id
                             Case "USERLOGIN"
                                 '//Konfiguration des Hauptformulars angefordert
-                                ok = New QuaneVelUserInterfaceInformation("ctrlUserLogin")
+                                info = New QuaneVelUserInterfaceInformation("ctrlUserLogin")
                         End Select
                     Case QuaneVelEnumUserinterfaceType.Options
                         '//Konfiguration des Dialogs angefordert
-                        ok = New QuaneVelUserInterfaceInformation("ctrlOptions")
+                        info = New QuaneVelUserInterfaceInformation("ctrlOptions")
                 End Select
             Catch ex2 As Exception
                 ex = ex2
@@ -418,7 +418,7 @@ Public Class clsPWUA
             If ex IsNot Nothing Then
                 result.SetAsCompleted(ex, False)
             Else
-                result.SetAsCompleted(ok, False)
+                result.SetAsCompleted(info, False)
             End If
             PWDebug.TraceOut()
         Catch ex As Exception

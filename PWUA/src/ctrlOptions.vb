@@ -54,7 +54,7 @@ Partial Class ctrlOptions
         'Set language
         m_Language.Update()
 
-        'Änderung am 20.01.2005, AV#99
+        'Änderung am 20.01.2005
         Wnd.BeginSetCaption( _
                clsGuid.GetGuid(False), _
                MainLanguage.GetString(sControlName, sControlName, "Benutzerverwaltung"), _
@@ -175,7 +175,7 @@ Partial Class ctrlOptions
                    QuaneVel.LocalMachineRegistryPath & "\Users", 1) _
              Then
 
-                Call modMessage.ShowMessage(CType(1003, Short), PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, "")
+                Call modMessage.ShowMessage(MSG_CHG_MACHINEREG_NOT_ALLOWED, PWID.Enumerations.QuaneVelEnumMessageTypes.vbCritical, 0, "")
                 bEnabled = False
             End If
 

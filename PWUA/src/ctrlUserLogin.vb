@@ -107,18 +107,18 @@ Public Class ctrlUserLogin
 #Region "Private Sub btOk_Click"
     Private Sub btOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btOk.Click
         Dim iUserRole As Long
-        Dim CheckThisOemService As Boolean
+        Dim decryptFailed As Boolean
         Dim sPassword As String
         iUserRole = GetComboItemData(cmbUser)
         ' Each role's password is kept under the key "Password" plus the role index, e.g.
         ' "Password4". Trim removes the leading space that Str puts before positive numbers.
         sPassword = CType(PWUtil5.clsRegistry.GetRegValue(Registry.LocalMachine, QuaneVel.LocalMachineRegistryPath, "Users", "Password" & Trim(Str(iUserRole)), ""), String)
         If sPassword <> "" Then
-            sPassword = modEncryption.Decrypt(sPassword, CheckThisOemService)
+            sPassword = modEncryption.Decrypt(sPassword, decryptFailed)
             ' Login is refused when the typed text differs from the decrypted password, and also
             ' when decryption flags an OemService password, even if the text matches.
-            If sPassword <> txtPassword.Text Or CheckThisOemService Then
-                modMessage.ShowMessage(1001, CType(64, PWID.Enumerations.QuaneVelEnumMessageTypes), 0, "")
+            If sPassword <> txtPassword.Text Or decryptFailed Then
+                modMessage.ShowMessage(MSG_INV_PASSWORD, PWID.Enumerations.QuaneVelEnumMessageTypes.Information, 0, "")
                 Exit Sub
             Else
                 ' Combo item data is the zero-based role index, and the role enum is one higher.
@@ -129,7 +129,7 @@ Public Class ctrlUserLogin
         Else
             ' A role with no stored password cannot log in at all. It gets the same message as a
             ' wrong password.
-            modMessage.ShowMessage(1001, CType(64, PWID.Enumerations.QuaneVelEnumMessageTypes), 0, "")
+            modMessage.ShowMessage(MSG_INV_PASSWORD, PWID.Enumerations.QuaneVelEnumMessageTypes.Information, 0, "")
             Exit Sub
         End If
 

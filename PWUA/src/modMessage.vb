@@ -13,7 +13,7 @@ Friend Module modMessage
         Dim id As Short
         Dim stmp As String
 
-        For id = 1000 To 2000
+        For id = MSG_START To 2000
             stmp = GetMessage(id)
             If Not stmp = "" Then
                 MainLanguage.GetString("Errors", LTrim(Str(id)), stmp)

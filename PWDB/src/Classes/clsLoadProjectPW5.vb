@@ -42,7 +42,7 @@ Namespace Classes
     ''' </summary>
     Protected Overrides Function OpenProjectDatabase(filename As String, ByRef exception As Exception) As Boolean
       Dim result As Boolean = False
-      Dim wndNodesLoaded As New List(Of clsPersistentDataItem)
+      Dim loadedNodes As New List(Of clsPersistentDataItem)
 
       Try
         Dim projectDb As clsPWDatabase = Nothing
@@ -51,7 +51,7 @@ Namespace Classes
         Dim pnode As clsPersistentDataItem = Nothing
         Dim strTitle = MainLanguage.GetString( _
           "clsLoadProject", "ProjectLoadNode", "Lade Knoten")
-        Dim strProjectFile As String = MainLanguage.GetString( _
+        Dim strValidateMsg As String = MainLanguage.GetString( _
          "clsLoadProject", "ProjectValidateFile", "Überprüfe Projektdatei")
 
 
@@ -71,7 +71,7 @@ Namespace Classes
 
         If result Then
           fPercent += 1
-          result = OnProgress(fPercent, strProjectFile, exception)
+          result = OnProgress(fPercent, strValidateMsg, exception)
         End If
 
         If result Then
@@ -112,8 +112,8 @@ Namespace Classes
           lstProjectNodes = projectDb.LoadNodes(Me.PWDB, QuaneVelEnumObjectTyp.Project, exception)
           For Each pnode In lstProjectNodes
             ' Skips duplicates so each node is removed only once during rollback.
-            If Not wndNodesLoaded.Contains(pnode) Then
-              wndNodesLoaded.Add(pnode)
+            If Not loadedNodes.Contains(pnode) Then
+              loadedNodes.Add(pnode)
             End If
           Next
           If Not exception Is Nothing Then
@@ -124,8 +124,8 @@ Namespace Classes
         If result Then
           lstPlantNodes = projectDb.LoadNodes(Me.PWDB, QuaneVelEnumObjectTyp.Plant, exception)
           For Each pnode In lstPlantNodes
-            If Not wndNodesLoaded.Contains(pnode) Then
-              wndNodesLoaded.Add(pnode)
+            If Not loadedNodes.Contains(pnode) Then
+              loadedNodes.Add(pnode)
             End If
           Next
           If Not exception Is Nothing Then
@@ -201,7 +201,7 @@ Namespace Classes
       ' Undoes a partial load so no half-built tree stays in memory.
       If Not result Then
         'remove all loaded nodes and reset database
-        For Each loadedNode As clsPersistentDataItem In wndNodesLoaded
+        For Each loadedNode As clsPersistentDataItem In loadedNodes
           Me.PWDB.RemovePersistentObject(loadedNode.Name)
         Next
         Me.PWDB.ResetPersistentData()

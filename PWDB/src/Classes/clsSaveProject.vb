@@ -65,7 +65,7 @@ Namespace Classes
           m_PWDB.OnBeforeSaveEvent()
           result = CreateProjectDatabase(wnd)
         Catch ex As Exception
-          Call ShowMessage(706, QuaneVelEnumMessageTypes.vbCritical, 0, ex.Message)
+          Call ShowMessage(MSG_SAVE_FAILED, QuaneVelEnumMessageTypes.vbCritical, 0, ex.Message)
           result = False
         End Try
 
@@ -76,7 +76,7 @@ Namespace Classes
         End Try
 
         If Not exception Is Nothing Then
-          Call DirectCast(m_Result, AsyncResultNoResult).SetAsCompleted(exception, False)
+          m_Result.SetAsCompleted(exception, False)
         Else
           m_Result.SetAsCompleted(result, False)
         End If

@@ -34,7 +34,7 @@ Namespace Classes.Data
             ' An existing file is required only when not creating; the lock check runs for new
             ' files as well.
             If Not newflag AndAlso Not File.Exists(filename) Then
-                e = New Exceptions.QuaneVelExceptionUserMessage(GetMessage(702, filename))
+                e = New Exceptions.QuaneVelExceptionUserMessage(GetMessage(MSG_FILE_NOT_FOUND, filename))
             ElseIf clsFile.IsFileLocked(filename) Then
                 Dim sw As New clsPerformanceTime
                 PWDebug.ShowData(0, "Open Database: " & filename & " Lock detected starting 2 second retry loop")
@@ -48,7 +48,7 @@ Namespace Classes.Data
                     End If
                 Loop While sw.TimeElapstMS < (2 * 1000)
                 If clsFile.IsFileLocked(filename) Then
-                    e = New Exceptions.QuaneVelExceptionUserMessage(GetMessage(703, filename))
+                    e = New Exceptions.QuaneVelExceptionUserMessage(GetMessage(MSG_FILE_LOCKED, filename))
                 End If
             End If
             If e Is Nothing Then
@@ -107,7 +107,7 @@ Namespace Classes.Data
                     ' builds; the root row is stored as "QUANEVEL_QUANEVEL".
                     m_DataRows.Add(DirectCast(dr("NODEID"), String) & "_" & DirectCast(dr("PARENTNODEID"), String), dr)
                 Catch ex As SQLiteException
-                    e = New Exceptions.QuaneVelExceptionUserMessage(GetMessage(701, ex.Message))
+                    e = New Exceptions.QuaneVelExceptionUserMessage(GetMessage(MSG_OPEN_DATABASE, ex.Message))
                 End Try
             End If
 
@@ -413,18 +413,18 @@ Namespace Classes.Data
         Private m_DeleteFlag As Boolean = False
 
 
-        Public Sub New(ByVal oledb As SQLiteConnection, ByVal name As String)
-            Me.New(oledb, name, "")
+        Public Sub New(ByVal connection As SQLiteConnection, ByVal name As String)
+            Me.New(connection, name, "")
         End Sub
 
-        Public Sub New(ByVal oledb As SQLiteConnection, ByVal name As String, ByVal sqlstr As String)
+        Public Sub New(ByVal connection As SQLiteConnection, ByVal name As String, ByVal sqlstr As String)
             Dim cmdb As SQLiteCommandBuilder
 
             m_DataSet = New DataSet
             If sqlstr = "" Then
-                m_Cmd = New SQLiteCommand("SELECT * FROM " & name, oledb)
+                m_Cmd = New SQLiteCommand("SELECT * FROM " & name, connection)
             Else
-                m_Cmd = New SQLiteCommand(sqlstr, oledb)
+                m_Cmd = New SQLiteCommand(sqlstr, connection)
             End If
 
             m_DataAdapter = New SQLiteDataAdapter(m_Cmd)
@@ -472,7 +472,7 @@ Namespace Classes.Data
 
         Private Sub DataAdapter_OnRowUpdate(ByVal sender As Object, ByVal e As System.Data.Common.RowUpdatedEventArgs)
 
-            ' Temporary workaround for Bug #2187138
+            ' Temporary workaround: the data provider does not report the new autoincrement id, so it is read back after the insert
             ' The problem is that the last autoincrement id of the database table is set to 0 for all inserts in the database table.
             ' The result is that only one row is inserted in a table with autoincrement, so all other inserts are droped.
             If m_DeleteFlag Then Exit Sub
@@ -562,7 +562,7 @@ Namespace Classes.Data
 
         Public Sub FetchDelete()
 
-            ' Temporary workaround for Bug #2187138
+            ' Temporary workaround
             ' The problems is that the last autoincrement id of the database table is set to 0 for all inserts in the database table.
             ' The result is that only one row is inserted in a table with autoincrement, so all other inserts are droped.
             m_DeleteFlag = True
