@@ -231,11 +231,11 @@ namespace PWTopologyScan
 
         // Each flag is set by comparing the numeric user role to its threshold. For example, role
         // 3 sets flags 0 to 2 and leaves flags 3 and 4 false.
-        m_UserFlags[0] = ((int)kernel.UserRole >= 1);
-       m_UserFlags[1] =  ((int)kernel.UserRole >= 2);
-       m_UserFlags[2] = ((int)kernel.UserRole >= 3);
-       m_UserFlags[3] = ((int)kernel.UserRole >= 4);
-       m_UserFlags[4] = ((int)kernel.UserRole >= 5);
+        m_UserFlags[0] = (kernel.UserRole >= QuaneVelEnumUserRole.Observer);
+       m_UserFlags[1] =  (kernel.UserRole >= QuaneVelEnumUserRole.Operator);
+       m_UserFlags[2] = (kernel.UserRole >= QuaneVelEnumUserRole.Maintenance);
+       m_UserFlags[3] = (kernel.UserRole >= QuaneVelEnumUserRole.Engineer);
+       m_UserFlags[4] = (kernel.UserRole >= QuaneVelEnumUserRole.Administrator);
 
        // Each of these three is true only when the machine value reads "YES" in any case.
        // ShowAllDevices defaults to off; the other two default to on.

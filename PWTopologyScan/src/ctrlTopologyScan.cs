@@ -830,20 +830,20 @@ namespace PWTopologyScan
                 // skips UI work in that case.
                 if ((this.IsDisposed == false) && (this.Disposing == false))
                 {
-                    bool ShowScanActive = false;
+                    bool ScanActiveShown = false;
 
                     EnableScanButtons(true);
 
                     // Shows the scan-active panel only if it is not already on screen, so a start
                     // from btStart_Click is not shown twice.
-                    ShowScanActive = (m_ActiveIssueCtrl != null);
+                    ScanActiveShown = (m_ActiveIssueCtrl != null);
 
-                    if (ShowScanActive == true)
+                    if (ScanActiveShown == true)
                     {
-                        ShowScanActive = m_ActiveIssueCtrl.Issue.IssueType == enumIssueType.ScanActive;
+                        ScanActiveShown = m_ActiveIssueCtrl.Issue.IssueType == enumIssueType.ScanActive;
                     }
                     
-                    if (ShowScanActive == false)
+                    if (ScanActiveShown == false)
                     {
                         ShowIssue(new clsIssueScanActive(m_ScanEngine));
                     }

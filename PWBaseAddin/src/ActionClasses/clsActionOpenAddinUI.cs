@@ -38,10 +38,10 @@ namespace PWBaseAddin.ActionClasses
         public clsActionOpenAddinUI(clsPWBaseAddin addin, string addinid, QuaneVelEnumUserinterfaceType typ, string typinfo, bool modal)
             : this(addin, (IQuaneVelAddinKernel)null, typ, typinfo, modal)
         {
-            var clllist = Addin.UIKernel.AddinCollection;
-            if (clllist != null)
+            var addins = Addin.UIKernel.AddinCollection;
+            if (addins != null)
             {
-                foreach (var item in clllist)
+                foreach (var item in addins)
                 {
                     // Ids are compared with ordinal string equality, so case must match exactly.
                     if (item.Id == addinid)

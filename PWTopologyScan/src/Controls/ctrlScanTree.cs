@@ -222,7 +222,7 @@ namespace PWTopologyScan.Controls
         {
             int nRow;
             Row row=null;
-            string DeviceName="";
+            string IssueText="";
             Image Icon = null;
 
             // A negative position means "append". OnSetScanEngine uses this for the initial fill.
@@ -264,17 +264,17 @@ namespace PWTopologyScan.Controls
             row[CCOL_ADDRESS] = node.DeviceAddress;
 
             // show issues+solutions
-            DeviceName = "";
+            IssueText = "";
             if (node.ScanState == enumTopologyNodeScanState.Issue)
             {
                 for (int nIssue = 0; nIssue < node.IssueList.Count; nIssue++)
                 {
                     // Issue titles are joined with "/", e.g. "A" and "B" give "A/B". The column
                     // stays empty unless the state is Issue.
-                    DeviceName = DeviceName + (DeviceName != "" ? "/" : "") + node.IssueList[nIssue].Title;
+                    IssueText = IssueText + (IssueText != "" ? "/" : "") + node.IssueList[nIssue].Title;
                 }
             }
-            row[CCOL_ISSUE] = DeviceName;
+            row[CCOL_ISSUE] = IssueText;
 
             // set icon
             if (node.NodeType == enumTopologyNodeType.ProjectChannel)
@@ -395,7 +395,7 @@ namespace PWTopologyScan.Controls
             int nColWidth = 0;
             Column colActive = null;
             int nIndex;
-            string sVisible = "";
+            string sWidth = "";
             bool bVisible = false;
 
             base.OnSetScanEngine();
@@ -440,51 +440,51 @@ namespace PWTopologyScan.Controls
             {
                 colActive = null;
                 sColName = clsStringUtil.NextString(ref sValue, "|", ref sPart, true);
-                sVisible = clsStringUtil.NextString(ref sValue, "|", ref sPart, true);
-                if (sVisible != "")
+                sWidth = clsStringUtil.NextString(ref sValue, "|", ref sPart, true);
+                if (sWidth != "")
                 {
                     try
                     {
-                        nColWidth = Convert.ToInt32(sVisible,10);
+                        nColWidth = Convert.ToInt32(sWidth,10);
                     }
                     catch
                     {
-                        sVisible = "";
+                        sWidth = "";
                     }
-                    if (sVisible != "")
+                    if (sWidth != "")
                     {
                         gridData.Cols[nIndex].Width = nColWidth;
                     }
                 }
-                if (sVisible != "")
+                if (sWidth != "")
                 {
                     if (gridData.Cols.IndexOf(sColName) < 0)
                     {
-                        sVisible = "";
+                        sWidth = "";
                     }
                     else
                     {
                         colActive = gridData.Cols[sColName];
                     }
                 }
-                string sTemp = clsStringUtil.NextString(ref sValue, "|", ref sPart, true);
-                // Only "1" or "0" is accepted as the visibility flag. Any other value clears sTemp
+                string sVisible = clsStringUtil.NextString(ref sValue, "|", ref sPart, true);
+                // Only "1" or "0" is accepted as the visibility flag. Any other value clears sVisible
                 // and ends the parsing loop below.
-                if (sTemp == "1")
+                if (sVisible == "1")
                 {
                     // The visibility flag is applied only when the whole triple is valid.
                     bVisible = true;
                 }
-                else if (sTemp == "0")
+                else if (sVisible == "0")
                 {
                     bVisible = false;
                 }
                 else
                 {
-                    sTemp = "";
+                    sVisible = "";
                 }
 
-                if ((sVisible != "") && (colActive != null) && (sTemp != ""))
+                if ((sWidth != "") && (colActive != null) && (sVisible != ""))
                 {
                     colActive.Move(nIndex);
                     colActive.Width = nColWidth;
@@ -579,8 +579,8 @@ namespace PWTopologyScan.Controls
             clsControlLanguageHelper Lang = Language;
             if (Lang != null)
             {
-                string STT = "";
-                string STerm = "";
+                string defaultCaption = "";
+                string colName = "";
                 m_ErrorStr = Lang.GetString("Error", "Error");
                 // localize grid header texts
                 for (int i = 0; i < m_HeaderToolTip.Length; i++)
@@ -589,41 +589,41 @@ namespace PWTopologyScan.Controls
                     {
                         case CCOL_ID_TAG:
                             m_HeaderToolTip[i] = "Device tag";
-                            STT = m_HeaderToolTip[i];
-                            STerm = CCOL_TAG;
+                            defaultCaption = m_HeaderToolTip[i];
+                            colName = CCOL_TAG;
                             break;
                         case CCOL_ID_STATE:
                             m_HeaderToolTip[i] = "Scan state";
                             // The State column has no default header caption, only a tooltip,
                             // unless the language provides text for it.
-                            STT = "";
-                            STerm = CCOL_STATE;
+                            defaultCaption = "";
+                            colName = CCOL_STATE;
                             break;
                         case CCOL_ID_ADDRESS:
                             m_HeaderToolTip[i] = "Address";
-                            STT = m_HeaderToolTip[i];
-                            STerm = CCOL_ADDRESS;
+                            defaultCaption = m_HeaderToolTip[i];
+                            colName = CCOL_ADDRESS;
                             break;
                         case CCOL_ID_DEVICEDTM:
                             m_HeaderToolTip[i] = "Device type (DTM)";
-                            STT = m_HeaderToolTip[i];
-                            STerm = CCOL_DEVICEDTM;
+                            defaultCaption = m_HeaderToolTip[i];
+                            colName = CCOL_DEVICEDTM;
                             break;
                         case CCOL_ID_ISSUE:
                             m_HeaderToolTip[i] = "Issue+Solution";
-                            STT = m_HeaderToolTip[i];
-                            STerm = CCOL_ISSUE;
+                            defaultCaption = m_HeaderToolTip[i];
+                            colName = CCOL_ISSUE;
                             break;
                         default:
-                            STerm = "";
+                            colName = "";
                             break;
                     }
-                    if (STerm != "")
+                    if (colName != "")
                     {
                         // Language keys are built from the column id, e.g. "HeaderTooltip2" and
                         // "gridData2" for the Address column.
                         m_HeaderToolTip[i] = Lang.GetString("HeaderTooltip" + i.ToString(), m_HeaderToolTip[i]);
-                        gridData[0, STerm] = Lang.GetString("gridData" + i.ToString(), STT);
+                        gridData[0, colName] = Lang.GetString("gridData" + i.ToString(), defaultCaption);
                     }
                 }
             }

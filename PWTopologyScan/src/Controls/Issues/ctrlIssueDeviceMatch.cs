@@ -194,7 +194,7 @@ namespace PWTopologyScan.Controls.Issues
 							// because its identification values are not compared at all.
 							if (cmatch.SupportLevel == enumSupportLevel.UserAdded)
 							{
-								gridSemantic.SetCellImage(idx + 1, gridSemantic.Cols[CCOL_SEMANTICID].Index, imgLstSemantic.Images[0]);
+								gridSemantic.SetCellImage(idx + 1, gridSemantic.Cols[CCOL_SEMANTICID].Index, imgLstSemantic.Images[(int)enumICONTYPE.INFO]);
 							}
 							else
 							{
@@ -307,7 +307,7 @@ namespace PWTopologyScan.Controls.Issues
 				{
 					IQuaneVelCatalogueNode node = null;
 					AsyncActionHelper.ShowModalWindow(Addin.UIKernel, m_CatalogueAddin,
-																	default(QuaneVelEnumUserinterfaceType),
+																	QuaneVelEnumUserinterfaceType.None,
 											"####ADDDEVICETOPOLOGYSCAN####");
 					node = Addin.UIKernel.QuaneVelKernel.SelectedCatalogueNode;
 					if (node != null)

@@ -105,7 +105,7 @@ namespace PWBaseAddin.TopologyScan.Classes
                         enumSupportLevel supplevel;
                         clsSemanticIdList semlist2 = null;
                         clsCatalogueMatch catmatch;
-                        String custom;
+                        String supportlevelstr;
 
                         elem_node = xmlfile.GetFirstChildElement(elem_root);
                         while (elem_node != null)
@@ -119,12 +119,12 @@ namespace PWBaseAddin.TopologyScan.Classes
                                 // The support level is stored as the integer value of the enum; an
                                 // empty or non-numeric value falls back to UserAdded. A number
                                 // outside the enum is still cast without a check.
-                                custom = xmlfile.GetInformationByElement(elem1, "supportlevel", "");
-                                if (custom != "")
+                                supportlevelstr = xmlfile.GetInformationByElement(elem1, "supportlevel", "");
+                                if (supportlevelstr != "")
                                 {
                                     try
                                     {
-                                        supplevel = (enumSupportLevel)Convert.ToInt32(custom);
+                                        supplevel = (enumSupportLevel)Convert.ToInt32(supportlevelstr);
                                     }
                                     catch
                                     {

@@ -16,10 +16,10 @@ namespace PWBaseAddin.TopologyScan.Classes
         /// </summary>
         public static string GetString(clsPWBaseAddin addin, PWBaseAddin.TopologyScan.Interfaces.enumLanguageId langid)
         {
-            TopologyScan.Interfaces.IAddinTopologyExtension topskn = addin as TopologyScan.Interfaces.IAddinTopologyExtension;
-            if (topskn != null)
+            TopologyScan.Interfaces.IAddinTopologyExtension topoext = addin as TopologyScan.Interfaces.IAddinTopologyExtension;
+            if (topoext != null)
             {
-                return topskn.GetString(langid);
+                return topoext.GetString(langid);
             }
 
             return langid.ToString();
@@ -28,16 +28,16 @@ namespace PWBaseAddin.TopologyScan.Classes
         public static PWID.Enumerations.QuaneVelEnumMessageReturn ShowMessage(clsPWBaseAddin addin, PWBaseAddin.TopologyScan.Interfaces.enumLanguageId langid, PWID.Enumerations.QuaneVelEnumMessageTypes buttons, string fstr)
         {
             string ltitle = "QuaneVel";
-            string teststr;
+            string message;
 
             // The localized text is taken as a template for fstr first and then formatted; the
             // exact placeholder syntax is defined by clsStringUtil.
-            teststr = GetString(addin, langid);
-            teststr = clsStringUtil.FillString(teststr, fstr);
-            teststr = clsStringUtil.FormatString(teststr);
+            message = GetString(addin, langid);
+            message = clsStringUtil.FillString(message, fstr);
+            message = clsStringUtil.FormatString(message);
 
             // No descriptor is passed, so the box is not tied to any device.
-            return AsyncActionHelper.ShowMessageBox(addin.UIKernel, (IQuaneVelDescriptor)null, teststr, ltitle, buttons);
+            return AsyncActionHelper.ShowMessageBox(addin.UIKernel, null, message, ltitle, buttons);
         }
     }
 

@@ -69,15 +69,15 @@ namespace PWBaseAddin.TopologyScan.Classes
 
           if (col != null)
           {
-            PWID.Interfaces.IQuaneVelProjectNode add = null;
+            PWID.Interfaces.IQuaneVelProjectNode prjnode = null;
 
             for (int i = 0; i < col.Count; i++)
             {
-              add = col[i];
+              prjnode = col[i];
 
               // Nur Knoten hinzufügen, die nicht als Unterknoten anderer Knoten zu finden sind
-              if (add.Parents.Count == 0)
-                AddPWNode(null, add, true, 1);
+              if (prjnode.Parents.Count == 0)
+                AddPWNode(null, prjnode, true, 1);
             }
           }
         }
@@ -361,15 +361,15 @@ namespace PWBaseAddin.TopologyScan.Classes
         {
 
           clsMsgBoxData data = new clsMsgBoxData(e.Message, e.MsgReturn, e.Title, e.Typ);
-          clsMsgBoxData get = cln.GetMessage(data);
+          clsMsgBoxData stored = cln.GetMessage(data);
 
           // Die Rückgabe wird immer aus den gespeicherten Daten geholt, damit das mehrmalige Erscheinen einer Meldung
           // unterdrückt wird.
-          if (get != null)
+          if (stored != null)
           {
             // A stored reply for the same message is returned without showing the dialog. A new
             // message is recorded as an issue of the node instead.
-            e.MsgReturn = get.MessageReturn;
+            e.MsgReturn = stored.MessageReturn;
           }
           else
           {

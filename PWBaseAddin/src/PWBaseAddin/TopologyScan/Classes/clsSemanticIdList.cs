@@ -295,7 +295,7 @@ namespace PWBaseAddin.TopologyScan.Classes
       XmlDocument MyDocument = new XmlDocument();
       XmlAttribute attribute = null;
       bool idvaluesflag = false;
-      string value = "";
+      string elementname = "";
       bool valueflag = false;
       
       // The root is built with a literal "xmlns:ident" attribute, and the ident prefix on children
@@ -321,10 +321,10 @@ namespace PWBaseAddin.TopologyScan.Classes
           if (valueflag)
           {
             if (src.SemanticId != enumSemanticId.Undefined)
-              value = src.SemanticId.ToString();
+              elementname = src.SemanticId.ToString();
             else
-              value = src.SemanticName;
-            element = MyDocument.CreateElement(value);
+              elementname = src.SemanticName;
+            element = MyDocument.CreateElement(elementname);
             rootelement.AppendChild(element);
             attribute = MyDocument.CreateAttribute("ident", "protocolSpecificName", "x-schema:DTMIdentSchema.xml");
             if (src.NotAppliccable)
@@ -439,8 +439,8 @@ namespace PWBaseAddin.TopologyScan.Classes
 
       // Implicit entries from the protocol description use their semantic id as both name and
       // semantic name.
-      List<clsSemanticIdDescription> Fdt12ImplicitList = m_SemanticIdDescList.GetFDT2ImplicitSemanticIdList();
-      foreach (clsSemanticIdDescription SemanticIdDescr in Fdt12ImplicitList)
+      List<clsSemanticIdDescription> Fdt2ImplicitList = m_SemanticIdDescList.GetFDT2ImplicitSemanticIdList();
+      foreach (clsSemanticIdDescription SemanticIdDescr in Fdt2ImplicitList)
         SetData(SemanticIdDescr.Fdt12SemanticId, SemanticIdDescr.Fdt12SemanticId, SemanticIdDescr.IdValuesFlag, SemanticIdDescr.Value, null, "", false, false);
 
       FdtList<DeviceIdentValue<string>> ProtocolProperties = null;
@@ -481,8 +481,8 @@ namespace PWBaseAddin.TopologyScan.Classes
       // same entry again.
       SetData(scaninfo.ManufacturerId, "IdManufacturer", false);
 
-      List<clsSemanticIdDescription> Fdt12ImplicitList = m_SemanticIdDescList.GetFDT2ImplicitSemanticIdList();
-      foreach (clsSemanticIdDescription SemanticIdDescr in Fdt12ImplicitList)
+      List<clsSemanticIdDescription> Fdt2ImplicitList = m_SemanticIdDescList.GetFDT2ImplicitSemanticIdList();
+      foreach (clsSemanticIdDescription SemanticIdDescr in Fdt2ImplicitList)
         SetData(SemanticIdDescr.Fdt12SemanticId, SemanticIdDescr.Fdt12SemanticId, SemanticIdDescr.IdValuesFlag, SemanticIdDescr.Value, null, "", false, false);
      
       foreach (clsSemanticId SemanticId in m_List)

@@ -522,7 +522,7 @@ namespace PWBaseAddin.TopologyScan.Classes
                                 }
                                 else if (node.Children.Count == 1)
                                 {
-                                    IQuaneVelProjectNode childnode = (IQuaneVelProjectNode) node.Children [0];
+                                    IQuaneVelProjectNode childnode = node.Children [0];
 
                                     m_NodeType = enumTopologyNodeType.ProjectGateway;
 
@@ -538,7 +538,7 @@ namespace PWBaseAddin.TopologyScan.Classes
                                     if (addchannelflag)
                                     {
                                         for (int i = 0; i < node.Children.Count; i++)
-                                            m_ScanEngine.AddNode (this, new clsTopologyNode (m_Addin, m_ScanEngine, (IQuaneVelProjectNode) node.Children [i], this, m_TreeLevel + 1));
+                                            m_ScanEngine.AddNode (this, new clsTopologyNode (m_Addin, m_ScanEngine, node.Children [i], this, m_TreeLevel + 1));
                                     }
                                 }
                                 break;
@@ -592,7 +592,7 @@ namespace PWBaseAddin.TopologyScan.Classes
 			// A channel node has no driver object of its own, so the scan goes through the parent
 			// device's project node.
 			if (m_NodeType == enumTopologyNodeType.ProjectChannel)
-				projnode = ((clsTopologyNode) m_Parent).ProjectNode;
+				projnode = m_Parent.ProjectNode;
 			else
 				projnode = m_ProjectNode;
  
@@ -676,7 +676,7 @@ namespace PWBaseAddin.TopologyScan.Classes
 
 					for (int i = 0; i < m_ProjectNode .Children.Count; i++)
 					{
-						node = m_ScanEngine.GetNode ((IQuaneVelProjectNode) m_ProjectNode .Children [i]);
+						node = m_ScanEngine.GetNode (m_ProjectNode .Children [i]);
 						if (node != null)
 						{
 							enabled = node .ScanState == enumTopologyNodeScanState.NotScanned;

@@ -210,7 +210,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             semid = m_SemanticIdList.GetItem(enumSemanticId.IdAddress);
             if (semid != null) {
                 if (semid.Value != "") {
-                    bool setAddressError = false;
+                    bool finished = false;
 
                     if (m_ParentProjectNode != null) {
                         // When the scan supplies a structured address, it is sent through the
@@ -218,17 +218,17 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         // device list XML for the parent channel.
                         if (m_SemanticIdList.DeviceAddress != null) {
                             IQuaneVelProjectNode parent = null;
-                            string str1 = "";
+                            string masterName = "";
 
                             // For a gateway the channel name is the gateway's own caption and the
                             // DTM is its first parent; otherwise the first child's caption names
                             // the channel and the parent is the DTM. Both indexes assume at least
                             // one entry.
                             if (m_ParentProjectNode.NodeTyp == QuaneVelEnumProjectNodeTyp.Gateway) {
-                                str1 = m_ParentProjectNode.Caption;
+                                masterName = m_ParentProjectNode.Caption;
                                 parent = m_ParentProjectNode.Parents[0];
                             } else {
-                                str1 = m_ParentProjectNode.Children[0].Caption;
+                                masterName = m_ParentProjectNode.Children[0].Caption;
                                 parent = m_ParentProjectNode;
                             }
 
@@ -266,14 +266,14 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                             str = semid.Value;
 
                             IQuaneVelProjectNode deviceparent = null;
-                            string str1 = "";
+                            string masterName = "";
                             object obj = null;
 
                             if (m_ParentProjectNode.NodeTyp == QuaneVelEnumProjectNodeTyp.Gateway) {
-                                str1 = m_ParentProjectNode.Caption;
+                                masterName = m_ParentProjectNode.Caption;
                                 deviceparent = m_ParentProjectNode.Parents[0];
                             } else {
-                                str1 = m_ParentProjectNode.Children[0].Caption;
+                                masterName = m_ParentProjectNode.Children[0].Caption;
                                 deviceparent = m_ParentProjectNode;
                             }
 
@@ -307,7 +307,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                                 // Removes the first path segment, leaving the
                                                 // channel name to compare with the caption.
                                                 clsStringUtil.NextString(ref path, "/", ref tmp, true);
-                                                if (path == str1) {
+                                                if (path == masterName) {
                                                     subtopo = archannel as IFdtChannelSubTopology2;
 
                                                     break;
@@ -323,7 +323,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                             // Set once the channel is found, so the fallback
                                             // through device parameters is skipped even when the
                                             // result is not ok.
-                                            setAddressError = true;
+                                            finished = true;
 
                                             list = "<?xml version=\"1.0\" encoding=\"UTF-8\"?>\n" +
                                                    "<FDT xmlns=\"x-schema:DTMDeviceListSchema.xml\" xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\">\n" +
@@ -373,7 +373,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
  
                     // Fallback: writes the address into the device's own FDT parameters, trying
                     // MasterSlaveBus busAddress first, then SlaveAddress slaveAddress.
-                    if (!setAddressError) {
+                    if (!finished) {
                         string guid;
                         IAsyncResult result;
                         object obj;

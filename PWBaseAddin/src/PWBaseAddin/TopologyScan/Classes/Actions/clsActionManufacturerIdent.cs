@@ -500,7 +500,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
       switch (newstate)
       {
         case enumActionState.DONESUCCESS:
-          int LeaveLoop                                             = 0;
+          int fullmatchcount                                        = 0;
           baseAction.StateChanged                                   -= new clsBaseAction.DelgateStateChangedEvent(RemoveDevice_StateChanged);
           baseAction.Dispose();
 
@@ -511,12 +511,12 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             catalogmatch.CalculateMatchValue(m_IdentNode.SemanticIdList);
             if (catalogmatch.MatchValue >= 100)
             {
-              LeaveLoop++;
+              fullmatchcount++;
             }
           }
           
           // if there is only one item with 100% matchval, we can clear the list, otherwise remove the head of the list
-          if (LeaveLoop == 1)
+          if (fullmatchcount == 1)
           {
             // Clearing the list means no further candidate is added, so the action finishes after
             // this removal.

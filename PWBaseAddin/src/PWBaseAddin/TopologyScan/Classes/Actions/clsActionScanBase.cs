@@ -383,7 +383,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
         {
             // Resets the per-run results so a restarted action does not carry devices or protocol
             // progress over from an earlier run.
-            bool closeConnectNode = false;
+            bool alreadyConnected = false;
 
             m_ScanList = new List<clsSemanticIdList>();
             m_CurrentProtocolIndex = 0;
@@ -397,13 +397,13 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             // already connected at scan start.
             if (m_Node.NodeType != enumTopologyNodeType.ProjectChannel)
             {
-                closeConnectNode = m_Node.InitialConnected;
+                alreadyConnected = m_Node.InitialConnected;
             }
 
             // On a skip, SkipState adds CSCANINCR (25) to the progress. That equals the 15 a
             // Connect step would add plus the 10 its StateDone adds, so the progress bar keeps the
             // same scale.
-            if (closeConnectNode)
+            if (alreadyConnected)
             {
                 SkipState();
                 SetScanState(enumScanState.Scan);
@@ -716,7 +716,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                         {
                             if (!identsuccess)
                             {
-                                string ex = null;
+                                string reason = null;
                                 // A placeholder node one level below the scanned node carries the
                                 // match issue, so the user can choose a device by hand.
                                 clsTopologyNode node = new clsTopologyNode(Addin,
@@ -731,13 +731,13 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                 // match gives an issue with no reason text.
                                 if (newstate != enumActionState.DONESUCCESS)
                                 {
-                                    ex = clsHelper.GetString(m_Addin, enumLanguageId.ScanHardwareIdentError);
+                                    reason = clsHelper.GetString(m_Addin, enumLanguageId.ScanHardwareIdentError);
                                     if (action.Exception != null)
                                     {
                                         node.AddErrorLogEntry(enumErrorLogClass.ScanError, action.Exception.Message);
                                     }
                                 }
-                                AddMatchIssue(node, ex, m_IdentList[0].FullList, m_IdentList[0].SemanticIdList);
+                                AddMatchIssue(node, reason, m_IdentList[0].FullList, m_IdentList[0].SemanticIdList);
                             }
 
                             // The queue head is removed before StateMachine runs again, so the
@@ -974,7 +974,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 //
                 foreach (clsSemanticIdList idlist in m_ScanList)
                 {
-                    clsTopologyNode node5 = null;
+                    clsTopologyNode placeholdernode = null;
                     List<clsCatalogueMatch> cataloguelist = null;
                     List<clsCatalogueMatch> hwidents = null;
                     bool add = false;
@@ -1206,14 +1206,14 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                             if (devassign == null)
                             {
                                 // no device found at all
-                                node5 = new clsTopologyNode(Addin,
+                                placeholdernode = new clsTopologyNode(Addin,
                                                             node.ScanEngine,
                                                             enumTopologyNodeType.ScanPlaceholder,
                                                             node,
                                                             node.TreeLevel + 1,
                                                             idlist);
 
-                                AddMatchIssue(node5, "", fulllist, idlist);
+                                AddMatchIssue(placeholdernode, "", fulllist, idlist);
                             }
                         }
                     }

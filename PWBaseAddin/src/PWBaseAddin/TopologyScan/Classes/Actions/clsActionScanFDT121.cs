@@ -166,7 +166,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             scanresponse.XmlStream = response;
 
             // Extract all single ScanIdentification nodes
-            scanIdentificationElem = (System.Xml.XmlElement)scanresponse.GetFirstElement("x:FDT/x:ScanIdentifications", null);
+            scanIdentificationElem = scanresponse.GetFirstElement("x:FDT/x:ScanIdentifications", null);
             if (scanIdentificationElem != null)
             {
                 System.Xml.XmlElement childNode = null;
