@@ -79,7 +79,7 @@ Public Class clsAddin
             Dim ret As PWID.Classes.QuaneVelUserInterfaceInformation = Nothing
             ' The catalogue (no typinfo) and its three dialogs are the one control; it reads its
             ' mode from the typinfo. There is no about or information window.
-            Select Case CStr(actionParam.Result2)
+            Select Case actionParam.Result2
                 Case "", CUIADDDEVICE, CUIADDDEVICETOPOLOGYSCAN, CUICATALOGUEADMIN
                     If actionParam.Result1 <> QuaneVelEnumUserinterfaceType.About AndAlso actionParam.Result1 <> QuaneVelEnumUserinterfaceType.Information Then
                         ret = New QuaneVelUserInterfaceInformation("ctrlDeviceCatalogue")
@@ -259,7 +259,7 @@ Public Class clsAddin
             Dim AsyncResult As AsyncResult(Of String) = CType(actionParam.AsyncResult, AsyncResult(Of String))
 
             Try
-                Dim typinfo As String = CStr(actionParam.Result2)
+                Dim typinfo As String = actionParam.Result2
                 Dim refid As String = ""
                 Select Case typinfo
                     Case CUICATALOGUEADMIN, CUIADDDEVICE

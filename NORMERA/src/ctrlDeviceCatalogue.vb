@@ -77,7 +77,7 @@ Public Class ctrlDeviceCatalogue
     Dim m_DeviceStr As String
     Dim m_GatewayStr As String
     Dim m_NoDevicesStr As String
-    Dim m_TypeDescriptionStr(7) As String
+    Dim m_TypeDescriptionStr(CTYPE_ROOT) As String
     Dim m_Source As clsAddin
     Dim m_PWBO As PWID.Interfaces.IQuaneVelKernel
     Dim m_Language As PWUtil5.clsControlLanguageHelper
@@ -354,18 +354,18 @@ Public Class ctrlDeviceCatalogue
     ''' afterwards where it still exists.
     ''' </summary>
     Private Sub RefreshCatalogue(ByVal forcereload As Boolean)
-        Dim idx As Integer
-        Dim compcnt As Integer
+        Dim driverCount As Integer
+        Dim deviceCount As Integer
         Dim group As Boolean
         Dim grouppath As String
         Dim sourceI As Integer
         Dim destinationI As Integer
         Dim image As System.Drawing.Image
-        Dim areg As PWUtil5.clsCollection
-        Dim breg As PWUtil5.clsCollection
-        Dim creg As PWUtil5.clsCollection
+        Dim seenKeys As PWUtil5.clsCollection
+        Dim vendorGroups As PWUtil5.clsCollection
+        Dim vendorProtocols As PWUtil5.clsCollection
         Dim dreg As PWUtil5.clsCollection
-        Dim newid As Integer
+        Dim gatewayCount As Integer
         Dim vendorname As String
         Dim vendorimagefile As String
         Dim catcoll As List(Of clsCatalogueItem)
@@ -407,7 +407,7 @@ Public Class ctrlDeviceCatalogue
 
                     m_CatList = New List(Of clsCatalogueItem)
                     For Each catnode In m_PWBO.Catalogue.Collection
-                        m_CatList.Add(New clsCatalogueItem(CType(catnode, IQuaneVelCatalogueNode)))
+                        m_CatList.Add(New clsCatalogueItem(catnode))
                         If m_Mode = enumCtrlMode.Catalogue Then
                             AddHandler catnode.SetVisibleEvent, AddressOf CatalogueNode_OnVisible
                         End If
@@ -479,9 +479,9 @@ Public Class ctrlDeviceCatalogue
                 End With
 
                 With rootNode.Nodes
-                    compcnt = 0
-                    idx = 0
-                    newid = 0
+                    deviceCount = 0
+                    driverCount = 0
+                    gatewayCount = 0
                     For Each item In catcoll
                         catnode = item.Node
                         excludenode = catnode.PrivateNode
@@ -491,24 +491,24 @@ Public Class ctrlDeviceCatalogue
                         If Not excludenode And (catnode.Visible Or optshow) Then
                             If catnode.RequiredProtocols.Count > 0 Then
                                 If catnode.SupportedProtocols.Count > 0 Then
-                                    newid = newid + 1
+                                    gatewayCount = gatewayCount + 1
                                 Else
-                                    compcnt = compcnt + 1
+                                    deviceCount = deviceCount + 1
                                 End If
                             Else
                                 If catnode.SupportedProtocols.Count > 0 Then
-                                    idx = idx + 1
+                                    driverCount = driverCount + 1
                                 End If
                             End If
                             ' Only whether each class exists matters, so the scan stops once all
                             ' three have been seen.
-                            If idx > 0 And compcnt > 0 And newid > 0 Then
+                            If driverCount > 0 And deviceCount > 0 And gatewayCount > 0 Then
                                 Exit For
                             End If
                         End If
                     Next
 
-                    If idx > 0 Then
+                    If driverCount > 0 Then
                         groupNode = .Add(m_DriverStr)
                         With groupNode
                             .ImageIndex = CINTERFACE
@@ -518,7 +518,7 @@ Public Class ctrlDeviceCatalogue
 
                     End If
 
-                    If newid > 0 Then
+                    If gatewayCount > 0 Then
                         groupNode = .Add(m_GatewayStr)
                         With groupNode
                             .ImageIndex = CGATEWAY
@@ -527,7 +527,7 @@ Public Class ctrlDeviceCatalogue
                         End With
                     End If
 
-                    If compcnt > 0 Then
+                    If deviceCount > 0 Then
                         groupNode = .Add(m_DeviceStr)
                         With groupNode
                             .ImageIndex = CDEVICE
@@ -548,7 +548,7 @@ Public Class ctrlDeviceCatalogue
             Me.treeCompany.SuspendLayout()
             With Me.treeCompany.Nodes
                 .Clear()
-                areg = New PWUtil5.clsCollection
+                seenKeys = New PWUtil5.clsCollection
                 rootNode = .Add(Me.m_AllDevicesStr)
                 With rootNode
                     .ImageIndex = CROOT
@@ -561,8 +561,8 @@ Public Class ctrlDeviceCatalogue
                         excludenode = compomentnode.PrivateNode
                         If Not excludenode And (compomentnode.Visible Or optshow) Then
                             ' Only the first visible item of a vendor builds that vendor's node.
-                            ' This relies on Add returning True only for a key not yet in areg.
-                            group = areg.Add(compomentnode.Vendor, compomentnode.Vendor, Nothing, Nothing)
+                            ' This relies on Add returning True only for a key not yet in seenKeys.
+                            group = seenKeys.Add(compomentnode.Vendor, compomentnode.Vendor, Nothing, Nothing)
                             If group Then
                                 vendorname = compomentnode.Vendor
                                 groupNode = .Add(vendorname)
@@ -576,10 +576,10 @@ Public Class ctrlDeviceCatalogue
                                         imgTree.Images.Add(image)
                                         sourceI = imgTree.Images.Count - 1
                                     Catch ex As Exception
-                                        sourceI = 5
+                                        sourceI = CQUANEVEL
                                     End Try
                                 Else
-                                    sourceI = 5
+                                    sourceI = CQUANEVEL
                                 End If
 
                                 With groupNode
@@ -590,50 +590,50 @@ Public Class ctrlDeviceCatalogue
 
                                 compNode = groupNode
 
-                                breg = New PWUtil5.clsCollection
-                                creg = New PWUtil5.clsCollection
+                                vendorGroups = New PWUtil5.clsCollection
+                                vendorProtocols = New PWUtil5.clsCollection
 
-                                compcnt = 0
-                                idx = 0
-                                newid = 0
+                                deviceCount = 0
+                                driverCount = 0
+                                gatewayCount = 0
 
                                 ' Starting at nodecount is enough: this is the first item of this
                                 ' vendor, so no earlier item can carry the same vendor.
                                 For sourceI = nodecount To catcoll.Count - 1
                                     compomentnode = catcoll.Item(sourceI).Node
                                     If compomentnode.Vendor = vendorname Then
-                                        breg.Add(compomentnode.Group, compomentnode.Group, Nothing, Nothing)
+                                        vendorGroups.Add(compomentnode.Group, compomentnode.Group, Nothing, Nothing)
                                         dreg = New PWUtil5.clsCollection
                                         protocols = compomentnode.RequiredProtocols
                                         For destinationI = 0 To protocols.Count - 1
                                             idfull = protocols.Item(destinationI).Name
-                                            creg.Add(protocols.Item(destinationI), idfull, Nothing, Nothing)
+                                            vendorProtocols.Add(protocols.Item(destinationI), idfull, Nothing, Nothing)
                                         Next
                                         protocols = compomentnode.SupportedProtocols
                                         For destinationI = 0 To protocols.Count - 1
                                             idfull = protocols.Item(destinationI).Name
-                                            creg.Add(protocols.Item(destinationI), idfull, Nothing, Nothing)
+                                            vendorProtocols.Add(protocols.Item(destinationI), idfull, Nothing, Nothing)
                                         Next
 
                                         If compomentnode.RequiredProtocols.Count > 0 Then
                                             If compomentnode.SupportedProtocols.Count > 0 Then
-                                                newid = newid + 1
+                                                gatewayCount = gatewayCount + 1
                                             Else
-                                                compcnt = compcnt + 1
+                                                deviceCount = deviceCount + 1
                                             End If
                                         Else
                                             If compomentnode.SupportedProtocols.Count > 0 Then
-                                                idx = idx + 1
+                                                driverCount = driverCount + 1
                                             End If
                                         End If
 
-                                        If idx > 0 And compcnt > 0 And newid > 0 Then
+                                        If driverCount > 0 And deviceCount > 0 And gatewayCount > 0 Then
                                             Exit For
                                         End If
                                     End If
                                 Next
                                 With compNode.Nodes
-                                    If idx > 0 Then
+                                    If driverCount > 0 Then
                                         groupNode = .Add(m_DriverStr)
                                         With groupNode
                                             .ImageIndex = CINTERFACE
@@ -642,7 +642,7 @@ Public Class ctrlDeviceCatalogue
                                         End With
                                     End If
 
-                                    If newid > 0 Then
+                                    If gatewayCount > 0 Then
                                         groupNode = .Add(m_GatewayStr)
                                         With groupNode
                                             .ImageIndex = CGATEWAY
@@ -651,7 +651,7 @@ Public Class ctrlDeviceCatalogue
                                         End With
                                     End If
 
-                                    If compcnt > 0 Then
+                                    If deviceCount > 0 Then
                                         groupNode = .Add(m_DeviceStr)
                                         With groupNode
                                             .ImageIndex = CDEVICE
@@ -675,7 +675,7 @@ Public Class ctrlDeviceCatalogue
             Me.treeProtocoll.SuspendLayout()
             With Me.treeProtocoll.Nodes
                 .Clear()
-                areg = New PWUtil5.clsCollection
+                seenKeys = New PWUtil5.clsCollection
                 rootNode = .Add(Me.m_AllDevicesStr)
                 With rootNode
                     .ImageIndex = CROOT
@@ -690,11 +690,11 @@ Public Class ctrlDeviceCatalogue
                         excludenode = compomentnode.PrivateNode
                         If Not excludenode And (compomentnode.Visible Or optshow) Then
                             For Each protocol In compomentnode.RequiredProtocols
-                                areg.Add(protocol, protocol.Id, Nothing, Nothing)
+                                seenKeys.Add(protocol, protocol.Id, Nothing, Nothing)
                             Next
 
                             For Each protocol In compomentnode.SupportedProtocols
-                                areg.Add(protocol, protocol.Id, Nothing, Nothing)
+                                seenKeys.Add(protocol, protocol.Id, Nothing, Nothing)
                             Next
                         End If
                     Next
@@ -704,8 +704,8 @@ Public Class ctrlDeviceCatalogue
                     ' on. The collection is replaced on every rebuild.
                     Me.m_ColProt = New PWUtil5.clsCollection
 
-                    For nodecount = 1 To areg.Count
-                        protocol = CType(areg.Item(nodecount, Nothing), QuaneVelProtocol)
+                    For nodecount = 1 To seenKeys.Count
+                        protocol = CType(seenKeys.Item(nodecount, Nothing), QuaneVelProtocol)
                         m_ColProt.Add(protocol.Name, protocol.Id, Nothing, Nothing)
                         groupNode = .Add(protocol.Name)
                         With groupNode
@@ -716,9 +716,9 @@ Public Class ctrlDeviceCatalogue
 
                         compNode = groupNode
 
-                        compcnt = 0
-                        idx = 0
-                        newid = 0
+                        deviceCount = 0
+                        driverCount = 0
+                        gatewayCount = 0
 
                         ' Counts per protocol. An item that requires it is a gateway if it
                         ' supports any protocol, otherwise a device. An item that only supports it
@@ -735,9 +735,9 @@ Public Class ctrlDeviceCatalogue
 
                             If excludenode Then
                                 If compomentnode.SupportedProtocols.Count > 0 Then
-                                    newid = newid + 1
+                                    gatewayCount = gatewayCount + 1
                                 Else
-                                    compcnt = compcnt + 1
+                                    deviceCount = deviceCount + 1
                                 End If
                             End If
 
@@ -747,9 +747,9 @@ Public Class ctrlDeviceCatalogue
                                 For sourceI = 0 To compomentnode.SupportedProtocols.Count - 1
                                     If protocol.Id = compomentnode.SupportedProtocols(sourceI).Id Then
                                         If compomentnode.RequiredProtocols.Count > 0 Then
-                                            newid = newid + 1
+                                            gatewayCount = gatewayCount + 1
                                         Else
-                                            idx = idx + 1
+                                            driverCount = driverCount + 1
                                         End If
                                         Exit For
                                     End If
@@ -757,7 +757,7 @@ Public Class ctrlDeviceCatalogue
                             End If
                         Next
                         With compNode.Nodes
-                            If idx > 0 Then
+                            If driverCount > 0 Then
                                 groupNode = .Add(m_DriverStr)
                                 With groupNode
                                     .ImageIndex = CINTERFACE
@@ -766,7 +766,7 @@ Public Class ctrlDeviceCatalogue
                                 End With
                             End If
 
-                            If newid > 0 Then
+                            If gatewayCount > 0 Then
                                 groupNode = .Add(m_GatewayStr)
                                 With groupNode
                                     .ImageIndex = CGATEWAY
@@ -775,7 +775,7 @@ Public Class ctrlDeviceCatalogue
                                 End With
                             End If
 
-                            If compcnt > 0 Then
+                            If deviceCount > 0 Then
                                 groupNode = .Add(m_DeviceStr)
                                 With groupNode
                                     .ImageIndex = CDEVICE
@@ -797,7 +797,7 @@ Public Class ctrlDeviceCatalogue
             Me.treeGroup.SuspendLayout()
             With Me.treeGroup.Nodes
                 .Clear()
-                areg = New PWUtil5.clsCollection
+                seenKeys = New PWUtil5.clsCollection
                 rootNode = .Add(Me.m_AllDevicesStr)
                 With rootNode
                     .ImageIndex = CROOT
@@ -810,7 +810,7 @@ Public Class ctrlDeviceCatalogue
                         compomentnode = item.Node
                         excludenode = compomentnode.PrivateNode
                         If Not excludenode And (compomentnode.Visible Or optshow) Then
-                            group = areg.Add(compomentnode.Group, compomentnode.Group, Nothing, Nothing)
+                            group = seenKeys.Add(compomentnode.Group, compomentnode.Group, Nothing, Nothing)
                             If group Then
                                 grouppath = compomentnode.Group
                                 groupNode = .Add(grouppath)
@@ -820,31 +820,31 @@ Public Class ctrlDeviceCatalogue
                                     .Tag = CTYPE_GROUP
                                 End With
                                 compNode = groupNode
-                                compcnt = 0
-                                idx = 0
-                                newid = 0
+                                deviceCount = 0
+                                driverCount = 0
+                                gatewayCount = 0
                                 For sourceI = 0 To catcoll.Count - 1
                                     compomentnode = catcoll.Item(sourceI).Node
                                     If compomentnode.Group = grouppath Then
                                         If compomentnode.RequiredProtocols.Count > 0 Then
                                             If compomentnode.SupportedProtocols.Count > 0 Then
-                                                newid = newid + 1
+                                                gatewayCount = gatewayCount + 1
                                             Else
-                                                compcnt = compcnt + 1
+                                                deviceCount = deviceCount + 1
                                             End If
                                         Else
                                             If compomentnode.SupportedProtocols.Count > 0 Then
-                                                idx = idx + 1
+                                                driverCount = driverCount + 1
                                             End If
                                         End If
-                                        If idx > 0 And compcnt > 0 And newid > 0 Then
+                                        If driverCount > 0 And deviceCount > 0 And gatewayCount > 0 Then
                                             Exit For
                                         End If
                                     End If
                                 Next
 
                                 With compNode.Nodes
-                                    If idx > 0 Then
+                                    If driverCount > 0 Then
                                         groupNode = .Add(m_DriverStr)
                                         With groupNode
                                             .ImageIndex = CINTERFACE
@@ -854,7 +854,7 @@ Public Class ctrlDeviceCatalogue
 
                                     End If
 
-                                    If newid > 0 Then
+                                    If gatewayCount > 0 Then
                                         groupNode = .Add(m_GatewayStr)
                                         With groupNode
                                             .ImageIndex = CGATEWAY
@@ -863,7 +863,7 @@ Public Class ctrlDeviceCatalogue
                                         End With
                                     End If
 
-                                    If compcnt > 0 Then
+                                    If deviceCount > 0 Then
                                         groupNode = .Add(Me.m_DeviceStr)
                                         With groupNode
                                             .ImageIndex = CDEVICE
@@ -1013,11 +1013,11 @@ Public Class ctrlDeviceCatalogue
                     ' A deeper node is a type node, which adds its parent's vendor, group or
                     ' protocol. The root itself sets no filter.
                     With tree.SelectedNode
-                        Dim level As Integer = 0
+                        Dim parentType As Integer = 0
                         nodetype = CInt(.Tag)
                         If Not .Parent Is Nothing Then
-                            level = CInt(.Parent.Tag)
-                            If level = CTYPE_ROOT Then
+                            parentType = CInt(.Parent.Tag)
+                            If parentType = CTYPE_ROOT Then
                                 If nodetype = CTYPE_COMPANY Then
                                     selectedvendorname = .Text
                                 ElseIf nodetype = CTYPE_GROUP Then
@@ -1035,11 +1035,11 @@ Public Class ctrlDeviceCatalogue
                                 Else
                                     devtype = nodetype
                                 End If
-                                If level = CTYPE_COMPANY Then
+                                If parentType = CTYPE_COMPANY Then
                                     selectedvendorname = .Parent.Text
-                                ElseIf level = CTYPE_GROUP Then
+                                ElseIf parentType = CTYPE_GROUP Then
                                     selectedgroupname = .Parent.Text
-                                ElseIf level = CTYPE_PROTOCOL Then
+                                ElseIf parentType = CTYPE_PROTOCOL Then
                                     selectedprotocolid = GetProtocolIdForTreeNode(tree.SelectedNode.Parent)
                                 End If
                             End If
@@ -1549,7 +1549,7 @@ Public Class ctrlDeviceCatalogue
                 If Not descriptor Is Nothing Then
                     ' Info is enabled only if the node returns interface info for this type. An
                     ' exception while ending the call leaves it disabled.
-                    retasyn = descriptor.BeginGetUserInterfaceInfo(CType(21, QuaneVelEnumUserinterfaceType), "", Nothing, Nothing)
+                    retasyn = descriptor.BeginGetUserInterfaceInfo(QuaneVelEnumUserinterfaceType.DTMInfoDialog, "", Nothing, Nothing)
                     If Not retasyn Is Nothing Then
                         Try
                             flag = Not (descriptor.EndGetUserInterfaceInfo(retasyn) Is Nothing)
@@ -1671,7 +1671,7 @@ Public Class ctrlDeviceCatalogue
     Private Sub mnModuleInfo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
             PWDebug.TraceIn()
-            AsyncActionHelper.ShowModalWindow(m_Source.PWPOUiKernel, ctrlDeviceList.SelectedItem, CType(21, QuaneVelEnumUserinterfaceType), "", Nothing)
+            AsyncActionHelper.ShowModalWindow(m_Source.PWPOUiKernel, ctrlDeviceList.SelectedItem, QuaneVelEnumUserinterfaceType.DTMInfoDialog, "", Nothing)
             PWDebug.TraceOut()
         Catch ex As Exception
             PWDebug.ShowException(ex)
@@ -1763,7 +1763,7 @@ Public Class ctrlDeviceCatalogue
     ''' Edits only the Checked flags in memory. Nothing reaches the kernel until OK is pressed.
     ''' </summary>
     Private Sub btCheckUncheck_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btCheckAll.Click, btUncheck.Click, btUncheckAll.Click, btCheck.Click
-        Dim uncheck As Boolean
+        Dim checkValue As Boolean
         Dim checkall As Boolean
         Dim catnode As IQuaneVelCatalogueNode
         Dim nodlist As List(Of clsCatalogueItem)
@@ -1771,20 +1771,20 @@ Public Class ctrlDeviceCatalogue
             PWDebug.TraceIn()
             nodlist = m_CatList
             If Not nodlist Is Nothing Then
-                ' uncheck holds the value to assign: True for btCheck and btCheckAll, False for
+                ' checkValue holds the value to assign: True for btCheck and btCheckAll, False for
                 ' the two remove buttons. checkall is True for the two "all" buttons.
-                uncheck = (sender Is btCheck) Or (sender Is btCheckAll)
+                checkValue = (sender Is btCheck) Or (sender Is btCheckAll)
                 checkall = Not (sender Is btCheck) And Not (sender Is btUncheck)
                 If checkall Then
                     For Each catItem As clsCatalogueItem In nodlist
-                        catItem.Checked = uncheck
+                        catItem.Checked = checkValue
                     Next
                 Else
                     catnode = ctrlDeviceList.SelectedItem
                     If Not catnode Is Nothing Then
                         For Each catItem As clsCatalogueItem In nodlist
                             If catItem.Node.Id = catnode.Id Then
-                                catItem.Checked = uncheck
+                                catItem.Checked = checkValue
                                 Exit For
                             End If
                         Next

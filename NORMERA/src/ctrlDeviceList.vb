@@ -143,7 +143,7 @@ Public Class ctrlDeviceList
 
     Private Sub gridDataView_CustomDrawCell(ByVal sender As Object, ByVal e As DevExpress.XtraGrid.Views.Base.RowCellCustomDrawEventArgs) Handles gridDataView.CustomDrawCell
         ' Index 1 is CCOL_DEVICE.
-        If e.Column.AbsoluteIndex = 1 Then
+        If e.Column.AbsoluteIndex = CCOL_DEVICE Then
             Dim catalogueItem As clsCatalogueItem = TryCast(gridDataView.GetRow(e.RowHandle), clsCatalogueItem)
             ' For a 154x20 cell, the icon is drawn at 20x20 and the text starts 21 pixels in, 132
             ' pixels wide.

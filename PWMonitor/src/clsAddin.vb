@@ -78,7 +78,7 @@ Public Class clsAddin
             Dim ex As Exception = Nothing
             Dim ret As PWID.Classes.QuaneVelUserInterfaceInformation = Nothing
             Try
-                If actionParam.Result1 = QuaneVelEnumUserinterfaceType.normal AndAlso CStr(actionParam.Result2) = CUIMONITORLOAD Then
+                If actionParam.Result1 = QuaneVelEnumUserinterfaceType.normal AndAlso actionParam.Result2 = CUIMONITORLOAD Then
                     ret = New QuaneVelUserInterfaceInformation("ctrlMonitor")
                 End If
             Catch e As Exception
@@ -258,7 +258,7 @@ Public Class clsAddin
 
             Try
                 Dim refid As String = ""
-                If actionParam.Result1 = QuaneVelEnumUserinterfaceType.normal AndAlso CStr(actionParam.Result2) = CUIMONITORUNLOAD AndAlso m_MonitorWndId <> "" Then
+                If actionParam.Result1 = QuaneVelEnumUserinterfaceType.normal AndAlso actionParam.Result2 = CUIMONITORUNLOAD AndAlso m_MonitorWndId <> "" Then
                     Dim Win As IQuaneVelWindow = m_PWPOUiKernel.GetWindow(m_MonitorWndId)
                     If Win IsNot Nothing Then
                         refid = clsGuid.GetGuid(False)

@@ -794,7 +794,7 @@ Public Class ctrlMonitor
                 m_Language = New clsControlLanguageHelper(m_Source.MainLanguage, Me, Nothing)
 
                 'set control-id of trace monitor dialog
-                m_Source.MonitorWndId = CType(Wnd, IQuaneVelDescriptor).Id
+                m_Source.MonitorWndId = Wnd.Id
 
                 'load settings
                 LoadSettings()
@@ -963,7 +963,7 @@ Public Class ctrlMonitor
     ''' count.
     ''' </summary>
     Private Sub btSave_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btSave.Click
-        Dim Separator(flxComm.Cols.Count - 1) As String
+        Dim Fields(flxComm.Cols.Count - 1) As String
         Dim TextLine As String
         Dim str As String = ""
         Dim FileNr As Integer
@@ -989,9 +989,9 @@ Public Class ctrlMonitor
 
         'Header schreiben
         For Col = 1 To flxComm.Cols.Count
-            Separator.SetValue(flxComm.Cols(Col - 1).Name.Replace(CCSVDELIMITER, CDELIMREPLACER), Col - 1)
+            Fields.SetValue(flxComm.Cols(Col - 1).Name.Replace(CCSVDELIMITER, CDELIMREPLACER), Col - 1)
         Next Col
-        TextLine = Join(Separator, CCSVDELIMITER)
+        TextLine = Join(Fields, CCSVDELIMITER)
         PrintLine(FileNr, TextLine)
 
         'Daten schreiben
@@ -1019,7 +1019,7 @@ Public Class ctrlMonitor
                             str = Format(flxComm.GetData(Row - 1, CCOLTIMESTAMP), CCSVTIMESTAMPFORMAT)
                         Case CCOLMSGCLASS
                             str = CStr(flxComm.GetData(Row - 1, CCOLMSGCLASS))
-                            If CInt(flxComm.GetUserData(Row - 1, CCOLMSGCLASS)) > 0 Then
+                            If CInt(flxComm.GetUserData(Row - 1, CCOLMSGCLASS)) > MESSAGE_CLASS.MSG_UNKNOWN Then
                                 str &= "[" & CStr(flxComm.GetUserData(Row - 1, CCOLMSGCLASS)) & "]"
                             End If
                         Case CCOLMSGTEXT
@@ -1027,9 +1027,9 @@ Public Class ctrlMonitor
                     End Select
 
                     'replace delimiter ',' with '.'
-                    Separator.SetValue(str.Replace(CCSVDELIMITER, CDELIMREPLACER), Col - 1)
+                    Fields.SetValue(str.Replace(CCSVDELIMITER, CDELIMREPLACER), Col - 1)
                 Next Col
-                TextLine = Join(Separator, CCSVDELIMITER)
+                TextLine = Join(Fields, CCSVDELIMITER)
                 PrintLine(FileNr, TextLine)
             End If
         Next Row
@@ -1047,7 +1047,7 @@ Save_End:
         Dim TextLine As String
         Dim FileNr As Integer
         Dim FileName As String
-        Dim ColIndEnum As Integer = 0
+        Dim ColIndEntryNr As Integer = 0
         Dim ColIndSource As Integer
         Dim ColIndDestination As Integer
         Dim ColIndTimeStamp As Integer
@@ -1074,7 +1074,7 @@ Save_End:
         End With
 
         'FileName speichern
-        On Error GoTo Save_End
+        On Error GoTo Open_End
         FileNr = FreeFile()
         FileOpen(FileNr, FileName, OpenMode.Input)
 
@@ -1089,7 +1089,7 @@ Save_End:
         For ColIndex = 1 To SepartaredFieldData.Length
             Para = CStr(SepartaredFieldData.GetValue(ColIndex - 1)).Trim
             Select Case Para
-                Case CCOLENTRYNUMBER : ColIndEnum = ColIndex
+                Case CCOLENTRYNUMBER : ColIndEntryNr = ColIndex
                 Case CCOLSOURCE : ColIndSource = ColIndex
                 Case CCOLDESTINATION : ColIndDestination = ColIndex
                 Case CCOLTIMESTAMP : ColIndTimeStamp = ColIndex
@@ -1109,7 +1109,7 @@ Save_End:
 
                 'Para in Localvariable selektieren
                 Select Case ColIndex
-                    Case ColIndEnum
+                    Case ColIndEntryNr
                         If IsNumeric(Para) Then
                             EntryNr = CInt(Para)
                         Else
@@ -1123,12 +1123,12 @@ Save_End:
                         Destination = Para
                     Case ColIndTimeStamp
                         ' A timestamp that cannot be parsed leaves the default Date value and does
-                        ' not abort the load. The next line restores the jump to Save_End for all
+                        ' not abort the load. The next line restores the jump to Open_End for all
                         ' other errors.
                         On Error Resume Next
                         TimeStamp = New Date
                         TimeStamp = Date.ParseExact(Para, CCSVTIMESTAMPFORMAT, System.Threading.Thread.CurrentThread.CurrentCulture)
-                        On Error GoTo Save_End
+                        On Error GoTo Open_End
                     Case ColIndMsgClass
                         MsgClass = CType(ExtractEnumInBrackets(Para), MESSAGE_CLASS)
                     Case ColIndMsgText
@@ -1140,7 +1140,7 @@ Save_End:
             AddGridEntry(EntryNr, Source, SourceType, Destination, DestinationType, TimeStamp, MsgClass, MsgText)
         Loop
 
-Save_End:
+Open_End:
         On Error Resume Next
         FileClose(FileNr)
         On Error GoTo 0

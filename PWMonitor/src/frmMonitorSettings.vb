@@ -90,21 +90,21 @@ Friend Class frmMonitorSettings
         ' SetMonitorSettings), and DateValue parses it in that culture. A string it cannot parse
         ' throws, OnLoad catches and shows the exception, and every field after this point keeps
         ' its designer value.
-        Dim timeEnvFirst As Date = DateValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 4.0\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartDate", FormatDateTime(Now, DateFormat.ShortDate)))
-        Dim timeEnvSecond As Date = TimeValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 4.0\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartTime", FormatDateTime(Now, DateFormat.LongTime)))
+        Dim storedDate As Date = DateValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 4.0\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartDate", FormatDateTime(Now, DateFormat.ShortDate)))
+        Dim storedTime As Date = TimeValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 4.0\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartTime", FormatDateTime(Now, DateFormat.LongTime)))
         ' Takes the calendar day from one stored string and the clock time from the other, and
         ' drops fractions of a second.
-        Dim timeEnv As Date = New Date(timeEnvFirst.Year, timeEnvFirst.Month, timeEnvFirst.Day, timeEnvSecond.Hour, timeEnvSecond.Minute, timeEnvSecond.Second)
+        Dim storedDateTime As Date = New Date(storedDate.Year, storedDate.Month, storedDate.Day, storedTime.Hour, storedTime.Minute, storedTime.Second)
         ' Both pickers hold the same full value, and each shows only its own part. On save the
         ' date comes from the date picker and the time from the time picker.
-        dtpDispStartDate.Value = timeEnv
-        dtpDispStartTime.Value = timeEnv
+        dtpDispStartDate.Value = storedDateTime
+        dtpDispStartTime.Value = storedDateTime
 
-        timeEnvFirst = DateValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 4.0\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndDate", FormatDateTime(Now, DateFormat.ShortDate)))
-        timeEnvSecond = TimeValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 4.0\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndTime", FormatDateTime(Now, DateFormat.LongTime)))
-        timeEnv = New Date(timeEnvFirst.Year, timeEnvFirst.Month, timeEnvFirst.Day, timeEnvSecond.Hour, timeEnvSecond.Minute, timeEnvSecond.Second)
-        dtpDispEndDate.Value = timeEnv
-        dtpDispEndTime.Value = timeEnv
+        storedDate = DateValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 4.0\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndDate", FormatDateTime(Now, DateFormat.ShortDate)))
+        storedTime = TimeValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 4.0\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndTime", FormatDateTime(Now, DateFormat.LongTime)))
+        storedDateTime = New Date(storedDate.Year, storedDate.Month, storedDate.Day, storedTime.Hour, storedTime.Minute, storedTime.Second)
+        dtpDispEndDate.Value = storedDateTime
+        dtpDispEndTime.Value = storedDateTime
 
         ' 10000 applies when the value is missing. The designer's 5000 remains only if loading
         ' failed earlier.

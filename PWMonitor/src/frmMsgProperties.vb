@@ -78,7 +78,7 @@ Friend Class frmMsgProperties
   Private Sub Fillform()
 
     Dim bHasEntry As Boolean
-    Dim iRowIdx As Integer
+    Dim iEntryNr As Integer
     Dim eMsgClass As MESSAGE_CLASS
     Dim sSource As String
     Dim sDestination As String
@@ -92,7 +92,7 @@ Friend Class frmMsgProperties
     sMsgText = ""
     sRegEx = ""
 
-    bHasEntry = m_Monitor.GetSelectedGridEntry(iRowIdx, sSource, sDestination, _
+    bHasEntry = m_Monitor.GetSelectedGridEntry(iEntryNr, sSource, sDestination, _
                                                dtmTimeStamp, eMsgClass, sMsgText)
     If bHasEntry Then
 

@@ -199,7 +199,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
         #region public methods
         public void SetAllNodesIsCurrentlyScannedPropertyToFalse(PWNode parent)
         {
-            PWNode t = parent as PWNode;
+            PWNode t = parent;
             if( t != null ) {
                 // Only device DTM nodes are reset, but the walk goes down through every node.
                 if( t.IsNodeDeviceDTM ) {
@@ -216,7 +216,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
         {
             PWNode result = null;
             try {
-                PWNode t = currentNodeToCheck as PWNode;
+                PWNode t = currentNodeToCheck;
                 // Matching here is by reference to the project node object, which differs from
                 // FindNode's id comparison. The first match in depth-first order wins.
                 if( t != null && t.ProjectNode == updatedProjectNode ) {
@@ -660,7 +660,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
             if( projectNodeToFind != null && nodes != null && nodes.Count > 0) {
                 foreach( PWNode curNode in nodes )
                 {
-                    PWNode t = curNode as PWNode;
+                    PWNode t = curNode;
                     // Matching is by id string, not by object identity. The search covers only the
                     // root's children and below, so the root itself is never returned.
                     if( t != null && projectNodeToFind.Id == t.ID ) {

@@ -487,28 +487,28 @@ namespace PWDiagnosisDeviceStateManager.GUI
         /// </summary>
         private void UpdateCycleTimeState()
         {
-            double time1 = 0.0;
+            double shownSeconds = 0.0;
 
             toolStripStatusLabelLastCycleTime.Text = string.Format(m_CycleTimeReallyRequiredText,
                 m_CycleTimeRequired.ToString("F1"));
             toolStripStatusLabelCylceCount.Text = m_CycleCountText + " " + m_CycleCount.ToString();
 
-            time1 = m_CycleTimeRequiredMin;
+            shownSeconds = m_CycleTimeRequiredMin;
             // MaxValue and MinValue mean no cycle has finished yet and are shown as 0.0 s.
-            if (time1 == double.MaxValue)
+            if (shownSeconds == double.MaxValue)
             {
-                time1 = 0.0;
+                shownSeconds = 0.0;
             }
             toolStripStatusLabelMinCycleTime.Text = string.Format(m_CycleTimeMinText,
-                time1.ToString("F1"));
+                shownSeconds.ToString("F1"));
 
-            time1 = m_CycleTimeRequiredMax;
-            if (time1 == double.MinValue)
+            shownSeconds = m_CycleTimeRequiredMax;
+            if (shownSeconds == double.MinValue)
             {
-                time1 = 0.0;
+                shownSeconds = 0.0;
             }
             toolStripStatusLabelMaxCycleTime.Text = string.Format(m_CycleTimeMaxText,
-                time1.ToString("F1"));
+                shownSeconds.ToString("F1"));
         }
 
         /// <summary>
@@ -975,11 +975,11 @@ namespace PWDiagnosisDeviceStateManager.GUI
 
                 if (row != null)
                 {
-                    if (row.UserData is PWNode node1)
+                    if (row.UserData is PWNode node)
                     {
-                        if (node1.ProjectNode != null)
+                        if (node.ProjectNode != null)
                         {
-                            node1.SortIndex = row.Index;
+                            node.SortIndex = row.Index;
                         }
                     }
                 }
@@ -1194,9 +1194,9 @@ namespace PWDiagnosisDeviceStateManager.GUI
         private void SaveSortSettings(string subSection, string sortColumnName, int sortOrder)
         {
             // The format is "columnName;order", with the SortFlags value written as an integer.
-            string json = sortColumnName + ";" + sortOrder;
+            string sortSetting = sortColumnName + ";" + sortOrder;
             clsRegistry.SetRegValue(Registry.CurrentUser, @"Software\QuaneVel\QuaneVel 4.0\Settings",
-                subSection, "ColSort", json);
+                subSection, "ColSort", sortSetting);
         }
 
         private void LoadSortSettings(C1.Win.C1FlexGrid.C1FlexGrid flexGrid, string flexGridUUID)
@@ -1322,7 +1322,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
             try
             {
                 string strReg;
-                int i = 0, intDum = 0;
+                int i = 0, width = 0;
                 string sDum = "";
                 String sWidth = "", sCols = "", sIsVisble = "";
                 bool isVisble = false;
@@ -1352,7 +1352,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
                     {
                         try
                         {
-                            intDum = Convert.ToInt32(sWidth, 10);
+                            width = Convert.ToInt32(sWidth, 10);
                         }
                         catch
                         {
@@ -1362,7 +1362,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
                         // Don't restore the width of the Online State column
                         if (sWidth != "" && gridData.Cols[i].Name != Columns.ONLINESTATE.ToString())
                         {
-                            gridData.Cols[i].Width = intDum;
+                            gridData.Cols[i].Width = width;
                         }
                     }
 
@@ -1398,7 +1398,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
                         column.Move(i);
                         // The online state column keeps its designer width because its width is
                         // never restored from the registry.
-                        column.Width = (gridData.Cols[i].Name != Columns.ONLINESTATE.ToString()) ? intDum : column.Width;
+                        column.Width = (gridData.Cols[i].Name != Columns.ONLINESTATE.ToString()) ? width : column.Width;
                         column.Visible = isVisble;
                         i++;
 
@@ -1531,7 +1531,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
             {
                 // Row 0 is the title row; the hidden dummy root at row 1 holds no checkbox, so it
                 // reads as not selected.
-                if (row.Index == 0)
+                if (row.Index == TITEL_BAR_ROW_INDEX)
                 {
                     // dummy root title row does not contain any information about selected node
                     // so jump over it.
@@ -1589,24 +1589,24 @@ namespace PWDiagnosisDeviceStateManager.GUI
 
             #region localize grid column captions
 
-            ((C1.Win.C1FlexGrid.RowCol)gridTree.Cols["NAME"]).Caption =
+            gridTree.Cols["NAME"].Caption =
                     m_Source.MainLanguage.GetString("MainForm", "NameColumn",
                     "Name");
-            ((C1.Win.C1FlexGrid.RowCol)gridTree.Cols["ADDRESS"]).Caption =
+            gridTree.Cols["ADDRESS"].Caption =
                     m_Source.MainLanguage.GetString("MainForm", "AddressColumn",
                     "Address");
             mOnlinStateColumnName = m_Source.MainLanguage.GetString("MainForm", "OnlineStateColumn",
                 "Online state");
-            ((C1.Win.C1FlexGrid.RowCol)gridTree.Cols["STATUS"]).Caption =
+            gridTree.Cols["STATUS"].Caption =
                     m_Source.MainLanguage.GetString("MainForm", "StatusColumn",
                     "Status");
-            ((C1.Win.C1FlexGrid.RowCol)gridTree.Cols["TIMESTAMP"]).Caption =
+            gridTree.Cols["TIMESTAMP"].Caption =
                     m_Source.MainLanguage.GetString("MainForm", "TimestampColumn",
                     "Timestamp");
-            ((C1.Win.C1FlexGrid.RowCol)gridProtocols.Cols["NAME"]).Caption =
+            gridProtocols.Cols["NAME"].Caption =
                     m_Source.MainLanguage.GetString("MainForm", "ProtocolNameColumn",
                     "Name");
-            ((C1.Win.C1FlexGrid.RowCol)gridTree.Cols[Columns.DEVICETYPE.ToString()]).Caption =
+            gridTree.Cols[Columns.DEVICETYPE.ToString()].Caption =
                 m_Source.MainLanguage.GetString("MainForm", "DeviceTypeColumn",
                 "Device type (DTM)");
 
@@ -2225,18 +2225,18 @@ namespace PWDiagnosisDeviceStateManager.GUI
 
                     if (node != null)
                     {
-                        PWID.Interfaces.IQuaneVelProjectNode probe = node.ProjectNode;
+                        PWID.Interfaces.IQuaneVelProjectNode projectNode = node.ProjectNode;
 
                         if (colName != Columns.NAME.ToString() && colName != Columns.STATUS.ToString())
                         {
-                            toolTipStr = probe.Caption;
+                            toolTipStr = projectNode.Caption;
                         }
                         else if (colName == Columns.STATUS.ToString())
                         {
                             // This cast throws if the project node does not implement the
                             // diagnosis interface, so the null check below never sees a failed
                             // cast.
-                            PWID.Interfaces.IQuaneVelProjectNodeDiagnosis nodediag = (PWID.Interfaces.IQuaneVelProjectNodeDiagnosis)probe;
+                            PWID.Interfaces.IQuaneVelProjectNodeDiagnosis nodediag = (PWID.Interfaces.IQuaneVelProjectNodeDiagnosis)projectNode;
 
                             if (nodediag != null)
                             {
@@ -2375,7 +2375,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
             ContextMenu mn = new ContextMenu();
 
             //Create MenuItem for every header item
-            MenuItem mnHeaderColSelectAll;
+            MenuItem mnHeaderColumn;
 
             string colName = String.Empty;
             foreach (Columns gridCol in Enum.GetValues(typeof(Columns)))
@@ -2404,15 +2404,15 @@ namespace PWDiagnosisDeviceStateManager.GUI
 
                 if (!string.IsNullOrEmpty(colName))
                 {
-                    mnHeaderColSelectAll = new MenuItem(colName);
+                    mnHeaderColumn = new MenuItem(colName);
                     // determines if a entry is visible
-                    mnHeaderColSelectAll.Checked = gridTree.Cols[gridCol.ToString()].Visible;
-                    mnHeaderColSelectAll.Click += new EventHandler(mnHeaderColumn_Click);
+                    mnHeaderColumn.Checked = gridTree.Cols[gridCol.ToString()].Visible;
+                    mnHeaderColumn.Click += new EventHandler(mnHeaderColumn_Click);
                     // The name column holds the tree and cannot be hidden.
-                    mnHeaderColSelectAll.Enabled = (gridCol != Columns.NAME);
+                    mnHeaderColumn.Enabled = (gridCol != Columns.NAME);
                     // The enum value is stored so the click handler can find the column by name.
-                    mnHeaderColSelectAll.Tag = (int)gridCol;
-                    mn.MenuItems.Add(mnHeaderColSelectAll);
+                    mnHeaderColumn.Tag = (int)gridCol;
+                    mn.MenuItems.Add(mnHeaderColumn);
                 }
             }
 
@@ -2873,7 +2873,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
             }
             catch (Exception exc)
             {
-                string nodeName = $"Error occurred while trying to display updated diagnosis state for DTM '{n.ProjectNode.Caption}'.";
+                string errorText = $"Error occurred while trying to display updated diagnosis state for DTM '{n.ProjectNode.Caption}'.";
                 PWDebug.ShowException(exc);
             }
         }

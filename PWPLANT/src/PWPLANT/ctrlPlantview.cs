@@ -28,7 +28,7 @@ namespace PWPLANT
 	public class ctrlPlantview : ctrlPWBaseAddinControl
 	{
 		delegate void EditNodeDelegate();
-		delegate void SelectProjectNodeDelegate(IQuaneVelPlantNode node);
+		delegate void SelectPlantNodeDelegate(IQuaneVelPlantNode node);
         delegate void StartEditDelegate();
 
         #region Grid - column names, styles, images and node types
@@ -226,7 +226,7 @@ namespace PWPLANT
         #endregion
 
         private string m_PlantRootName = "##PLANTROOT##";
-        private string [] m_HeaderToolTip = new string[11];
+        private string [] m_HeaderToolTip = new string[CCOL_ID_DEVICE + 1];
         private bool  [] m_UserFlags  = new bool[5];
         private System.ComponentModel.IContainer components;
         private clsAddin m_Source;
@@ -578,7 +578,7 @@ namespace PWPLANT
             int prevrow = 0;
 
             string pid = "";
-            string nid = "";
+            string previd = "";
             string id = "";
 
             // Parent vorhanden?
@@ -609,8 +609,8 @@ namespace PWPLANT
             // Previous vorhanden?
             if( node.Previous != null )
             {
-                nid = node.Previous.Id;
-                if( (bool)rowcol.Item(nid, false) != true ) // Schon vorher angelgt?
+                previd = node.Previous.Id;
+                if( (bool)rowcol.Item(previd, false) != true ) // Schon vorher angelgt?
                 {
                     AddPlantItem(rowcol, node.Previous, updatecallbacks);
                 }
@@ -618,7 +618,7 @@ namespace PWPLANT
 
             // Einordnen in Grid
             int i;
-            // Scans for the parent row (pid) and the previous sibling row (nid). As soon as both
+            // Scans for the parent row (pid) and the previous sibling row (previd). As soon as both
             // are known, the loop stops. An empty id never matches because row 0 holds the header
             // text, not an empty node id.
             for( i = 0; i < gridData.Rows.Count; i++ )
@@ -633,7 +633,7 @@ namespace PWPLANT
                     }
                 }
 
-                if( ((string)gridData[i, CCOL_NODEID]) == nid )
+                if( ((string)gridData[i, CCOL_NODEID]) == previd )
                 {
                     prevrow = i;
 
@@ -1115,14 +1115,14 @@ namespace PWPLANT
             // node can end up with more than one subscription.
             if( updatecallbacks == true )
             {
-                IQuaneVelProjectNode oldprojnode = node.ProjectNode;
+                IQuaneVelProjectNode projnode = node.ProjectNode;
 
                 node.SetProjectNodeEvent += new EventHandler<QuaneVelEventActionBaseArgs>(PlantNode_SetProjectNodeEvent);
                 node.SetIconEvent += new EventHandler<QuaneVelEventActionBaseArgs>(PlantNoode_SetIconEvent);
 
-                if( oldprojnode != null )
+                if( projnode != null )
                 {
-                    AddProjectNodeEvents(oldprojnode);
+                    AddProjectNodeEvents(projnode);
                 }
             }
 
@@ -1530,7 +1530,6 @@ namespace PWPLANT
         /// </summary>
         private void Plant_AddPlantNodesEvent(Object sender, EventArgs e)
         {
-            List<IQuaneVelPlantNode> prevnodes;
             int row = 0;
 
             try
@@ -1547,7 +1546,7 @@ namespace PWPLANT
                         // The lock is taken on the shared list, so the add-event handler on
                         // another thread waits until this batch has been inserted and the list
                         // cleared.
-                        lock( prevnodes = m_AddList )
+                        lock( m_AddList )
                         {
                             // Reactivate plant view if more than one node was added
                             if (m_AddList.Count > 1)
@@ -1698,7 +1697,7 @@ namespace PWPLANT
                     {
                         string nodeid = "";
                         Node nodeitm=null;
-                        Node prevnode=null;
+                        Node parentnode=null;
 
                         nodeid = e.PlantNode.Id;
                         for( int i = 1; i < gridData.Rows.Count; i++ )
@@ -1719,7 +1718,7 @@ namespace PWPLANT
                                 {
                                     if( ((string)gridData[i, CCOL_NODEID]) == nodeid )
                                     {
-                                        prevnode = gridData.Rows[i].Node;
+                                        parentnode = gridData.Rows[i].Node;
                                         break;
                                     }
                                 }
@@ -1727,9 +1726,9 @@ namespace PWPLANT
 
                             // With a parent row found, the node is moved under it. Otherwise it
                             // has become a top-level node.
-                            if( prevnode != null )
+                            if( parentnode != null )
                             {
-                                nodeitm.Move(NodeMoveEnum.ChildOf, prevnode);
+                                nodeitm.Move(NodeMoveEnum.ChildOf, parentnode);
                             }
                             else
                             {
@@ -2191,7 +2190,7 @@ namespace PWPLANT
                     {
                         // The node is passed as an argument array so BeginInvoke can deliver it to
                         // the delegate on the UI thread.
-                        SelectProjectNodeDelegate dele = new SelectProjectNodeDelegate(this.SelectPlantNode);
+                        SelectPlantNodeDelegate dele = new SelectPlantNodeDelegate(this.SelectPlantNode);
                         object[] args = new object[1];
                         args[0] = e.PlantNode;
                         this.BeginInvoke(dele, args);
@@ -2477,7 +2476,7 @@ namespace PWPLANT
                     IQuaneVelPlantNode node = m_Source.PWBO.SelectedPlantNode;
                     if( node != null )
                     {
-                        if( modMessage.ShowMessage(m_Source.MainLanguage, m_Source.UIKernel, 501, 
+                        if( modMessage.ShowMessage(m_Source.MainLanguage, m_Source.UIKernel, modMessage.MSG_REMOVE_NODE, 
                                                    QuaneVelEnumMessageTypes.YesNo, node.Caption) == QuaneVelEnumMessageReturn.Yes )
                         {
                             m_Source.PWBO.Plant.BeginRemovePlantNode(clsGuid.GetGuid(), node, null, null);
@@ -2910,7 +2909,7 @@ namespace PWPLANT
                                 mnitm.Checked = gridData.Cols[colname].Visible;
                                 // Index 0 is the tag column. It stays in the menu but cannot be
                                 // hidden.
-                                mnitm.Enabled = ( i > 0 ) ;
+                                mnitm.Enabled = ( i > CCOL_ID_TAG ) ;
                                 mnitm.Click += new EventHandler(mnHeaderColumn_Click);
                                 // Menu items are inserted at the column index.
                                 // mnHeaderColumn_Click maps the item's Index back to the column
@@ -2986,12 +2985,12 @@ namespace PWPLANT
             try
             {
                 HitTestInfo info;
-                string col = "";
+                string tooltip = "";
 
                 info = gridData.HitTest( new Point(e.X, e.Y));
                 if( info.Row == 0 && info.Column > - 1 ) // Header
                 {
-                    col = GetHeaderTooltip((gridData.Cols[info.Column]).Name);
+                    tooltip = GetHeaderTooltip((gridData.Cols[info.Column]).Name);
                 }
                 else if( info.Row > 0 )
                 {
@@ -3001,7 +3000,7 @@ namespace PWPLANT
                     // diagnosis text plus its timestamp, and the tag cell shows none.
                     if( (colname != CCOL_TAG ) && (colname != CCOL_STATUS) )
                     {
-                        col = (string)gridData[info.Row, CCOL_DEVICE];
+                        tooltip = (string)gridData[info.Row, CCOL_DEVICE];
                     }
                     else if (colname == CCOL_STATUS)
                     {
@@ -3018,11 +3017,11 @@ namespace PWPLANT
                                 string timestamp = (string)gridData[info.Row, CCOL_TIMESTAMP];
                                 if (string.IsNullOrEmpty(timestamp))
                                 {
-                                    col = state;
+                                    tooltip = state;
                                 }
                                 else
                                 {
-                                    col = state + " - " + timestamp;
+                                    tooltip = state + " - " + timestamp;
                                 }
                             }
                         }
@@ -3031,9 +3030,9 @@ namespace PWPLANT
 
                 // The tooltip is reset only when the text changes. Setting it on every mouse move
                 // would restart its display timer.
-                if( ToolTip.GetToolTip(gridData) != col )
+                if( ToolTip.GetToolTip(gridData) != tooltip )
                 {
-                    ToolTip.SetToolTip(gridData, col);
+                    ToolTip.SetToolTip(gridData, tooltip);
                 }
 
                 // Prüfen, ob project node vorhanden ist        
@@ -3465,7 +3464,7 @@ namespace PWPLANT
                 if (m_Source != null)
                 {
                     int i;
-                    string colname, colnames;
+                    string colnames;
 
                     m_Source.PWBO.Diagnosis.ProjectNodeDiagnosisUpdateEvent -= new EventHandler<QuaneVelEventDiagnosisDataItemArgs>(Diagnosis_ProjectNodeDiagnosisUpdateEvent);
                     
@@ -3502,12 +3501,10 @@ namespace PWPLANT
                     // by OnControlInitialise.
                     for (i = 0; i < gridData.Cols.Count; i++)
                     {
-                        colname = colnames;
-                        colname += gridData.Cols[i].Name
+                        colnames += gridData.Cols[i].Name
                                  + "|" + gridData.Cols[i].Width.ToString()
                                  + "|" + (gridData.Cols[i].Visible ? "1" : "0")
                                  + "|";
-                        colnames = colname;
                     }
                     clsRegistry.SetRegValue(m_Source.UIKernel.SystemInformation.KeySettings, "{46D40014-EF62-42a1-82D9-83CEF704E978}", "", "ColWidth", colnames);
                 }

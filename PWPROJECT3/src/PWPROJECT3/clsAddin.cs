@@ -311,15 +311,15 @@ namespace PWPROJECT3
 
 			try
 			{
-				string soec = "";
-				soec = "clsAddin";
+				string section = "";
+				section = "clsAddin";
 				// Fails through the async result if called before initialisation, since
 				// m_MainLanguage is still null then.
 				this.m_MainLanguage.SetLanguageLcid(args.Result1, false);
 
 				// The section and the key are both "clsAddin"; "Project view" is the fallback
 				// text.
-				this.m_NameStr = this.m_MainLanguage.GetString(soec, soec, "Project view");
+				this.m_NameStr = this.m_MainLanguage.GetString(section, section, "Project view");
 
 				result = true;
 			}

@@ -273,9 +273,9 @@ namespace PWPROJECT3
                 m_Language = new clsControlLanguageHelper(this.m_Source.MainLanguage, this, null);
                 
                 // Shows the path of the assembly that holds the add-in class.
-                Assembly callingAssembly = Assembly.GetAssembly(m_Source.GetType());
-                this.txtPath.Text = callingAssembly.Location;
-                this.ToolTip.SetToolTip(this.txtPath, callingAssembly.Location);
+                Assembly addinAssembly = Assembly.GetAssembly(m_Source.GetType());
+                this.txtPath.Text = addinAssembly.Location;
+                this.ToolTip.SetToolTip(this.txtPath, addinAssembly.Location);
 
                 this.txtVersion.Text = this.m_Source.Version;
 

@@ -240,21 +240,21 @@ namespace PWPROJECT3
                     case "ColSort":
                         bool bChangeSort = false;
                         string stemp = "";
-                        string cTest = "";
-                        SortFlags eTest = m_SortOrder;
+                        string sortColumnName = "";
+                        SortFlags sortOrder = m_SortOrder;
                         if (items[1] != "")
                         {
                             try
                             {
-                                cTest = clsStringUtil.NextString(ref items[1], ";", ref stemp, true);
-                                if (cTest == "")
+                                sortColumnName = clsStringUtil.NextString(ref items[1], ";", ref stemp, true);
+                                if (sortColumnName == "")
                                 {
-                                    cTest = CCOL_TAG;
+                                    sortColumnName = CCOL_TAG;
                                 }
-                                if (cTest != m_SortColumnName)
+                                if (sortColumnName != m_SortColumnName)
                                 {
                                     bChangeSort = true;
-                                    m_SortColumnName = cTest;
+                                    m_SortColumnName = sortColumnName;
                                 }
                             }
                             catch
@@ -262,10 +262,10 @@ namespace PWPROJECT3
                             }
                             try
                             {
-                                eTest = (SortFlags)Convert.ToInt32(clsStringUtil.NextString(ref items[1], ";", ref stemp, true), 10);
-                                if (eTest != m_SortOrder)
+                                sortOrder = (SortFlags)Convert.ToInt32(clsStringUtil.NextString(ref items[1], ";", ref stemp, true), 10);
+                                if (sortOrder != m_SortOrder)
                                 {
-                                    m_SortOrder = eTest;
+                                    m_SortOrder = sortOrder;
                                     bChangeSort = true;
                                 }
                             }
@@ -305,12 +305,12 @@ namespace PWPROJECT3
             int colwidth = 0;
             string stcVisible = "";
             bool visible = false;
-            Column cols = null;
+            Column column = null;
             string stemp = "";
 
             for (col = 0; data != ""; )
             {
-                cols = null;
+                column = null;
                 string stcColumnName = clsStringUtil.NextString(ref data, "|", ref stemp, true);
                 stcWidth = clsStringUtil.NextString(ref data, "|", ref stemp, true);
                 stcVisible = clsStringUtil.NextString(ref data, "|", ref stemp, true);
@@ -335,7 +335,7 @@ namespace PWPROJECT3
                     }
                     else
                     {
-                        cols = gridData.Cols[stcColumnName];
+                        column = gridData.Cols[stcColumnName];
                     }
                 }
                 if (stcVisible == "1")
@@ -350,11 +350,11 @@ namespace PWPROJECT3
                 {
                     stcVisible = "";
                 }
-                if ((stcWidth != "") && (cols != null) && (stcVisible != ""))
+                if ((stcWidth != "") && (column != null) && (stcVisible != ""))
                 {
-                    cols.Move(col);
-                    cols.Width = colwidth;
-                    cols.Visible = visible;
+                    column.Move(col);
+                    column.Width = colwidth;
+                    column.Visible = visible;
                     col++;
                 }
                 else
@@ -472,13 +472,13 @@ namespace PWPROJECT3
 
                     if (verbose)
                     {
-                        enumAnswer = modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 501, QuaneVelEnumMessageTypes.YesNo | QuaneVelEnumMessageTypes.Question, node.Caption);
+                        enumAnswer = modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, modMessage.MSG_REMOVE_NODE, QuaneVelEnumMessageTypes.YesNo | QuaneVelEnumMessageTypes.Question, node.Caption);
                     }
                     if (enumAnswer == QuaneVelEnumMessageReturn.Yes)
                     {
                         if ((node.OnlineState == QuaneVelEnumNodeOnlineState.Connected) || (node.OnlineState == QuaneVelEnumNodeOnlineState.Online))
                         {
-                            modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 502, QuaneVelEnumMessageTypes.Ok | QuaneVelEnumMessageTypes.Information, "");
+                            modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, modMessage.MSG_DELETE_NOT_POSSIBLE_CONNECT, QuaneVelEnumMessageTypes.Ok | QuaneVelEnumMessageTypes.Information, "");
                         }
                         else
                         {
@@ -592,10 +592,10 @@ namespace PWPROJECT3
 
                 if (node != null)
                 {
-                    string dialogbox = m_Source.PWPOUiKernel.Action.DoProjectNodeAction(clsGuid.GetGuid(), node, QuaneVelEnumUserinterfaceType.UserinterfaceTypeDialogBox, "");
-                    if (!string.IsNullOrEmpty(dialogbox))
+                    string wndid = m_Source.PWPOUiKernel.Action.DoProjectNodeAction(clsGuid.GetGuid(), node, QuaneVelEnumUserinterfaceType.UserinterfaceTypeDialogBox, "");
+                    if (!string.IsNullOrEmpty(wndid))
                     {
-                        m_Source.ReactivateProjectView(dialogbox);
+                        m_Source.ReactivateProjectView(wndid);
                     }
                 }
             }
@@ -762,7 +762,7 @@ namespace PWPROJECT3
 
         private void UpdateProjectNodeAddress(int row, string address)
         {
-            gridData[row, CCOL_ADDRESS] = (object)address; //display value
+            gridData[row, CCOL_ADDRESS] = address; //display value
             if (address != null && address != "")
             {
                 if (Regex.IsMatch(address, @"^[0-9]+$"))
@@ -770,7 +770,7 @@ namespace PWPROJECT3
                     try
                     {
                         int addr = Convert.ToInt32(address);
-                        gridData[row, CCOL_ADDRESSSORT] = (object)addr;
+                        gridData[row, CCOL_ADDRESSSORT] = addr;
                     }
                     catch (ArgumentException)
                     {
@@ -799,14 +799,14 @@ namespace PWPROJECT3
 
         private void UpdateProjectNodeTagname(int row, string tagname)
         {
-            gridData[row, CCOL_TAG] = (object)tagname;
+            gridData[row, CCOL_TAG] = tagname;
         }
 
         private void UpdateProjectNodeCaption(int row, IQuaneVelProjectNode projnode)
         {
-            gridData[row, CCOL_TAG] = (object)projnode.Tagname;
-            gridData[row, CCOL_DEVICE] = (object)projnode.Caption;
-            gridData[row, CCOL_DEVICEDTM] = (object)projnode.DeviceName;
+            gridData[row, CCOL_TAG] = projnode.Tagname;
+            gridData[row, CCOL_DEVICE] = projnode.Caption;
+            gridData[row, CCOL_DEVICEDTM] = projnode.DeviceName;
         }
 
         private void UpdateProjectNodeChangeState(int row, IQuaneVelProjectNode projnode)
@@ -815,12 +815,12 @@ namespace PWPROJECT3
             switch (curstate)
             {
                 case QuaneVelEnumNodeChangeState.CHANGED:
-                    gridData.SetCellImage(row, gridData.Cols[CCOL_DATACHANGED].Index, (Image)imglstData.Images[CIMG_CHANGED]);
-                    gridData[row, CCOL_DATACHANGEDSORT] = (int)1;
+                    gridData.SetCellImage(row, gridData.Cols[CCOL_DATACHANGED].Index, imglstData.Images[CIMG_CHANGED]);
+                    gridData[row, CCOL_DATACHANGEDSORT] = 1;
                     break;
                 default:
                     gridData.SetCellImage(row, gridData.Cols[CCOL_DATACHANGED].Index, null);
-                    gridData[row, CCOL_DATACHANGEDSORT] = (int)0;
+                    gridData[row, CCOL_DATACHANGEDSORT] = 0;
                     break;
             }
         }
@@ -857,16 +857,16 @@ namespace PWPROJECT3
             switch (curstate)
             {
                 case QuaneVelEnumDeviceChangeState.Changed:
-                    gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICECHANGED].Index, (Image)imglstData.Images[CIMG_CHANGED]);
-                    gridData[row, CCOL_DEVICECHANGEDSORT] = (int)1;
+                    gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICECHANGED].Index, imglstData.Images[CIMG_CHANGED]);
+                    gridData[row, CCOL_DEVICECHANGEDSORT] = 1;
                     break;
                 case QuaneVelEnumDeviceChangeState.Unknown:
-                    gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICECHANGED].Index, (Image)imglstData.Images[CIMG_UNKNOWN]);
-                    gridData[row, CCOL_DEVICECHANGEDSORT] = (int)2;
+                    gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICECHANGED].Index, imglstData.Images[CIMG_UNKNOWN]);
+                    gridData[row, CCOL_DEVICECHANGEDSORT] = 2;
                     break;
                 default:
                     gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICECHANGED].Index, null);
-                    gridData[row, CCOL_DEVICECHANGEDSORT] = (int)0;
+                    gridData[row, CCOL_DEVICECHANGEDSORT] = 0;
                     break;
             }
         }
@@ -882,26 +882,26 @@ namespace PWPROJECT3
                 case QuaneVelEnumNodeOnlineState.Online:
                     grdrow.Style = gridData.Styles[CSTYLE_ONLINE];
                     range.Style = gridData.Styles[CSTYLE_ONLINEHIGHLIGHT];
-                    gridData.SetCellImage(row, column, (Image)imglstData.Images[CIMG_CONNECTEDONLINE]);
-                    gridData[row, CCOL_CONNECTEDSORT] = (int)3;
+                    gridData.SetCellImage(row, column, imglstData.Images[CIMG_CONNECTEDONLINE]);
+                    gridData[row, CCOL_CONNECTEDSORT] = 3;
                     break;
                 case QuaneVelEnumNodeOnlineState.Connected:
                     grdrow.Style = gridData.Styles[CSTYLE_ONLINE];
                     range.Style = gridData.Styles[CSTYLE_NORMAL];
-                    gridData.SetCellImage(row, column, (Image)imglstData.Images[CIMG_CONNECTED]);
-                    gridData[row, CCOL_CONNECTEDSORT] = (int)2;
+                    gridData.SetCellImage(row, column, imglstData.Images[CIMG_CONNECTED]);
+                    gridData[row, CCOL_CONNECTEDSORT] = 2;
                     break;
                 case QuaneVelEnumNodeOnlineState.Offline:
                     grdrow.Style = gridData.Styles[CSTYLE_NORMAL];
                     range.Style = gridData.Styles[CSTYLE_NORMAL];
-                    gridData.SetCellImage(row, column, (Image)imglstData.Images[CIMG_NOTCONNECTED]);
-                    gridData[row, CCOL_CONNECTEDSORT] = (int)1;
+                    gridData.SetCellImage(row, column, imglstData.Images[CIMG_NOTCONNECTED]);
+                    gridData[row, CCOL_CONNECTEDSORT] = 1;
                     break;
                 default:
                     grdrow.Style = gridData.Styles[CSTYLE_NORMAL];
                     range.Style = gridData.Styles[CSTYLE_NORMAL];
                     gridData.SetCellImage(row, column, null);
-                    gridData[row, CCOL_CONNECTEDSORT] = (int)0;
+                    gridData[row, CCOL_CONNECTEDSORT] = 0;
                     break;
             }
         }
@@ -921,7 +921,7 @@ namespace PWPROJECT3
                 IQuaneVelCatalogueNode catalognod = node.CatalogueObject;
                 if (catalognod != null)
                 {
-                    imgIcon = (Image)imglstData.Images[CIMG_GATEWAY];
+                    imgIcon = imglstData.Images[CIMG_GATEWAY];
                     if (catalognod.RequiredProtocols.Count == 0)
                     {
                         if (catalognod.SupportedProtocols.Count == 0)
@@ -930,25 +930,25 @@ namespace PWPROJECT3
                         }
                         else
                         {
-                            imgIcon = (Image)imglstData.Images[CIMG_COMMUNICATION];
+                            imgIcon = imglstData.Images[CIMG_COMMUNICATION];
                         }
                     } 
                     else if (catalognod.SupportedProtocols.Count == 0)
                     {
-                        imgIcon = (Image)imglstData.Images[CIMG_DEVICE];
+                        imgIcon = imglstData.Images[CIMG_DEVICE];
                     }
                 }
             }
 
-            gridData.SetCellImage(row, gridData.Cols[CCOL_TAG].Index, (Image)imgIcon);
-            gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICEDTM].Index, (Image)imgIcon);
+            gridData.SetCellImage(row, gridData.Cols[CCOL_TAG].Index, imgIcon);
+            gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICEDTM].Index, imgIcon);
         }
 
         private void UpdateProjectNodeVisible(IQuaneVelProjectNode node)
         {
             this.Cursor = Cursors.WaitCursor;
 
-            int col;
+            int row;
             string id;
             int curRow;
             Node curNode;
@@ -969,11 +969,11 @@ namespace PWPROJECT3
                     foreach (IQuaneVelProjectNode pchild in node.Children)
                     {
                         id = pchild.Id;
-                        for (col = 1; col < gridData.Rows.Count; col++)
+                        for (row = 1; row < gridData.Rows.Count; row++)
                         {
-                            if ((string)gridData[col, CCOL_NODEID] == id)
+                            if ((string)gridData[row, CCOL_NODEID] == id)
                             {
-                                gridData.Rows[col].Node.Move(NodeMoveEnum.ChildOf, curNode);
+                                gridData.Rows[row].Node.Move(NodeMoveEnum.ChildOf, curNode);
                             }
                         }
                     }
@@ -987,12 +987,12 @@ namespace PWPROJECT3
             else // remove row
             {
                 id = node.Id;
-                for (col = 1; col < gridData.Rows.Count; col++)
+                for (row = 1; row < gridData.Rows.Count; row++)
                 {
-                    if ((string)gridData[col, CCOL_NODEID] == id)
+                    if ((string)gridData[row, CCOL_NODEID] == id)
                     {
-                        level = gridData.Rows[col].Node.Level + 1;
-                        for (curRow = col + 1; curRow < gridData.Rows.Count; curRow++)
+                        level = gridData.Rows[row].Node.Level + 1;
+                        for (curRow = row + 1; curRow < gridData.Rows.Count; curRow++)
                         {
                             if (level != gridData.Rows[curRow].Node.Level)
                             {
@@ -1000,7 +1000,7 @@ namespace PWPROJECT3
                             }
                             gridData.Rows[curRow].Node.Level = level - 1;
                         }
-                        gridData.Rows.Remove(col);
+                        gridData.Rows.Remove(row);
                         break;
                     }
                 }
@@ -1107,13 +1107,13 @@ namespace PWPROJECT3
                         row.Node.Expanded = true;
                     }
                     id = node.Id;
-                    gridData[hitrow, CCOL_NODEID] = (object)id;
+                    gridData[hitrow, CCOL_NODEID] = id;
                     string parentName = "";
                     if (node.NodeTyp == QuaneVelEnumProjectNodeTyp.Device && node.Parents != null && node.Parents.Count > 0)
                     {
                         parentName = node.Parents[0].Caption;
                     }
-                    gridData[hitrow, CCOL_CHANNEL] = (object)parentName;
+                    gridData[hitrow, CCOL_CHANNEL] = parentName;
                     UpdateProjectNodeAddress(hitrow, node.Address);
                     UpdateProjectNodeState(hitrow, node as IQuaneVelProjectNodeDiagnosis);
 
@@ -1124,10 +1124,10 @@ namespace PWPROJECT3
                     }
 
                     UpdateProjectNodeTimeStamp(hitrow, time);
-                    gridData[hitrow, CCOL_DEVICEDTM] = (object)node.DeviceName;
+                    gridData[hitrow, CCOL_DEVICEDTM] = node.DeviceName;
                     row.Style = gridData.Styles[CSTYLE_NORMAL];
                     row.AllowEditing = true;
-                    gridData[hitrow, CCOL_TYPE] = (object)NODETYPE.PROJECTNODE;
+                    gridData[hitrow, CCOL_TYPE] = NODETYPE.PROJECTNODE;
                     UpdateProjectNodeCaption(hitrow, node);
                     UpdateProjectNodeTagname(hitrow, node.Tagname);
                     UpdateProjectNodeConnectState(hitrow, node);
@@ -1216,14 +1216,14 @@ namespace PWPROJECT3
      	        if (colname != "")
 	            {
                     m_HeaderToolTip[index] = m_Language.GetString("HeaderTooltip" + index, m_HeaderToolTip[index]);
-                    gridData[0, colname] = (object)m_Language.GetString("gridData" + index, defString);
+                    gridData[0, colname] = m_Language.GetString("gridData" + index, defString);
                 }
             }
             m_TableViewStr = m_Language.GetString("TableView", "&Tableview");
             m_TreeViewStr = m_Language.GetString("TreeView", "&Treeview");
             if (gridData.Rows.Count > 1)
             {
-                gridData[1, CCOL_TAG] = (object)m_HostPcStr;
+                gridData[1, CCOL_TAG] = m_HostPcStr;
             }
         }
 
@@ -1234,10 +1234,10 @@ namespace PWPROJECT3
             Row nullrow = gridData.Rows[row];
             nullrow.IsNode = true;
             nullrow.Node.Level = -1;
-            gridData[row, CCOL_NODEID] = (object)"";
-            gridData[row, CCOL_TAG] = (object)m_HostPcStr;
-            gridData[row, CCOL_TYPE] = (object)NODETYPE.EMPTYROOT;
-            gridData.SetCellImage(row, gridData.Cols[CCOL_TAG].Index, (Image)imglstData.Images[CIMG_ROOTNODE]);
+            gridData[row, CCOL_NODEID] = "";
+            gridData[row, CCOL_TAG] = m_HostPcStr;
+            gridData[row, CCOL_TYPE] = NODETYPE.EMPTYROOT;
+            gridData.SetCellImage(row, gridData.Cols[CCOL_TAG].Index, imglstData.Images[CIMG_ROOTNODE]);
             nullrow.AllowEditing = false;
         }
         #endregion - private methods - 

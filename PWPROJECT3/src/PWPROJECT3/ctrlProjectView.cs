@@ -131,13 +131,13 @@ namespace PWPROJECT3
                     // Saves the layout as repeated "name|width|visible|" triples in grid column
                     // order, for example "TAG|120|1|ADDRESS|60|0|". SetGridLayout reads this same
                     // format back, so both sides must change together.
-                    clsRegistry.SetRegValue(Registry.CurrentUser, @"Software\QuaneVel\QuaneVel 4.0\Settings", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColWidth", (object)data);
+                    clsRegistry.SetRegValue(Registry.CurrentUser, @"Software\QuaneVel\QuaneVel 4.0\Settings", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColWidth", data);
 
                     // Saves the sort as "column;order", where order is the integer value of
                     // SortFlags. OnInitialized and SetProfileInformation split it on ';' in that
                     // order.
                     data = m_SortColumnName + ";" + ((int)m_SortOrder).ToString();
-                    clsRegistry.SetRegValue(Registry.CurrentUser, @"Software\QuaneVel\QuaneVel 4.0\Settings", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColSort", (object)data);
+                    clsRegistry.SetRegValue(Registry.CurrentUser, @"Software\QuaneVel\QuaneVel 4.0\Settings", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColSort", data);
                 }
 
                 if (components != null)
@@ -373,9 +373,9 @@ namespace PWPROJECT3
 
                 m_Source.PWBO.Diagnosis.ProjectNodeDiagnosisUpdateEvent += new EventHandler<QuaneVelEventDiagnosisDataItemArgs>(Diagnosis_ProjectNodeDiagnosisUpdateEvent);
 
-                gridData.SetCellImage(0, gridData.Cols[CCOL_CONNECTED].Index, (Image)imglstData.Images[CIMG_CONNECT]);
-                gridData.SetCellImage(0, gridData.Cols[CCOL_DATACHANGED].Index, (Image)imglstData.Images[CIMG_DATACHANGED]);
-                gridData.SetCellImage(0, gridData.Cols[CCOL_DEVICECHANGED].Index, (Image)imglstData.Images[CIMG_DEVICECHANGED]);
+                gridData.SetCellImage(0, gridData.Cols[CCOL_CONNECTED].Index, imglstData.Images[CIMG_CONNECT]);
+                gridData.SetCellImage(0, gridData.Cols[CCOL_DATACHANGED].Index, imglstData.Images[CIMG_DATACHANGED]);
+                gridData.SetCellImage(0, gridData.Cols[CCOL_DEVICECHANGED].Index, imglstData.Images[CIMG_DEVICECHANGED]);
 
                 // Records the designer widths and names before the saved layout is applied.
                 // GetDefColWidth uses them later to restore a column that was hidden with a
@@ -388,7 +388,7 @@ namespace PWPROJECT3
                     m_ColName[col] = gridData.Cols[col].Name;
                 }
 
-                rettext = (string)clsRegistry.GetRegValue(Registry.CurrentUser, @"Software\QuaneVel\QuaneVel 4.0\Settings", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColWidth", (object)"");
+                rettext = (string)clsRegistry.GetRegValue(Registry.CurrentUser, @"Software\QuaneVel\QuaneVel 4.0\Settings", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColWidth", "");
                 if (rettext != "")
                 {
                     string scopy = rettext;
@@ -406,15 +406,15 @@ namespace PWPROJECT3
                 // stays.
                 if (rettext == "")
                 {
-                    rettext = (string)clsRegistry.GetRegValue(Registry.LocalMachine, @"Software\QuaneVel\QuaneVel 4.0\PWADDIN", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColWidth", (object)"");
+                    rettext = (string)clsRegistry.GetRegValue(Registry.LocalMachine, @"Software\QuaneVel\QuaneVel 4.0\PWADDIN", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColWidth", "");
                 }
 
                 SetGridLayout(rettext);
 
-                rettext = (string)clsRegistry.GetRegValue(Registry.CurrentUser, @"Software\QuaneVel\QuaneVel 4.0\Settings", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColSort", (object)"");
+                rettext = (string)clsRegistry.GetRegValue(Registry.CurrentUser, @"Software\QuaneVel\QuaneVel 4.0\Settings", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColSort", "");
                 if (rettext == "")
                 {
-                    rettext = (string)clsRegistry.GetRegValue(Registry.LocalMachine, @"Software\QuaneVel\QuaneVel 4.0\PWADDIN", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColSort", (object)"");
+                    rettext = (string)clsRegistry.GetRegValue(Registry.LocalMachine, @"Software\QuaneVel\QuaneVel 4.0\PWADDIN", @"{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}", "ColSort", "");
                 }
                 if (rettext != "")
                 {
@@ -900,7 +900,7 @@ namespace PWPROJECT3
             hitRow = gridData.HitTest(new Point(e.X, e.Y));
             // A slow second click on the tag cell of the row that was already clicked arms the
             // rename editor. The node must also be the current selection and a device.
-            if (e.Button == MouseButtons.Left && hitRow.Row > 0 && hitRow.Column == 0 && m_LastClickedRow == hitRow.Row) // clicked on relevant cell only
+            if (e.Button == MouseButtons.Left && hitRow.Row > 0 && hitRow.Column == CCOL_ID_TAG && m_LastClickedRow == hitRow.Row) // clicked on relevant cell only
             {
                 projectnode = m_Source.PWBO.Project.GetProjectNode((string)gridData[hitRow.Row, CCOL_NODEID]);
                 if (projectnode != null && projectnode == m_Source.PWBO.SelectedProjectNode && projectnode.NodeTyp == QuaneVelEnumProjectNodeTyp.Device) // fieldbus device (no channels)
@@ -1129,7 +1129,7 @@ namespace PWPROJECT3
         private void gridData_KeyDown(object sender, KeyEventArgs e)
         {
             bool bDirect = false;
-            bool bAlt = false;
+            bool bCtrl = false;
 
             if (!e.Handled)
             {
@@ -1139,7 +1139,7 @@ namespace PWPROJECT3
                 {
                     if (e.Control)
                     {
-                        bAlt = true;
+                        bCtrl = true;
                     }
                     else
                     {
@@ -1168,7 +1168,7 @@ namespace PWPROJECT3
                             break;
                     }
                 }
-                if (bAlt)
+                if (bCtrl)
                 {
                     switch (e.KeyCode)
                     {
@@ -1237,7 +1237,7 @@ namespace PWPROJECT3
                             mnuMenuItem = new System.Windows.Forms.MenuItem(GetHeaderTooltip(colname));
                             mnuMenuItem.Checked = gridData.Cols[colname].Visible;
                             // The TAG entry is disabled, so the tree column cannot be hidden.
-                            mnuMenuItem.Enabled = (item > 0);
+                            mnuMenuItem.Enabled = (item > CCOL_ID_TAG);
                             mnuMenuItem.Click += new System.EventHandler(mnHeaderColumn_Click);
                             mnuContextMenu.MenuItems.Add(item, mnuMenuItem);
                         }

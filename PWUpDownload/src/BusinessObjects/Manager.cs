@@ -237,23 +237,20 @@ namespace PWUpDownload.BusinessObjects
                 return;
             }
             UpDownNode n = t as UpDownNode;
-            QuaneVelProtocol tp = null;
-            ArrayList uired = null;
+            ArrayList usedProtocols = null;
 
                 if (n != null && n.Type == QuaneVelEnumProjectNodeTyp.Device)
                 {
-                    uired = n.GetUsedProtocols();
+                    usedProtocols = n.GetUsedProtocols();
                     // Cleared first so a node from an earlier selection is dropped if it no longer
                     // matches.
                     n.Selected = false;
 
-                    foreach (QuaneVelProtocol t2 in uired)
+                    foreach (QuaneVelProtocol t2 in usedProtocols)
                     {
-                        tp = t2 as QuaneVelProtocol;
-
                         foreach (QuaneVelProtocol p in protocols)
                         {
-                            if (tp.Id == p.Id)
+                            if (t2.Id == p.Id)
                             {
                                 n.Selected = true;
                                 break;
@@ -341,12 +338,12 @@ namespace PWUpDownload.BusinessObjects
 
             if (n != null)
             {
-                ArrayList uired = n.GetUsedProtocols();
+                ArrayList usedProtocols = n.GetUsedProtocols();
                 QuaneVelProtocol pp = null;
 
-                for (int ii = 0; ii < uired.Count; ii++)
+                for (int ii = 0; ii < usedProtocols.Count; ii++)
                 {
-                    pp = uired[ii] as QuaneVelProtocol;
+                    pp = usedProtocols[ii] as QuaneVelProtocol;
                     if (pp != null && !ProtocolAlreadyAdded(pp))
                     {
                         this.mCollectedProtocols.Add(pp);
