@@ -21,8 +21,8 @@ namespace QuaneVelFrame
             // The project tree (add-in PWPROJECT3) opens with the frame.
             main.InitialiseFinishedEvent += (s, e) =>
             {
-                object a = main.GetAddin("{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}");
-                if (a != null) main.BeginShowWindow(PWUtil5.clsGuid.GetGuid(false), (PWID.Interfaces.IQuaneVelDescriptor)a, PWID.Enumerations.QuaneVelEnumUserinterfaceType.PROJECTVIEW, "", null, null);
+                PWID.Interfaces.IQuaneVelAddinKernel addin = main.GetAddin("{5BF9A816-4768-474f-98AB-4A82DEDAFE7B}");
+                if (addin != null) main.BeginShowWindow(PWUtil5.clsGuid.GetGuid(false), addin, PWID.Enumerations.QuaneVelEnumUserinterfaceType.PROJECTVIEW, "", null, null);
             };
             Application.Run(main);
         }

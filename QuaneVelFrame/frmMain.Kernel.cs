@@ -39,7 +39,7 @@ namespace QuaneVelFrame
         public ReadOnlyCollection<IQuaneVelWindow> WindowCollection => WindowList().Cast<IQuaneVelWindow>().ToList().AsReadOnly();
         public ReadOnlyCollection<IQuaneVelAddinKernel> AddinCollection => AddinList().AsReadOnly();
         public IQuaneVelWindow GetWindow(string id) => WindowList().FirstOrDefault(w => w.Id == id);
-        public IQuaneVelAddinKernel GetAddin(string id) => AddinList().FirstOrDefault(a => ((IQuaneVelDescriptor)a).Id == id);
+        public IQuaneVelAddinKernel GetAddin(string id) => AddinList().FirstOrDefault(a => a.Id == id);
 
         public event EventHandler<QuaneVelEventBaseArgs> InitialiseFinishedEvent;
         public event EventHandler<QuaneVelEventWindowArgs> WindowLoadEvent;

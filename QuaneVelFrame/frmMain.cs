@@ -192,7 +192,7 @@ namespace QuaneVelFrame
         private void StartMenuItem(IQuaneVelAddinKernel addin, QuaneVelMenuItem item)
         {
             if (item.HasUi && addin is IQuaneVelControlInformation)
-                BeginShowWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)addin, item.UiTyp, item.UiTypInfo, null, null);
+                BeginShowWindow(clsGuid.GetGuid(false), addin, item.UiTyp, item.UiTypInfo, null, null);
             else
                 addin.BeginStartApplication(item.UiTyp, item.UiTypInfo, null, null);
         }
@@ -205,7 +205,7 @@ namespace QuaneVelFrame
                 IQuaneVelAddinKernel a = addin;
                 // Only add-ins that name an About page get an entry.
                 if (!(a is IQuaneVelControlInformation ci) || ci.EndGetUserInterfaceInfo(ci.BeginGetUserInterfaceInfo(QuaneVelEnumUserinterfaceType.About, "", null, null)) == null) continue;
-                m_Help.DropDownItems.Add("About " + ((IQuaneVelInfomation)a).Name, null, (s, e) => BeginShowModalWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)a, QuaneVelEnumUserinterfaceType.About, "", null, null, null));
+                m_Help.DropDownItems.Add("About " + ((IQuaneVelInfomation)a).Name, null, (s, e) => BeginShowModalWindow(clsGuid.GetGuid(false), a, QuaneVelEnumUserinterfaceType.About, "", null, null, null));
             }
         }
 
@@ -250,7 +250,7 @@ namespace QuaneVelFrame
                 {
                     try { a.EndUnload(a.BeginUnload(null, null)); } catch (Exception) { }
                 }
-                foreach (frmWindow w in WindowList()) if (!w.EndUnload(((IQuaneVelWindow)w).BeginUnload(clsGuid.GetGuid(false), null, null))) return;
+                foreach (frmWindow w in WindowList()) if (!w.EndUnload(w.BeginUnload(clsGuid.GetGuid(false), null, null))) return;
                 m_PWBO.EndTerminate(m_PWBO.BeginTerminate(null, null));
                 BeginInvoke((MethodInvoker)delegate { m_Terminated = true; Close(); });
             });

@@ -54,7 +54,7 @@ namespace QuaneVelFrame
             if (!m_Unloaded && e.CloseReason == CloseReason.UserClosing)
             {
                 e.Cancel = true;
-                ((IQuaneVelWindow)this).BeginUnload(clsGuid.GetGuid(false), null, null);
+                BeginUnload(clsGuid.GetGuid(false), null, null);
             }
         }
 

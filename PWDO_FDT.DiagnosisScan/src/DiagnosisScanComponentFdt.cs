@@ -470,13 +470,13 @@ namespace PWDO_FDT.DiagnosisScan
         // 2 or 5.
         switch (value)
         {
-          case 7: state = QuaneVelEnumProjectNodeDiagnosisState.OK; break;
-          case 0: state = QuaneVelEnumProjectNodeDiagnosisState.NotSupported; break;
-          case 254: state = QuaneVelEnumProjectNodeDiagnosisState.Wait; break;
-          case 3: state = QuaneVelEnumProjectNodeDiagnosisState.OutOfService; break;
-          case 1: state = QuaneVelEnumProjectNodeDiagnosisState.FunctionCheck; break;
-          case 4: state = QuaneVelEnumProjectNodeDiagnosisState.Failure; break;
-          case 255: state = QuaneVelEnumProjectNodeDiagnosisState.Unknown; break;
+          case (int)QuaneVelEnumProjectNodeDiagnosisState.OK: state = QuaneVelEnumProjectNodeDiagnosisState.OK; break;
+          case (int)QuaneVelEnumProjectNodeDiagnosisState.NotSupported: state = QuaneVelEnumProjectNodeDiagnosisState.NotSupported; break;
+          case (int)QuaneVelEnumProjectNodeDiagnosisState.Wait: state = QuaneVelEnumProjectNodeDiagnosisState.Wait; break;
+          case (int)QuaneVelEnumProjectNodeDiagnosisState.OutOfService: state = QuaneVelEnumProjectNodeDiagnosisState.OutOfService; break;
+          case (int)QuaneVelEnumProjectNodeDiagnosisState.FunctionCheck: state = QuaneVelEnumProjectNodeDiagnosisState.FunctionCheck; break;
+          case (int)QuaneVelEnumProjectNodeDiagnosisState.Failure: state = QuaneVelEnumProjectNodeDiagnosisState.Failure; break;
+          case (int)QuaneVelEnumProjectNodeDiagnosisState.Unknown: state = QuaneVelEnumProjectNodeDiagnosisState.Unknown; break;
           default:
             {
               // Invalid diagnosis state

@@ -229,20 +229,20 @@ namespace PWDO_FDT.DiagnosisScan
                 Exception exception = null;
                 bool bExecute = false;
 
-                object proj = null;
+                object objectPointer = null;
                 try
                 {
                     IAsyncResult result = ProjectNode.BeginGetObjectPointer(clsGuid.GetGuid(false), null, null);
                     if(result != null)
                     {
-                        proj = ProjectNode.EndGetObjectPointer(result);
+                        objectPointer = ProjectNode.EndGetObjectPointer(result);
                     }
 
-                    if (proj != null)
+                    if (objectPointer != null)
                     {
                         try
                         {
-                            Fdt.Dtm.IDtm dtm = proj as Fdt.Dtm.IDtm;
+                            Fdt.Dtm.IDtm dtm = objectPointer as Fdt.Dtm.IDtm;
                             if (dtm != null)
                             {
                                 IOnlineOperation onlineOperation = dtm.OnlineOperations;
@@ -280,7 +280,7 @@ namespace PWDO_FDT.DiagnosisScan
                 }
 
                 // The object pointer obtained above is released whether or not the read started.
-                if (proj != null)
+                if (objectPointer != null)
                 {
                     try
                     {
@@ -359,18 +359,18 @@ namespace PWDO_FDT.DiagnosisScan
                     Exception ex = null;
                     QuaneVelDiagnosisDataItem item = null;
 
-                    object proj = null;
+                    object objectPointer = null;
                     try
                     {
                         IAsyncResult res = ProjectNode.BeginGetObjectPointer(clsGuid.GetGuid(false), null, null);
                         if (res != null)
                         {
-                            proj = ProjectNode.EndGetObjectPointer(res);
+                            objectPointer = ProjectNode.EndGetObjectPointer(res);
                         }
 
-                        if (proj != null)
+                        if (objectPointer != null)
                         {
-                            IDtm dtm = proj as IDtm;
+                            IDtm dtm = objectPointer as IDtm;
 
                             if (dtm != null)
                             {
@@ -425,7 +425,7 @@ namespace PWDO_FDT.DiagnosisScan
                         ex = exc;
                     }
 
-                    if (proj != null)
+                    if (objectPointer != null)
                     {
                         try
                         {

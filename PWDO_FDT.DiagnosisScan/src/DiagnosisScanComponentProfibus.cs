@@ -283,8 +283,8 @@ namespace PWDO_FDT.DiagnosisScan
             // Right after connecting, the four PA bytes are written to slot 0, index 255. The scan
             // only continues once the write response arrives and the same address has been read
             // back.
-            return TransactionRequest(CreateWriteRequest(CDIRECTORY_START_INDEX
-                                                        ,255
+            return TransactionRequest(CreateWriteRequest(CPHYSICAL_BLOCK_SLOT
+                                                        ,CINDEX_255
                                                         ,communicationReference
                                                         ,CPA_BYTES_TO_WRITE));
         }
@@ -366,12 +366,12 @@ namespace PWDO_FDT.DiagnosisScan
         private int GetFirstParamOfPhysicalBlock()
         {
             // Formula for calculating the index of the first parameter of a block
-            int indexOfFirstParamOfPhysicalBlock = ((CNUM_DIR_OBJ * m_BlockOffest) + 1);
+            int firstParamBytePos = ((CBYTES_PER_COMPOSITE_LIST_DIRECTORY_ENTRY * m_BlockOffest) + 1);
 
             // The relative number of the physical block
-            int relativeIndex = GetValueFromDirectoryEntries(indexOfFirstParamOfPhysicalBlock);
+            int firstParamIndex = GetValueFromDirectoryEntries(firstParamBytePos);
 
-            return relativeIndex;
+            return firstParamIndex;
         }
 
         /// <summary>
@@ -380,12 +380,12 @@ namespace PWDO_FDT.DiagnosisScan
         private int GetPhysicalBlockSlot()
         {
             // Formula for calculating the index of the slot of the physical block
-            int indexOfPhysicalBlockSlot = ((CNUM_DIR_OBJ * m_BlockOffest) + 0);
+            int slotBytePos = ((CBYTES_PER_COMPOSITE_LIST_DIRECTORY_ENTRY * m_BlockOffest) + 0);
 
             // The relative number of the physical block
-            int relativeIndex = GetValueFromDirectoryEntries(indexOfPhysicalBlockSlot);
+            int slot = GetValueFromDirectoryEntries(slotBytePos);
 
-            return relativeIndex;
+            return slot;
         }
 
         /// <summary>

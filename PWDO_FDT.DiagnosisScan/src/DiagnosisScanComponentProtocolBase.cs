@@ -223,8 +223,8 @@ namespace PWDO_FDT.DiagnosisScan
             string channelPath = iFdtChannel.GetChannelPath();
             if (!String.IsNullOrEmpty(channelPath))
             {
-                string name = "";
-                clsStringUtil.NextString(ref channelPath, "/", ref name, false);
+                string dtmIdPart = "";
+                clsStringUtil.NextString(ref channelPath, "/", ref dtmIdPart, false);
                 retValue = channelPath;
             }
 

@@ -40,7 +40,7 @@ namespace PWUtil.Language.Classes
         private int m_LangIndex;
         
         private string m_LangFile = "";
-        private string m_LangName = "";
+        private string m_LangExtension = "";
         private string m_HelpFile = "";
         private bool m_GenerateLangFile;
         private bool m_SuppressLanguageChangedEvent;
@@ -101,14 +101,14 @@ namespace PWUtil.Language.Classes
                 {
                     // LCID is stored in hex, so "409" gives 1033. A value that is not hex makes
                     // Convert.ToInt32 throw FormatException.
-                    LanguageDescription pair = new LanguageDescription(name, file, IniFile.ReadValue(file, MAINSECTION, "Help", deffile), Convert.ToInt32(IniFile.ReadValue(file, MAINSECTION, "LCID", "0"), 16));
+                    LanguageDescription description = new LanguageDescription(name, file, IniFile.ReadValue(file, MAINSECTION, "Help", deffile), Convert.ToInt32(IniFile.ReadValue(file, MAINSECTION, "LCID", "0"), 16));
                     // FileExtension is upper case, so defext has to be given in upper case to
                     // match here.
-                    if (pair.FileExtension == defext)
+                    if (description.FileExtension == defext)
                     {
                         selindex = m_LanguageList.Count;
                     }
-                    m_LanguageList.Add(pair);
+                    m_LanguageList.Add(description);
                 }
             }
 
@@ -116,9 +116,9 @@ namespace PWUtil.Language.Classes
             // added. The list is then never empty, and GetString returns the defaults for it.
             if (selindex < 0)
             {
-                LanguageDescription pair = new LanguageDescription(defname, "", deffile, lcid, defext.ToUpper());
+                LanguageDescription description = new LanguageDescription(defname, "", deffile, lcid, defext.ToUpper());
                 selindex = m_LanguageList.Count;
-                m_LanguageList.Add(pair);
+                m_LanguageList.Add(description);
             }
 
             SetLanguage(selindex);
@@ -181,11 +181,11 @@ namespace PWUtil.Language.Classes
         }
 
 
-        public string SelectedName
+        public string SelectedExtension
         {
             get
             {
-                return m_LangName;
+                return m_LangExtension;
             }
         }
 
@@ -254,7 +254,7 @@ namespace PWUtil.Language.Classes
                 result = true;                
                 m_LangIndex = index;
                 m_LangFile = m_LanguageList[index].FileName;
-                m_LangName = m_LanguageList[index].FileExtension;
+                m_LangExtension = m_LanguageList[index].FileExtension;
                 m_HelpFile = m_LanguageList[index].HelpFileName;
 
                 // Raised even when the index has not changed, so every helper re-translates.

@@ -110,7 +110,7 @@ namespace PWDC.Classes.States
       get { return Addin.MainLanguage.SelectedLanguage; }
       set
       {
-        if (value != null && value.FileExtension != Addin.MainLanguage.SelectedName)
+        if (value != null && value.FileExtension != Addin.MainLanguage.SelectedExtension)
         {
           //Changed language item, retrieve data and save to configuration later
           StateMachine.Configuration.Language = value.FileExtension;

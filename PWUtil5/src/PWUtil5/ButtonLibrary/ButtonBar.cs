@@ -84,7 +84,7 @@ namespace PWUtil5.ButtonLibrary
          {
          int currentWidth;
          int offset;
-         int totalWidthCurControls;
+         int totalSeparatorWidth;
          int totalWidthControls;
          bool flag;
          clsControlInfo control;
@@ -96,22 +96,22 @@ namespace PWUtil5.ButtonLibrary
                {
                offset = m_DefaultOffset;
                totalWidthControls = 0;
-               totalWidthCurControls = 0;
+               totalSeparatorWidth = 0;
                foreach (clsControlInfo controlinfo in m_ControlCol.Values)
                   {
                   totalWidthControls += controlinfo.OrgWidth;
                   controlinfo.CurWidth = controlinfo.OrgWidth;
-                  totalWidthCurControls += m_SepWidth;
+                  totalSeparatorWidth += m_SepWidth;
                   }
                currentWidth = totalWidthControls;
 
                // Bar wider than needed: grow. Otherwise the else branch shrinks.
-               if ((currentWidth + m_DefaultOffset + totalWidthCurControls) < this.Width)
+               if ((currentWidth + m_DefaultOffset + totalSeparatorWidth) < this.Width)
                   {
                   flag = false;
                   // Offset already equals m_DefaultOffset, so this loop adds at most one pixel
                   // before it breaks.
-                  while ((currentWidth + m_DefaultOffset + totalWidthCurControls) < this.Width)
+                  while ((currentWidth + m_DefaultOffset + totalSeparatorWidth) < this.Width)
                      {
                      offset++;
                      currentWidth++;
@@ -120,7 +120,7 @@ namespace PWUtil5.ButtonLibrary
                         break;
                         }
                      }
-                  while((currentWidth + m_DefaultOffset + totalWidthCurControls) < this.Width)
+                  while((currentWidth + m_DefaultOffset + totalSeparatorWidth) < this.Width)
                      {
                      // Hands out one pixel per growable control per pass. MaxWidth 0 means no
                      // upper limit. The break leaves only the inner loop; the outer condition ends
@@ -134,7 +134,7 @@ namespace PWUtil5.ButtonLibrary
                               currentWidth++;
                               controlinfo.CurWidth += 1;
                               flag = true;
-                              if ((currentWidth + m_DefaultOffset + totalWidthCurControls) >= this.Width)
+                              if ((currentWidth + m_DefaultOffset + totalSeparatorWidth) >= this.Width)
                                  {
                                  break;
                                  }
@@ -150,7 +150,7 @@ namespace PWUtil5.ButtonLibrary
                   if (!m_UseMaxLeftOffsetFlag)
                      {
                      // Any remainder goes to the left margin, pushing the whole row right.
-                     while((currentWidth + m_DefaultOffset + totalWidthCurControls) < this.Width)
+                     while((currentWidth + m_DefaultOffset + totalSeparatorWidth) < this.Width)
                         {
                         offset++;
                         currentWidth++;
@@ -163,14 +163,14 @@ namespace PWUtil5.ButtonLibrary
                   // Gives up left margin first, down to zero, before any button is narrowed.
                   while (offset > 0)
                      {
-                     if ((currentWidth + m_DefaultOffset + totalWidthCurControls) <= this.Width)
+                     if ((currentWidth + m_DefaultOffset + totalSeparatorWidth) <= this.Width)
                         {
                         break;
                         }
                      offset--;
                      currentWidth--;
                      }
-                  while((currentWidth + m_DefaultOffset + totalWidthCurControls) > this.Width)
+                  while((currentWidth + m_DefaultOffset + totalSeparatorWidth) > this.Width)
                      {
                      flag = false;
                      foreach (clsControlInfo controlinfo in m_ControlCol.Values)
@@ -181,7 +181,7 @@ namespace PWUtil5.ButtonLibrary
                            currentWidth--;
                            controlinfo.CurWidth -= 1;
                            flag = true;
-                           if ((currentWidth + m_DefaultOffset + totalWidthCurControls) <= this.Width)
+                           if ((currentWidth + m_DefaultOffset + totalSeparatorWidth) <= this.Width)
                               {
                               break;
                               }
