@@ -456,8 +456,11 @@ namespace PWUtil5.Resources
                         reader.NameTable.Add(Consts.CATTRIBUTE_DATATYPE);
                         reader.NameTable.Add(Consts.CATTRIBUTE_VERSION);
 
-                        while(reader.Read())
+                        bool    skipRead = false;
+
+                        while(skipRead || reader.Read())
                         {
+                            skipRead = false;
                             if (reader.NodeType == XmlNodeType.Element)
                             {
                                 switch(reader.LocalName)
@@ -477,6 +480,7 @@ namespace PWUtil5.Resources
 
                                     datatype = reader.GetAttribute (Consts.CATTRIBUTE_DATATYPE);
                                     val = reader.ReadElementString ();
+                                    skipRead = true;    // reader already stands on the next node
 
                                     if (datatype == enumPWDatatype.PWInt32.ToString())
                                     {
