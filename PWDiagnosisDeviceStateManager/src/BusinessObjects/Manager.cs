@@ -460,7 +460,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 
         public void SavePersistentData()
         {
-            if( m_RootNode == null ) {
+            if( m_RootNode == null || m_RootNode.ProjectNode == null ) {
                 IQuaneVelPersistentDataItem item = m_Addin.PersistentDataItem;
                 if( item != null ) {
                     item.Value = GeneratePersistentData();
@@ -486,7 +486,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
         {
             bool result = false;
             string data = "";
-            if( m_RootNode == null ) {
+            if( m_RootNode == null || m_RootNode.ProjectNode == null ) {
                 IQuaneVelPersistentDataItem item = m_Addin.PersistentDataItem;
                 if( item != null ) {
                     data = item.Value as string;
