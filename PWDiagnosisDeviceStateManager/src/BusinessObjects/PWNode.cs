@@ -82,6 +82,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects
 					m_ProjectNode.OnlineStateEvent -= new EventHandler<PWID.EventArgs.QuaneVelEventBaseArgs>(ProjectNode_OnlineStateEvent);
 					m_ProjectNode.AddressEvent -= new EventHandler<PWID.EventArgs.QuaneVelEventBaseArgs>(ProjectNode_AddressEvent);
 					m_ProjectNode.TagnameEvent -= new EventHandler<PWID.EventArgs.QuaneVelEventBaseArgs>(ProjectNode_TagnameEvent);
+					m_ProjectNode.IconEvent -= new EventHandler<PWID.EventArgs.QuaneVelEventBaseArgs>(ProjectNode_IconEvent);
 				}
 			m_ProjectNode = null;
 			m_Children = null;
