@@ -517,9 +517,9 @@ namespace PWDiagnosisDeviceStateManager.GUI
         /// <returns>Value for cycle time.</returns>
         private decimal ReadCyleTimeFromRegistry()
         {
-            // The default of 0.1 is below the selector minimum of 1; assigning a value outside the
-            // selector's range to Value throws.
-            decimal cycleTime = (decimal)0.1;
+            // The default is the selector minimum; assigning a value outside the selector's range
+            // to Value throws.
+            decimal cycleTime = numericUpDown.Minimum;
 
             #region {0BC4953A-1E61-49c3-8CC9-D033EB1E04EE}
 
@@ -529,7 +529,7 @@ namespace PWDiagnosisDeviceStateManager.GUI
                     @"Software\QuaneVel\QuaneVel 4.0\",
                     @"PWADDIN\{90466FF6-06FC-4594-A9F2-7031560E49A3}",
                     "CycleTime",
-                    (decimal)0.1));
+                    numericUpDown.Minimum));
 
             #endregion
 
@@ -2629,8 +2629,8 @@ namespace PWDiagnosisDeviceStateManager.GUI
                     if (selectedPWNode != null)
                     {
                         // The node to look up after the rebuild ends with its Selected flag
-                        // cleared.
-                        selectedPWNode.Selected = false;
+                        // set.
+                        selectedPWNode.Selected = true;
                     }
                 }
             }
