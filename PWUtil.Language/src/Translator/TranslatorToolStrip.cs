@@ -47,7 +47,8 @@ namespace PWUtil.Language.Classes.Translator
 
                 // The key is the bare item name with no strip prefix, so item names must be unique
                 // across the whole tree.
-                item.Text = helper.GetString(item.Name, helper.DefaultCol[item.Name]);
+                if (!string.IsNullOrEmpty(item.Name))
+                    item.Text = helper.GetString(item.Name, helper.DefaultCol[item.Name]);
 
                 if (item is ToolStripDropDownItem)
                 {
