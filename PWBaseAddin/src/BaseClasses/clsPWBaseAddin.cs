@@ -39,9 +39,9 @@ namespace PWBaseAddin.BaseClasses
     public clsPWBaseAddin(string id)
       : base(id)
     {
-      // The version in the descriptor is that of the assembly calling this constructor, read once
-      // at construction.
-      this.SetQuaneVelDescriptor(PWID.Enumerations.QuaneVelEnumObjectTyp.AddinKernel, System.Reflection.Assembly.GetCallingAssembly().GetName().Version.ToString());
+      // The version in the descriptor is that of the assembly declaring the concrete add-in type,
+      // read once at construction.
+      this.SetQuaneVelDescriptor(PWID.Enumerations.QuaneVelEnumObjectTyp.AddinKernel, this.GetType().Assembly.GetName().Version.ToString());
       // GUIThread is shared by all add-ins. The thread that constructs the first add-in becomes
       // the GUI thread, and later instances never replace it.
       if (clsAsyncResultNoResult.GUIThread == null)
