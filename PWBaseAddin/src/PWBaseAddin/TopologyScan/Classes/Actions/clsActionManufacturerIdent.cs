@@ -275,7 +275,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
           m_RefId                   = "";
           m_Node.BeginRemoveObjectCallbackObserver(clsGuid.GetGuid(false), this, null, null);
           m_ErrorOccured            = true;
-          if (Exception != null)
+          if (Exception == null)
           {
             SetException(new PWExceptions.QuaneVelExceptionInternalError("Manufacturer Ident: IDtmHardwareIdentification.ScanHardwareRequest returned false!"));
           }
