@@ -1084,9 +1084,9 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                     // if it is not higher, remove and replace with 
                                     // new item.
                                     fulllist.Remove(oscat);
-                                    // When a 100% entry replaces another entry, the counter is
+                                    // When a counted 100% entry is replaced, the counter is
                                     // reduced here because the re-add below counts it again.
-                                    if ((newitem.MatchValue >= 100) && (m_Add100PercentMatch))
+                                    if ((oscat.MatchValue >= 100) && (m_Add100PercentMatch))
                                     {
                                         addcount--;
                                     }
