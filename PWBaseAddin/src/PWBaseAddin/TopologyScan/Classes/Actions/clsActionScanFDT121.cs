@@ -389,6 +389,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
             {
                 trace = "StartScan Exception: " + ex.Message;
                 bFail = false;
+                bScanRequestStarted = false;
             }
 
             if (!bScanRequestStarted)
