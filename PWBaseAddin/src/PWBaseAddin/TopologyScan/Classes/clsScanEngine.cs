@@ -41,7 +41,7 @@ namespace PWBaseAddin.TopologyScan.Classes
 
         PWID.Interfaces.IQuaneVelProjectNode projectgateway = null;
 
-        for (int i = 0; i < m_Project.Collection.Count; i++)
+        for (int i = 0; m_Project != null && i < m_Project.Collection.Count; i++)
         {
           projectgateway = m_Project.Collection[i];
 
