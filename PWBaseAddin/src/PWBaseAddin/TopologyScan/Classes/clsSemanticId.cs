@@ -108,9 +108,9 @@ namespace PWBaseAddin.TopologyScan.Classes
                         }
                         else
                         {
-                            // With no match patterns the exclusion pattern is shown bare, without
+                            // With no match patterns the exclusion pattern is shown alone, inside
                             // the NOT wrapper.
-                            strValue = m_ValueNoMatch;
+                            strValue = "NOT(" + m_ValueNoMatch + ")";
                         }
                     }
                 }
