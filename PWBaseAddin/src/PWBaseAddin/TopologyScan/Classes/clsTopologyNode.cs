@@ -730,15 +730,15 @@ namespace PWBaseAddin.TopologyScan.Classes
 							{
 								node = m_ScanEngine.NodeList [i];
 
+								if (node.TreeLevel <= m_TreeLevel)
+									break;
+
 								if (node.ProjectNode == null ||
 									node.ProjectNode.NodeTyp == PWID.Enumerations.QuaneVelEnumProjectNodeTyp.Device)
 								{
 									enabled = false;
 									break;
 								}
-
-								if (node.TreeLevel <= m_TreeLevel)
-									break;
 							}
 						}
 					}
@@ -1251,6 +1251,12 @@ namespace PWBaseAddin.TopologyScan.Classes
 			catch (Exception exp)
 			{
 				PWDebug.ShowException (exp, newstate.ToString () + " " + pos);
+
+				if (m_ScanEngine != null &&
+					(newstate == enumActionState.DONESUCCESS ||
+					 newstate == enumActionState.DONECANCEL ||
+					 newstate == enumActionState.DONEERROR))
+					m_ScanEngine.BlockUpdateOnAddNode = false;
 			}
 		}
 
