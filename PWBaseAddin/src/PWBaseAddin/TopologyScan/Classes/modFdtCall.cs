@@ -262,6 +262,8 @@ namespace PWBaseAddin.TopologyScan.Classes
             {
                 rtn = pars.GetParameters(parameterpath);
                 m_LastError = "";
+                if (rtn == null)
+                    rtn = "";
             }
             catch (Exception e)
             {
@@ -269,7 +271,7 @@ namespace PWBaseAddin.TopologyScan.Classes
                 PWDebug.ShowData(null, node, 1, m_LastError);
                 rtn = "";
             }
-            // A null from the DTM would make rtn.ToString() throw here, outside the try.
+            // A null from the DTM has already become an empty string, so rtn.ToString() is safe here.
             PWDebug.TraceFdtOut("IDtmParameter->GetParameters RETURN: " + rtn.ToString(), node);
             return rtn;
         }
