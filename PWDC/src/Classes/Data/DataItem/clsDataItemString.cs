@@ -24,7 +24,7 @@ namespace PWDC.Classes.Data.DataItem
 
         protected override void DoLoadData(XmlElement element)
         {
-            m_Value = element.InnerXml;
+            m_Value = element.InnerText;
         }
 
         public override void InitializeData(string data)
