@@ -555,7 +555,7 @@ namespace PWDC.Classes.States
 					{
 						if (updownload)
 						{
-							m_NodeFunctionList.Insert(2, m_SelectedFunction);
+							m_NodeFunctionList.Insert(Math.Min(2, m_NodeFunctionList.Count), m_SelectedFunction);
 						}
 						else
 						{
