@@ -56,7 +56,7 @@ namespace PWDC.Classes.States
 						{
 								IntermediateState = true;
 
-								StateMachine.SetState(enumState.Search);
+								StateMachine.SetState(Model.CommunicationItem.Scanable ? enumState.Search : enumState.SelectDtm);
 								success = enumInitializeSuccess.SuccessStateChanged;
 						}
 
