@@ -126,7 +126,7 @@ namespace PWDC.Classes.States
     public override enumInitializeSuccess InitializeState()
     {
       enumInitializeSuccess retVal;
-      ZipFile zip;
+      ZipFile zip = null;
       String tempPath;
 
       retVal = enumInitializeSuccess.Failed;
@@ -213,6 +213,13 @@ namespace PWDC.Classes.States
         {
           StateMachine.SetStateError(false, "Import", ex.Message);
           retVal = enumInitializeSuccess.SuccessStateChanged;
+        }
+        finally
+        {
+          if (zip != null)
+          {
+            zip.Dispose();
+          }
         }
       }
 
