@@ -497,8 +497,15 @@ namespace PWDC.Classes
                         }
                     }
                 }
-                catch
+                catch (Exception ex)
                 {
+                    // A failing state is reported through the error state. A failure of the error
+                    // state itself is not reported again, to avoid endless recursion.
+                    if (!(state is clsStateError))
+                    {
+                        m_CurrentState = null;
+                        SetStateError(false, ex.Message, ex.ToString());
+                    }
                 }
             }
         }
