@@ -168,7 +168,10 @@ namespace PWDC.Controls.States
           }
         }
         catch
-        { }
+        {
+          m_CurUiType = null;
+          myResult = false;
+        }
         StateMachine.MainUi.ControlInitializationActive = false;
       }
 
