@@ -63,16 +63,21 @@ namespace PWDO_FDT.Classes.Helpers
             if (m_Result != null)
             {
                 ReadOnlyCollection<IQuaneVelCatalogueNode> nodes = null;
-                if (success)
+                try
                 {
-                    // Only a successful update reads the nodes and saves the catalog. A cancelled
-                    // update completes with null.
-                    nodes = m_PWDO.FillCatalogueEntries();
-                    m_PWDO.CCDtmCatalog.Save();
+                    if (success)
+                    {
+                        // Only a successful update reads the nodes and saves the catalog. A cancelled
+                        // update completes with null.
+                        nodes = m_PWDO.FillCatalogueEntries();
+                        m_PWDO.CCDtmCatalog.Save();
+                    }
                 }
-
-                m_Result.SetAsCompleted(nodes, false);
-                Dispose();
+                finally
+                {
+                    m_Result.SetAsCompleted(nodes, false);
+                    Dispose();
+                }
             }
         }
 
