@@ -363,8 +363,8 @@ namespace PWDO_FDT.Classes.Helpers
                             // Wenn Version erkannt
                             if (!String.IsNullOrEmpty(dtmver))
                             {
-                                Int32 iver = 0;
-                                Int32 imin = 0;
+                                Int64 iver = 0;
+                                Int64 imin = 0;
 
                                 int fuellen;
 
