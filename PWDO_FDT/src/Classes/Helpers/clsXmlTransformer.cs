@@ -97,6 +97,8 @@ namespace PWDO_FDT.Classes.Helpers
 				XmlNode param = null;
 
                 xsl = m_XslStyleStream;
+                if (xsl == "")
+                    return "";
                 // The replacement values are HTML-encoded so that captions or labels containing
                 // markup characters do not break the XSL.
                 xsl = xsl.Replace("$(DTMNAME)", clsStringUtil.AnsiToHtml( projnod.Caption));
