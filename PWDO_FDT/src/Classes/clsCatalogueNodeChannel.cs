@@ -351,11 +351,14 @@ namespace PWDO_FDT.Classes
                 try
                 {
                     // A descriptor with no stored entry yields an empty string rather than an
-                    // error. This read takes no lock on m_PersDataCol, unlike the write in
+                    // error. This read takes the same lock on m_PersDataCol as the write in
                     // ActionSetPersistentData.
-                    if (!m_PersDataCol.TryGetValue(Parameter.Result1.Id, out data))
+                    lock (m_PersDataCol)
                     {
-                        data = "";
+                        if (!m_PersDataCol.TryGetValue(Parameter.Result1.Id, out data))
+                        {
+                            data = "";
+                        }
                     }
                 }
                 catch (Exception exp)
