@@ -232,8 +232,8 @@ namespace PWDO_FDT.Classes
                   }
                }
 
-               // When there is no DTM list item or no proxy, bAbort stays false and
-               // m_DownloadResult stays set. Nothing then completes asyncResult on this path.
+               // When there is no DTM list item or no proxy, the action is aborted, so
+               // m_DownloadResult is cleared and asyncResult completes here with false.
                if (!bAbort)
                {
                   if (m_CCDtmListItem != null)
@@ -264,7 +264,15 @@ namespace PWDO_FDT.Classes
                               bAbort = true;
                            }
                         }
+                        else
+                        {
+                           bAbort = true;
+                        }
                      }
+                  }
+                  else
+                  {
+                     bAbort = true;
                   }
                }
             }
