@@ -639,7 +639,7 @@ namespace PWDO_FDT.Classes
                 bool error = false;
 
                 // Only one upload may run per node. A second request while m_UploadResult is set
-                // is refused and never completed here.
+                // is refused and completed with false; the slot stays with the first.
                 lock (this)
                 {
                     if (m_UploadResult != null)
@@ -691,11 +691,13 @@ namespace PWDO_FDT.Classes
                         exp = ex;
                         error = true;
                     }
+                    if (retVal == false)
+                        error = true;
                 }
 
                 // The slot is emptied under the lock before completing, so the request is
                 // completed only if nobody else has already taken it. A refused second request
-                // leaves errorOut false because the slot belongs to the first.
+                // leaves the slot to the first.
                 if (error == true)
                 {
                     bool errorOut = true;
@@ -703,7 +705,7 @@ namespace PWDO_FDT.Classes
                     {
                         if (m_UploadResult == null)
                             errorOut = false;
-                        else
+                        else if (m_UploadResult == result)
                             m_UploadResult = null;
                     }
                     if (errorOut == true)
