@@ -303,6 +303,12 @@ namespace PWDO_FDT.Controls
                 if (m_StandardActions != null && m_StandardActions.ActionItemSet != null)
                 {
                     //Genau so den Enablement der Standardbuttons anpassen
+                    bool cancelEnabled = true;
+                    foreach (var item in m_StandardActions.ActionItemSet)
+                    {
+                        if (item.ActionId == StandardActionId.Cancel)
+                            cancelEnabled = item.Enabled;
+                    }
                     foreach (var actionItem in m_StandardActions.ActionItemSet)
                     {
                         var buttonTypes = new List<StandardButtonType>();
@@ -327,7 +333,7 @@ namespace PWDO_FDT.Controls
                                 Button button = (Button)buttonBar.Controls[i];
                                 if ((button.Tag is StandardButtonType) && buttonTypes.Contains((StandardButtonType)button.Tag))
                                 {
-                                    button.Enabled = actionItem.Enabled;
+                                    button.Enabled = actionItem.Enabled && ((StandardButtonType)button.Tag != StandardButtonType.Ok || cancelEnabled);
                                 }
                             }
                         }
@@ -432,7 +438,7 @@ namespace PWDO_FDT.Controls
             this.buttonBar.SetDefaultWidth(w);
 
             // es gibt eine Liste von herstellerspezifischen Aktionen: diese sind immer am rechten Rand
-            if (custom_actions != null)
+            if (custom_actions != null && custom_actions.Count > 0)
             {
                 foreach (var actionbutton in custom_actions)
                 {
