@@ -320,6 +320,11 @@ namespace PWDO_FDT.Controls {
                                     if (modMessage.ShowMessage(m_Language, tempPWDO.PWPOUiKernel, enumMessage.CloseUIFailed, QuaneVelEnumMessageTypes.YesNo | QuaneVelEnumMessageTypes.Question, e.Message) == QuaneVelEnumMessageReturn.Yes) {
                                         m_EnvironmentWindowCallback.CloseRequest(true);
                                     } else {
+                                        lock (m_LockObject) {
+                                            if (m_CloseResult == pasyncresult) {
+                                                m_CloseResult = null;
+                                            }
+                                        }
                                         flag = false;
                                         blcompleted = true;
                                     }
