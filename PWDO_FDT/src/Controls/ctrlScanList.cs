@@ -219,6 +219,7 @@ namespace PWDO_FDT.Controls
 			m_Xml = new PWUtil5.clsXml();
 
 			btRefresh.Click += btRefresh_Click;
+			cmbChannel.SelectedIndexChanged += cmbChannel_SelectedIndexChanged;
 		}
 
 		private void SetLanguage()
