@@ -147,10 +147,7 @@ namespace PWDO_FDT.Controls
 			// would subscribe the handlers twice.
 			ConnectEvents(true);
 
-			if (language != null)
-			{
-				SetLanguage(language);
-			}
+			SetLanguage(language);
 		}
 
 		public void SetLanguage(clsLanguage language)
@@ -159,12 +156,12 @@ namespace PWDO_FDT.Controls
 
 			m_StateText = new Dictionary<string, string>();
 
-			// Every fallback key is copied through the language lookup, so the localized table
-			// always holds exactly the same keys as the defaults, with the German text used where
-			// no translation exists.
+			// Every fallback key is copied, through the language lookup when a language is given,
+			// so the localized table always holds exactly the same keys as the defaults, with the
+			// German text used where no translation exists.
 			foreach (KeyValuePair<string, string> item in m_StateTextDefault)
 			{
-				m_StateText.Add(item.Key, language.GetString(controlName, item.Key, item.Value));
+				m_StateText.Add(item.Key, language != null ? language.GetString(controlName, item.Key, item.Value) : item.Value);
 			}
 
 			// All labels are refreshed because texts already shown were taken from the previous
