@@ -83,18 +83,13 @@ namespace PWPROJECT3
                         source.PWBO.TransactionStartEvent -= new EventHandler<QuaneVelEventBeforeActionBaseArgs>(PWBO_TransactionStartEvent);
                         source.PWBO.SetSelectedProjectNodeEvent -= new EventHandler<QuaneVelEventActionProjectNodeArgs>(PWBO_SetSelectedProjectNodeEvent);
 
-                        source.PWBO.Project.RemoveProjectNodeEvent -= new EventHandler<QuaneVelEventActionProjectNodeArgs>(Project_RemoveProjectNodeEvent);
-                        source.PWBO.Project.AddProjectNodeEvent -= new EventHandler<QuaneVelEventActionProjectNodeArgs>(Project_AddProjectNodeEvent);
-                        source.PWBO.Project.MoveProjectNodeEvent -= new EventHandler<QuaneVelEventActionMoveProjectNodeArgs>(Project_MoveProjectNodeEvent);
-
                         source.PWBO.Action.BeforeOpenProjectEvent -= new EventHandler<QuaneVelEventBeforeActionProjectArgs>(Action_BeforeOpenProjectEvent);
                         source.PWBO.Action.OpenProjectEvent -= new EventHandler<QuaneVelEventActionProjectArgs>(Action_OpenProjectEvent);
                         source.PWBO.Action.NewProjectEvent -= new EventHandler<QuaneVelEventActionProjectArgs>(QuaneVelAction_NewProjectEvent);
 
                         source.PWBO.Diagnosis.ProjectNodeDiagnosisUpdateEvent -= new EventHandler<QuaneVelEventDiagnosisDataItemArgs>(Diagnosis_ProjectNodeDiagnosisUpdateEvent);
 
-                        // Project is null-checked only here, but the three project unsubscriptions
-                        // just above already dereference it.
+                        // Project is null while the business object holds no project.
                         if (source.PWBO.Project != null)
                         {
                             source.PWBO.Project.RemoveProjectNodeEvent -= new EventHandler<QuaneVelEventActionProjectNodeArgs>(Project_RemoveProjectNodeEvent);
