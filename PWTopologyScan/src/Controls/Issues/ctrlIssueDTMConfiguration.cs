@@ -75,8 +75,12 @@ namespace PWTopologyScan.Controls.Issues
             if (disposing && (components != null))
             {
                 components.Dispose();
+            }
+            if (disposing && m_PWCtrl != null)
+            {
+                m_PWCtrl.UnloadEvent -= new EventHandler<QuaneVelEventActionBaseArgs>(PWCtrl_UnloadEvent);
                 // Only requests the unload while disposing; the result is not awaited.
-                if (m_PWCtrl != null) m_PWCtrl.BeginUnload(clsGuid.GetGuid(false), null, null);
+                m_PWCtrl.BeginUnload(clsGuid.GetGuid(false), null, null);
             }
             m_PWCtrl = null;
             base.Dispose(disposing);
