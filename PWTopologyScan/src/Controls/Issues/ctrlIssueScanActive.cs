@@ -58,6 +58,7 @@ namespace PWTopologyScan.Controls.Issues
             {
                 DelegateOnNodeAction d = new DelegateOnNodeAction(ScanEngine_OnScanNodeStart);
                 this.BeginInvoke(d, new object[] { source, node});
+                return;
             }
             else if (!this.IsDisposed && !this.Disposing)
             {
