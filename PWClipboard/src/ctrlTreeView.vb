@@ -63,8 +63,8 @@ Public Class ctrlTreeView
     End Structure
 
     Private Structure NMHDR
-        Dim hwndFrom As Integer
-        Dim idFrom As Integer
+        Dim hwndFrom As IntPtr
+        Dim idFrom As IntPtr
         Dim code As Integer
     End Structure
 #End Region
