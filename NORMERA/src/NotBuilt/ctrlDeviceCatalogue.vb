@@ -470,7 +470,10 @@ Public Class ctrlDeviceCatalogue
                                 Dim VendorIcon As Image
                                 If IconFile <> "" Then
                                     Try
-                                        VendorIcon = System.Drawing.Image.FromFile(m_Source.QuaneVel.Path & "ICONS\" & IconFile)
+                                        ' A copy is kept so the file image can be released at once.
+                                        Using FileIcon As Image = System.Drawing.Image.FromFile(m_Source.QuaneVel.Path & "ICONS\" & IconFile)
+                                            VendorIcon = New Bitmap(FileIcon)
+                                        End Using
 
                                         imgTree.Images.Add(VendorIcon)
                                         IconIndex = imgTree.Images.Count - 1
