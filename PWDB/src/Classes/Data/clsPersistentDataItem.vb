@@ -206,10 +206,12 @@ Namespace Classes.Data
                     Case enumPWDatatype.PWIcon
                         Dim serStr As New System.IO.MemoryStream(System.Convert.FromBase64String(text))
                         Dim serFormat As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                        serFormat.Binder = New ImageTypeBinder()
                         m_Value = CType(serFormat.Deserialize(serStr), Drawing.Icon)
                     Case enumPWDatatype.PWBitmap
                         Dim serStr As New System.IO.MemoryStream(System.Convert.FromBase64String(text))
                         Dim serFormat As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                        serFormat.Binder = New ImageTypeBinder()
                         m_Value = CType(serFormat.Deserialize(serStr), Drawing.Bitmap)
                     Case Else
                         Throw New Exceptions.QuaneVelException("Deserialize: Unsupported datatype " & datatype.ToString)
@@ -371,7 +373,7 @@ Namespace Classes.Data
                 Return m_Value
             End Get
             Set(value As Object)
-                If Not m_Value Is value Then
+                If Not Object.Equals(m_Value, value) Then
                     If Not DatatypeSupported(value) Then
                         Throw New Exception("Datatype " & value.GetType.ToString & " not supported by QuaneVel database.")
                     End If
@@ -383,6 +385,21 @@ Namespace Classes.Data
         End Property
 
 #End Region
+
+        Private NotInheritable Class ImageTypeBinder
+            Inherits Runtime.Serialization.SerializationBinder
+            Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+                Select Case typeName
+                    Case "System.Drawing.Icon"
+                        Return GetType(Drawing.Icon)
+                    Case "System.Drawing.Bitmap"
+                        Return GetType(Drawing.Bitmap)
+                    Case "System.Drawing.Size"
+                        Return GetType(Drawing.Size)
+                End Select
+                Throw New Runtime.Serialization.SerializationException("Unexpected type " & typeName)
+            End Function
+        End Class
 
     End Class
 End Namespace
