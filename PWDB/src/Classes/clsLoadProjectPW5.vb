@@ -96,7 +96,9 @@ Namespace Classes
           If fPercent < 10 Then
             fPercent += 1
           End If
-          result = OnProgress(fPercent, strTitle, exception)
+          If result Then
+            result = OnProgress(fPercent, strTitle, exception)
+          End If
         End If
 
         If result Then
@@ -180,7 +182,7 @@ Namespace Classes
               dbNode = lstPlantNodes(0)
               lstPlantNodes.RemoveAt(0)
               Try
-                result = LoadPlantNode(dbNode, lstProjectNodes, exception)
+                result = LoadPlantNode(dbNode, lstPlantNodes, exception)
                 If Not result Then
                   Exit Do
                 End If
@@ -285,7 +287,7 @@ Namespace Classes
       ' Cleared so that a failure without an error reaches the caller as False with exception
       ' Nothing.
       exception = Nothing
-      If dbparent.ObjectType = QuaneVelEnumObjectTyp.Project Then
+      If Not dbparent Is Nothing AndAlso dbparent.ObjectType = QuaneVelEnumObjectTyp.Project Then
         pnode = PWBO.Project.GetProjectNode(dbparent.Name)
         If pnode Is Nothing Then
           Dim strLookingFor = dbparent.Name
