@@ -140,9 +140,10 @@ Namespace Classes
         End If
 
         ' Kopiere mit Hilfe der Streams
+        result = False
         Using fnstr = assm.GetManifestResourceStream( _
           "PWDB." & clsPWDatabase.DatabaseTemplate)
-          ' Without a window, a missing template leaves result False and nothing is written.
+          ' A missing template leaves result False and nothing is written.
           If Not fnstr Is Nothing Then
             Using fnioo = IO.File.Create(m_FileName)
               Dim count As Integer = 0
@@ -163,7 +164,7 @@ Namespace Classes
         If Not wnd Is Nothing Then
           fProgress2 += 5
           wnd.BeginProgress(fProgress2, fTitle, Nothing, Nothing)
-          result = Not cancellationToken.IsCancellationRequested
+          result = result AndAlso Not cancellationToken.IsCancellationRequested
         End If
 
         ' copy
@@ -247,7 +248,7 @@ Namespace Classes
         End If
         If tempName <> "" Then
           ' Open connections may still hold the file. The code polls every 100 ms for up to 2000
-          ' ms before copying the backup back, and a failed copy is ignored.
+          ' ms before copying the backup back. If the copy fails, the backup file is kept.
           If PWUtil5.clsFile.IsFileLocked(m_FileName) Then
             'wait for opened connections
             Dim timewait As New PWUtil5.clsPerformanceTime()
@@ -263,13 +264,14 @@ Namespace Classes
 
           Try
             IO.File.Copy(tempName, m_FileName, True)
+            ' The restored file is reopened so the application keeps a working database after a
+            ' failed save.
+            projectDb = New clsPWDatabase(m_FileName, False)
+            m_PWDB.SetPWDatabase(projectDb)
           Catch ex As Exception
-
+            If exception Is Nothing Then exception = ex
+            tempName = ""
           End Try
-          ' The restored file is reopened so the application keeps a working database after a
-          ' failed save.
-          projectDb = New clsPWDatabase(m_FileName, False)
-          m_PWDB.SetPWDatabase(projectDb)
         End If
       Else
         m_PWDB.SetPWDatabase(projectDb)
