@@ -223,15 +223,19 @@ End Class
                         Next
                     Next
 
-                    ' A node that fails here is left out of loaded, so it is never loaded or
-                    ' rolled back later.
+                    ' A node that fails here stops the import. PrepareDataNode has already
+                    ' removed it, so it is not in loaded.
                     For Each node As clsPW4NodeDesc In nodecol
-                        PrepareDataNode(nd, xml, node, loaded)
+                        ok = PrepareDataNode(nd, xml, node, loaded)
+                        If Not ok Then
+                            exception = New QuaneVelException("Unexpected error: Node preparation failed")
+                            Exit For
+                        End If
                     Next
 
                     ' Runs once after every node is prepared, with no item and only the top-level
                     ' node ids.
-                    sync = nd.BeginCreatePersistentObjectFromPW4Data(Nothing, _
+                    If ok Then sync = nd.BeginCreatePersistentObjectFromPW4Data(Nothing, _
                                                                      "", "", "", "", _
                                                                      pwvdacol.AsReadOnly, _
                                                                      "", _
@@ -243,7 +247,7 @@ End Class
                             exception = ex
                             ok = False
                         End Try
-                    Else
+                    ElseIf ok Then
                         exception = New QuaneVelException("Unexpected error BeginCreatePersistentObjectFromPW4Data does not return a result")
                         ok = False
                     End If
@@ -340,6 +344,7 @@ End Class
             ' An item already in loadcol counts as loaded and is not created again, whether
             ' reached directly or as a parent.
             ok = CBool(loadcol.Item(item.Name, False))
+            If ok Then Return ok
 
             If Not ok Then
                 ' A parent other than the fixed device id must load first. If the parent already
