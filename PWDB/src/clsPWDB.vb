@@ -134,7 +134,7 @@ Public Class clsPWDB
 			If (Not objPWDb Is Nothing) Then
 				' LoadAllData runs while the database is still open. It must stay before Dispose.
 				If (loadflag) Then
-					For Each obj In m_PersistentCol.Values
+					For Each obj In PersistentCol
 						obj.LoadAllData()
 					Next
 				End If
@@ -479,7 +479,7 @@ Public Class clsPWDB
 			exObj = Nothing
 			ret = False
 			Try
-				SyncLock Me
+				SyncLock m_LockObject
 					' The root node is removed from an open database first, then the item itself.
 					' With no database open, only the item is removed.
 					If (Not m_PWDbObject Is Nothing) Then
