@@ -257,7 +257,7 @@ Public Class ctrlMonitor
             MsgClassText = MsgText
             ' Texts longer than 10000 characters are cut to 10000 characters.
             If MsgClassText.Length > 10000 Then
-                MsgClassText = MsgClassText.Substring(1, 10000)
+                MsgClassText = MsgClassText.Substring(0, 10000)
             End If
             ' The decrement comes before the padding so that a closing "-" line gets the same
             ' indent as its opening "+" line.
@@ -271,7 +271,7 @@ Public Class ctrlMonitor
                 MsgClassText = Space(m_StackDepth) & MsgClassText
             End If
             flxComm.SetData(Row.SafeIndex, CCOLMSGTEXT, MsgClassText)
-            If Mid(MsgClassText, 1, 1) = "+" Then
+            If Mid(MsgText, 1, 1) = "+" Then
                 m_StackDepth += 1
             End If
 
@@ -494,7 +494,7 @@ Public Class ctrlMonitor
     Private Sub ClearFilteredLogs()
         Dim I As Integer
 
-        If m_DisplayMode Then
+        If Not m_DisplayMode Then
             Exit Sub
         End If
 
