@@ -129,6 +129,11 @@ Friend Class frmMonitorSettings
             If Valid = True Then TabControl1.SelectedTab = tbpRecMode
             Valid = False
         End If
+        If IsValidRegExPattern(regexRecMsgText.Text) = False Then
+            regexRecMsgText.Valid = False
+            If Valid = True Then TabControl1.SelectedTab = tbpRecMode
+            Valid = False
+        End If
         If IsValidRegExPattern(regexDispSource.Text) = False Then
             regexDispSource.Valid = False
             If Valid = True Then TabControl1.SelectedTab = tbpDispMode
@@ -136,6 +141,12 @@ Friend Class frmMonitorSettings
         End If
         If IsValidRegExPattern(regexDispDest.Text) = False Then
             regexDispDest.Valid = False
+            If Valid = True Then TabControl1.SelectedTab = tbpDispMode
+            Valid = False
+        End If
+
+        If IsValidRegExPattern(regexDispMsgText.Text) = False Then
+            regexDispMsgText.Valid = False
             If Valid = True Then TabControl1.SelectedTab = tbpDispMode
             Valid = False
         End If
