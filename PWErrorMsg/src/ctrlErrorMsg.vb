@@ -86,9 +86,12 @@ Partial Public Class ctrlErrorMsg
                     ' Pickt muss genau das Objekt aus der Source-Liste sein, was
                     ' Die Fehlermeldung erzeugt hat.
                     If (Not pwbError.Source Is Nothing) Then
-                        ' Left unset when the descriptor has no source, while chkError stays
-                        ' enabled.
+                        ' Without a source there is nothing to ignore, so chkError is disabled
+                        ' below.
                         m_ErrorSrcId = pwbError.Source.Id
+                    Else
+                        m_ErrorSrcId = ""
+                        chkError.Enabled = False
                     End If
 
                     ' Identifizierung der ErrorMsg-Quelle für die Anzeige
