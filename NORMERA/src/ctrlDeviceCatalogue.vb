@@ -572,7 +572,10 @@ Public Class ctrlDeviceCatalogue
                                 vendorimagefile = GetSettingIni(m_Source.QuaneVel.Path & "ICONS\ICONS.INI", "VENDORICONS", compomentnode.Vendor, "")
                                 If vendorimagefile <> "" Then
                                     Try
-                                        image = Drawing.Image.FromFile(m_Source.QuaneVel.Path & "ICONS\" & vendorimagefile)
+                                        ' The list keeps a copy, so the file image is released at once.
+                                        Using fileimage As Drawing.Image = Drawing.Image.FromFile(m_Source.QuaneVel.Path & "ICONS\" & vendorimagefile)
+                                            image = New Drawing.Bitmap(fileimage)
+                                        End Using
                                         imgTree.Images.Add(image)
                                         sourceI = imgTree.Images.Count - 1
                                     Catch ex As Exception
@@ -1254,6 +1257,12 @@ Public Class ctrlDeviceCatalogue
                 ctrlDeviceList = New NORMERA.ctrlDeviceList()
                 With ctrlDeviceList
                     .Dock = DockStyle.Fill
+                    AddHandler .ItemSelected, AddressOf ctrlDeviceList_ItemSelected
+                    AddHandler .ItemDblClicked, AddressOf ctrlDeviceList_ItemDblClicked
+                    AddHandler .ItemCheckedChanged, AddressOf ctrlDeviceList_ItemCheckedChanged
+                    AddHandler .ItemShowContextMenu, AddressOf ctrlDeviceList_ItemShowContextMenu
+                    .SetMode(m_Mode, m_UserFlags(3))
+                    .SetLanguage(m_Language)
                     pnlList.Controls.Add(ctrlDeviceList)
                 End With
                 pnlList.ResumeLayout()
@@ -1793,7 +1802,7 @@ Public Class ctrlDeviceCatalogue
                 End If
 
                 'Refresh
-                ctrlDeviceList.SetDeviceList(nodlist)
+                UpdateNode(GetActivatedTree)
                 m_CatalogChanged = True
             End If
             PWDebug.TraceOut()
