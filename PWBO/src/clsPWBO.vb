@@ -260,6 +260,7 @@ Public Class clsPWBO
     Private Sub CatalogueSave()
         PWDebug.TraceIn()
         Dim xmlWriter As New Xml.XmlTextWriter(QuaneVelSystemInformation.CommonAppSettingsPath & "QUANEVEL.CAT", Nothing)
+        Try
         xmlWriter.Formatting = Xml.Formatting.Indented
         xmlWriter.Indentation = 2
 
@@ -359,7 +360,9 @@ Public Class clsPWBO
 
         xmlDoc.Save(xmlWriter)
 
-        xmlWriter.Close()
+        Finally
+            xmlWriter.Close()
+        End Try
         ' Access is opened up after the writer is closed, because the file lives in the shared
         ' common folder and any user may run the next scan.
         clsFile.AllowAllAccess(QuaneVelSystemInformation.CommonAppSettingsPath & "QUANEVEL.CAT")
@@ -708,6 +711,7 @@ Public Class clsPWBO
 
                 If System.IO.File.Exists(name) Then
                     System.IO.File.Delete(name)
+                    ok = True
                 Else
                     ok = True
                 End If
@@ -871,6 +875,7 @@ Public Class clsPWBO
                                     End If
                                 End If
                                 If ok Then
+                                    ex = Nothing
                                     Exit Do
                                 End If
                             Loop
@@ -1257,6 +1262,11 @@ Public Class clsPWBO
                     m_ScanDevCatResult = result
                 End If
             End SyncLock
+            If Not (ex Is Nothing) Then
+                result.SetAsCompleted(ex, False)
+                PWDebug.TraceOut(Nothing)
+                Exit Sub
+            End If
 
             Try
                 cancel = False
@@ -1312,12 +1322,12 @@ Public Class clsPWBO
             End Try
 
             ' Reached on a veto, a blocked file or an exception.
-            ' FinishDeviceCatalogueScan(False) restores the backup. ScanDeviceCatalogueEvent
+            ' FinishDeviceCatalogueScan(False) restores the backup and ScanDeviceCatalogueEvent
             ' is raised only when the scan had begun, matching BeforeScanDeviceCatalogueEvent,
             ' which was raised only then.
             If Not ok Then
                 m_ScanDevCatResult = Nothing
-                FinishDeviceCatalogueScan(ok)
+                If scanstarted Then FinishDeviceCatalogueScan(ok)
                 If scanstarted Then
                     Try
                         RaiseEvent ScanDeviceCatalogueEvent(Me, New QuaneVelEventActionBaseArgs(paramresult.InvokeId, ok, ex))
@@ -1721,6 +1731,7 @@ Public Class clsPWBO
                                 Thread.Sleep(1)
                                 cycleTimeSpan = Date.Now - cycleStartTime
                             Loop
+                            If ok = False Then Exit Do
                         End If
 
                     Loop
@@ -2146,7 +2157,7 @@ Public Class clsPWBO
     End Sub
 
     Public Function BeginSetSelectedClipboardNode(ByVal invokeid As String, ByVal node As IQuaneVelClipboardNode, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult Implements IQuaneVelCatalogue.BeginSetSelectedClipboardNode
-        Return AsyncResultFactory.StartAction(New ActionParameterResult1(Of IQuaneVelClipboardNode)(New AsyncResult(Of Boolean)(callback, state), "", node), AddressOf ActionSetSelectedClipboardNode)
+        Return AsyncResultFactory.StartAction(New ActionParameterResult1(Of IQuaneVelClipboardNode)(New AsyncResult(Of Boolean)(callback, state), invokeid, node), AddressOf ActionSetSelectedClipboardNode)
     End Function
 
     Public Function EndSetSelectedClipboardNode(ByVal asyncResult As IAsyncResult) As Boolean Implements IQuaneVelCatalogue.EndSetSelectedClipboardNode
@@ -2232,7 +2243,7 @@ Public Class clsPWBO
     End Sub
 
     Public Function BeginSetSelectedProjectNode(ByVal invokeid As String, ByVal node As IQuaneVelProjectNode, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult Implements IQuaneVelCatalogue.BeginSetSelectedProjectNode
-        Return AsyncResultFactory.StartAction(New ActionParameterResult1(Of IQuaneVelProjectNode)(New AsyncResult(Of Boolean)(callback, state), "", node), AddressOf ActionSetSelectedProjectNode)
+        Return AsyncResultFactory.StartAction(New ActionParameterResult1(Of IQuaneVelProjectNode)(New AsyncResult(Of Boolean)(callback, state), invokeid, node), AddressOf ActionSetSelectedProjectNode)
     End Function
 
     Public Function EndSetSelectedProjectNode(ByVal asyncResult As IAsyncResult) As Boolean Implements IQuaneVelCatalogue.EndSetSelectedProjectNode
@@ -2574,7 +2585,7 @@ Public Class clsPWBO
                     ' is necessary afterwards.
                     LoadDeviceCatalogue(devcatxml)
 
-                Else
+                ElseIf ok Then
                     ' Catalogue is not uptodate and DO reported update is allowed
                     ' Scan Devices ...
                     Dim invokeid As String
@@ -3193,9 +3204,11 @@ Public Class clsPWBO
 
             data = ""
             Try
-                If Not m_PersDataCol.TryGetValue(paramresult.Result1.Id, data) Then
-                    data = ""
-                End If
+                SyncLock m_PersDataCol
+                    If Not m_PersDataCol.TryGetValue(paramresult.Result1.Id, data) Then
+                        data = ""
+                    End If
+                End SyncLock
             Catch ex2 As Exception
                 ex = ex2
             End Try
