@@ -306,13 +306,16 @@ Public Class clsPlant
             RaiseEvent RemovePlantNodeEvent(Me, New QuaneVelEventActionPlantNodeArgs(invokeid, result, Nothing, node))
 
             'finally relase the object
-            node.Dispose()
+            If result Then
+                node.Dispose()
+            End If
 
 
             PWDebug.TraceOut()
 
         Catch ex As Exception
             PWDebug.ShowException(ex)
+            result = False
         End Try
 
         Return result
@@ -399,7 +402,7 @@ Public Class clsPlant
                     valid = True
                 End If
                 If previous IsNot Nothing Then
-                    valid = m_PlantCollection.Contains(arg.Result2)
+                    valid = valid And m_PlantCollection.Contains(arg.Result2)
                     If valid And parent IsNot Nothing Then
                         ' When the parent is also given as previous, the new node becomes the
                         ' first child of that parent.
@@ -410,11 +413,9 @@ Public Class clsPlant
                         Else
                             'to prevent a dead branch in the tree which cannot be removed anymore
                             'we need to check now if previous belongs to parent
-                            valid = Not parent.Children.Contains(arg.Result2)
+                            valid = parent.Children.Contains(arg.Result2)
                         End If
                     End If
-                Else
-                    valid = True
                 End If
 
 
@@ -625,7 +626,7 @@ Public Class clsPlant
                 If valid Then
                     'move to new position
 
-                    If (newparent IsNot Nothing) Then
+                    If (newparent IsNot Nothing) OrElse (node.Parent IsNot Nothing) Then
                         ' The old parent link is dropped only when the parent actually changes.
                         If (newparent IsNot node.Parent) Then
                             CType(node, clsPlantNode).RemoveParent()
@@ -635,20 +636,20 @@ Public Class clsPlant
                         SyncLock m_PlantCollection
                             'position at root level
 
-                            'find index of the node
-                            'this is the item to remove it independent if it is a move
-                            'or a change within the list
+                            'take the node out of the list independent if it is a move
+                            'or a change within the list, then find index of the previous node
                             Dim i As Integer
                             Dim pos As Integer = -1
 
+                            m_PlantCollection.Remove(node)
+
                             For i = 0 To m_PlantCollection.Count - 1
-                                If m_PlantCollection(i) Is node Then
+                                If m_PlantCollection(i) Is newprevious Then
                                     pos = i
                                     Exit For
                                 End If
                             Next
 
-                            m_PlantCollection.Remove(node)
                             m_PlantCollection.Insert(pos + 1, node)
                         End SyncLock
                     Else
@@ -905,12 +906,14 @@ Public Class clsPlant
             PWDebug.TraceIn()
 
             ' Returns the first node with a matching id, or Nothing when none matches.
-            For Each item As PWID.Interfaces.IQuaneVelPlantNode In m_PlantCollection
-                If item.Id = id Then
-                    node = item
-                    Exit For
-                End If
-            Next
+            SyncLock m_PlantCollection
+                For Each item As PWID.Interfaces.IQuaneVelPlantNode In m_PlantCollection
+                    If item.Id = id Then
+                        node = item
+                        Exit For
+                    End If
+                Next
+            End SyncLock
 
             PWDebug.TraceOut()
 
@@ -966,7 +969,8 @@ Public Class clsPlant
                 End If
             Next
 
-            m_PlantCollection = newplant
+            m_PlantCollection.Clear()
+            m_PlantCollection.AddRange(newplant)
         End SyncLock
     End Sub
 
