@@ -264,9 +264,12 @@ Public Class clsPlantNode
         reader.GetValue(CNODE_CAPTION, m_Caption, "")
         reader.GetValue(CNODE_PROJECTNODE, m_ProjectNodeId, "")
         reader.GetValue(CNODE_ICON, m_Icon, Nothing)
-        ' Change and creation dates are not read here; both keep the time set by the private
-        ' constructor.
+        ' Change and creation dates are read from the stream; if missing, both keep the time set
+        ' by the private constructor.
+        reader.GetValue(CNODE_CHANGEDATE, m_ChangeDate, m_ChangeDate)
+        reader.GetValue(CNODE_CREATIONDATE, m_CreationDate, m_CreationDate)
         reader.GetValue(CNODE_ID, m_Id, "")
+        m_DataItem = item
 
         ' The persistent data collection starts empty, so a stream without data pairs leaves no
         ' entries.
@@ -848,7 +851,7 @@ Public Class clsPlantNode
                 writer.AddData(CNODE_CREATIONDATE, m_CreationDate)
                 writer.AddData(CNODE_CAPTION, m_Caption)
                 writer.AddData(CNODE_ICON, m_Icon)
-                If m_ProjectNode Is Nothing Then
+                If ProjectNode Is Nothing Then
                     writer.AddData(CNODE_PROJECTNODE, "")
                 Else
                     writer.AddData(CNODE_PROJECTNODE, m_ProjectNode.Id)
