@@ -261,6 +261,9 @@ Public Class clsProgressAction
             ' A False return from the callback vetoes the close and keeps the window open.
             If Not Me.m_ActionCallback(clsProgressAction.CALLBACK_TYPE.STOPVALID, Me.m_CallbackData) Then
                 e.Cancel = True
+            ElseIf Me.m_ProgressCtrl Is Nothing AndAlso Me.m_UseQuaneVelProgress Then
+                ' The progress window has no control; a close that goes through counts as cancel.
+                Me.m_Cancel = True
             End If
 
             PWUtil5.PWDebug.TraceOut(Nothing)
