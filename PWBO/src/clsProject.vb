@@ -428,7 +428,7 @@ Public Class clsProject
   Private Sub ActionAddProjectNodeFromCatalogue(ByVal state As Object)
     Dim fres As Boolean
     Dim actionparam As ActionParameterResult4(Of String, String, Boolean, Boolean)
-    Dim asyncres As AsyncResult(Of String)
+    Dim asyncres As AsyncResult(Of String) = Nothing
     Dim exc As Exception = Nothing
     Dim result As IQuaneVelProjectNode = Nothing
     Dim ParentProjectNodeId As String = ""
@@ -582,6 +582,9 @@ Public Class clsProject
       PWDebug.TraceOut()
     Catch ex As Exception
       PWDebug.ShowException(ex)
+      If asyncres IsNot Nothing AndAlso Not asyncres.IsCompleted Then
+        asyncres.SetAsCompleted(ex, False)
+      End If
     End Try
   End Sub
 
@@ -732,8 +735,8 @@ Public Class clsProject
           _clipboardnodelist.Add(_clipboardnode)
           Me.AddToClipCol(_clipboardnodelist, _clipboardnode)
 
+          newnodcreated = True 'used for first create
           For Each newclipnode In _clipboardnodelist
-            newnodcreated = True 'used for first create
 
             If newclipnode Is _clipboardnode Then
               ParentProjectNode = _parentprojectnode
@@ -1387,8 +1390,8 @@ Public Class clsProject
           End If
           asyncres.SetAsCompleted(success, False)
         End If
-        If helper.InvokeId <> "" Then
-          PWBOPriv.DoTransactionEnd(helper.InvokeId, success)
+        If helper.TransactionInvokeId <> "" Then
+          PWBOPriv.DoTransactionEnd(helper.TransactionInvokeId, success)
         End If
       End If
       PWDebug.TraceOut()
