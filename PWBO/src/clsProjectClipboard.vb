@@ -15,6 +15,7 @@ Public Class clsProjectClipboard
 	Inherits clsPWBase
        Implements IQuaneVelClipboard
        Private m_ProjectCollection As List(Of IQuaneVelClipboardNode) = Nothing
+       Private ReadOnly m_CopyLock As New Object()
        Public Event AddClipboardNodeEvent As EventHandler(Of PWID.EventArGs.QuaneVelEventActionClipboardNodeArgs) Implements IQuaneVelClipboard.AddClipboardNodeEvent
        Public Event ClearEvent As EventHandler(Of PWID.EventArGs.QuaneVelEventActionBaseArgs) Implements IQuaneVelClipboard.ClearEvent
        ''' <summary>
@@ -59,6 +60,7 @@ Public Class clsProjectClipboard
                Dim Event_Args As PWID.EventArGs.QuaneVelEventActionBaseArgs
                Try
                    NewNode = Nothing
+                   SyncLock m_CopyLock
                    SyncLock m_ProjectCollection
                        m_ProjectCollection.Clear()
                    End SyncLock
@@ -68,6 +70,7 @@ Public Class clsProjectClipboard
                    ' The result string is the Id of the top node's wrapper, which
                    ' EndAddProjectNode returns.
                    NewNode = AddClipboardNode(ActionParameters.InvokeId, ActionParameters.Result1, Nothing)
+                   End SyncLock
                    ' Selection is started with a fresh id and no callback, so this action does
                    ' not wait for it to finish.
                    PWBO.BeginSetSelectedClipboardNode(clsGuid.GetGuid(False), NewNode, Nothing, Nothing)
