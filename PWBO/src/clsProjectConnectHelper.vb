@@ -125,8 +125,10 @@ Friend Class clsProjectConnectHelper
     Private Function StartCancelAction(ByVal ar As IAsyncResult) As Boolean
         Dim ToRet As Boolean = False
         Dim CancelResult As AsyncResult(Of Boolean) = Nothing
+        Dim PendingNode As IQuaneVelProjectNode = Nothing
         SyncLock m_LockObject
             If ar Is m_Result Then
+                PendingNode = m_CurrentNode
                 m_CurrentNode = Nothing
                 m_CurrentResult = Nothing
                 CancelResult = m_Result
@@ -142,6 +144,9 @@ Friend Class clsProjectConnectHelper
                 m_Col = Nothing
             End SyncLock
             ' Nodes still waiting are reported to the project as not connected.
+            If PendingNode IsNot Nothing Then
+                m_Project.OnConnectNode(m_Invokeid, PendingNode, False, Nothing)
+            End If
             If NodeCol IsNot Nothing Then
                 For Each CurrentNode As IQuaneVelProjectNode In NodeCol
                     m_Project.OnConnectNode(m_Invokeid, CurrentNode, False, Nothing)
@@ -262,6 +267,17 @@ Friend Class clsProjectConnectHelper
         End If
         Return ToRet
     End Function
+    Private Function TakeNextNode(ByRef node As IQuaneVelProjectNode) As Boolean
+        Dim ToRet As Boolean = False
+        SyncLock m_LockObject
+            If m_Col IsNot Nothing AndAlso m_Col.Count > 0 Then
+                node = m_Col(0)
+                m_Col.RemoveAt(0)
+                ToRet = True
+            End If
+        End SyncLock
+        Return ToRet
+    End Function
     Private Function ConnectCallback(ByVal state As clsProgressAction.CALLBACK_TYPE, ByVal dataobject As Object) As Boolean
         Dim ToRet As Boolean = False
         Select Case state
@@ -287,9 +303,7 @@ Friend Class clsProjectConnectHelper
             If success = True Then
                 Dim CurrentCount As Integer = 0
                 Dim NewNode As IQuaneVelProjectNode = Nothing
-                While m_Col.Count > 0
-                    NewNode = m_Col(0)
-                    m_Col.RemoveAt(0)
+                While TakeNextNode(NewNode)
                     CurrentCount += 1
                     If NewNode.OnlineState = QuaneVelEnumNodeOnlineState.Offline Or NewNode.OnlineState = QuaneVelEnumNodeOnlineState.Offline Then
                         Exit While
@@ -314,6 +328,9 @@ Friend Class clsProjectConnectHelper
                             Finished = False
                         End If
                     End SyncLock
+                    If success = False Then
+                        m_Project.OnConnectNode(m_Invokeid, NewNode, False, exception)
+                    End If
                 End If
             End If
             ' Reached when the list is used up or a node failed. Completes the request, reports
