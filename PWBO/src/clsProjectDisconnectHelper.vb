@@ -107,11 +107,13 @@ Friend Class clsProjectDisconnectHelper
     Private Function StartCancelAction(ar As IAsyncResult) As Boolean
         Dim found As Boolean = False
         Dim result As PWUtil5.AsyncResult(Of Boolean) = Nothing
+        Dim currentnode As PWID.Interfaces.IQuaneVelProjectNode = Nothing
         SyncLock m_LockObject
             ' The helper is matched by reference to the caller's AsyncResult. Clearing
             ' m_CurrentNode makes the pending disconnect callback ignore its result.
             If ar Is m_Result Then
                 'Set CurrentNode and result to nothing, because of Cancel. We do not started anymore
+                currentnode = m_CurrentNode
                 m_CurrentNode = Nothing
                 m_CurrentResult = Nothing
 
@@ -126,6 +128,10 @@ Friend Class clsProjectDisconnectHelper
             Dim col As List(Of PWID.Interfaces.IQuaneVelProjectNode) = Nothing
 
             result.SetAsCompleted(False, False)
+
+            If Not currentnode Is Nothing Then
+                m_Project.OnDisconnectNode(m_InvokeId, currentnode, False, Nothing)
+            End If
 
             SyncLock m_LockObject
                 col = m_Col
@@ -344,7 +350,7 @@ Friend Class clsProjectDisconnectHelper
 
                 If Not node Is Nothing Then
                     'Next node should be disconnected or async call repeats
-                    m_Progress.SetState(m_Progress.CurrentValue + 1, node.Caption)
+                    m_Progress.SetState(m_Progress.CurrentValue + If(retry, 0, 1), node.Caption)
 
                     SyncLock m_LockObject
                         m_CurrentNode = node
@@ -421,12 +427,14 @@ CompleteAction:
                 Dim [exception] As Exception = Nothing
                 Dim node As PWID.Intern.Interfaces.IQuaneVelProjectNodeInt = Nothing
                 Dim retry As Boolean = False
+                Dim project As clsProject = Nothing
                 SyncLock m_LockObject
                     ' Taking and clearing m_CurrentNode under the lock makes the completion run
                     ' once. After a cancel has cleared it, the late callback does nothing.
                     If (Not m_CurrentNode Is Nothing) Then
                         node = CType(m_CurrentNode, PWID.Intern.Interfaces.IQuaneVelProjectNodeInt)
                         m_CurrentNode = Nothing
+                        project = m_Project
                     End If
                 End SyncLock
 
@@ -462,7 +470,7 @@ CompleteAction:
 
                     If retry = False Then
                         'Complete nodeaction which started this action
-                        m_Project.OnDisconnectNode(m_InvokeId, node, success, [exception])
+                        project.OnDisconnectNode(m_InvokeId, node, success, [exception])
                     End If
 
                     'Next device
