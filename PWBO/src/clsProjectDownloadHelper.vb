@@ -270,14 +270,24 @@ Friend Class clsProjectDownloadHelper
 
         ' The progress window did not start, so the run fails at once and releases itself.
         Dim result As AsyncResult(Of Boolean) = Nothing
+        Dim objectcol As List(Of IQuaneVelProjectNode) = Nothing
         SyncLock m_LockObject
           result = m_Result
           m_Result = Nothing
+          objectcol = m_Col
+          m_Col = Nothing
         End SyncLock
 
         If result IsNot Nothing Then
           'We arn't successful
           result.SetAsCompleted(False, False)
+        End If
+
+        'Report all nodes as not downloaded
+        If objectcol IsNot Nothing Then
+          For Each node1 As IQuaneVelProjectNode In objectcol
+            m_Project.OnDownloadNode(m_InvokeId, node1, False, Nothing)
+          Next
         End If
 
         'Dispose
@@ -430,7 +440,7 @@ Friend Class clsProjectDownloadHelper
         If success Then
 
           'We must async start download
-          SyncLock Me
+          SyncLock m_LockObject
             'We set the current objects until we will return from end connect
             m_CurrentNode = node
 
@@ -449,6 +459,11 @@ Friend Class clsProjectDownloadHelper
             End If
 
           End SyncLock
+        End If
+
+        'The node was taken off the list but not downloaded, so report it
+        If Not success Then
+          m_Project.OnDownloadNode(m_InvokeId, node, False, Nothing)
         End If
 
       End If
@@ -510,7 +525,7 @@ Friend Class clsProjectDownloadHelper
 
         'First we must end connect
         'We don't call end connect if we are disposed, FYI
-        SyncLock Me
+        SyncLock m_LockObject
           If m_CurrentNode IsNot Nothing Then
             node = CType(m_CurrentNode, IQuaneVelProjectNodeInt)
             m_CurrentNode = Nothing
