@@ -184,7 +184,9 @@ Public Class clsProjectNodeClipboard
       If m_Icon IsNot Nothing Then
         Return m_Icon
       Else
-        Return m_CatalogueNode.Icon
+        Dim cat As IQuaneVelCatalogueNode = m_CatalogueNode
+        If cat IsNot Nothing Then Return cat.Icon
+        Return Nothing
       End If
     End Get
   End Property
