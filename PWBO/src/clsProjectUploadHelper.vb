@@ -187,8 +187,8 @@ Friend Class clsProjectUploadHelper
     col = PWBO.Project.Collection
 
     ' An empty node id uploads every root node with its subtree, but only when childflag is set.
-    ' Without childflag, or with an empty project, nothing is queued and the result completes with
-    ' True at once.
+    ' Without childflag, with an empty project, or when no node of the subtree supports Upload,
+    ' nothing is queued and the result completes with True at once.
     If m_NodeId = "" Then
       If m_ChildFlag Then
         If PWBO.Project.Collection.Count > 0 Then
@@ -215,7 +215,7 @@ Friend Class clsProjectUploadHelper
       End If
     End If
 
-    If retvalid Then
+    If retvalid And m_Col.Count > 0 Then
 
       m_Progress = New clsProgressAction(AddressOf UploadCallback, Me, MainLanguage.GetString(TypeName(Me), "Upload", "Upload"), False, m_Verbose)
 
@@ -240,6 +240,16 @@ Friend Class clsProjectUploadHelper
           Me.Dispose()
           retvalid = False
         End If
+      ElseIf Not Me.IsDisposed Then
+        Dim asfail As AsyncResult(Of Boolean) = Nothing
+
+        SyncLock m_LockObject
+          asfail = m_Result
+          m_Result = Nothing
+        End SyncLock
+
+        If Not asfail Is Nothing Then asfail.SetAsCompleted(False, False)
+        Me.Dispose()
       End If
 
     Else
@@ -364,6 +374,7 @@ Friend Class clsProjectUploadHelper
                 Try
                   success = PWBO.Project.EndConnectNode(res)
                 Catch ex As Exception
+                  success = False
                 End Try
               End If
             Else
