@@ -41,7 +41,14 @@ Module modAssemby
         ' created.
         If objectName = "" Then
             Dim asmType As Type
-            For Each asmType In asm.GetTypes
+            Dim asmTypes() As Type
+            Try
+                asmTypes = asm.GetTypes
+            Catch e3 As Exception
+                ShowMessage(ERR_OBJ_LOAD, QuaneVelEnumMessageTypes.vbCritical, 0, registrypath & "|" & dllPath & "|" & e3.Message)
+                Exit Function
+            End Try
+            For Each asmType In asmTypes
                 Try
                     theInterface = asmType.GetInterface(objecttype)
                     If Not theInterface Is Nothing Then
