@@ -63,5 +63,14 @@ namespace PWTopologyScan.Tests
             var match = new clsCatalogueMatch(cat.Object, protocol, ident.GetFirstElement("DevId:FDT/DevId:DeviceIdentifications/DevId:DeviceIdentification"), null);
             Assert.Equal(100, match.CalculateMatchValue(found));
         }
+
+        [Fact]
+        public void AnExclusionPatternAloneIsShownAsTheNotItRequires()
+        {
+            var expected = new clsSemanticId(enumSemanticId.IDENTIFICATION, "DeviceTypeId", "");
+            expected.SetValueRegExpr(null, "Temperature");
+            Assert.Equal(enumSemanticMatch.Match, new clsSemanticId(enumSemanticId.IDENTIFICATION, "DeviceTypeId", "HART Device").Compare(expected));
+            Assert.Equal("NOT(Temperature)", expected.DisplayValue);
+        }
     }
 }
