@@ -231,6 +231,18 @@ Public Class PWDBTests
     End Sub
 
     <Fact>
+    Public Sub PlantChildBeforeItsParentOpens()
+        Dim f = IO.Path.Combine(m_Dir, "anlage.PW5")
+        Add("A1", QuaneVelEnumObjectTyp.Plant, Nothing)
+        Add("A2", QuaneVelEnumObjectTyp.Plant, DirectCast(m_Plants(0), IQuaneVelDescriptor))
+        m_Plants.Reverse()
+        Assert.True(Save(f))
+        Assert.True(Open(f))
+        Assert.Equal({"A1", "A2"}, m_Created.Select(Function(c) c.Item1).ToArray())
+        Assert.Equal({"", "A1"}, m_Created.Select(Function(c) c.Item2).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub PW4ProjectOpens()
         Dim f = IO.Path.Combine(m_Dir, "alt.PW4")
         Dim typ = CInt(QuaneVelEnumObjectTyp.iQuaneVelObjectTypDataItem)
@@ -243,5 +255,18 @@ Public Class PWDBTests
         Assert.Equal({"N1", "N2"}, m_Created.Select(Function(c) c.Item1).ToArray())
         Assert.Equal("d1", m_Created(0).Item3.Value)
         Assert.Equal("d2", m_Created(1).Item3.Value)
+    End Sub
+
+    <Fact>
+    Public Sub PW4ChildBeforeItsParentOpensOnce()
+        Dim f = IO.Path.Combine(m_Dir, "alt.PW4")
+        Dim typ = CInt(QuaneVelEnumObjectTyp.iQuaneVelObjectTypDataItem)
+        IO.File.WriteAllText(f,
+            "<QuaneVelProject><QuaneVel><CreatorId>" & DirectCast(m_Db, IQuaneVelDescriptor).Id & "</CreatorId><Version>3</Version></QuaneVel><ProjectNodes>" &
+            "<ProjectNode><NodeId>N2</NodeId><NodeTypeId>" & typ & "</NodeTypeId><ParentNode>N1</ParentNode><NodeCaption>Kanal</NodeCaption><NodeData><Data>d2</Data></NodeData></ProjectNode>" &
+            "<ProjectNode><NodeId>N1</NodeId><NodeTypeId>" & typ & "</NodeTypeId><ParentNode>{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}</ParentNode><NodeCaption>Koppler</NodeCaption><NodeData><Data>d1</Data></NodeData></ProjectNode>" &
+            "</ProjectNodes></QuaneVelProject>")
+        Assert.True(Open(f))
+        Assert.Equal({"N1", "N2"}, m_Created.Select(Function(c) c.Item1).ToArray())
     End Sub
 End Class
