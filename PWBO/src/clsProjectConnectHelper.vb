@@ -202,16 +202,24 @@ Friend Class clsProjectConnectHelper
         If m_Col.Count > 0 Then
             m_Progress = New clsProgressAction(AddressOf ConnectCallback, Me, MainLanguage.GetString(TypeName(Me), "Connect", "Verbindung aufbauen"), True, m_Verbose)
             ' A progress action that does not start is treated as a cancel: the result completes
-            ' with False.
+            ' with False and the nodes are reported as not connected.
             If m_Progress.Start = False Then
                 ' ActionCancel
                 Dim ToCancel As AsyncResult(Of Boolean) = Nothing
+                Dim NodeCol As List(Of IQuaneVelProjectNode) = Nothing
                 SyncLock m_LockObject
                     ToCancel = m_Result
                     m_Result = Nothing
+                    NodeCol = m_Col
+                    m_Col = Nothing
                 End SyncLock
                 If ToCancel IsNot Nothing Then
                     ToCancel.SetAsCompleted(False, False)
+                End If
+                If NodeCol IsNot Nothing Then
+                    For Each CurrentNode As IQuaneVelProjectNode In NodeCol
+                        m_Project.OnConnectNode(m_Invokeid, CurrentNode, False, Nothing)
+                    Next
                 End If
                 Dispose()
             End If
