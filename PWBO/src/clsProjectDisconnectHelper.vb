@@ -207,15 +207,23 @@ Friend Class clsProjectDisconnectHelper
 
         If m_Col.Count > 0 Then
             m_Progress = New clsProgressAction(AddressOf DisconnectCallback, Me, MainLanguage.GetString(TypeName(Me), "Disconnect", "Verbindung trennen"), True, m_Verbose)
-            ' If the progress action does not start, the caller's result completes with False and
-            ' the helper is released.
+            ' If the progress action does not start, the caller's result completes with False, the
+            ' nodes are reported as not disconnected and the helper is released.
             If (Not m_Progress.Start()) Then
                 Dim result As PWUtil5.AsyncResult(Of Boolean) = Nothing
+                Dim col As List(Of PWID.Interfaces.IQuaneVelProjectNode) = Nothing
                 SyncLock m_LockObject
                     result = m_Result
                     m_Result = Nothing
+                    col = m_Col
+                    m_Col = Nothing
                 End SyncLock
                 If Not result Is Nothing Then result.SetAsCompleted(False, False)
+                If Not col Is Nothing Then
+                    For Each node As PWID.Interfaces.IQuaneVelProjectNode In col
+                        m_Project.OnDisconnectNode(m_InvokeId, node, False, Nothing)
+                    Next
+                End If
                 Dispose()
             End If
         Else
@@ -362,6 +370,7 @@ Friend Class clsProjectDisconnectHelper
                             m_CurrentNode = Nothing
                             [exception] = New PWID.Exceptions.QuaneVelException("Unexpected error BeginDisconnect does not return a result")
                             success = False
+                            m_Project.OnDisconnectNode(m_InvokeId, node, False, [exception])
                             GoTo CompleteAction
                         End If
                         finished = False
