@@ -189,6 +189,11 @@ Friend Class clsProjectDownloadHelper
       'We want to return with a cancel reason
       myresult.SetAsCompleted(False, False)
 
+      ' The node whose download was pending is reported as not downloaded.
+      If node IsNot Nothing Then
+        m_Project.OnDownloadNode(m_InvokeId, node, False, Nothing)
+      End If
+
       'Add all objects still undefined to the project column
       'Release the references
       SyncLock m_LockObject
