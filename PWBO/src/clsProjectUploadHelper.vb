@@ -151,6 +151,9 @@ Friend Class clsProjectUploadHelper
       Dim Node As IQuaneVelProjectNode = Nothing
 
       AsyncResult.SetAsCompleted(False, False)
+      If Not UploadNode Is Nothing Then
+        m_Project.OnUploadNode(m_InvokeId, UploadNode, False, Nothing)
+      End If
       SyncLock m_LockObject
         col = m_Col
         m_Col = Nothing
@@ -242,13 +245,21 @@ Friend Class clsProjectUploadHelper
         End If
       ElseIf Not Me.IsDisposed Then
         Dim asfail As AsyncResult(Of Boolean) = Nothing
+        Dim failcol As List(Of IQuaneVelProjectNode) = Nothing
 
         SyncLock m_LockObject
           asfail = m_Result
           m_Result = Nothing
+          failcol = m_Col
+          m_Col = Nothing
         End SyncLock
 
         If Not asfail Is Nothing Then asfail.SetAsCompleted(False, False)
+        If Not failcol Is Nothing Then
+          For Each node In failcol
+            m_Project.OnUploadNode(m_InvokeId, node, False, Nothing)
+          Next
+        End If
         Me.Dispose()
       End If
 
@@ -397,6 +408,11 @@ Friend Class clsProjectUploadHelper
                 finish = False
               End If
             End SyncLock
+          End If
+
+          ' The node has left the list but is not uploaded, so it is reported here.
+          If Not success Then
+            m_Project.OnUploadNode(m_InvokeId, node, False, Nothing)
           End If
 
         End If
