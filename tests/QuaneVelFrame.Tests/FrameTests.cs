@@ -460,6 +460,30 @@ public class FrameTests : IClassFixture<FrameFixture>
         }
     }
 
+    [Fact]
+    public void UploadOfASubtreeWithNothingToUploadEnds()
+    {
+        IQuaneVelProject p = m_Frame.Main.QuaneVelKernel.Project;
+        IQuaneVelProjectNode channel = m_Frame.Add(null, "HART Gateway").Children.Single();
+        IAsyncResult r = p.BeginUploadNode(clsGuid.GetGuid(), channel.Id, true, false, null, null);
+        Assert.True(r.AsyncWaitHandle.WaitOne(10000));
+        Assert.True(p.EndUploadNode(r));
+    }
+
+    [Fact]
+    public void DownloadOfANodeTheUserDoesNotConnectReportsTheNode()
+    {
+        IQuaneVelProject p = m_Frame.Main.QuaneVelKernel.Project;
+        IQuaneVelProjectNode dev = m_Frame.Add(m_Frame.Add(null, "HART Gateway").Children.Single(), "HART Device");
+        List<QuaneVelEventActionProjectNodeArgs> reported = new List<QuaneVelEventActionProjectNodeArgs>();
+        EventHandler<QuaneVelEventActionProjectNodeArgs> h = (s, e) => { lock (reported) reported.Add(e); };
+        p.DownloadNodeEvent += h;
+        // The frame answers the question whether to connect the offline node with OK, not Yes.
+        try { Assert.False(p.EndDownloadNode(p.BeginDownloadNode(clsGuid.GetGuid(), dev.Id, false, false, null, null))); }
+        finally { p.DownloadNodeEvent -= h; }
+        Assert.Contains(reported, e => e.ProjectNode == dev && !e.Success);
+    }
+
     private static string XWindows(string name)
     {
         using (System.Diagnostics.Process x = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("xdotool", "search --name \"" + name + "\"") { UseShellExecute = false, RedirectStandardOutput = true }))
