@@ -188,4 +188,18 @@ Public Class CatalogueTests
         Assert.NotNull(m_F.WaitFor(Function() If(cat.Visible, Nothing, cat)))
         cat.EndSetVisible(cat.BeginSetVisible(clsGuid.GetGuid(), True, Nothing, Nothing))
     End Sub
+
+    <Fact>
+    Public Sub ListSelectsIntoTheKernelAfterALanguageChange()
+        Dim cat As IQuaneVelCatalogueNode = m_K.Catalogue.Collection.First(Function(c) c.Visible AndAlso Not c.PrivateNode)
+        Dim ctrl As Control = Window("")
+        Dim lang As IQuaneVelControl = CType(ctrl, IQuaneVelControl)
+        ' A second change makes a new list: it still sends its selection to the kernel.
+        For Each lcid As Integer In {1033, 1031}
+            Assert.True(lang.EndSetLanguage(lang.BeginSetLanguage(lcid, Nothing, Nothing)))
+        Next
+        m_K.EndSetSelectedCatalogueNode(m_K.BeginSetSelectedCatalogueNode(clsGuid.GetGuid(), Nothing, Nothing, Nothing))
+        ClickRow(ctrl, cat, False)
+        Assert.Same(cat, m_F.WaitFor(Function() If(m_K.SelectedCatalogueNode Is cat, cat, Nothing)))
+    End Sub
 End Class

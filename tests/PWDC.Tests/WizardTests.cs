@@ -342,7 +342,7 @@ namespace PWDC.Tests
                 }
                 finally
                 {
-                    // The refused rebuild leaves the catalogue empty: built again for the other tests.
+                    // The catalogue is built again for the other tests.
                     a.ScanDeviceCatalogueValidEvent -= veto;
                     a.EndScanDeviceCatalogue(a.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null));
                 }

@@ -484,6 +484,19 @@ public class FrameTests : IClassFixture<FrameFixture>
         Assert.Contains(reported, e => e.ProjectNode == dev && !e.Success);
     }
 
+    [Fact]
+    public void VetoedCatalogueScanKeepsTheCatalogue()
+    {
+        IQuaneVelKernel k = m_Frame.Main.QuaneVelKernel;
+        int count = k.Catalogue.Collection.Count;
+        EventHandler<QuaneVelEventCancelBaseArgs> veto = (s, e) => e.Cancel = true;
+        k.Action.ScanDeviceCatalogueValidEvent += veto;
+        try { Assert.ThrowsAny<Exception>(() => k.Action.EndScanDeviceCatalogue(k.Action.BeginScanDeviceCatalogue(clsGuid.GetGuid(), null, null))); }
+        finally { k.Action.ScanDeviceCatalogueValidEvent -= veto; }
+        Assert.NotEqual(0, count);
+        Assert.Equal(count, k.Catalogue.Collection.Count);
+    }
+
     private static string XWindows(string name)
     {
         using (System.Diagnostics.Process x = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("xdotool", "search --name \"" + name + "\"") { UseShellExecute = false, RedirectStandardOutput = true }))
