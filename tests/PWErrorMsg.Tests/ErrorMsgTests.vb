@@ -51,4 +51,12 @@ Public Class ErrorMsgTests
         m_F.Click(other, "btOK")
         Assert.DoesNotContain("####ERRORMESSAGE####|" & ignored.Id, m_F.ModalWindows)
     End Sub
+
+    <Fact>
+    Public Sub ErrorWithoutSourceOffersNoIgnore()
+        Dim err As IQuaneVelErrorHandler = m_F.Main.QuaneVelKernel.ErrorHandler
+        Dim ctrl As Control = ErrorWindow(err.EndAdd(err.BeginAdd(clsGuid.GetGuid(), Nothing, "Test error five", Nothing, Nothing)))
+        Assert.False(m_F.OnGui(Function() m_F.Child(ctrl, "chkError").Enabled))
+        m_F.Click(ctrl, "btOK")
+    End Sub
 End Class
