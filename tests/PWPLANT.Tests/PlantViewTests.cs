@@ -181,6 +181,17 @@ public class PlantViewTests : IClassFixture<PlantFixture>
     }
 
     [Fact]
+    public void ChildMovedToRootLevelLeavesItsParent()
+    {
+        IQuaneVelPlant plant = m_F.Main.QuaneVelKernel.Plant;
+        IQuaneVelPlantNode parent = m_F.Add("MoveParent");
+        IQuaneVelPlantNode child = plant.EndAddPlantNode(m_F.Done(plant.BeginAddPlantNode(clsGuid.GetGuid(), parent, null, "MoveChild", null, null, null, null)));
+        Assert.True(plant.EndMovePlantNode(m_F.Done(plant.BeginMovePlantNode(clsGuid.GetGuid(), null, parent, child, null, null))));
+        Assert.Null(child.Parent);
+        Assert.Empty(parent.Children);
+    }
+
+    [Fact]
     public void DroppedProjectNodeIsAssigned()
     {
         // The kernel's catalogue is empty under test (no DTMs), so no real project node can be

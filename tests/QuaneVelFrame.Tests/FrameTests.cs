@@ -497,6 +497,23 @@ public class FrameTests : IClassFixture<FrameFixture>
         Assert.Equal(count, k.Catalogue.Collection.Count);
     }
 
+    [Fact]
+    public void PlantNodeEditedAfterOpenIsSavedWithTheProject()
+    {
+        IQuaneVelAction a = m_Frame.Main.QuaneVelKernel.Action;
+        IQuaneVelPlant plant = m_Frame.Main.QuaneVelKernel.Plant;
+        string file = Path.Combine(Path.GetTempPath(), "frame_plant_" + Guid.NewGuid().ToString("N") + ".PW5");
+        Assert.True(a.EndNewProject(a.BeginNewProject("", "", QuaneVelEnumSaveMode.noSave, null, null)));
+        plant.EndAddPlantNode(plant.BeginAddPlantNode(clsGuid.GetGuid(), null, null, "Before", null, null, null, null));
+        Assert.True(a.EndSaveProject(a.BeginSaveProject("", file, false, null, null)));
+        Assert.True(a.EndOpenProject(a.BeginOpenProject("", file, QuaneVelEnumSaveMode.noSave, null, null)));
+        IQuaneVelPlantNode node = plant.Collection.Single();
+        Assert.True(node.EndSetCaption(node.BeginSetCaption("", "After", null, null)));
+        Assert.True(a.EndSaveProject(a.BeginSaveProject("", file, false, null, null)));
+        Assert.True(a.EndOpenProject(a.BeginOpenProject("", file, QuaneVelEnumSaveMode.noSave, null, null)));
+        Assert.Equal("After", plant.Collection.Single().Caption);
+    }
+
     private static string XWindows(string name)
     {
         using (System.Diagnostics.Process x = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("xdotool", "search --name \"" + name + "\"") { UseShellExecute = false, RedirectStandardOutput = true }))
