@@ -282,8 +282,9 @@ namespace PWDO_FDT.Classes
                bAbort = true;
             }
 
-            // On abort the slot is cleared only if it still holds a result. If it is already null,
-            // the callback has completed the operation, so completing again here is skipped.
+            // On abort the slot is cleared only if it still holds this result; a refused second
+            // call leaves it to the first. If it is already null, the callback has completed the
+            // operation, so completing again here is skipped.
             if (bAbort)
             {
                lock (this)
@@ -292,7 +293,7 @@ namespace PWDO_FDT.Classes
                   {
                      bAbort = false;
                   }
-                  else
+                  else if (m_DownloadResult == asyncResult)
                   {
                      m_DownloadResult = null;
                   }
