@@ -439,10 +439,13 @@ namespace PWDO_FDT.Classes
                 try
                 {
                     // Unknown descriptor ids give an empty string, and the event then reports
-                    // failure because the data is empty; this read does not lock m_PersDataCol.
-                    if(!m_PersDataCol.TryGetValue(pars.Result1.Id, out descriptiondata))
+                    // failure because the data is empty; this read locks m_PersDataCol, as writes do.
+                    lock (m_PersDataCol)
                     {
-                        descriptiondata = "";
+                        if(!m_PersDataCol.TryGetValue(pars.Result1.Id, out descriptiondata))
+                        {
+                            descriptiondata = "";
+                        }
                     }
                 }
                 catch (Exception ex)
