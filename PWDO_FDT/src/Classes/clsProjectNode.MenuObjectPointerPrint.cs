@@ -513,8 +513,11 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
             {
                 // An unknown descriptor id yields an empty string, not an error. The event reports
                 // success only for non-empty data.
-                if (!m_PersDataCol.TryGetValue(actionParameter.Result1.Id, out result))
-                    result = "";
+                lock (m_PersDataCol)
+                {
+                    if (!m_PersDataCol.TryGetValue(actionParameter.Result1.Id, out result))
+                        result = "";
+                }
             }
             catch (Exception ex)
             {
