@@ -140,6 +140,30 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         Assert.NotEqual("7", Values(dtm)["Damping"]);
     }
 
+    [Fact]
+    public void SecondUploadWhileTheFirstRunsIsRefusedAndTheFirstStillCompletes()
+    {
+        IQuaneVelProjectNode dev = Device("HART Gateway");
+        IQuaneVelProject p = m_F.Kernel.Project;
+        Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), dev.Id, false, false, null, null)));
+        var node = (PWID.Intern.Interfaces.IQuaneVelProjectNodeInt)dev;
+        IAsyncResult[] r = { node.BeginUpload(null, null), node.BeginUpload(null, null) };
+        Assert.All(r, x => Assert.True(x.AsyncWaitHandle.WaitOne(10000)));
+        Assert.Equal(new[] { false, true }, r.Select(node.EndUpload).OrderBy(ok => ok));
+    }
+
+    [Fact]
+    public void SecondDownloadWhileTheFirstRunsIsRefusedAndTheFirstStillCompletes()
+    {
+        IQuaneVelProjectNode dev = Device("HART Gateway");
+        IQuaneVelProject p = m_F.Kernel.Project;
+        Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), dev.Id, false, false, null, null)));
+        var node = (PWID.Intern.Interfaces.IQuaneVelProjectNodeInt)dev;
+        IAsyncResult[] r = { node.BeginDownload(null, null), node.BeginDownload(null, null) };
+        Assert.All(r, x => Assert.True(x.AsyncWaitHandle.WaitOne(10000)));
+        Assert.Equal(new[] { false, true }, r.Select(node.EndDownload).OrderBy(ok => ok));
+    }
+
     [Theory]
     [InlineData("HART Gateway")]
     [InlineData("HART Gateway 2")]
