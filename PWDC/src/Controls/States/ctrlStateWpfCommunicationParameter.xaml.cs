@@ -131,7 +131,7 @@ namespace PWDC.Controls.States
 
         /// <summary>
         /// Does nothing and returns true when the requested type and info equal the current ones.
-        /// Returns false only when the old window refused to close.
+        /// Returns false when the old window refused to close or the new one failed.
         /// </summary>
         public bool ShowUi(QuaneVelEnumUserinterfaceType uitype, string uiinfo)
         {
@@ -165,8 +165,8 @@ namespace PWDC.Controls.States
                     }
                     if (!abort)
                     {
-                        // Recorded before the window is created, so a null control or exception
-                        // still blocks a repeat request with the same arguments.
+                        // Recorded before the window is created, so a null control still blocks
+                        // a repeat request with the same arguments.
                         m_CurUiType = uitype;
                         m_CurUiTypeInfo = uiinfo;
 
@@ -196,7 +196,7 @@ namespace PWDC.Controls.States
                         if (m_PWCtrl != null)
                         {
                             // The hosted window is assumed to be a Windows Forms UserControl; any
-                            // other type fails at Dock and is swallowed by the empty catch.
+                            // other type fails at Dock and the request is retried next time.
                             ctrl = m_PWCtrl as System.Windows.Forms.UserControl;
                             ctrl.Dock = DockStyle.Fill;
                             hostWindowsForms.Child = ctrl;
@@ -209,6 +209,8 @@ namespace PWDC.Controls.States
                 }
                 catch
                 {
+                    m_CurUiType = null;
+                    ret = false;
                 }
                 StateMachine.MainUi.ControlInitializationActive = false;
             }
