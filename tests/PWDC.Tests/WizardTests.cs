@@ -313,6 +313,15 @@ namespace PWDC.Tests
         }
 
         [Fact]
+        public void SettingWithAnAmpersandIsReadBackAfterRestart()
+        {
+            using (Wizard w = Start())
+                On(() => w.Machine.Model.SetSettingElement("Note", "A & B"));
+            using (Wizard w = Start())
+                Assert.Equal("A & B", On(() => w.Machine.Model.GetSettingElement("Note", "")));
+        }
+
+        [Fact]
         public void CommunicationSortIsReadBackAfterRestart()
         {
             using (Wizard w = Start())
