@@ -51,5 +51,19 @@ namespace PWUtil5.Tests
             Assert.False(reader.GetValue("missing", out string m, "def"));
             Assert.Equal("def", m);
         }
+
+        [Fact]
+        public void DataItemsWithPlainTextAreAllRead()
+        {
+            var xml = "<PWData><PWDataHeader name=\"Node\" version=\"1\"/>"
+                + "<PWDataItem name=\"a\" dataType=\"PWString\">A</PWDataItem>"
+                + "<PWDataItem name=\"b\" dataType=\"PWInt32\">2</PWDataItem></PWData>";
+
+            var reader = new PWDataReader(new MemoryStream(System.Text.Encoding.UTF8.GetBytes(xml)));
+            Assert.True(reader.GetValue("a", out string a, ""));
+            Assert.Equal("A", a);
+            Assert.True(reader.GetValue("b", out int b, 0));
+            Assert.Equal(2, b);
+        }
     }
 }
