@@ -261,104 +261,104 @@ Public Class clsPWBO
         PWDebug.TraceIn()
         Dim xmlWriter As New Xml.XmlTextWriter(QuaneVelSystemInformation.CommonAppSettingsPath & "QUANEVEL.CAT", Nothing)
         Try
-        xmlWriter.Formatting = Xml.Formatting.Indented
-        xmlWriter.Indentation = 2
+            xmlWriter.Formatting = Xml.Formatting.Indented
+            xmlWriter.Indentation = 2
 
-        Dim xmlDoc As New Xml.XmlDocument
-        Dim invokeResult As IAsyncResult = Nothing
+            Dim xmlDoc As New Xml.XmlDocument
+            Dim invokeResult As IAsyncResult = Nothing
 
-        Dim rootNode As Xml.XmlElement
-        Dim MainNode As Xml.XmlElement
-        Dim NodeData As Xml.XmlElement
-        Dim xmlAttribut As Xml.XmlAttribute
-        Dim descriptor As IQuaneVelDescriptor
-        Dim DeviceObject As IQuaneVelDevice
-        Dim catNodeInt As IQuaneVelCatalogueNodeInt
-        Dim data As String
-        Dim i As Integer
-        Dim xmlList_Nodes As Xml.XmlElement, xmlDiagNode As Xml.XmlElement
+            Dim rootNode As Xml.XmlElement
+            Dim MainNode As Xml.XmlElement
+            Dim NodeData As Xml.XmlElement
+            Dim xmlAttribut As Xml.XmlAttribute
+            Dim descriptor As IQuaneVelDescriptor
+            Dim DeviceObject As IQuaneVelDevice
+            Dim catNodeInt As IQuaneVelCatalogueNodeInt
+            Dim data As String
+            Dim i As Integer
+            Dim xmlList_Nodes As Xml.XmlElement, xmlDiagNode As Xml.XmlElement
 
-        descriptor = PWBO
-        rootNode = xmlDoc.CreateElement(CCAT_ROOT)
-        xmlDoc.AppendChild(rootNode)
+            descriptor = PWBO
+            rootNode = xmlDoc.CreateElement(CCAT_ROOT)
+            xmlDoc.AppendChild(rootNode)
 
-        'Create Main Node
-        MainNode = xmlDoc.CreateElement(CCAT_MAIN)
-        xmlAttribut = xmlDoc.CreateAttribute("Id")
-        xmlAttribut.Value = descriptor.Id
-        MainNode.Attributes.Append(xmlAttribut)
-        xmlAttribut = xmlDoc.CreateAttribute(CCAT_CREATORVERSION)
-        xmlAttribut.Value = descriptor.Version
-        MainNode.Attributes.Append(xmlAttribut)
-        xmlAttribut = xmlDoc.CreateAttribute(CCAT_VERSION)
-        xmlAttribut.Value = CCATALOGUE_VERSION
-        MainNode.Attributes.Append(xmlAttribut)
-        rootNode.AppendChild(MainNode)
+            'Create Main Node
+            MainNode = xmlDoc.CreateElement(CCAT_MAIN)
+            xmlAttribut = xmlDoc.CreateAttribute("Id")
+            xmlAttribut.Value = descriptor.Id
+            MainNode.Attributes.Append(xmlAttribut)
+            xmlAttribut = xmlDoc.CreateAttribute(CCAT_CREATORVERSION)
+            xmlAttribut.Value = descriptor.Version
+            MainNode.Attributes.Append(xmlAttribut)
+            xmlAttribut = xmlDoc.CreateAttribute(CCAT_VERSION)
+            xmlAttribut.Value = CCATALOGUE_VERSION
+            MainNode.Attributes.Append(xmlAttribut)
+            rootNode.AppendChild(MainNode)
 
-        xmlDiagNode = xmlDoc.CreateElement("AdditionalNodes")
-        rootNode.AppendChild(xmlDiagNode)
+            xmlDiagNode = xmlDoc.CreateElement("AdditionalNodes")
+            rootNode.AppendChild(xmlDiagNode)
 
-        SyncLock (m_PersDataCol)
-            For Each item As KeyValuePair(Of String, String) In m_PersDataCol
-                ' Element names are never read back. ActionInitialise walks the children in
-                ' order and takes the key from the Id attribute.
-                MainNode = xmlDoc.CreateElement("Node" & (i + 1).ToString)
-                xmlDiagNode.AppendChild(MainNode)
-                xmlAttribut = xmlDoc.CreateAttribute("Id")
-                xmlAttribut.Value = item.Key
-                MainNode.Attributes.Append(xmlAttribut)
-                NodeData = xmlDoc.CreateElement("NodeData")
-                xmlAttribut = xmlDoc.CreateAttribute("Data")
-                xmlAttribut.Value = item.Value
-                NodeData.Attributes.Append(xmlAttribut)
-                MainNode.AppendChild(NodeData)
-            Next
-        End SyncLock
-
-        xmlList_Nodes = xmlDoc.CreateElement("Nodes")
-        rootNode.AppendChild(xmlList_Nodes)
-
-        i = 1
-        SyncLock m_CatalogueCol
-            ' The current list goes to CatStateRestore while the catalogue lock is held and
-            ' before any node is written.
-            CatStateRestore.UpdateStateListe(m_CatalogueCol)
-            For Each catnode As IQuaneVelCatalogueNode In m_CatalogueCol
-                'Do not work with i = (0 .. Count - 1), because COM Consumer may remove element within loop
-                descriptor = catnode
-                MainNode = xmlDoc.CreateElement("Node" & i.ToString)
-                xmlList_Nodes.AppendChild(MainNode)
-                i = i + 1
-                xmlAttribut = xmlDoc.CreateAttribute("Id")
-                xmlAttribut.Value = descriptor.Id
-                MainNode.Attributes.Append(xmlAttribut)
-                xmlAttribut = xmlDoc.CreateAttribute(CCAT_VERSION)
-                xmlAttribut.Value = descriptor.Version
-                MainNode.Attributes.Append(xmlAttribut)
-
-                ' DeviceObjectId is the key LoadDeviceCatalogue uses to find the device object
-                ' that can recreate this node.
-                DeviceObject = catnode.DeviceObject
-                descriptor = DeviceObject
-                xmlAttribut = xmlDoc.CreateAttribute(CXML_DEVICEOBJECTID)
-                xmlAttribut.Value = descriptor.Id
-                MainNode.Attributes.Append(xmlAttribut)
-
-                catNodeInt = CType(catnode, IQuaneVelCatalogueNodeInt)
-                invokeResult = catNodeInt.BeginGetPersistentData(Nothing, Nothing)
-                ' A node that returns no async result is written without NodeData.
-                If Not (invokeResult Is Nothing) Then
-                    data = catNodeInt.EndGetPersistentData(invokeResult)
+            SyncLock (m_PersDataCol)
+                For Each item As KeyValuePair(Of String, String) In m_PersDataCol
+                    ' Element names are never read back. ActionInitialise walks the children in
+                    ' order and takes the key from the Id attribute.
+                    MainNode = xmlDoc.CreateElement("Node" & (i + 1).ToString)
+                    xmlDiagNode.AppendChild(MainNode)
+                    xmlAttribut = xmlDoc.CreateAttribute("Id")
+                    xmlAttribut.Value = item.Key
+                    MainNode.Attributes.Append(xmlAttribut)
                     NodeData = xmlDoc.CreateElement("NodeData")
                     xmlAttribut = xmlDoc.CreateAttribute("Data")
-                    xmlAttribut.Value = data
+                    xmlAttribut.Value = item.Value
                     NodeData.Attributes.Append(xmlAttribut)
                     MainNode.AppendChild(NodeData)
-                End If
-            Next
-        End SyncLock
+                Next
+            End SyncLock
 
-        xmlDoc.Save(xmlWriter)
+            xmlList_Nodes = xmlDoc.CreateElement("Nodes")
+            rootNode.AppendChild(xmlList_Nodes)
+
+            i = 1
+            SyncLock m_CatalogueCol
+                ' The current list goes to CatStateRestore while the catalogue lock is held and
+                ' before any node is written.
+                CatStateRestore.UpdateStateListe(m_CatalogueCol)
+                For Each catnode As IQuaneVelCatalogueNode In m_CatalogueCol
+                    'Do not work with i = (0 .. Count - 1), because COM Consumer may remove element within loop
+                    descriptor = catnode
+                    MainNode = xmlDoc.CreateElement("Node" & i.ToString)
+                    xmlList_Nodes.AppendChild(MainNode)
+                    i = i + 1
+                    xmlAttribut = xmlDoc.CreateAttribute("Id")
+                    xmlAttribut.Value = descriptor.Id
+                    MainNode.Attributes.Append(xmlAttribut)
+                    xmlAttribut = xmlDoc.CreateAttribute(CCAT_VERSION)
+                    xmlAttribut.Value = descriptor.Version
+                    MainNode.Attributes.Append(xmlAttribut)
+
+                    ' DeviceObjectId is the key LoadDeviceCatalogue uses to find the device object
+                    ' that can recreate this node.
+                    DeviceObject = catnode.DeviceObject
+                    descriptor = DeviceObject
+                    xmlAttribut = xmlDoc.CreateAttribute(CXML_DEVICEOBJECTID)
+                    xmlAttribut.Value = descriptor.Id
+                    MainNode.Attributes.Append(xmlAttribut)
+
+                    catNodeInt = CType(catnode, IQuaneVelCatalogueNodeInt)
+                    invokeResult = catNodeInt.BeginGetPersistentData(Nothing, Nothing)
+                    ' A node that returns no async result is written without NodeData.
+                    If Not (invokeResult Is Nothing) Then
+                        data = catNodeInt.EndGetPersistentData(invokeResult)
+                        NodeData = xmlDoc.CreateElement("NodeData")
+                        xmlAttribut = xmlDoc.CreateAttribute("Data")
+                        xmlAttribut.Value = data
+                        NodeData.Attributes.Append(xmlAttribut)
+                        MainNode.AppendChild(NodeData)
+                    End If
+                Next
+            End SyncLock
+
+            xmlDoc.Save(xmlWriter)
 
         Finally
             xmlWriter.Close()
@@ -711,10 +711,8 @@ Public Class clsPWBO
 
                 If System.IO.File.Exists(name) Then
                     System.IO.File.Delete(name)
-                    ok = True
-                Else
-                    ok = True
                 End If
+                ok = True
             Catch e As Exception
                 ex = e
             End Try

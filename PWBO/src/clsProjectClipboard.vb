@@ -61,15 +61,15 @@ Public Class clsProjectClipboard
                Try
                    NewNode = Nothing
                    SyncLock m_CopyLock
-                   SyncLock m_ProjectCollection
-                       m_ProjectCollection.Clear()
-                   End SyncLock
-                   Event_Args = New PWID.EventArGs.QuaneVelEventActionBaseArgs(ActionParameters.InvokeId, True, Nothing)
-                   RaiseEvent ClearEvent(Me, Event_Args)
+                       SyncLock m_ProjectCollection
+                           m_ProjectCollection.Clear()
+                       End SyncLock
+                       Event_Args = New PWID.EventArGs.QuaneVelEventActionBaseArgs(ActionParameters.InvokeId, True, Nothing)
+                       RaiseEvent ClearEvent(Me, Event_Args)
 
-                   ' The result string is the Id of the top node's wrapper, which
-                   ' EndAddProjectNode returns.
-                   NewNode = AddClipboardNode(ActionParameters.InvokeId, ActionParameters.Result1, Nothing)
+                       ' The result string is the Id of the top node's wrapper, which
+                       ' EndAddProjectNode returns.
+                       NewNode = AddClipboardNode(ActionParameters.InvokeId, ActionParameters.Result1, Nothing)
                    End SyncLock
                    ' Selection is started with a fresh id and no callback, so this action does
                    ' not wait for it to finish.
