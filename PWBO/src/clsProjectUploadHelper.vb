@@ -244,23 +244,8 @@ Friend Class clsProjectUploadHelper
           retvalid = False
         End If
       ElseIf Not Me.IsDisposed Then
-        Dim asfail As AsyncResult(Of Boolean) = Nothing
-        Dim failcol As List(Of IQuaneVelProjectNode) = Nothing
-
-        SyncLock m_LockObject
-          asfail = m_Result
-          m_Result = Nothing
-          failcol = m_Col
-          m_Col = Nothing
-        End SyncLock
-
-        If Not asfail Is Nothing Then asfail.SetAsCompleted(False, False)
-        If Not failcol Is Nothing Then
-          For Each node In failcol
-            m_Project.OnUploadNode(m_InvokeId, node, False, Nothing)
-          Next
-        End If
-        Me.Dispose()
+        ' The window did not start: the run ends as a cancel does.
+        StartCancelAction(m_Result)
       End If
 
     Else
