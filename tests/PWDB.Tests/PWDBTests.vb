@@ -242,31 +242,21 @@ Public Class PWDBTests
         Assert.Equal({"", "A1"}, m_Created.Select(Function(c) c.Item2).ToArray())
     End Sub
 
-    <Fact>
-    Public Sub PW4ProjectOpens()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub PW4ProjectOpens(childFirst As Boolean)
         Dim f = IO.Path.Combine(m_Dir, "alt.PW4")
         Dim typ = CInt(QuaneVelEnumObjectTyp.iQuaneVelObjectTypDataItem)
+        Dim n1 = "<ProjectNode><NodeId>N1</NodeId><NodeTypeId>" & typ & "</NodeTypeId><ParentNode>{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}</ParentNode><NodeCaption>Koppler</NodeCaption><NodeData><Data>d1</Data></NodeData></ProjectNode>"
+        Dim n2 = "<ProjectNode><NodeId>N2</NodeId><NodeTypeId>" & typ & "</NodeTypeId><ParentNode>N1</ParentNode><NodeCaption>Kanal</NodeCaption><NodeData><Data>d2</Data></NodeData></ProjectNode>"
         IO.File.WriteAllText(f,
             "<QuaneVelProject><QuaneVel><CreatorId>" & DirectCast(m_Db, IQuaneVelDescriptor).Id & "</CreatorId><Version>3</Version></QuaneVel><ProjectNodes>" &
-            "<ProjectNode><NodeId>N1</NodeId><NodeTypeId>" & typ & "</NodeTypeId><ParentNode>{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}</ParentNode><NodeCaption>Koppler</NodeCaption><NodeData><Data>d1</Data></NodeData></ProjectNode>" &
-            "<ProjectNode><NodeId>N2</NodeId><NodeTypeId>" & typ & "</NodeTypeId><ParentNode>N1</ParentNode><NodeCaption>Kanal</NodeCaption><NodeData><Data>d2</Data></NodeData></ProjectNode>" &
+            If(childFirst, n2 & n1, n1 & n2) &
             "</ProjectNodes></QuaneVelProject>")
         Assert.True(Open(f))
         Assert.Equal({"N1", "N2"}, m_Created.Select(Function(c) c.Item1).ToArray())
         Assert.Equal("d1", m_Created(0).Item3.Value)
         Assert.Equal("d2", m_Created(1).Item3.Value)
-    End Sub
-
-    <Fact>
-    Public Sub PW4ChildBeforeItsParentOpensOnce()
-        Dim f = IO.Path.Combine(m_Dir, "alt.PW4")
-        Dim typ = CInt(QuaneVelEnumObjectTyp.iQuaneVelObjectTypDataItem)
-        IO.File.WriteAllText(f,
-            "<QuaneVelProject><QuaneVel><CreatorId>" & DirectCast(m_Db, IQuaneVelDescriptor).Id & "</CreatorId><Version>3</Version></QuaneVel><ProjectNodes>" &
-            "<ProjectNode><NodeId>N2</NodeId><NodeTypeId>" & typ & "</NodeTypeId><ParentNode>N1</ParentNode><NodeCaption>Kanal</NodeCaption><NodeData><Data>d2</Data></NodeData></ProjectNode>" &
-            "<ProjectNode><NodeId>N1</NodeId><NodeTypeId>" & typ & "</NodeTypeId><ParentNode>{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}</ParentNode><NodeCaption>Koppler</NodeCaption><NodeData><Data>d1</Data></NodeData></ProjectNode>" &
-            "</ProjectNodes></QuaneVelProject>")
-        Assert.True(Open(f))
-        Assert.Equal({"N1", "N2"}, m_Created.Select(Function(c) c.Item1).ToArray())
     End Sub
 End Class

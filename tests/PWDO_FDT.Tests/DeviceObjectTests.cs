@@ -140,28 +140,19 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         Assert.NotEqual("7", Values(dtm)["Damping"]);
     }
 
-    [Fact]
-    public void SecondUploadWhileTheFirstRunsIsRefusedAndTheFirstStillCompletes()
+    [Theory]
+    [InlineData(true)]
+    [InlineData(false)]
+    public void SecondUploadOrDownloadWhileTheFirstRunsIsRefusedAndTheFirstStillCompletes(bool upload)
     {
         IQuaneVelProjectNode dev = Device("HART Gateway");
         IQuaneVelProject p = m_F.Kernel.Project;
         Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), dev.Id, false, false, null, null)));
         var node = (PWID.Intern.Interfaces.IQuaneVelProjectNodeInt)dev;
-        IAsyncResult[] r = { node.BeginUpload(null, null), node.BeginUpload(null, null) };
+        Func<IAsyncResult> begin = upload ? (Func<IAsyncResult>)(() => node.BeginUpload(null, null)) : () => node.BeginDownload(null, null);
+        IAsyncResult[] r = { begin(), begin() };
         Assert.All(r, x => Assert.True(x.AsyncWaitHandle.WaitOne(10000)));
-        Assert.Equal(new[] { false, true }, r.Select(node.EndUpload).OrderBy(ok => ok));
-    }
-
-    [Fact]
-    public void SecondDownloadWhileTheFirstRunsIsRefusedAndTheFirstStillCompletes()
-    {
-        IQuaneVelProjectNode dev = Device("HART Gateway");
-        IQuaneVelProject p = m_F.Kernel.Project;
-        Assert.True(p.EndConnectNode(p.BeginConnectNode(clsGuid.GetGuid(), dev.Id, false, false, null, null)));
-        var node = (PWID.Intern.Interfaces.IQuaneVelProjectNodeInt)dev;
-        IAsyncResult[] r = { node.BeginDownload(null, null), node.BeginDownload(null, null) };
-        Assert.All(r, x => Assert.True(x.AsyncWaitHandle.WaitOne(10000)));
-        Assert.Equal(new[] { false, true }, r.Select(node.EndDownload).OrderBy(ok => ok));
+        Assert.Equal(new[] { false, true }, r.Select(x => upload ? node.EndUpload(x) : node.EndDownload(x)).OrderBy(ok => ok));
     }
 
     [Theory]
