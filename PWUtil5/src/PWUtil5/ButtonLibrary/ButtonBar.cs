@@ -108,7 +108,6 @@ namespace PWUtil5.ButtonLibrary
                // Bar wider than needed: grow. Otherwise the else branch shrinks.
                if ((currentWidth + m_DefaultOffset + totalSeparatorWidth) < this.Width)
                   {
-                  flag = false;
                   // Offset already equals m_DefaultOffset, so this loop adds at most one pixel
                   // before it breaks.
                   while ((currentWidth + m_DefaultOffset + totalSeparatorWidth) < this.Width)
@@ -122,6 +121,7 @@ namespace PWUtil5.ButtonLibrary
                      }
                   while((currentWidth + m_DefaultOffset + totalSeparatorWidth) < this.Width)
                      {
+                     flag = false;
                      // Hands out one pixel per growable control per pass. MaxWidth 0 means no
                      // upper limit. The break leaves only the inner loop; the outer condition ends
                      // the work.
