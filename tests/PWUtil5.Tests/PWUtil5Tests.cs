@@ -1,6 +1,8 @@
 using System;
 using System.IO;
 using System.Threading;
+using System.Windows.Forms;
+using PWUtil5.ButtonLibrary;
 using Xunit;
 
 namespace PWUtil5.Tests
@@ -40,6 +42,28 @@ namespace PWUtil5.Tests
 
             Assert.True(ran.Wait(5000));
             Assert.Null(got);
+        }
+
+        [Fact]
+        public void ButtonBarGrowsAButtonToItsMaxWidthAndStops()
+        {
+            Button ok = null;
+            var thread = new Thread(() =>
+            {
+                var form = new Form { Width = 300 };
+                var bar = new ButtonBar { Width = 200 };
+                ok = new Button { Width = 80, TabIndex = 0 };
+                bar.Controls.Add(ok);
+                bar.Controls.Add(new Button { Left = 88, Width = 80, TabIndex = 1 });
+                form.Controls.Add(bar);
+                form.Show();
+                bar.SetMaxWidth(ok, 100);
+                bar.Width = 400;
+            }) { IsBackground = true };
+            thread.Start();
+
+            Assert.True(thread.Join(10000));
+            Assert.Equal(100, ok.Width);
         }
     }
 }
