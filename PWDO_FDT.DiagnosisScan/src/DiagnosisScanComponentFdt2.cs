@@ -417,7 +417,6 @@ namespace PWDO_FDT.DiagnosisScan
                                     ex = exc;
                                 }
                             }
-                            ProjectNode.BeginReleaseObjectPointer(clsGuid.GetGuid(false), null, null);
                         }
                     }
                     catch (Exception exc)
