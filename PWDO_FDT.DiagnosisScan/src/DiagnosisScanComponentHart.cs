@@ -238,6 +238,10 @@ namespace PWDO_FDT.DiagnosisScan
             {
                 return QuaneVelEnumProjectNodeDiagnosisState.OK;
             }
+            else if ((statusValue & (Int32)HartStatusBits.Failure) != 0)
+            {
+                return QuaneVelEnumProjectNodeDiagnosisState.Failure;
+            }
             else if ((statusValue & (Int32)HartStatusBits.OutOfSpecification) != 0)
             {
                 return QuaneVelEnumProjectNodeDiagnosisState.OutOfService;
@@ -245,10 +249,6 @@ namespace PWDO_FDT.DiagnosisScan
             else if ((statusValue & (Int32)HartStatusBits.CheckFunction) != 0)
             {
                 return QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired;
-            }
-            else if ((statusValue & (Int32)HartStatusBits.Failure) != 0)
-            {
-                return QuaneVelEnumProjectNodeDiagnosisState.Failure;
             }
 
             // Never reached, since any value that is not OK has at least one of the three bits
