@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.Linq;
 using Jigfdt.Fdt100;
 using Moq;
 using PWDO_FDT.DiagnosisScan;
@@ -15,7 +16,8 @@ namespace PWDO_FDT.DiagnosisScan.Tests
 {
     /// <summary>
     /// The HART scan component over a test double of the gateway's FDT channel: the channel answers
-    /// Connect with a reference and command 0 with the device status the test gives.
+    /// Connect with a reference and command 0 with the device status the test gives. The FDT 2 component of a
+    /// HART device over a test double of its DTM.
     /// </summary>
     public class HartDiagnosisTests
     {
@@ -75,6 +77,8 @@ namespace PWDO_FDT.DiagnosisScan.Tests
         [InlineData(0x10, QuaneVelEnumProjectNodeDiagnosisState.MaintenanceRequired)]
         [InlineData(0x80, QuaneVelEnumProjectNodeDiagnosisState.Failure)]
         [InlineData(0x40, QuaneVelEnumProjectNodeDiagnosisState.OK)]
+        [InlineData(0x81, QuaneVelEnumProjectNodeDiagnosisState.Failure)]
+        [InlineData(0x90, QuaneVelEnumProjectNodeDiagnosisState.Failure)]
         public void DeviceStatusBitsGiveTheDiagnosisState(int status, QuaneVelEnumProjectNodeDiagnosisState expected)
         {
             FakeChannel channel = new FakeChannel { DeviceStatus = status };
@@ -95,6 +99,35 @@ namespace PWDO_FDT.DiagnosisScan.Tests
             Assert.Equal(3, channel.Requests.Count);
             Assert.Contains("commandNumber=\"0\" communicationReference=\"REF1\"", channel.Requests[1]);
             Assert.Contains("DisconnectRequest", channel.Requests[2]);
+        }
+
+        class FakeDtm2 : Fdt.Dtm.IDtm, Fdt.Dtm.IOnlineOperation
+        {
+            public Fdt.Dtm.Channels.IChannels Channels { get { return null; } }
+            public Fdt.Dtm.IHardwareInformation HardwareInformation { get { return null; } }
+            public Fdt.Dtm.IOnlineOperation OnlineOperations { get { return this; } }
+
+            public IAsyncResult BeginReadDeviceStatus(Fdt.ProgressCallback<Fdt.Dtm.DeviceStatus> progressCallback, AsyncCallback callback, object asyncState)
+            {
+                Func<Fdt.Dtm.DeviceStatus> read = () => new Fdt.Dtm.DeviceStatus { StatusFlag = Fdt.Dtm.StatusFlag.Failure };
+                return read.BeginInvoke(callback, asyncState);
+            }
+
+            public Fdt.Dtm.DeviceStatus EndReadDeviceStatus(IAsyncResult result)
+            {
+                return ((Func<Fdt.Dtm.DeviceStatus>)((System.Runtime.Remoting.Messaging.AsyncResult)result).AsyncDelegate).EndInvoke(result);
+            }
+        }
+
+        [Fact]
+        public void Fdt2ReadReleasesEachObjectPointerOnce()
+        {
+            var device = Node("Device 2", QuaneVelEnumProjectNodeTyp.Device, new FakeDtm2());
+            AsyncResult<QuaneVelDiagnosisDataItem> result = new AsyncResult<QuaneVelDiagnosisDataItem>(null, null);
+            new DiagnosisScanComponentFdt2(device.Object).StartDiagnosisUpdate(result);
+
+            Assert.Equal(QuaneVelEnumProjectNodeDiagnosisState.Failure, AsyncResultFactory.EndAction<QuaneVelDiagnosisDataItem>(result).State);
+            Assert.Equal(device.Invocations.Count(i => i.Method.Name == "BeginGetObjectPointer"), device.Invocations.Count(i => i.Method.Name == "BeginReleaseObjectPointer"));
         }
     }
 }
