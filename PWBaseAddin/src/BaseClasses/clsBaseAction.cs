@@ -61,12 +61,13 @@ namespace PWBaseAddin.BaseClasses {
     /// <returns>true on success or false if action is already running</returns>
     public bool StartAction() {
       bool bres = false;
-      // Only an action still in INIT can start, so a second call returns false. StartAction never
-      // sets the state itself; DoStartAction must move it on.
+      // Only an action still in INIT can start, so a second call returns false. Queuing sets the
+      // state to ACTIVE (without an event); DoStartAction moves it on.
       if (m_State == enumActionState.INITIALIZED) {
         PWID.Interfaces.IQuaneVelGUIThreadInvoker gt = this.m_Addin.UIKernel as PWID.Interfaces.IQuaneVelGUIThreadInvoker;
         if (gt != null) {
           bres = true;
+          m_State = enumActionState.ACTIVE;
           // DoStartAction runs later on the GUI thread, so true means it was queued, not that it
           // finished.
           gt.BeginInvoke(new InvokeDelegate(DoStartAction));
