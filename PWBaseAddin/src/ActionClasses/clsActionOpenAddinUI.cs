@@ -32,13 +32,13 @@ namespace PWBaseAddin.ActionClasses
 
         /// <summary>
         /// Looks the add-in up by Id in the UI kernel's add-in collection and takes the first
-        /// match. If none matches, or the collection is null, the add-in stays null and the action
-        /// fails when started.
+        /// match. If none matches, or the UI kernel or its collection is null, the add-in stays
+        /// null and the action fails when started.
         /// </summary>
         public clsActionOpenAddinUI(clsPWBaseAddin addin, string addinid, QuaneVelEnumUserinterfaceType typ, string typinfo, bool modal)
             : this(addin, (IQuaneVelAddinKernel)null, typ, typinfo, modal)
         {
-            var addins = Addin.UIKernel.AddinCollection;
+            var addins = Addin.UIKernel != null ? Addin.UIKernel.AddinCollection : null;
             if (addins != null)
             {
                 foreach (var item in addins)
