@@ -152,6 +152,29 @@ public class ActionTests : IClassFixture<AddinFixture>
     }
 
     [Fact]
+    public void AnActionStartedTwiceBeforeItRunsIsStartedOnce()
+    {
+        var gate = new ManualResetEvent(false);
+        m_F.Main.BeginInvoke(new Action(() => gate.WaitOne(10000)));
+        var done = new ManualResetEvent(false);
+        var create = new clsActionNewProject(m_F.Addin, QuaneVelEnumSaveMode.noSave);
+        create.StateChanged += (s, st) => { if (st >= enumActionState.DONESUCCESS) done.Set(); };
+        bool first = create.StartAction(), second = create.StartAction();
+        gate.Set();
+        Assert.True(first);
+        Assert.False(second);
+        Assert.True(done.WaitOne(60000));
+    }
+
+    [Fact]
+    public void AnAddinUIByIdOfAnAddinWithoutUIKernelFailsOnStart()
+    {
+        var open = new clsActionOpenAddinUI(new TestAddin(), ((IQuaneVelAddinKernel)m_F.Addin).Id, QuaneVelEnumUserinterfaceType.About, "", false);
+        Assert.False(open.StartAction());
+        Assert.IsType<QuaneVelExceptionInternalError>(open.Exception);
+    }
+
+    [Fact]
     public void RemovingAnUnknownNodeEndsInErrorWithTheKernelsException()
     {
         var remove = new clsActionRemoveDevices(m_F.Addin, "{00000000-0000-0000-0000-000000000000}");
