@@ -208,9 +208,9 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                             catch (Exception e)
                             {
                                 SetException(e);
-                                // An exception ends in ErrorFinished. Execution still falls
-                                // through to the DoneSuccessfully calls at the end of the method.
+                                // An exception ends in ErrorFinished, and nothing below runs.
                                 SetState(enumActionState.DONEERROR);
+                                return;
                             }
                         }
                     }
