@@ -201,8 +201,7 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                 if (semid.Value != "") {
                     IAsyncResult result = m_NewProjectNode.BeginSetTagname (clsGuid.GetGuid (false), semid.Value, null, null);
                     if (result != null) {
-                        // End is called on the parent node for a call begun on the new node.
-                        m_ParentProjectNode.EndSetTagname (result);
+                        m_NewProjectNode.EndSetTagname (result);
                     }
                 }
             }
@@ -255,9 +254,10 @@ namespace PWBaseAddin.TopologyScan.Classes.Actions
                                     }
                                 } catch (Exception ex) {
                                     SetException (ex);
-                                    // Failed is set here, yet processing below still continues to
-                                    // the parameter step and the final state decision.
+                                    // Failed ends the action here; the parameter step and the
+                                    // final state decision below do not run.
                                     SetState (enumActionState.DONEERROR);
+                                    return;
                                 }
                             }
                         } else {
