@@ -4,6 +4,7 @@ using System.Linq;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
+using Moq;
 using PWID.Enumerations;
 using PWID.Interfaces;
 using PWUtil5;
@@ -203,6 +204,46 @@ namespace PWTopologyScan.Tests
             Assert.Same(cat, dev.CatalogueObject);
             Assert.Equal("1", dev.Address);
             Close(scan);
+        }
+
+        /// <summary>A scanned device added from the catalogue or the clipboard, whose gateway throws while it takes the scanned
+        /// address: the add ends once, failed with the gateway's exception.</summary>
+        [Theory]
+        [InlineData(false)]
+        [InlineData(true)]
+        public void AnAddressTheGatewayRefusesWithAnExceptionEndsTheAddOnceAsFailed(bool fromClipboard)
+        {
+            IQuaneVelProjectNode channel = Gateway("HART Gateway 2").Children.Single();
+            var refused = new InvalidOperationException("address refused");
+            var gateway = new Mock<IQuaneVelProjectNode>();
+            gateway.Setup(g => g.BeginSetChildAddress(It.IsAny<string>(), It.IsAny<object>(), null, null)).Returns(new Mock<IAsyncResult>().Object);
+            gateway.Setup(g => g.EndSetChildAddress(It.IsAny<IAsyncResult>())).Throws(refused);
+            var parent = new Mock<IQuaneVelProjectNode>();
+            parent.SetupGet(p => p.Id).Returns(channel.Id);
+            parent.SetupGet(p => p.NodeTyp).Returns(QuaneVelEnumProjectNodeTyp.Gateway);
+            parent.SetupGet(p => p.Parents).Returns(new System.Collections.ObjectModel.ReadOnlyCollection<IQuaneVelProjectNode>(new[] { gateway.Object }));
+            var ids = new PWBaseAddin.TopologyScan.Classes.clsSemanticIdList(new PWID.Classes.QuaneVelProtocol(StandInDtms.HartDtmBase.HartProtocol.ToString().ToUpper(), "HART"));
+            ids.FillByScanIdentification(new Fdt.Dtm.DeviceScanInfo { ProtocolId = StandInDtms.HartDtmBase.HartProtocol, Address = new Fdt.Dtm.Network.DeviceAddress { Address = "0" } });
+            var addin = (clsPWAddin)m_F.Main.GetAddin("{626AE439-775D-46E1-AC37-260AED5E0561}");
+            var node = new PWBaseAddin.TopologyScan.Classes.clsTopologyNode(addin, null, PWBaseAddin.TopologyScan.Classes.enumTopologyNodeType.ScanPlaceholder, null, 1, ids);
+            PWBaseAddin.BaseClasses.clsBaseAction add;
+            if (fromClipboard)
+            {
+                IQuaneVelProject p = m_F.Kernel.Project;
+                IQuaneVelProjectNode dev = p.GetProjectNode(p.EndAddProjectNodeFromCatalogue(p.BeginAddProjectNodeFromCatalogue(clsGuid.GetGuid(), channel.Id, m_F.Catalogue("HART Device 2").Id, false, false, null, null)));
+                IQuaneVelClipboard cb = m_F.Kernel.Clipboard;
+                add = new PWBaseAddin.TopologyScan.Classes.Actions.clsActionAddClipboardNodeWithAddressInfo(addin, node, parent.Object, cb.GetClipboardNode(cb.EndAddProjectNode(cb.BeginAddProjectNode(clsGuid.GetGuid(), dev, null, null))), ids, false);
+            }
+            else
+                add = new PWBaseAddin.TopologyScan.Classes.Actions.clsActionAddDeviceWithParameter(addin, node, parent.Object, m_F.Catalogue("HART Device 2"), ids, false);
+            var ends = new List<PWBaseAddin.BaseClasses.enumActionState>();
+            add.StateChanged += (s, st) => { lock (ends) ends.Add(st); };
+            Assert.True(add.StartAction());
+            Assert.True(Wait(() => { lock (ends) return ends.Count > 0; }));
+            Thread.Sleep(2000);
+            Assert.Equal(new[] { PWBaseAddin.BaseClasses.enumActionState.DONEERROR }, ends.ToArray());
+            Assert.Same(refused, add.Exception);
+            Assert.Equal(fromClipboard ? 2 : 1, channel.Children.Count);
         }
 
         [Fact]
