@@ -189,9 +189,6 @@ namespace PWDO_FDT.Classes {
                     }
                 }
             }
-            // This runs after every notification, including dropped ones, so the Modified state
-            // set above is cleared straight after its change is reported.
-            SetChangeState(QuaneVelEnumNodeChangeState.NOCHANGE);
             PWDebug.TraceFdtOut("DtmProxy_Events_DTMParameterChanged", this);
         }
 
