@@ -294,7 +294,7 @@ namespace PWDO_FDT.Classes
 		internal clsProjectNodeChannel(clsProjectNode parentnode, IQuaneVelDeviceInt pwdo, string channelname, ReadOnlyCollection<QuaneVelProtocol> supportedprots, bool singlechannelflag, bool forcechannelvisible, IQuaneVelPersistentDataItem persistentdata)
 		{
 			// first read the catalog data
-			IQuaneVelCatalogueNode ParentCG = ((IQuaneVelProjectNode)parentnode).CatalogueObject;
+			IQuaneVelCatalogueNode ParentCG = (parentnode != null) ? ((IQuaneVelProjectNode)parentnode).CatalogueObject : null;
 
 			// initialize the SystemTag with standard generated ID (needed, if no persistent data are available)
 			m_SystemTag = base.IQuaneVelDescriptor_id;
@@ -405,12 +405,12 @@ namespace PWDO_FDT.Classes
 				PersDataMemory.Close();
 
 				// and now set up the child nodes of a device
-				m_CatalogueNode = new clsCatalogueNodeChannel(pwdo, parentnode, m_ChannelName, ParentCG.Vendor, supportedprots);
+				m_CatalogueNode = new clsCatalogueNodeChannel(pwdo, parentnode, m_ChannelName, (ParentCG != null) ? ParentCG.Vendor : "", supportedprots);
 			}
 			else
 			{
 				// set up the child nodes of a device
-				m_CatalogueNode = new clsCatalogueNodeChannel(pwdo, null, m_ChannelName, ParentCG.Vendor, supportedprots);
+				m_CatalogueNode = new clsCatalogueNodeChannel(pwdo, null, m_ChannelName, (ParentCG != null) ? ParentCG.Vendor : "", supportedprots);
 
 				// A new node has no record yet, so one is requested from the database.
 				// PWDB_AddPersistentObject is passed as the completion callback and fills
