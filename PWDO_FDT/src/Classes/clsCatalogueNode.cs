@@ -61,7 +61,7 @@ namespace PWDO_FDT.Classes
             if (m_CCDeviceInfoEntry.CurrentDataSetFormatInfo != null)
             {
                 this.m_CurrentDatasetFormat = new QuaneVelDatasetFormat(this.m_CCDeviceInfoEntry.CurrentDataSetFormatInfo.Id.ToString(), m_CCDeviceInfoEntry.CurrentDataSetFormatInfo.Description, true);
-               
+            }
 				foreach (OEMFDTContainer.Runtime.DTMCatalogData.DeviceClassificationEntry item in this.m_CCDeviceInfoEntry.Classifications)
             {
                 m_ClassificationCol.Add(new QuaneVelClassification(item.Classification));
@@ -85,7 +85,6 @@ namespace PWDO_FDT.Classes
                         }
                     }
                }
-            }
 
             // The behaviour is fetched last because GetDtmBehavior receives this node while it is
             // still being built, so the catalogue entry and protocol lists must already be set.
