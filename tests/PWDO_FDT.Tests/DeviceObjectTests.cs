@@ -124,6 +124,23 @@ public partial class DeviceObjectTests : IClassFixture<DeviceObjectFixture>
         Assert.Contains("Damping=4.25", Bus(dtm, "READ"));
     }
 
+    /// <summary>In a saved project the DTM changes its tag and tells the frame (parameter changed): the device takes the tag and stays changed.</summary>
+    [Theory]
+    [InlineData("HART Gateway")]
+    [InlineData("HART Gateway 2")]
+    public void TagChangedInTheDtmMarksTheDeviceChanged(string gateway)
+    {
+        IQuaneVelProjectNode dev = Device(gateway);
+        object dtm = Dtm(dev);
+        IQuaneVelAction a = m_F.Kernel.Action;
+        Assert.True(a.EndSaveProject(a.BeginSaveProject(clsGuid.GetGuid(), Path.Combine(Path.GetTempPath(), "pwdo_fdt_changed.PW5"), false, null, null)));
+        Assert.Equal(QuaneVelEnumNodeChangeState.NOCHANGE, dev.ChangeState);
+        Values(dtm)["Tag"] = "PT_EDITED";
+        dtm.GetType().GetMethod("Changed", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(dtm, null);
+        Assert.Equal("PT_EDITED", dev.Tagname);
+        Assert.Equal(QuaneVelEnumNodeChangeState.CHANGED, dev.ChangeState);
+    }
+
     [Fact]
     public void CancelledUploadLeavesTheProjectValue()
     {
