@@ -432,7 +432,12 @@ public partial class clsProjectNode : clsPWBase, IQuaneVelProjectNode, IQuaneVel
                                 m_CCProxyWrapper.Dispose();
                         }
                         else
-                            m_ObjectPointerReferenceCount++;
+                        {
+                            lock (this)
+                            {
+                                m_ObjectPointerReferenceCount++;
+                            }
+                        }
                     }
                 }
             }
