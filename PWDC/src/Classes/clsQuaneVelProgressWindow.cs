@@ -78,8 +78,13 @@ namespace PWDC.Classes {
                 // The event is raised before the async result completes, so subscribers run before
                 // the caller is signalled.
                 var hdl = SetCaptionEvent;
-                if (hdl != null) {
-                    hdl(this, new QuaneVelEventActionBaseArgs(par.InvokeId, bResult, e));
+                try {
+                    if (hdl != null) {
+                        hdl(this, new QuaneVelEventActionBaseArgs(par.InvokeId, bResult, e));
+                    }
+                }
+                catch (Exception er) {
+                    e = er;
                 }
                 // On failure the result is completed with the exception instead of the bool.
                 if (e != null) {
@@ -189,13 +194,18 @@ namespace PWDC.Classes {
                 // ShowEvent and LoadedEvent share one args object and are raised in that order.
                 var args = new QuaneVelEventActionBaseArgs(par.InvokeId, bResult, e);
 
-                var showHandler = ShowEvent;
-                if (showHandler != null) {
-                    showHandler(this, args);
+                try {
+                    var showHandler = ShowEvent;
+                    if (showHandler != null) {
+                        showHandler(this, args);
+                    }
+                    var loadedHandler = LoadedEvent;
+                    if (loadedHandler != null) {
+                        loadedHandler(this, args);
+                    }
                 }
-                var loadedHandler = LoadedEvent;
-                if (loadedHandler != null) {
-                    loadedHandler(this, args);
+                catch (Exception er) {
+                    e = er;
                 }
                 if (e != null) {
                     res.SetAsCompleted(e, false);
@@ -269,8 +279,13 @@ namespace PWDC.Classes {
                 var hdlarg = new QuaneVelEventActionBaseArgs(par.InvokeId, bResult, e);
 
                 var hdl = UnloadEvent;
-                if (hdl != null) {
-                    hdl(this, hdlarg);
+                try {
+                    if (hdl != null) {
+                        hdl(this, hdlarg);
+                    }
+                }
+                catch (Exception er) {
+                    e = er;
                 }
                 if (e != null) {
                     res.SetAsCompleted(e, false);
