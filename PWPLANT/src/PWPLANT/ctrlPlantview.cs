@@ -765,6 +765,8 @@ namespace PWPLANT
                 gridData[row, CCOL_ADDRESS] = "";
                 gridData[row, CCOL_TIMESTAMP] = "";
                 gridData[row, CCOL_DEVICEDTM] = "";
+                gridData[row, CCOL_DEVICETAG] = "";
+                gridData[row, CCOL_DEVICE] = "";
                 gridData[row, CCOL_PROJNODEID] = "";
             }
             else
@@ -1110,20 +1112,12 @@ namespace PWPLANT
             // Sonstiges
             rw.Style = gridData.Styles[CSTYLE_NORMAL];
 
-            // The project node's events are subscribed here a second time, independent of the
-            // per-grid count check in UpdateRowProjectNode. With updatecallbacks the same project
-            // node can end up with more than one subscription.
+            // The project node's events are subscribed in UpdateRowProjectNode, once per grid;
+            // here only the plant node's own events.
             if( updatecallbacks == true )
             {
-                IQuaneVelProjectNode projnode = node.ProjectNode;
-
                 node.SetProjectNodeEvent += new EventHandler<QuaneVelEventActionBaseArgs>(PlantNode_SetProjectNodeEvent);
                 node.SetIconEvent += new EventHandler<QuaneVelEventActionBaseArgs>(PlantNoode_SetIconEvent);
-
-                if( projnode != null )
-                {
-                    AddProjectNodeEvents(projnode);
-                }
             }
 
             // The type cell is read everywhere as a NODETYPE cast. It is set last, after the row
