@@ -241,6 +241,28 @@ namespace PWDC.Tests
             finally { m_F.Main.ShowMessageBoxValidEvent -= said; }
         }
 
+        /// <summary>
+        /// The progress window that the wizard hands to the kernel, with a subscriber of its caption, show and unload
+        /// events that throws: each call still ends, with the subscriber's exception.
+        /// </summary>
+        [Fact]
+        public void ProgressWindowCallsEndWhenASubscriberThrows()
+        {
+            using (Wizard w = Start())
+            {
+                var window = new clsQuaneVelProgressWindow(w, w.Machine, w.Machine.Addin.UIKernel.GUIThreadInvoker, "", null, "Progress", null);
+                EventHandler<QuaneVelEventActionBaseArgs> fails = (s, e) => throw new InvalidOperationException("subscriber");
+                window.SetCaptionEvent += fails;
+                window.ShowEvent += fails;
+                window.UnloadEvent += fails;
+                foreach (IAsyncResult ar in new[] { window.BeginSetCaption("", "Caption", null, null), window.BeginShow("", null, null), window.BeginUnload("", null, null) })
+                {
+                    Assert.True(ar.AsyncWaitHandle.WaitOne(10000), "The call does not end.");
+                    Assert.Equal("subscriber", Assert.Throws<InvalidOperationException>(() => AsyncResultFactory.EndActionBool(ar)).Message);
+                }
+            }
+        }
+
         [Fact]
         public void FavouritesAreSavedExportedImportedDeletedAndOpened()
         {
