@@ -23,8 +23,9 @@ public class PlantFixture : IDisposable
 {
     public readonly frmMain Main;
     public readonly List<string> Messages = new List<string>();
-    public readonly Control View;
-    public readonly C1FlexGrid Grid;
+    /// <summary>The open plant view (a test may close and open it again).</summary>
+    public Control View => ((Control)Window()).Controls[0];
+    public C1FlexGrid Grid => (C1FlexGrid)Field("gridData");
 
     public PlantFixture()
     {
@@ -55,10 +56,13 @@ public class PlantFixture : IDisposable
         IQuaneVelAddinKernel addin = Main.AddinCollection.First(a => ((IQuaneVelDescriptor)a).Id == "{46D40014-EF62-42a1-82D9-83CEF704E978}");
         Addin = addin;
         Assert.True(addin.EndSetLanguage(Done(addin.BeginSetLanguage(1033, null, null))));
-        Main.BeginShowWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)addin, QuaneVelEnumUserinterfaceType.UserControl, "####PLANTVIEWLOAD####", null, null);
+        Open();
+    }
+
+    public void Open()
+    {
+        Main.BeginShowWindow(clsGuid.GetGuid(false), (IQuaneVelDescriptor)Addin, QuaneVelEnumUserinterfaceType.UserControl, "####PLANTVIEWLOAD####", null, null);
         Assert.True(Wait(() => Window() != null));
-        View = ((Control)Window()).Controls[0];
-        Grid = (C1FlexGrid)Field("gridData");
     }
 
     public ToolStripMenuItem ViewItem()
@@ -219,6 +223,47 @@ public class PlantViewTests : IClassFixture<PlantFixture>
             Assert.True(PlantFixture.Wait(() => m_F.Ui(() => (string)m_F.Grid[m_F.Row("Target"), "PROJNODEID"]) == "PROJ1"));
         }
         finally { pwbo.SetValue(m_F.Addin, kernel); }
+    }
+
+    /// <summary>A test device, as a project node that the plant node may take.</summary>
+    private static Mock<IQuaneVelProjectNode> Device(string id)
+    {
+        Mock<IQuaneVelProjectNode> proj = new Mock<IQuaneVelProjectNode>();
+        proj.SetupGet(n => n.Id).Returns(id);
+        proj.SetupGet(n => n.Tagname).Returns(id + " tag");
+        proj.SetupGet(n => n.Caption).Returns(id + " caption");
+        return proj;
+    }
+
+    private IQuaneVelPlantNode AddWithDevice(string caption, IQuaneVelProjectNode proj)
+    {
+        IQuaneVelPlantNode node = m_F.Add(caption);
+        Assert.True(PlantFixture.Wait(() => m_F.Row(caption) > 0));
+        Assert.True(node.EndSetProjectNode(m_F.Done(node.BeginSetProjectNode(clsGuid.GetGuid(), proj, null, null))));
+        Assert.True(PlantFixture.Wait(() => m_F.Ui(() => (string)m_F.Grid[m_F.Row(caption), "DEVICETAG"]) == proj.Tagname));
+        return node;
+    }
+
+    [Fact]
+    public void DeviceTakenFromThePlantNodeLeavesNoDeviceCells()
+    {
+        IQuaneVelPlantNode node = AddWithDevice("Unassigned", Device("PROJ3").Object);
+        Assert.True(node.EndSetProjectNode(m_F.Done(node.BeginSetProjectNode(clsGuid.GetGuid(), null, null, null))));
+        Assert.True(PlantFixture.Wait(() => m_F.Ui(() => (string)m_F.Grid[m_F.Row("Unassigned"), "PROJNODEID"]) == ""));
+        Assert.Equal(new[] { "", "" }, m_F.Ui(() => new[] { "DEVICETAG", "DEVICE" }.Select(c => (string)m_F.Grid[m_F.Row("Unassigned"), c]).ToArray()));
+    }
+
+    /// <summary>The view opened again, with a plant node that has a device: the device's events are subscribed once.</summary>
+    [Fact]
+    public void ReopenedViewSubscribesTheDeviceOnce()
+    {
+        Mock<IQuaneVelProjectNode> proj = Device("PROJ2");
+        AddWithDevice("Reopened", proj.Object);
+        IQuaneVelWindow window = m_F.Window();
+        Assert.True(window.EndUnload(m_F.Done(window.BeginUnload(clsGuid.GetGuid(false), null, null))));
+        m_F.Open();
+        Assert.True(PlantFixture.Wait(() => m_F.Row("Reopened") > 0));
+        Assert.Equal(1, proj.Invocations.Count(i => i.Method.Name == "add_TagnameEvent") - proj.Invocations.Count(i => i.Method.Name == "remove_TagnameEvent"));
     }
 }
 
